@@ -29,7 +29,7 @@ namespace Shared
     #region Constructor
     public PsfDatabaseAccess()
     {
-      Session = new PSFNetSession();
+      Session = new MELRETIXNetSession();
     }
 
     ~PsfDatabaseAccess()
@@ -51,7 +51,7 @@ namespace Shared
     {
       if (string.IsNullOrEmpty(server)) throw new ArgumentNullException("server");
       var userList = new ObservableCollection<User>();
-      var list = PSFNetSystem.UserList(server);
+      var list = MELRETIXNetSystem.UserList(server);
       foreach (DataRow row in list.Tables[0].Rows)
         userList.Add(User.FromDataRow(row));
       return userList;
@@ -63,7 +63,7 @@ namespace Shared
       if (string.IsNullOrEmpty(user)) throw new ArgumentNullException("user");
       var databaseList = new ObservableCollection<Database>();
       // The same "Accounting" name is passed to the company list and to Session.Initialise.
-      var list = PSFNetSystem.DatabaseList(server, "Accounting", user);
+      var list = MELRETIXNetSystem.DatabaseList(server, "Accounting", user);
       foreach (DataRow row in list.Tables[0].Rows)
         databaseList.Add(Database.FromDataRow(row));
       return databaseList;
@@ -75,7 +75,7 @@ namespace Shared
       if (string.IsNullOrEmpty(user)) throw new ArgumentNullException("user");
       if (string.IsNullOrEmpty(database)) throw new ArgumentNullException("database");
       var companyList = new ObservableCollection<Company>();
-      var list = PSFNetSystem.CompanyList(server, database, "Accounting", user);
+      var list = MELRETIXNetSystem.CompanyList(server, database, "Accounting", user);
       foreach (DataRow row in list.Tables[0].Rows)
         companyList.Add(Company.FromDataRow(row));
       return companyList;
@@ -106,12 +106,12 @@ namespace Shared
       try
       {
         // Validate password
-        if (!isUserWa && (PSFNetSystem.ValidateUserPassword(server, user, password) == 0 ||
-                 PSFNetSystem.ValidateUserPassword(server, user, password) == -1))
+        if (!isUserWa && (MELRETIXNetSystem.ValidateUserPassword(server, user, password) == 0 ||
+                 MELRETIXNetSystem.ValidateUserPassword(server, user, password) == -1))
         {
           // A result of 0 is traced as an invalid password and -1 as expired. Both refuse the
           // sign-in.
-          Utilities.TraceMessage((PSFNetSystem.ValidateUserPassword(server, user, password) == 0 ? "Invalid" : "Expired") + " password");
+          Utilities.TraceMessage((MELRETIXNetSystem.ValidateUserPassword(server, user, password) == 0 ? "Invalid" : "Expired") + " password");
           return false;
         }
         Session.Initialise("Accounting", user, companyCode, server, database, MAGIC, false);

@@ -112,7 +112,7 @@ namespace Shared
       var ret = new Collection<User>();
       try
       {
-        using (var list = PSFNetSystem.UserList(server, true).Tables[0])
+        using (var list = MELRETIXNetSystem.UserList(server, true).Tables[0])
         {
           foreach (DataRow row in list.Rows)
             ret.Add(User.FromDataRow(row));

@@ -348,9 +348,9 @@ Public Class PSFCL_InterimDocuments
                             MarkListAsBeingLoaded()
                             While dr.HasRows AndAlso dr.Read
                                 Dim newLine As DataListItem = AddNewItemToList()
-                                newLine.Value(CInt(PSFCI_InterimDocument.FieldIndices.ciId)) = dr.GetValue(0)
-                                newLine.Value(CInt(PSFCI_InterimDocument.FieldIndices.ciType)) = dr.GetValue(1)
-                                newLine.Value(CInt(PSFCI_InterimDocument.FieldIndices.ciDocNum)) = dr.GetValue(2)
+                                newLine.KeyData(CInt(PSFCI_InterimDocument.FieldIndices.ciId)) = dr.GetValue(0)
+                                newLine.KeyData(CInt(PSFCI_InterimDocument.FieldIndices.ciType)) = dr.GetValue(1)
+                                newLine.KeyData(CInt(PSFCI_InterimDocument.FieldIndices.ciDocNum)) = dr.GetValue(2)
                                 If PreCache Then
                                     With LastItemInList()
                                         .InitValue(CInt(PSFCI_InterimDocument.FieldIndices.ciDocDate), dr.GetValue(3))

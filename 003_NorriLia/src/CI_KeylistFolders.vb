@@ -293,11 +293,11 @@ Public Class PSFCL_KeylistFolders
                             MarkListAsBeingLoaded()
                             While dr.HasRows AndAlso dr.Read
                                 Dim newLine As DataListItem = AddNewItemToList()
-                                newLine.Value(CInt(PSFCI_KeylistFolder.FieldIndices.ciId)) = dr.GetValue(0)
-                                newLine.Value(CInt(PSFCI_KeylistFolder.FieldIndices.ciKeylist)) = dr.GetValue(1)
-                                newLine.Value(CInt(PSFCI_KeylistFolder.FieldIndices.ciCompanyId)) = dr.GetValue(2)
-                                newLine.Value(CInt(PSFCI_KeylistFolder.FieldIndices.ciTitle)) = dr.GetValue(3)
-                                newLine.Value(CInt(PSFCI_KeylistFolder.FieldIndices.ciKey)) = dr.GetValue(4)
+                                newLine.KeyData(CInt(PSFCI_KeylistFolder.FieldIndices.ciId)) = dr.GetValue(0)
+                                newLine.KeyData(CInt(PSFCI_KeylistFolder.FieldIndices.ciKeylist)) = dr.GetValue(1)
+                                newLine.KeyData(CInt(PSFCI_KeylistFolder.FieldIndices.ciCompanyId)) = dr.GetValue(2)
+                                newLine.KeyData(CInt(PSFCI_KeylistFolder.FieldIndices.ciTitle)) = dr.GetValue(3)
+                                newLine.KeyData(CInt(PSFCI_KeylistFolder.FieldIndices.ciKey)) = dr.GetValue(4)
                             End While
                         End Using
                     End Using

@@ -24,7 +24,7 @@ Public Interface IPSFBO_Currencies_Base
     ''' Returns the shared IsInUse result rather than a Boolean, so callers compare against its
     ''' members.
     ''' </summary>
-    Function CheckCurrency(ByVal currencyCode As String) As PSFBusinessObjectBase.IsInUse
+    Function CheckCurrency(ByVal currencyCode As String) As MELRETIXBusinessObjectBase.IsInUse
     ''' <summary>Converts supplied amount from the Base currency to the supplied currency.</summary>
     ''' <param name="currencyCode">Currency to convert to.</param>
     ''' <param name="amount">Amount in base currency to be converted.</param>

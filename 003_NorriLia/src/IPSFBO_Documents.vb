@@ -53,9 +53,9 @@ Public Interface IPSFBO_Documents
                             ByVal newValue As String)
 
     '- MoveDocumentOutOfHold:
-    Function MoveDocumentOutOfHold(ByVal documentId As Integer) As PSFBusinessObjectBase.StatusUpdateResult
+    Function MoveDocumentOutOfHold(ByVal documentId As Integer) As MELRETIXBusinessObjectBase.StatusUpdateResult
 
     '- PromoteDocumentToActuals:
-    Function PromoteDocumentToActuals(ByVal documentId As Integer) As PSFBusinessObjectBase.StatusUpdateResult
+    Function PromoteDocumentToActuals(ByVal documentId As Integer) As MELRETIXBusinessObjectBase.StatusUpdateResult
 
 End Interface

@@ -11,7 +11,7 @@ Public Interface IPSFBO_Documents_Base
 #Region "Psf19: General Ledger"
 
     '- Options:
-    ReadOnly Property Options() As PSFOpts_Documents
+    ReadOnly Property Options() As MELRETIXOpts_Documents
 
     '- DocType:
     Function DocType(ByVal documentType As String) As IPSFNetDataItem
@@ -19,7 +19,7 @@ Public Interface IPSFBO_Documents_Base
     ''' Returns IsInUse rather than a Boolean, so a caller cannot treat the result as a plain yes or
     ''' no.
     ''' </summary>
-    Function CheckDocType(ByVal documentType As String) As PSFBusinessObjectBase.IsInUse
+    Function CheckDocType(ByVal documentType As String) As MELRETIXBusinessObjectBase.IsInUse
     Function HasTemplate(ByVal documentType As String) As Boolean
     ''' <summary>
     ''' Sequence control is reported per document type as an enum of PSFBO_Documents_Base.

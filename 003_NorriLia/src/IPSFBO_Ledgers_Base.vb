@@ -14,8 +14,8 @@ Public Interface IPSFBO_Ledgers_Base
     Function LedgerList(ByVal filter As String, ByVal order As String) As IPSFNetDataList
     Function LedgerList(ByVal filter As String, ByVal order As String, ByVal securityFilter As SecurityAccessFilter) As IPSFNetDataList
     Function LedgerTitle(ByVal ledgerCode As String) As String
-    Function CheckLedger(ByVal ledgerCode As String) As PSFBusinessObjectBase.IsInUse
-    Function CheckLedger(ByVal ledgerId As Integer) As PSFBusinessObjectBase.IsInUse
+    Function CheckLedger(ByVal ledgerCode As String) As MELRETIXBusinessObjectBase.IsInUse
+    Function CheckLedger(ByVal ledgerId As Integer) As MELRETIXBusinessObjectBase.IsInUse
     ''' <summary>
     ''' The ledger type comes back as a String, not an enum.
     ''' </summary>

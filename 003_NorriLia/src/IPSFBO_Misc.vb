@@ -9,9 +9,9 @@ Public Interface IPSFBO_Misc
     ''' <summary>
     ''' The shorter overloads omit the row Id and parameter.
     ''' </summary>
-    Sub RaisePSFEvent(ByVal objectType As PSFBO_Misc_Base.PSFEventObjectType, ByVal eventType As PSFBO_Misc_Base.PSFEventType)
-    Sub RaisePSFEvent(ByVal objectType As PSFBO_Misc_Base.PSFEventObjectType, ByVal eventType As PSFBO_Misc_Base.PSFEventType, ByVal rowId As Integer)
-    Sub RaisePSFEvent(ByVal objectType As PSFBO_Misc_Base.PSFEventObjectType, ByVal eventType As PSFBO_Misc_Base.PSFEventType, ByVal rowId As Integer, ByVal parameter As String)
+    Sub RaiseMELRETIXEvent(ByVal objectType As PSFBO_Misc_Base.MELRETIXEventObjectType, ByVal eventType As PSFBO_Misc_Base.MELRETIXEventType)
+    Sub RaiseMELRETIXEvent(ByVal objectType As PSFBO_Misc_Base.MELRETIXEventObjectType, ByVal eventType As PSFBO_Misc_Base.MELRETIXEventType, ByVal rowId As Integer)
+    Sub RaiseMELRETIXEvent(ByVal objectType As PSFBO_Misc_Base.MELRETIXEventObjectType, ByVal eventType As PSFBO_Misc_Base.MELRETIXEventType, ByVal rowId As Integer, ByVal parameter As String)
 
     ''' <summary>
     ''' Returns an Integer; the repeat count is read in the units given by repeatUnits.

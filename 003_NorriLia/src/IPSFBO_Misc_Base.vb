@@ -51,8 +51,8 @@ Public Interface IPSFBO_Misc_Base
     ''' checkUsage is passed on every call; the result is an IsInUse value for the set given by Id
     ''' or by name.
     ''' </summary>
-    Function IsUserfieldSetInUse(ByVal setId As Integer, ByVal checkUsage As Boolean) As PSFBusinessObjectBase.IsInUse
-    Function IsUserfieldSetInUse(ByVal setName As String, ByVal checkUsage As Boolean) As PSFBusinessObjectBase.IsInUse
+    Function IsUserfieldSetInUse(ByVal setId As Integer, ByVal checkUsage As Boolean) As MELRETIXBusinessObjectBase.IsInUse
+    Function IsUserfieldSetInUse(ByVal setName As String, ByVal checkUsage As Boolean) As MELRETIXBusinessObjectBase.IsInUse
 
 
 #End Region

@@ -10,26 +10,26 @@ Public Interface IPSFBO_Nominals_Base
     Inherits IPSFBO_Base
 
     '- Psf03: Nominals 
-    Function CheckNominalAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String) As NominalAccessStatus
+    Function CheckNominalAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String) As NominalAccessStatus
     ''' <summary>
     ''' The same check can be made by code, by Id, or by both with a database Id for a nominal
     ''' outside the active database.
     ''' </summary>
-    Function CheckNominalAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal nominalId As Integer, ByVal databaseId As Integer) As NominalAccessStatus
-    Function CheckNominalAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer) As NominalAccessStatus
-    Function CheckNominalAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer, ByVal databaseId As Integer) As NominalAccessStatus
+    Function CheckNominalAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal nominalId As Integer, ByVal databaseId As Integer) As NominalAccessStatus
+    Function CheckNominalAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer) As NominalAccessStatus
+    Function CheckNominalAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer, ByVal databaseId As Integer) As NominalAccessStatus
 
     ''' <summary>
     ''' Account-level access takes the nominal and account together, by codes or by Ids.
     ''' </summary>
-    Function CheckNominalAccountAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal accountCode As String) As NominalAccountAccessStatus
+    Function CheckNominalAccountAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal accountCode As String) As NominalAccountAccessStatus
     ''' <summary>
     ''' ignoreInputAllowed lets the caller exclude the input-allowed setting from the access result.
     ''' </summary>
-    Function CheckNominalAccountAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal accountCode As String, ByVal nominalId As Integer, ByVal accountId As Integer, ByVal ignoreInputAllowed As Boolean) As NominalAccountAccessStatus
-    Function CheckNominalAccountAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer, ByVal accountId As Integer) As NominalAccountAccessStatus
-    Function CheckNominalAccountAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer, ByVal accountId As Integer, ByVal ignoreInputAllowed As Boolean) As NominalAccountAccessStatus
-    Function CheckNominalAccountAccess(ByVal securityCheck As PSFBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal accountCode As String, ByVal ignoreInputAllowed As Boolean) As NominalAccountAccessStatus
+    Function CheckNominalAccountAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal accountCode As String, ByVal nominalId As Integer, ByVal accountId As Integer, ByVal ignoreInputAllowed As Boolean) As NominalAccountAccessStatus
+    Function CheckNominalAccountAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer, ByVal accountId As Integer) As NominalAccountAccessStatus
+    Function CheckNominalAccountAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalId As Integer, ByVal accountId As Integer, ByVal ignoreInputAllowed As Boolean) As NominalAccountAccessStatus
+    Function CheckNominalAccountAccess(ByVal securityCheck As MELRETIXBusinessObjectBase.SecurityCheckType, ByVal nominalCode As String, ByVal accountCode As String, ByVal ignoreInputAllowed As Boolean) As NominalAccountAccessStatus
 
     ''' <summary>
     ''' currencyBalance chooses between the currency and the base-currency balance; the shorter
@@ -68,7 +68,7 @@ Public Interface IPSFBO_Nominals_Base
     ''' <summary>
     ''' Gives an IsRequiredStates value rather than a Boolean.
     ''' </summary>
-    Function IsUserValueRequired(ByVal nominalCode As String) As PSFBusinessObjectBase.IsRequiredStates
+    Function IsUserValueRequired(ByVal nominalCode As String) As MELRETIXBusinessObjectBase.IsRequiredStates
     ''' <summary>
     ''' Returns the ledger code as a String, found by nominal code or Id, optionally in another
     ''' database.

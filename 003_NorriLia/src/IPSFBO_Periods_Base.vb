@@ -31,7 +31,7 @@ Public Interface IPSFBO_Periods_Base
     ''' <summary>
     ''' Compares two year and period pairs and returns a ComparisonResult value.
     ''' </summary>
-    Function Compare(ByVal yearCode1 As String, ByVal periodCode1 As String, ByVal yearCode2 As String, ByVal periodCode2 As String) As PSFBusinessObjectBase.ComparisonResult
+    Function Compare(ByVal yearCode1 As String, ByVal periodCode1 As String, ByVal yearCode2 As String, ByVal periodCode2 As String) As MELRETIXBusinessObjectBase.ComparisonResult
     Function PeriodIsActive(ByVal yearCode As String) As Boolean
     Function PeriodIsActive(ByVal yearCode As String, ByVal periodCode As String) As Boolean
     Function LatestPeriod(ByVal documentDate As Date) As IPSFNetDataItem

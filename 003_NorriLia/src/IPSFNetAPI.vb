@@ -13,10 +13,10 @@ Public Interface IPSFNetAPI
     ReadOnly Property AllowedToUpdate() As Boolean
     Function ApplicationSetting(ByVal settingName As String) As String
     Sub SetApplicationSetting(ByVal settingName As String, ByVal value As String)
-    Property AppMode() As PSFNetSystem.AppModes
+    Property AppMode() As MELRETIXNetSystem.AppModes
     Property AppName() As String
     Property AutoError() As Boolean
-    Function CompanyExists(ByVal companyCode As String) As PSFNetSystem.CompanyCheckStatus
+    Function CompanyExists(ByVal companyCode As String) As MELRETIXNetSystem.CompanyCheckStatus
     Function CompanySetting(ByVal settingName As String) As String
     Sub SetCompanySetting(ByVal settingName As String, ByVal value As String)
     Function DatabaseSetting(ByVal settingName As String) As String
@@ -36,10 +36,10 @@ Public Interface IPSFNetAPI
     ''' Takes a System.Type rather than a DataTypes value, with the same defaults as DataList.
     ''' </summary>
     Function DirectList(ByVal systemDataType As System.Type, Optional ByVal filter As String = "", Optional ByVal order As String = "", Optional ByVal securityFilter As SecurityAccessFilter = SecurityAccessFilter.ShowAll) As IPSFNetDataList
-    ReadOnly Property DocPostingOptions() As PSFOpts_Documents
-    ReadOnly Property Errors() As PSFErrors
+    ReadOnly Property DocPostingOptions() As MELRETIXOpts_Documents
+    ReadOnly Property Errors() As MELRETIXErrors
     ReadOnly Property IsInitialised() As Boolean
-    Function IsUserValueRequired(ByVal nominalCode As String) As PSFBusinessObjectBase.IsRequiredStates
+    Function IsUserValueRequired(ByVal nominalCode As String) As MELRETIXBusinessObjectBase.IsRequiredStates
     Function KeylistType(ByVal keylist As String) As PSFBO_Keylists_Base.KeylistTypes
     ''' <summary>
     ''' A settable String; read it back before relying on the identity in use.
@@ -75,8 +75,8 @@ Public Interface IPSFNetAPI
     ''' company names.
     ''' </summary>
     Function ChangeConnection(Optional ByVal database As String = "", Optional ByVal company As String = "") As Boolean
-    Function CheckAccount(ByVal ledgerCode As String, ByVal accountCode As String) As PSFBusinessObjectBase.IsInUse
-    Function CheckKeyList(ByVal list As String, Optional ByVal key As String = "") As PSFBusinessObjectBase.IsInUse
+    Function CheckAccount(ByVal ledgerCode As String, ByVal accountCode As String) As MELRETIXBusinessObjectBase.IsInUse
+    Function CheckKeyList(ByVal list As String, Optional ByVal key As String = "") As MELRETIXBusinessObjectBase.IsInUse
     Function CheckNominal(ByVal nominalCode As String) As PSFNetAPI.NomAcctCheckStatus
     Function CheckNominalAccount(ByVal nominalCode As String, ByVal accountCode As String) As PSFNetAPI.NomAcctCheckStatus
     Function ConvertFromCurrency(ByVal currencyCode As String, ByVal amount As Decimal, ByVal effectiveDate As Date) As Decimal
@@ -117,14 +117,14 @@ Public Interface IPSFNetAPI
     ''' <summary>
     ''' Item and list overloads return the same StatusUpdateResult type.
     ''' </summary>
-    Function UpdateData(ByVal dataItem As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
-    Function UpdateData(ByVal dataList As IPSFNetDataList) As PSFBusinessObjectBase.StatusUpdateResult
+    Function UpdateData(ByVal dataItem As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
+    Function UpdateData(ByVal dataList As IPSFNetDataList) As MELRETIXBusinessObjectBase.StatusUpdateResult
     Function UserCanPostToNominalAccount(ByVal nominalCode As String, Optional ByVal accountCode As String = "", Optional ByVal companyCode As String = "") As Boolean
     ''' <summary>
     ''' ValidateData returns the same StatusUpdateResult type as UpdateData for the same inputs.
     ''' </summary>
-    Function ValidateData(ByVal dataItem As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
-    Function ValidateData(ByVal dataList As IPSFNetDataList) As PSFBusinessObjectBase.StatusUpdateResult
+    Function ValidateData(ByVal dataItem As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
+    Function ValidateData(ByVal dataList As IPSFNetDataList) As MELRETIXBusinessObjectBase.StatusUpdateResult
     Function ValidateUser(ByVal userIdCode As String, ByVal password As String) As Boolean
     Function GetUserfieldId(ByVal title As String) As Integer
 End Interface

@@ -17,14 +17,14 @@ Public Interface IPSFNetDal
     ''' </summary>
     Function ExecQuery(ByVal queryString As String, ByVal nonTransactional As Boolean) As Integer
     ''' <summary>
-    ''' PsfSqlHelper overloads mirror each raw query-string overload.
+    ''' MelretixSqlHelper overloads mirror each raw query-string overload.
     ''' </summary>
-    Function ExecQuery(ByVal sql As PsfSqlHelper) As Integer
-    Function ExecQuery(ByVal sql As PsfSqlHelper, ByVal nonTransactional As Boolean) As Integer
+    Function ExecQuery(ByVal sql As MelretixSqlHelper) As Integer
+    Function ExecQuery(ByVal sql As MelretixSqlHelper, ByVal nonTransactional As Boolean) As Integer
     Function ExecScalarQuery(ByVal queryString As String) As Object
     Function ExecScalarQuery(ByVal queryString As String, ByVal nonTransactional As Boolean) As Object
-    Function ExecScalarQuery(ByVal sql As PsfSqlHelper) As Object
-    Function ExecScalarQuery(ByVal sql As PsfSqlHelper, ByVal nonTransactional As Boolean) As Object
+    Function ExecScalarQuery(ByVal sql As MelretixSqlHelper) As Object
+    Function ExecScalarQuery(ByVal sql As MelretixSqlHelper, ByVal nonTransactional As Boolean) As Object
     Function ExecSP(ByVal procedureName As String) As Integer
     ''' <summary>
     ''' True here joins the transaction, the reverse of nonTransactional in ExecQuery.
@@ -37,14 +37,14 @@ Public Interface IPSFNetDal
     <Obsolete("Use GetReader() method instead.")> _
     Function GetDatareader(ByVal queryString As String) As SqlDataReader
     <Obsolete("Use GetReader() method instead.")> _
-    Function GetDatareader(ByVal sql As PsfSqlHelper) As SqlDataReader
+    Function GetDatareader(ByVal sql As MelretixSqlHelper) As SqlDataReader
     Function GetReader(ByVal queryString As String) As IDalDataReader
-    Function GetReader(ByVal sql As PsfSqlHelper) As IDalDataReader
+    Function GetReader(ByVal sql As MelretixSqlHelper) As IDalDataReader
     ''' <summary>
     ''' tableName names the table created in the returned DataSet.
     ''' </summary>
     Function GetDataset(ByVal queryString As String, ByVal tableName As String) As DataSet
-    Function GetDataset(ByVal sql As PsfSqlHelper, ByVal tableName As String) As DataSet
+    Function GetDataset(ByVal sql As MelretixSqlHelper, ByVal tableName As String) As DataSet
     Property MaintainLocalConnection() As Boolean
     ''' <summary>
     ''' An Integer timeout; the units are not given here.

@@ -96,6 +96,7 @@ Public Interface IPSFNetDataItem
     ''' Owner is read-only and typed as a data item.
     ''' </summary>
     ReadOnly Property Owner() As IPSFNetDataItem
+    Property FromHold() As Boolean
 
     ''' <summary>
     ''' Overloads Equals with an Object parameter.

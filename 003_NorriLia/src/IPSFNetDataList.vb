@@ -35,15 +35,15 @@ Public Interface IPSFNetDataList
     ''' <param name="index">List index of the given data item.</param>
     Function Item(ByVal index As Integer) As IPSFNetDataItem
     ''' <summary>Returns the Key value corresponding to the the given List index and Key Index of the current data list. </summary>
-    ReadOnly Property ItemKeyValue(ByVal listIndex As Integer, ByVal keyIndex As Integer) As Object
+    Function ItemKeyValue(ByVal listIndex As Integer, ByVal keyIndex As Integer) As Object
     ''' <param name="index">List index of the given data item.</param>
-    ReadOnly Property ItemModified(ByVal index As Integer) As Boolean
+    Function ItemModified(ByVal index As Integer) As Boolean
     ''' <param name="index">List index of the given data item.</param>
-    ReadOnly Property ItemState(ByVal index As Integer) As DataStates
+    Function ItemState(ByVal index As Integer) As DataStates
     ''' <summary>
     ''' Takes a list-level field index.
     ''' </summary>
-    ReadOnly Property FieldName(ByVal index As Integer) As String
+    Function FieldName(ByVal index As Integer) As String
     Sub LoadAll()
     Sub MarkAllDeleted()
     ''' <summary>
@@ -87,5 +87,15 @@ Public Interface IPSFNetDataList
     ''' Owner is read-only, as on IPSFNetDataItem.
     ''' </summary>
     ReadOnly Property Owner() As IPSFNetDataItem
+    ReadOnly Property Count() As Integer
+    WriteOnly Property Key() As String
+    WriteOnly Property Order() As String
+    Property PreCache() As Boolean
+    ReadOnly Property Modified() As Boolean
+    ReadOnly Property DataChanged() As Boolean
+    Property FromHold() As Boolean
+    ReadOnly Property DataType() As DataTypes
+    Property SecurityFilter() As SecurityAccessFilter
+    Property MaxSize() As Integer
 
 End Interface

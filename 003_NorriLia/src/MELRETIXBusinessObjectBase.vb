@@ -243,7 +243,7 @@ Public MustInherit Class MELRETIXBusinessObjectBase
     End Property
 
     <NoMELRETIXContext()> _
-    Public ReadOnly Property Errors() As MELRETIXErrors
+    Public ReadOnly Property Errors() As MELRETIXErrors Implements IPSFBO_Base.Errors
         Get
             ' Created on first use. The Finally marks the context complete, as in Version.
             Try

@@ -130,6 +130,23 @@ Partial Public MustInherit Class MELRETIXDataListBase
         End Get
     End Property
 
+    ''' <summary>
+    ''' True when the caller gave the list an order (ListOrderSql), so no default order applies.
+    ''' </summary>
+    Protected Function ApplyDefaultOrder(ByVal sql As MelretixSqlHelper) As Boolean
+        Return Not String.IsNullOrWhiteSpace(_order)
+    End Function
+
+    ''' <summary>
+    ''' True while the list is being filled from XML (Deserialise) rather than from the database.
+    ''' </summary>
+    Protected ReadOnly Property LoadingSuspended() As Boolean
+        Get
+            Return _deserialising
+        End Get
+    End Property
+    Private _deserialising As Boolean
+
     Private Sub EnsureNotDisposed()
         If _isDisposed Then
             Trace.WriteLine("!!")
@@ -443,14 +460,14 @@ Partial Public MustInherit Class MELRETIXDataListBase
     End Property
 
 
-    Protected Property PreCache() As Boolean
+    Protected Property PreCache() As Boolean Implements IPSFNetDataList.PreCache
     ''' <summary>
     ''' Sets the key value in the descendant _list type
     ''' I.E a date, account number or account group
     ''' </summary>
     ''' <value>The loaded key from the property caller.</value>
     ''' <remarks></remarks>
-    Protected WriteOnly Property Key() As String
+    Protected WriteOnly Property Key() As String Implements IPSFNetDataList.Key
         Set(ByVal Value As String)
             EnsureNotDisposed()
             If Value = "HOLD" Then
@@ -479,7 +496,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         Return text
 
     End Function
-    Protected WriteOnly Property Order() As String
+    Protected WriteOnly Property Order() As String Implements IPSFNetDataList.Order
 
         Set(ByVal Value As String)
             _order = InjectionFilter(Value)
@@ -492,7 +509,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Protected ReadOnly Property DataChanged() As Boolean
+    Protected ReadOnly Property DataChanged() As Boolean Implements IPSFNetDataList.DataChanged
         Get
             For Count As Integer = 0 To _list.Count - 1
                 Select Case ItemState(Count)
@@ -508,7 +525,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         End Get
     End Property
 
-    Protected ReadOnly Property DataType() As DataTypes
+    Protected ReadOnly Property DataType() As DataTypes Implements IPSFNetDataList.DataType
         Get
             Return TheDataType    'THe DataType property pertains to type of _list of items - not _list itself
         End Get
@@ -611,7 +628,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
     ''' <value>The number of items in the _list list</value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Protected ReadOnly Property Count() As Integer
+    Protected ReadOnly Property Count() As Integer Implements IPSFNetDataList.Count
         Get
             EnsureNotDisposed()
             InternalLoadData()
@@ -678,7 +695,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
 
         For i As Integer = 0 To _list.Count - 1
 
-            Dim item As IPSFNetDataItem = Item(i)   ' load indexed _list item from local _list cache - instantiating if necessary
+            Dim item As IPSFNetDataItem = Me.Item(i)   ' load indexed _list item from local _list cache - instantiating if necessary
             If item.State = DataStates.PSFDS_FORDELETION Then Continue For
 
             If String.Compare(value, CUtils.VarAsStr(item.Value(fieldIndex)), StringComparison.OrdinalIgnoreCase) = 0 Then Return i
@@ -693,7 +710,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         Dim value As String = CUtils.VarAsStr(fieldValue)
 
         For i As Integer = 0 To _list.Count - 1
-            Dim item As IPSFNetDataItem = Item(i)   ' load indexed _list item from local _list cache - instantiating if necessary
+            Dim item As IPSFNetDataItem = Me.Item(i)   ' load indexed _list item from local _list cache - instantiating if necessary
             If String.Compare(value, CUtils.VarAsStr(item.Value(fieldName)), StringComparison.OrdinalIgnoreCase) = 0 Then Return i
         Next
         Return -1
@@ -830,7 +847,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Protected Property MaxSize() As Integer
+    Protected Property MaxSize() As Integer Implements IPSFNetDataList.MaxSize
         Get
             Return _maxSize
         End Get
@@ -842,7 +859,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         End Set
     End Property
 
-    Protected ReadOnly Property Modified() As Boolean
+    Protected ReadOnly Property Modified() As Boolean Implements IPSFNetDataList.Modified
         Get
             'This property reflects changes in the data list and is set through changes in data items
             Return DataChanged
@@ -1088,7 +1105,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         InternalLoadData()
     End Sub
 
-    Protected Property FromHold() As Boolean
+    Protected Property FromHold() As Boolean Implements IPSFNetDataList.FromHold
         Get
             If _appMode <> 0 Then Return False
 
@@ -1101,7 +1118,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
     <DebuggerBrowsable(DebuggerBrowsableState.Never)> _
     Private _fromHold As Boolean
 
-    Protected Property SecurityFilter As SecurityAccessFilter
+    Protected Property SecurityFilter As SecurityAccessFilter Implements IPSFNetDataList.SecurityFilter
         Get
             If TheSession.InAdminMode Then
                 Return SecurityAccessFilter.ShowAll
@@ -1154,7 +1171,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         Dim loop2 As Integer
         For loop1 As Integer = 0 To _list.Count - 1
             ' load indexed _list item from local _list cache - instantiating if necessary
-            Dim item As IPSFNetDataItem = Item(loop1)
+            Dim item As IPSFNetDataItem = Me.Item(loop1)
 
             ' ... for each new row added
             dataRow = melretixTable.NewRow()
@@ -1283,6 +1300,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
             _order = CUtils.GetCDataFromXmlElement(DirectCast(xmlDocElement.SelectSingleNode("ORDER"), Xml.XmlElement))
 
             MarkListAsBeingLoaded()
+            _deserialising = True
 
             'Get the child item nodes and add data to the collection object for each item
             For Each xmlNode In xmlDocElement.SelectNodes("PSFDATAITEM")
@@ -1304,6 +1322,8 @@ Partial Public MustInherit Class MELRETIXDataListBase
             CUtils.TraceException(ex)
             'To ensure that this object does not get into a functioning state based on partial default data, throw this error back to the consumer
             Throw
+        Finally
+            _deserialising = False
         End Try
 
     End Sub

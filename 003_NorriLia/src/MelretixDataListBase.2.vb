@@ -12,7 +12,6 @@ Imports System.Runtime.InteropServices
 ''' of strongly typed datalists.</para>
 ''' <para>Implementions should provide IndexOf e.g. "Public Overloads Overrides Function IndexOf(ByVal item As <strong>XYZ</strong>) As Integer"</para>
 ''' </remarks>
-<ComVisible(False)> _
 Partial Public MustInherit Class MELRETIXDataListBase
     Implements ICollection, IList, ITypedList, IBindingList, ICancelAddNew
     Implements IPSFNetDataList, IPSFSerialiseXml

@@ -84,8 +84,8 @@ Public Class PSFBO_Accounts
             End If
 
             ' Check that the account doesn't already exist
-            If CheckAccount(_ledgerCode, _accountCode) <> IsInUse.NotInUse Then
-                ' Any answer other than NotInUse, Unknown included, blocks the insert.
+            If CheckAccount(_ledgerCode, _accountCode) <> IsInUse.DoesNotExist Then
+                ' Any answer other than DoesNotExist blocks the insert.
                 Errors.LogError(1240, New Object() {_ledgerCode, _accountCode})
                 SetUpdateResult(_result, StatusUpdateResult.FatalError)
                 Return _result
@@ -672,7 +672,7 @@ Public Class PSFBO_Accounts
             Dim _termsCode As String = CUtils.DataValueAsStr(paymentTermsItem, 4)
 
             ' Check terms doesn't already exist
-            If CheckAccountPaymentTerms(ledgerCode, accountCode, _terms, _termsCode) <> IsInUse.NotInUse Then
+            If CheckAccountPaymentTerms(ledgerCode, accountCode, _terms, _termsCode) <> IsInUse.DoesNotExist Then
                 ' A blank account code marks ledger-level terms, which report error 1248 instead
                 ' of 1249.
                 If Not String.IsNullOrWhiteSpace(accountCode) Then
@@ -869,12 +869,12 @@ Public Class PSFBO_Accounts
 
             ' Check the search key and value
             Select Case CheckAccountIndexValue(ledgerCode, accountCode, _keyName, _keyValue)
-                ' NotInUse is refused with error 1270, and InUse or Unknown with error 1250. Only
-                ' another answer lets the insert run.
-                Case IsInUse.NotInUse
+                ' DoesNotExist is refused with error 1270, and DefinitelyInUse or PossiblyInUse with
+                ' error 1250. Only NotInUse lets the insert run.
+                Case IsInUse.DoesNotExist
                     Errors.LogError(1270, New Object() {ledgerCode, accountCode, _keyName})
                     SetUpdateResult(_result, StatusUpdateResult.FatalError)
-                Case IsInUse.InUse, IsInUse.Unknown
+                Case IsInUse.DefinitelyInUse, IsInUse.PossiblyInUse
                     Errors.LogError(1250, New Object() {ledgerCode, accountCode, _keyName})
                     SetUpdateResult(_result, StatusUpdateResult.FatalError)
             End Select
@@ -1128,8 +1128,8 @@ Public Class PSFBO_Accounts
             Dim _bankAcct As String = CUtils.DataValueAsStr(bankAccountItem, 1)
 
             ' Check that the bank account doesn't already exist
-            If CheckBankAccount(_bankAcct) <> IsInUse.NotInUse Then
-                ' Any answer other than NotInUse refuses the new bank account.
+            If CheckBankAccount(_bankAcct) <> IsInUse.DoesNotExist Then
+                ' Any answer other than DoesNotExist refuses the new bank account.
                 Errors.LogError(1252, New Object() {_bankAcct})
                 SetUpdateResult(_result, StatusUpdateResult.FatalError)
                 Return _result

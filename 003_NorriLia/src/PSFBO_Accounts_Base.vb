@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 Imports MELRETIXNetDAL
 Imports MELRETIXNetBaseClasses
-Imports MELRETIXNetSession
+Imports NorriLia.MELRETIXNetSession
 
 ''' <summary>
 ''' Business object for ledger accounts, bank accounts and their payment terms, index values and
@@ -165,9 +165,9 @@ Imports MELRETIXNetSession
                 If accountDataItem.State = DataStates.PSFDS_FORDELETION Then Exit Try
 
                 ' Checks on data that are held in the data item
-                Dim ledgerCode As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_LedgerCode)
-                Dim accountCode As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_AccountCode)
-                Dim ledgerKey As Integer = CUtils.DataValueAsInt(accountDataItem, AccountDataFields.PSFACF_LedgerKey, Integer.MinValue)
+                Dim ledgerCode As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciLedger)
+                Dim accountCode As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciAccount)
+                Dim ledgerKey As Integer = CUtils.DataValueAsInt(accountDataItem, PSFCI_Account.FieldIndices.ciLedgerId, Integer.MinValue)
 
                 If accountDataItem.State = DataStates.PSFDS_NEW Then
                     ' The code pattern is checked only for new accounts, so an existing code is
@@ -213,24 +213,24 @@ Imports MELRETIXNetSession
 
                 ' The resolved ledger's code and key are stored on the account, so an account
                 ' given only one of them ends up with both.
-                accountDataItem.ISV(AccountDataFields.PSFACF_LedgerCode, CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_Code))
-                accountDataItem.ISV(AccountDataFields.PSFACF_LedgerKey, CUtils.DataValueAsInt(ledgerDIToUse, PSFCI_Ledger.PSFLDF_KeyField))
+                accountDataItem.ISV(PSFCI_Account.FieldIndices.ciLedger, CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciLedger))
+                accountDataItem.ISV(PSFCI_Account.FieldIndices.ciLedgerId, CUtils.DataValueAsInt(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciId))
 
                 If accountDataItem.State = DataStates.PSFDS_NEW Then
                     ' We must check that the account is within range for the ledger
-                    Dim sourceLedgerStatus As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_Status, "O")
+                    Dim sourceLedgerStatus As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciAccountRange, "O")
                     ' Range and uniqueness checks apply only to new accounts in ledgers with
                     ' status U or V; a blank ledger status is read as O and skips them. Codes
                     ' compare as strings, not numbers, so "9" is greater than a To-account of "10"
                     ' and fails the range.
                     If "UV".IndexOf(sourceLedgerStatus, StringComparison.OrdinalIgnoreCase) >= 0 Then
-                        Dim fromAccount As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_AccountFrom)
+                        Dim fromAccount As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciFromAccount)
                         If Not String.IsNullOrWhiteSpace(fromAccount) AndAlso accountCode < fromAccount Then
                             Errors.LogError(1207, accountCode, ledgerCode)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.RecoverableError)
                             Return statusToReturn
                         End If
-                        Dim toAccount As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_AccountTo)
+                        Dim toAccount As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciToAccount)
                         If Not String.IsNullOrWhiteSpace(toAccount) AndAlso accountCode > toAccount Then
                             Errors.LogError(1207, accountCode, ledgerCode)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.RecoverableError)
@@ -249,25 +249,25 @@ Imports MELRETIXNetSession
                 End If
 
                 ' Ensure account name is set and not null
-                If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_Name)) Then
-                    accountDataItem.ISV(AccountDataFields.PSFACF_Name, "Account " & accountCode)
+                If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciTitle)) Then
+                    accountDataItem.ISV(PSFCI_Account.FieldIndices.ciTitle, "Account " & accountCode)
                 End If
 
                 ' Ensure the nominal groups match and that detail statuses are set
-                If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_Code)) Then
+                If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciLedger)) Then
                     Errors.LogError(1209, ledgerCode)
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                     Return statusToReturn
                 End If
 
-                Dim ledgerIType As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_LinkType)
-                accountDataItem.ISV(AccountDataFields.PSFACF_LinkType, ledgerIType)
+                Dim ledgerIType As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciType)
+                accountDataItem.ISV(PSFCI_Account.FieldIndices.ciType, ledgerIType)
 
-                accountDataItem.ISV(AccountDataFields.PSFACF_LedgerKey, CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_KeyField))
-                Dim isCalcStatus As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_ParentCompanyStatus)
-                accountDataItem.ISV(AccountDataFields.PSFACF_LedgerIsCalcd, isCalcStatus)
+                accountDataItem.ISV(PSFCI_Account.FieldIndices.ciLedgerId, CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciId))
+                Dim isCalcStatus As String = CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciExternalAlloc)
+                accountDataItem.ISV(PSFCI_Account.FieldIndices.ciExternalAlloc, isCalcStatus)
 
-                Dim accountStatus As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_Status)
+                Dim accountStatus As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciDetailStatus)
                 ' An E parent-company status forces O. Otherwise, ledger N forces N; ledger O
                 ' gives O unless the account already has H; ledger H gives H unless it already has
                 ' O. Any other ledger value leaves the account status as supplied. Example: ledger
@@ -275,7 +275,7 @@ Imports MELRETIXNetSession
                 If isCalcStatus = "E" Then
                     accountStatus = "O"
                 Else
-                    Select Case CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.PSFLDF_AllowDetailStatus)
+                    Select Case CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciDetailStatus)
                         Case "N"
                             accountStatus = "N"
                         Case "O"
@@ -284,21 +284,21 @@ Imports MELRETIXNetSession
                             If accountStatus <> "O" Then accountStatus = "H"
                     End Select
                 End If
-                accountDataItem.ISV(AccountDataFields.PSFACF_Status, accountStatus)
+                accountDataItem.ISV(PSFCI_Account.FieldIndices.ciDetailStatus, accountStatus)
 
                 ' The ledger item is freed here, after its last field has been read; any new read
                 ' of it belongs above this line.
                 FreeObject(ledgerDIToUse, True)
 
                 ' Ensure the account currency is set and valid
-                Dim accountCurrency As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_Currency)
+                Dim accountCurrency As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciCurrency)
                 If Not String.IsNullOrWhiteSpace(accountCurrency) AndAlso BOCurrencies.CheckCurrency(accountCurrency) = IsInUse.DoesNotExist Then
                     Errors.LogError(2201, accountCurrency)
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                 End If
 
                 ' Ensure Group Number is within valid range
-                Dim groupNum As Integer = CUtils.DataValueAsInt(accountDataItem, AccountDataFields.PSFACF_Group)
+                Dim groupNum As Integer = CUtils.DataValueAsInt(accountDataItem, PSFCI_Account.FieldIndices.ciAccess)
                 ' Group must lie between 0 and the session's GroupAccessLevel inclusive. Example:
                 ' with level 5, 0 to 5 pass and 6 fails.
                 If groupNum < 0 OrElse groupNum > ContextUtilities.Session.GroupAccessLevel Then
@@ -312,21 +312,21 @@ Imports MELRETIXNetSession
                 ' validated whatever the method.
                 If NameAccountTypes.IndexOf(ledgerIType, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     ' We have an S, P, or C account so set the name and other default fields
-                    If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_Name_Location)) Then accountDataItem.ISV(AccountDataFields.PSFACF_Name_Location, CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_Name))
+                    If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciAddressName)) Then accountDataItem.ISV(PSFCI_Account.FieldIndices.ciAddressName, CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciTitle))
                     ' Check the bank ledger and account if the account has a specified bank ledger
-                    Dim bankNominal As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_BankNominal)
-                    Dim bankAccount As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_BankAccount)
+                    Dim bankNominal As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciFactorLedger)
+                    Dim bankAccount As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciFactorAccount)
                     If Not String.IsNullOrWhiteSpace(bankNominal) Then
                         If CheckAccount(bankNominal, bankAccount) = IsInUse.DoesNotExist Then
                             Errors.LogError(1210, bankNominal, bankAccount)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                         End If
                     ElseIf Not String.IsNullOrWhiteSpace(bankAccount) Then
-                        accountDataItem.ISV(AccountDataFields.PSFACF_BankAccount, String.Empty)
+                        accountDataItem.ISV(PSFCI_Account.FieldIndices.ciFactorAccount, String.Empty)
                     End If
 
                     Dim bankingMandatory As Boolean = AreBankDetailsMandatory(ledgerCode)
-                    Dim payMethod As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_DefaultMethod)
+                    Dim payMethod As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciBankMediaType)
                     If String.IsNullOrWhiteSpace(payMethod) Then
                         If bankingMandatory Then
                             Errors.LogError(1271, ledgerCode)
@@ -334,7 +334,7 @@ Imports MELRETIXNetSession
                         End If
                     End If
 
-                    Dim sortCode As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_SortCode)
+                    Dim sortCode As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciBankSortCode)
                     If String.IsNullOrWhiteSpace(sortCode) Then
                         If payMethod = "B" OrElse payMethod = "D" Then
                             Errors.LogError(1272)
@@ -346,7 +346,7 @@ Imports MELRETIXNetSession
                     End If
 
                     If payMethod = "B" OrElse payMethod = "D" Then
-                        Dim accountNumber As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_AccountNumber)
+                        Dim accountNumber As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciBankAccountNumber)
                         If String.IsNullOrWhiteSpace(accountNumber) Then
                             Errors.LogError(1275)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -356,7 +356,7 @@ Imports MELRETIXNetSession
                         End If
                     End If
 
-                    Dim bacsProfile As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_BACSProfile)
+                    Dim bacsProfile As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciBankName)
                     If String.IsNullOrWhiteSpace(bacsProfile) AndAlso payMethod = "B" Then
                         Errors.LogError(1274)
                         SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -365,33 +365,33 @@ Imports MELRETIXNetSession
 
                 If TaxAccountTypes.IndexOf(ledgerIType, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     ' We have a type TX record so set the correct status
-                    Dim taxStatus As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_TaxStatus)
+                    Dim taxStatus As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciTaxStatus)
                     ' Only a non-blank tax status outside N, O and H is replaced with N.
                     If TaxStatuses.IndexOf(taxStatus, StringComparison.OrdinalIgnoreCase) < 0 Then
-                        accountDataItem.ISV(AccountDataFields.PSFACF_TaxStatus, "N")
+                        accountDataItem.ISV(PSFCI_Account.FieldIndices.ciTaxStatus, "N")
                     End If
                 End If
 
                 If SubcontractAccountTypes.IndexOf(ledgerIType, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     ' We have a sub-contractor account. Check its CIS status and blank field(s) as appropriate
-                    Dim accountCISStatus As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_CISStatus)
+                    Dim accountCISStatus As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciCertType)
                     ' Fields that do not apply to the CIS status are cleared before the NI number
                     ' is checked, so a number left on a CIS4T or CIS5 account is removed rather
                     ' than rejected.
                     Select Case accountCISStatus
                         Case "CIS4P"
-                            accountDataItem.ISV(AccountDataFields.PSFACF_UTRNumber, Nothing)
-                            accountDataItem.ISV(AccountDataFields.PSFACF_CRNNumber, Nothing)
-                            accountDataItem.ISV(AccountDataFields.PSFACF_CISCertificateNumber, Nothing)
+                            accountDataItem.ISV(PSFCI_Account.FieldIndices.ciCertUser, Nothing)
+                            accountDataItem.ISV(PSFCI_Account.FieldIndices.ciCertCmpyReg, Nothing)
+                            accountDataItem.ISV(PSFCI_Account.FieldIndices.ciCertNum, Nothing)
                         Case "CIS4T"
-                            accountDataItem.ISV(AccountDataFields.PSFACF_NINumber, Nothing)
-                            accountDataItem.ISV(AccountDataFields.PSFACF_UTRNumber, Nothing)
+                            accountDataItem.ISV(PSFCI_Account.FieldIndices.ciCertNiNumber, Nothing)
+                            accountDataItem.ISV(PSFCI_Account.FieldIndices.ciCertUser, Nothing)
                         Case "CIS5"
-                            accountDataItem.ISV(AccountDataFields.PSFACF_NINumber, Nothing)
+                            accountDataItem.ISV(PSFCI_Account.FieldIndices.ciCertNiNumber, Nothing)
                     End Select
 
                     ' If a NI number is specified, validate it.
-                    Dim niNumber As String = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_NINumber)
+                    Dim niNumber As String = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciCertNiNumber)
                     If Not String.IsNullOrWhiteSpace(niNumber) Then
                         If Not CUtils.IsValidNINumber(niNumber) Then
                             Errors.LogError(1277, niNumber)
@@ -402,26 +402,26 @@ Imports MELRETIXNetSession
 
                 ' Check roles
                 Dim secRole As String
-                secRole = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_ViewRole)
+                secRole = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciRoleView)
                 ' Roles are checked only when set and changed, so an unchanged role is not looked
                 ' up again on every save.
-                If Not String.IsNullOrWhiteSpace(secRole) AndAlso accountDataItem.ValueHasChanged(AccountDataFields.PSFACF_ViewRole) Then
+                If Not String.IsNullOrWhiteSpace(secRole) AndAlso accountDataItem.ValueHasChanged(PSFCI_Account.FieldIndices.ciRoleView) Then
                     If GetCachedRole(secRole) Is Nothing Then
                         Errors.LogError(8014, "View", secRole)
                         SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                     End If
                 End If
 
-                secRole = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_MaintainRole)
-                If Not String.IsNullOrWhiteSpace(secRole) AndAlso accountDataItem.ValueHasChanged(AccountDataFields.PSFACF_MaintainRole) Then
+                secRole = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciRoleModify)
+                If Not String.IsNullOrWhiteSpace(secRole) AndAlso accountDataItem.ValueHasChanged(PSFCI_Account.FieldIndices.ciRoleModify) Then
                     If GetCachedRole(secRole) Is Nothing Then
                         Errors.LogError(8014, "Modify", secRole)
                         SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                     End If
                 End If
 
-                secRole = CUtils.DataValueAsStr(accountDataItem, AccountDataFields.PSFACF_PostRole)
-                If Not String.IsNullOrWhiteSpace(secRole) AndAlso accountDataItem.ValueHasChanged(AccountDataFields.PSFACF_PostRole) Then
+                secRole = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciRolePost)
+                If Not String.IsNullOrWhiteSpace(secRole) AndAlso accountDataItem.ValueHasChanged(PSFCI_Account.FieldIndices.ciRolePost) Then
                     If GetCachedRole(secRole) Is Nothing Then
                         Errors.LogError(8014, "Post", secRole)
                         SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -476,8 +476,8 @@ Imports MELRETIXNetSession
                 If termsDataItem.State = DataStates.PSFDS_FORDELETION Then Exit Try
 
                 ' Ensure codes are set
-                If String.IsNullOrWhiteSpace(ledgerCode) Then ledgerCode = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_LedgerCode)
-                If String.IsNullOrWhiteSpace(accountCode) Then accountCode = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_AccountCode)
+                If String.IsNullOrWhiteSpace(ledgerCode) Then ledgerCode = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciLedger)
+                If String.IsNullOrWhiteSpace(accountCode) Then accountCode = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciAccount)
 
                 If String.IsNullOrWhiteSpace(ledgerCode) OrElse String.IsNullOrWhiteSpace(accountCode) Then
                     Errors.LogError(1211)
@@ -486,10 +486,10 @@ Imports MELRETIXNetSession
                 End If
 
                 ' Checks on data that are held in the data item
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_LedgerCode, ledgerCode)
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_AccountCode, accountCode)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciLedger, ledgerCode)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciAccount, accountCode)
 
-                Dim profileId As String = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_ProfileCode)
+                Dim profileId As String = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciProfile)
 
                 If Not String.IsNullOrWhiteSpace(profileId) Then
                     ' We are using a profile so populate the terms dataitem from the profile
@@ -504,17 +504,17 @@ Imports MELRETIXNetSession
                 End If
 
                 ' OK no profile so we are using user-defined terms
-                termsDataItem.ResetValue(AccountTermsDataFields.PSFATF_NominalGroup)
+                termsDataItem.ResetValue(PSFCI_AccountTerm.FieldIndices.ciTitle)
 
-                Dim nominalCode = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_AccrualNominal)
-                If BONominals.CheckNominalAccess(SecurityCheckType.NoCheck, nominalCode) = IsPermitted.DoesNotExist Then
+                Dim nominalCode = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciDiscountNominal)
+                If BONominals.CheckNominalAccess(SecurityCheckType.NoCheck, nominalCode) = NominalAccessStatus.InvalidNominal Then
                     Errors.LogError(1200, nominalCode)
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                     Return statusToReturn
                 End If
 
                 ' Check the order status is valid
-                Dim orderStatus As String = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_OrderStatus)
+                Dim orderStatus As String = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciTerms)
                 ' A blank or unknown order status is logged as recoverable, not fatal.
                 If String.IsNullOrWhiteSpace(orderStatus) OrElse ("ONDM".IndexOf(orderStatus, StringComparison.OrdinalIgnoreCase) < 0) Then
                     Errors.LogError(1212, orderStatus, "O,N,D,M")
@@ -523,36 +523,36 @@ Imports MELRETIXNetSession
 
                 ' Negative counts and rates are clamped to zero and written back. Example: a grace
                 ' of -2 months is stored as 0.
-                Dim graceMonths As Integer = CUtils.DataValueAsInt(termsDataItem, AccountTermsDataFields.PSFATF_MonthGrace)
+                Dim graceMonths As Integer = CUtils.DataValueAsInt(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciTermMonths)
                 If graceMonths < 0 Then graceMonths = 0
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_MonthGrace, graceMonths)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciTermMonths, graceMonths)
 
-                Dim discPeriod As Integer = CUtils.DataValueAsInt(termsDataItem, AccountTermsDataFields.PSFATF_MonthDisc)
+                Dim discPeriod As Integer = CUtils.DataValueAsInt(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciTermDays)
                 If discPeriod < 0 Then discPeriod = 0
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_MonthDisc, discPeriod)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciTermDays, discPeriod)
 
-                Dim discPercent As Decimal = CUtils.DataValueAsDecimal(termsDataItem, AccountTermsDataFields.PSFATF_RateDisc)
+                Dim discPercent As Decimal = CUtils.DataValueAsDecimal(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciTermRate)
                 If discPercent < 0 Then discPercent = 0
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_RateDisc, discPercent)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciTermRate, discPercent)
 
-                Dim discCalcType As String = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_DiscCalcType)
+                Dim discCalcType As String = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciTermType)
                 If String.IsNullOrWhiteSpace(discCalcType) OrElse ("NG".IndexOf(discCalcType, StringComparison.OrdinalIgnoreCase) < 0) Then
                     Errors.LogError(1213, discCalcType, "N,G")
                     SetUpdateResult(statusToReturn, StatusUpdateResult.RecoverableError)
                 End If
 
-                Dim addMonths As Integer = CUtils.DataValueAsInt(termsDataItem, AccountTermsDataFields.PSFATF_AddMonths)
+                Dim addMonths As Integer = CUtils.DataValueAsInt(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciGracePeriod)
                 If addMonths < 0 Then addMonths = 0
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_AddMonths, addMonths)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciGracePeriod, addMonths)
 
-                Dim addOn As String = CUtils.DataValueAsStr(termsDataItem, AccountTermsDataFields.PSFATF_AmountCalcType)
+                Dim addOn As String = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciWriteoffType)
                 If String.IsNullOrWhiteSpace(addOn) OrElse "PA".IndexOf(addOn, StringComparison.OrdinalIgnoreCase) < 0 Then
                     Errors.LogError(1215, addOn, "P,A")
                     SetUpdateResult(statusToReturn, StatusUpdateResult.RecoverableError)
                 End If
 
-                Dim addOnAmount As Decimal = CUtils.DataValueAsDecimal(termsDataItem, AccountTermsDataFields.PSFATF_AddAmount)
-                termsDataItem.ISV(AccountTermsDataFields.PSFATF_AddAmount, addOnAmount)
+                Dim addOnAmount As Decimal = CUtils.DataValueAsDecimal(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciWriteoffValue)
+                termsDataItem.ISV(PSFCI_AccountTerm.FieldIndices.ciWriteoffValue, addOnAmount)
 
             End Using
 
@@ -582,8 +582,8 @@ Imports MELRETIXNetSession
 
         Dim profileDI As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_AccountTerm), False)
 
-        profileDI.InitValue(AccountTermsDataFields.PSFATF_LedgerCode, ledgerCode)
-        profileDI.InitValue(AccountTermsDataFields.PSFATF_ProfileCode, profileName)
+        profileDI.InitValue(PSFCI_AccountTerm.FieldIndices.ciLedger, ledgerCode)
+        profileDI.InitValue(PSFCI_AccountTerm.FieldIndices.ciProfile, profileName)
         CType(profileDI, MELRETIXDataItemBase).ForceKeySetFromData()
 
         ' State is set to OK before LoadAll, and any other state afterwards is taken as a failed
@@ -595,16 +595,16 @@ Imports MELRETIXNetSession
         If profileDI.State <> DataStates.PSFDS_OK Then Return False
 
         'copy the data from the profile to the account terms
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_NominalGroup, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_OrderStatus, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_DiscCalcType, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_MonthDisc, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_MonthGrace, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_RateDisc, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_AddMonths, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_AccrualNominal, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_AmountCalcType, profileDI, accountTerms)
-        CUtils.CopyDataItemField(AccountTermsDataFields.PSFATF_AddAmount, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciTitle, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciTerms, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciTermType, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciTermDays, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciTermMonths, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciTermRate, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciGracePeriod, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciDiscountNominal, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciWriteoffType, profileDI, accountTerms)
+        CUtils.CopyDataItemField(PSFCI_AccountTerm.FieldIndices.ciWriteoffValue, profileDI, accountTerms)
 
         Return True
 
@@ -633,7 +633,7 @@ Imports MELRETIXNetSession
                 ' Checks on data that are held in the data item
 
                 ' mandatory fields
-                Dim bankAcctCode As String = CUtils.DataValueAsStr(bankAccountDataItem, BankAccountDataFields.PSFBAF_Code)
+                Dim bankAcctCode As String = CUtils.DataValueAsStr(bankAccountDataItem, PSFCI_BankAccount.FieldIndices.ciBankAcct)
 
                 If String.IsNullOrWhiteSpace(bankAcctCode) Then
                     Errors.LogError(1216)
@@ -641,25 +641,25 @@ Imports MELRETIXNetSession
                     Return statusToReturn
                 End If
 
-                If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(bankAccountDataItem, BankAccountDataFields.PSFBAF_Name)) Then
-                    bankAccountDataItem.ISV(BankAccountDataFields.PSFBAF_Name, bankAcctCode & " account")
+                If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(bankAccountDataItem, PSFCI_BankAccount.FieldIndices.ciTitle)) Then
+                    bankAccountDataItem.ISV(PSFCI_BankAccount.FieldIndices.ciTitle, bankAcctCode & " account")
                 End If
 
-                Dim bankNominal As String = CUtils.DataValueAsStr(bankAccountDataItem, BankAccountDataFields.PSFBAF_NominalCode)
-                If BONominals.CheckNominalAccess(SecurityCheckType.NoCheck, bankNominal) = IsPermitted.DoesNotExist Then
+                Dim bankNominal As String = CUtils.DataValueAsStr(bankAccountDataItem, PSFCI_BankAccount.FieldIndices.ciNominal)
+                If BONominals.CheckNominalAccess(SecurityCheckType.NoCheck, bankNominal) = NominalAccessStatus.InvalidNominal Then
                     Errors.LogError(1200, bankNominal)
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                     Return statusToReturn
                 End If
 
-                Dim bankNomAcct As String = CUtils.DataValueAsStr(bankAccountDataItem, BankAccountDataFields.PSFBAF_AccountCode)
+                Dim bankNomAcct As String = CUtils.DataValueAsStr(bankAccountDataItem, PSFCI_BankAccount.FieldIndices.ciAccount)
                 ' The nominal account is checked only when one is given.
-                If Not String.IsNullOrWhiteSpace(bankNomAcct) AndAlso BONominals.CheckNominalAccountAccess(SecurityCheckType.NoCheck, bankNominal, bankNomAcct) <= IsPermitted.DoesNotExist Then
+                If Not String.IsNullOrWhiteSpace(bankNomAcct) AndAlso BONominals.CheckNominalAccountAccess(SecurityCheckType.NoCheck, bankNominal, bankNomAcct) <= NominalAccountAccessStatus.InvalidNominal Then
                     Errors.LogError(1217, bankNomAcct, bankNominal)
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                 End If
 
-                Dim sortCode As String = CUtils.DataValueAsStr(bankAccountDataItem, BankAccountDataFields.PSFBAF_SortCode)
+                Dim sortCode As String = CUtils.DataValueAsStr(bankAccountDataItem, PSFCI_BankAccount.FieldIndices.ciSortCode)
                 ' The sort code must be at least six characters; no other format check is made
                 ' here.
                 If (String.IsNullOrWhiteSpace(sortCode)) OrElse (sortCode.Length < 6) Then
@@ -667,7 +667,7 @@ Imports MELRETIXNetSession
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                 End If
 
-                Dim groupId As Integer = CUtils.DataValueAsInt(bankAccountDataItem, BankAccountDataFields.PSFBAF_Group)
+                Dim groupId As Integer = CUtils.DataValueAsInt(bankAccountDataItem, PSFCI_BankAccount.FieldIndices.ciAccess)
                 If (groupId < 0) OrElse (groupId > ContextUtilities.Session.GroupAccessLevel) Then
                     Errors.LogError(1038, groupId, ContextUtilities.Session.GroupAccessLevel)
                     SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -753,7 +753,7 @@ Imports MELRETIXNetSession
 
                 If Not consistentSheet Then
                     If (bankStatementSheetList.ItemState(i) = DataStates.PSFDS_OK) AndAlso (Not bankStatementSheetList.ItemModified(i)) Then
-                        runningTotal += CUtils.DataValueAsDecimal(bankStatementSheet, BankSheetDataFields.PSFBSF_Balance)
+                        runningTotal += CUtils.DataValueAsDecimal(bankStatementSheet, PSFCI_BankSheet.FieldIndices.ciValue)
                     Else
                         consistentSheet = True
                     End If
@@ -960,13 +960,13 @@ Imports MELRETIXNetSession
             If accountIndexDataItem Is Nothing Then Exit Try
             If accountIndexDataItem.State = DataStates.PSFDS_FORDELETION Then Exit Try
 
-            Dim indexNumber As String = CUtils.DataValueAsStr(accountIndexDataItem, AccountIndexDataFields.PSFAIF_IndexNumber)
+            Dim indexNumber As String = CUtils.DataValueAsStr(accountIndexDataItem, PSFCI_AccountIndex.FieldIndices.ciName)
             If String.IsNullOrWhiteSpace(indexNumber) Then
                 Errors.LogError(1241)
                 SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
             End If
 
-            Dim indexValue As String = CUtils.DataValueAsStr(accountIndexDataItem, AccountIndexDataFields.PSFAIF_IndexValue)
+            Dim indexValue As String = CUtils.DataValueAsStr(accountIndexDataItem, PSFCI_AccountIndex.FieldIndices.ciValue)
             If String.IsNullOrWhiteSpace(indexValue) Then
                 Errors.LogError(1242, indexNumber)
                 SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -1001,9 +1001,9 @@ Imports MELRETIXNetSession
             If accountUserfieldDataItem.State = DataStates.PSFDS_FORDELETION Then Exit Try
 
             ' Check Userfield
-            Dim userFieldValue As String = CUtils.DataValueAsStr(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_Value)
-            Dim userFieldName As String = CUtils.DataValueAsStr(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_Name)
-            Dim mandatoryUF As Boolean = CUtils.DataValueAsBoolean(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_Mandatory)
+            Dim userFieldValue As String = CUtils.DataValueAsStr(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciValue)
+            Dim userFieldName As String = CUtils.DataValueAsStr(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciTitle)
+            Dim mandatoryUF As Boolean = CUtils.DataValueAsBoolean(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciMandatory)
             If mandatoryUF AndAlso String.IsNullOrWhiteSpace(userFieldValue) Then
                 Errors.LogError(1243, userFieldName)
                 SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -1013,7 +1013,7 @@ Imports MELRETIXNetSession
             ' with "0", a decimal with "0.0". Parsed numbers are formatted with the invariant
             ' culture, so the stored text uses "." as decimal separator whatever the session
             ' culture.
-            Select Case CType(CUtils.DataValueAsInt(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_UFType), UFTypes)
+            Select Case CType(CUtils.DataValueAsInt(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciType), UFTypes)
                 Case UFTypes.PSFUFT_DATE
                     If CUtils.StrAsDate(userFieldValue) = Date.MinValue Then
                         If mandatoryUF Then
@@ -1050,7 +1050,7 @@ Imports MELRETIXNetSession
                     If Not String.IsNullOrWhiteSpace(userFieldValue) Then
                         ' Userfield uses a key list
                         ' Check its validity
-                        Dim userFieldKeyList As String = CUtils.DataValueAsStr(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_UFKeyListName)
+                        Dim userFieldKeyList As String = CUtils.DataValueAsStr(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciKeylist)
                         Using BOKeylists As IPSFBO_Keylists_Base = New PSFBO_Keylists_Base()
                             If BOKeylists.CheckKeylist(userFieldKeyList, userFieldValue) = IsInUse.DoesNotExist Then
                                 Errors.LogError(1247, userFieldName, userFieldKeyList)
@@ -1071,7 +1071,7 @@ Imports MELRETIXNetSession
                     ' Check value is null OR an account which belongs to the ledger
                     If Not String.IsNullOrWhiteSpace(userFieldValue) Then
                         ' The account is looked up through the ledger-id overload of CheckAccount.
-                        If CheckAccount(CUtils.DataValueAsInt(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_UFLedgerKey), userFieldValue) = IsInUse.DoesNotExist Then
+                        If CheckAccount(CUtils.DataValueAsInt(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciUserfieldLedgerId), userFieldValue) = IsInUse.DoesNotExist Then
                             Errors.LogError(1278, userFieldValue, userFieldName)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                         End If
@@ -1090,7 +1090,7 @@ Imports MELRETIXNetSession
                         ' The nominal's "y" attribute must equal the field's ledger key. An
                         ' unknown nominal leaves Integer.MinValue, which fails against any set
                         ' ledger key.
-                        If nomLedger <> CUtils.DataValueAsInt(accountUserfieldDataItem, AccountUserfieldDataFields.PSFAUF_UFLedgerKey) Then
+                        If nomLedger <> CUtils.DataValueAsInt(accountUserfieldDataItem, PSFCI_AccountUFValue.FieldIndices.ciUserfieldLedgerId) Then
                             Errors.LogError(1279, userFieldValue, userFieldName)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
                         End If
@@ -1134,7 +1134,7 @@ Imports MELRETIXNetSession
                 Case UFTypes.PSFUFT_TEXT
             End Select
 
-            accountUserfieldDataItem.ISV(AccountUserfieldDataFields.PSFAUF_Value, userFieldValue)
+            accountUserfieldDataItem.ISV(PSFCI_AccountUFValue.FieldIndices.ciValue, userFieldValue)
 
         Catch pEx As MelretixDataAccessLayerException
             CUtils.TraceException(pEx)
@@ -1175,8 +1175,8 @@ Imports MELRETIXNetSession
         Try
             Dim accountDataItem As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Account), False)
 
-            accountDataItem.InitValue(AccountDataFields.PSFACF_LedgerCode, ledgerCode)
-            accountDataItem.InitValue(AccountDataFields.PSFACF_AccountCode, accountCode)
+            accountDataItem.InitValue(PSFCI_Account.FieldIndices.ciLedger, ledgerCode)
+            accountDataItem.InitValue(PSFCI_Account.FieldIndices.ciAccount, accountCode)
 
             CType(accountDataItem, MELRETIXDataItemBase).ForceKeySetFromData()
 
@@ -1197,7 +1197,7 @@ Imports MELRETIXNetSession
         Try
             Dim accountDataItem As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Account), False)
 
-            accountDataItem.InitValue(AccountDataFields.PSFACF_AccountKey, accountId)
+            accountDataItem.InitValue(PSFCI_Account.FieldIndices.ciId, accountId)
 
             accountDataItem.State = DataStates.PSFDS_OK
 
@@ -1236,7 +1236,7 @@ Imports MELRETIXNetSession
 
                 Dim accountDataItem As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Account), False)
 
-                accountDataItem.InitValue(AccountDataFields.PSFACF_AccountKey, accountId)
+                accountDataItem.InitValue(PSFCI_Account.FieldIndices.ciId, accountId)
 
                 accountDataItem.State = DataStates.PSFDS_OK
 
@@ -1257,7 +1257,7 @@ Imports MELRETIXNetSession
         Try
             Dim accountDataItem As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Account), False)
 
-            accountDataItem.InitValue(AccountDataFields.PSFACF_AccountCode, accountCode)
+            accountDataItem.InitValue(PSFCI_Account.FieldIndices.ciAccount, accountCode)
 
             Dim nominalElement As XmlElement = GetCachedNominal(nominalCode)
             If nominalElement Is Nothing Then
@@ -1280,7 +1280,7 @@ Imports MELRETIXNetSession
         Try
             Dim bankAccountDataItem As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_BankAccount), False)
 
-            bankAccountDataItem.InitValue(BankAccountDataFields.PSFBAF_Code, bankAccountCode)
+            bankAccountDataItem.InitValue(PSFCI_BankAccount.FieldIndices.ciBankAcct, bankAccountCode)
 
             bankAccountDataItem.State = DataStates.PSFDS_OK
 
@@ -1678,8 +1678,8 @@ Imports MELRETIXNetSession
                     If adi.State <> DataStates.PSFDS_OK Then
                         Return False
                     End If
-                    ledgerCode = CUtils.DataValueAsStr(adi, AccountDataFields.PSFACF_LedgerCode)
-                    accountCode = CUtils.DataValueAsStr(adi, AccountDataFields.PSFACF_AccountCode)
+                    ledgerCode = CUtils.DataValueAsStr(adi, PSFCI_Account.FieldIndices.ciLedger)
+                    accountCode = CUtils.DataValueAsStr(adi, PSFCI_Account.FieldIndices.ciAccount)
                 End Using
             Else
                 Q.NoTableLocks = True

@@ -13,6 +13,13 @@ Imports System.EnterpriseServices
 	Inherits NorriLia.PSFBO_Budgets_Base
 	Implements IPSFBO_Budgets
 
+	''' <summary>
+	''' Message numbers for the texts in MelretixErrors.resx.
+	''' </summary>
+	Private Const DCERRCODE_ARGUMENT_IS_NOTHING As Integer = 3800
+	Private Const ERRCODE_ITEMHASERRORONLOAD As Integer = 3801
+	Private Const ERRCODE_NOTSUPPORTEDDATATYPE As Integer = 3802
+
 
 	Public Sub New()
 		MyBase.New()

@@ -44,6 +44,30 @@ Public Class PSFBO_Budgets_Base
         All
     End Enum
 
+    ''' <summary>
+    ''' Message numbers for the texts in MelretixErrors.resx.
+    ''' </summary>
+    Private Enum MsgNos
+        Msg_BudCheck_LedgerAccountPeriod = 3000
+        Msg_BudCheck_LedgerAccountPeriodThreshold = 3001
+        Msg_BudCheck_LedgerAccountYearPeriod = 3002
+        Msg_BudCheck_LedgerAccountYearPeriodThreshold = 3003
+        Msg_BudCheck_NominalPeriod = 3004
+        Msg_BudCheck_NominalPeriodThreshold = 3005
+        Msg_BudCheck_NominalYearPeriod = 3006
+        Msg_BudCheck_NominalYearPeriodThreshold = 3007
+        Msg_BudgetProfile_EntryModeMissingOrWrong = 3008
+        Msg_BudgetProfile_NameNotPresent = 3009
+        Msg_Budget_CheckDate_NoPeriodFound = 3010
+        Msg_Budget_CheckDocTooBig = 3011
+        Msg_Budget_NameNotPresent = 3012
+        Msg_Generic_BadDataItemState = 3013
+        Msg_Generic_InvalidAccessLevel = 3014
+        Msg_Generic_NothingSupplied = 3015
+        Msg_Generic_UnknownException = 3016
+        Msg_Generic_ValidationUnsupported = 3017
+    End Enum
+
 #End Region
 
 #Region "Private constants"
@@ -70,6 +94,12 @@ Public Class PSFBO_Budgets_Base
     Private Const EntryModes As String = "PW"
 
     Private Const BudgetCheckIndex As String = "BUDGETCHECK"
+
+    ''' <summary>
+    ''' The limit lookups return this when no budget row exists. Decimal.MinValue is the
+    ''' project's no-value marker.
+    ''' </summary>
+    Private Const CDecimal_Unknown As Decimal = Decimal.MinValue
 
 #End Region
 
@@ -200,15 +230,15 @@ Public Class PSFBO_Budgets_Base
         Select Case ContextUtilities.Session.AppMode
             Case MELRETIXNetSystem.AppModes.APPMODE_ACC
                 For n As Integer = 0 To list.Count - 1
-                    total += CUtils.DataValueAsDecimal(list.Item(n), PSFDI_DocDetail.V_NET_AMOUNT)
+                    total += CUtils.DataValueAsDecimal(list.Item(n), PSFCI_DocumentDetail.FieldIndices.ciValue_Home)
                 Next
             Case MELRETIXNetSystem.AppModes.APPMODE_DIST
                 For n As Integer = 0 To list.Count - 1
-                    total += CUtils.DataValueAsDecimal(list.Item(n), PSFDI_DocDetail.V_SALES_AMOUNT)
+                    total += CUtils.DataValueAsDecimal(list.Item(n), PSFCI_DocumentDetail.FieldIndices.ciTotalAmount)
                 Next
             Case MELRETIXNetSystem.AppModes.APPMODE_PURCH
                 For n As Integer = 0 To list.Count - 1
-                    total += CUtils.DataValueAsDecimal(list.Item(n), PSFDI_DocDetail.V_PURCHASE_AMOUNT)
+                    total += CUtils.DataValueAsDecimal(list.Item(n), PSFCI_DocumentDetail.FieldIndices.ciTotalCost)
                 Next
             Case Else
                 ' NOP
@@ -524,14 +554,14 @@ Public Class PSFBO_Budgets_Base
 
             ' Name has to be present
 
-            If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(budgetDataItem, PSFDI_Budget.V_NAME)) Then
+            If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(budgetDataItem, PSFCI_Budget.FieldIndices.ciCode)) Then
                 Errors.LogError(MsgNos.Msg_Budget_NameNotPresent)
                 SetUpdateResult(retvalue, StatusUpdateResult.FatalError)
             End If
 
             ' Access level has to be between 0 and the group access level;
 
-            Dim accessLevel As Integer = CUtils.DataValueAsInt(budgetDataItem, PSFDI_Budget.V_ACCESS_LEVEL)
+            Dim accessLevel As Integer = CUtils.DataValueAsInt(budgetDataItem, PSFCI_Budget.FieldIndices.ciAccess)
 
             ' A valid access level runs from 0 to the session's group access level, inclusive.
             If accessLevel < 0 OrElse accessLevel > ContextUtilities.Session.GroupAccessLevel Then
@@ -571,14 +601,14 @@ Public Class PSFBO_Budgets_Base
 
             ' Name has to be present
 
-            If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(profileDataItem, PSFDI_BudgetProfile.V_NAME)) Then
+            If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(profileDataItem, PSFCI_BudgetProfile.FieldIndices.ciProfile)) Then
                 Errors.LogError(MsgNos.Msg_BudgetProfile_NameNotPresent)
                 SetUpdateResult(retvalue, StatusUpdateResult.FatalError)
             End If
 
             ' Entrymode has to be present
 
-            Dim entryMode As String = CUtils.DataValueAsStr(profileDataItem, PSFDI_BudgetProfile.V_ENTRYMODE)
+            Dim entryMode As String = CUtils.DataValueAsStr(profileDataItem, PSFCI_BudgetProfile.FieldIndices.ciEntryMode)
 
             ' A missing or unrecognised entry mode is a recoverable error, unlike a missing name,
             ' which is fatal.
@@ -637,12 +667,12 @@ Public Class PSFBO_Budgets_Base
         ' Check if there are any budgets to bother with
         '
 
-        Dim documentType As String = CUtils.DataValueAsStr(documentDataItem, PSFDI_Document.V_TYPE)
-        Dim docNum As Integer = CUtils.DataValueAsInt(documentDataItem, PSFDI_Document.V_NUMBER)
-        Dim statusCode As String = CUtils.DataValueAsStr(documentDataItem, PSFDI_Document.V_STATUS)
-        Dim year As String = CUtils.DataValueAsStr(documentDataItem, PSFDI_Document.V_PERIOD_YEAR)
-        Dim period As String = CUtils.DataValueAsStr(documentDataItem, PSFDI_Document.V_PERIOD_NO)
-        Dim docDate As Date = CUtils.DataValueAsDate(documentDataItem, PSFDI_Document.V_DATE)
+        Dim documentType As String = CUtils.DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocType)
+        Dim docNum As Integer = CUtils.DataValueAsInt(documentDataItem, PSFCI_Document.FieldIndices.ciDocNum)
+        Dim statusCode As String = CUtils.DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciOpStatus)
+        Dim year As String = CUtils.DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocYear)
+        Dim period As String = CUtils.DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocPeriod)
+        Dim docDate As Date = CUtils.DataValueAsDate(documentDataItem, PSFCI_Document.FieldIndices.ciDocDate)
 
         ' The mode is read once here for the commitment query and the message codes.
         Dim ledgerAccountMode As Boolean = Me.BudgetCheckAtLedgerAccountLevel
@@ -759,7 +789,7 @@ Public Class PSFBO_Budgets_Base
 
                 ' A blank line budget code falls back to the default budget. If that is also
                 ' blank, the whole line is left out of the check.
-                budgetCode = CUtils.DataValueAsStr(detailDataItem, PSFDI_DocDetail.V_BUDGETCODE, defaultBudgetCode)
+                budgetCode = CUtils.DataValueAsStr(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciBudgetCode, defaultBudgetCode)
 
                 If Not String.IsNullOrWhiteSpace(budgetCode) Then
 
@@ -769,14 +799,14 @@ Public Class PSFBO_Budgets_Base
 
                         ' This only applies to splits in this company and database
 
-                        If CUtils.DataValueAsInt(splitDataItem, PSFDI_NomSplit.V_DATABASEINDEX) = ContextUtilities.Session.ActiveDatabaseId Then
+                        If CUtils.DataValueAsInt(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciDbId) = ContextUtilities.Session.ActiveDatabaseId Then
 
-                            Dim companyCode_ As String = GetNominalCompany(CUtils.DataValueAsInt(splitDataItem, PSFDI_NomSplit.V_DBINDEX))
+                            Dim companyCode_ As String = GetNominalCompany(CUtils.DataValueAsInt(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciNominalId))
 
                             If companyCode_ = ContextUtilities.Session.ActiveCompany Then
 
-                                Dim nominal_ As String = CUtils.DataValueAsStr(splitDataItem, PSFDI_NomSplit.V_NOMINAL)
-                                Dim ledger_ As String = CUtils.DataValueAsStr(splitDataItem, PSFDI_NomSplit.V_LEDGER)
+                                Dim nominal_ As String = CUtils.DataValueAsStr(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciNominal)
+                                Dim ledger_ As String = CUtils.DataValueAsStr(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciLedger)
 
                                 ' When the split has no ledger, the ledger is derived from the
                                 ' nominal so ledger-level matching has a ledger to use.
@@ -784,8 +814,8 @@ Public Class PSFBO_Budgets_Base
                                     ledger_ = LedgerFromNominal(nominal_)
                                 End If
 
-                                Dim account_ As String = CUtils.DataValueAsStr(splitDataItem, PSFDI_NomSplit.V_ACCOUNT)
-                                Dim itemType As String = CUtils.DataValueAsStr(splitDataItem, PSFDI_NomSplit.V_LINETYPE)
+                                Dim account_ As String = CUtils.DataValueAsStr(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciAccount)
+                                Dim itemType As String = CUtils.DataValueAsStr(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciType)
 
                                 ' In ledger mode only nominals keyed for budget checking are
                                 ' totalled.
@@ -796,12 +826,12 @@ Public Class PSFBO_Budgets_Base
 
                                     If itemType = "P" Then
 
-                                        Dim itemPercent As Decimal = CUtils.DataValueAsDecimal(splitDataItem, PSFDI_NomSplit.V_VALUE)
+                                        Dim itemPercent As Decimal = CUtils.DataValueAsDecimal(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciRate)
 
                                         If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
-                                            itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFDI_DocDetail.V_SALES_AMOUNT)
+                                            itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciTotalAmount)
                                         Else
-                                            itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFDI_DocDetail.V_PURCHASE_AMOUNT)
+                                            itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciTotalCost)
                                         End If
 
                                         ' For a percentage split, a line amount of 200 at 25 gives
@@ -811,7 +841,7 @@ Public Class PSFBO_Budgets_Base
 
                                     Else
 
-                                        itemAmount = CUtils.DataValueAsDecimal(splitDataItem, PSFDI_NomSplit.V_NETAMOUNT)
+                                        itemAmount = CUtils.DataValueAsDecimal(splitDataItem, PSFCI_NominalSplit.FieldIndices.ciValue)
 
                                     End If
 
@@ -844,23 +874,23 @@ Public Class PSFBO_Budgets_Base
 
                         ' This is the detail amount - post against detail nominal / account
 
-                        Dim nominal_ As String = CUtils.DataValueAsStr(detailDataItem, PSFDI_DocDetail.V_NOMINAL)
+                        Dim nominal_ As String = CUtils.DataValueAsStr(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciNominal)
 
                         If IncludeNominalInBudgetCheck(nominal_, includedNominals) Then
 
-                            Dim ledger_ As String = CUtils.DataValueAsStr(detailDataItem, PSFDI_DocDetail.V_LEDGER)
+                            Dim ledger_ As String = CUtils.DataValueAsStr(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciLedger)
 
                             If String.IsNullOrWhiteSpace(ledger_) Then
                                 ledger_ = LedgerFromNominal(nominal_)
                             End If
 
-                            Dim account_ As String = CUtils.DataValueAsStr(detailDataItem, PSFDI_DocDetail.V_ACCOUNT)
+                            Dim account_ As String = CUtils.DataValueAsStr(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciAccount)
                             Dim itemAmount As Decimal
 
                             If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
-                                itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFDI_DocDetail.V_SALES_AMOUNT)
+                                itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciTotalAmount)
                             Else
-                                itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFDI_DocDetail.V_PURCHASE_AMOUNT)
+                                itemAmount = CUtils.DataValueAsDecimal(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciTotalCost)
                             End If
 
                             Dim ytdAmount As Decimal = itemAmount
@@ -1208,7 +1238,7 @@ Public Class PSFBO_Budgets_Base
             Dim di As IPSFNetDataItem
 
             di = CreateNewDataItem(GetType(PSFCI_Budget), False)
-            di.InitValue(PSFDI_Budget.V_NAME, budgetCode)
+            di.InitValue(PSFCI_Budget.FieldIndices.ciCode, budgetCode)
 
             di.State = DataStates.PSFDS_OK
 
@@ -1228,7 +1258,7 @@ Public Class PSFBO_Budgets_Base
             Dim di As IPSFNetDataItem
 
             di = CreateNewDataItem(GetType(PSFCI_BudgetProfile), False)
-            di.InitValue(PSFDI_BudgetProfile.V_NAME, profileCode)
+            di.InitValue(PSFCI_BudgetProfile.FieldIndices.ciProfile, profileCode)
 
             di.State = DataStates.PSFDS_OK
 

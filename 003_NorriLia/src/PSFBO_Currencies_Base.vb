@@ -155,7 +155,7 @@ Public Class PSFBO_Currencies_Base
         Dim currency = CUtils.DataValueAsStr(currencyDataItem, 1)
         'Set up some mandatory checks:
         'CURRENCY code specified in a valid format (only for new data items!)
-        If currencyDataItem.State = DataStates.PSFDS_NEW AndAlso Not IsCodeValidPattern(currency, CodePattern.Currencies) Then
+        If currencyDataItem.State = DataStates.PSFDS_NEW AndAlso Not IsCodeValidPattern(currency, PatternCheckCode.Currencies) Then
           Errors.LogError(1066, currency, "currency code")
           SetUpdateResult(rValue, StatusUpdateResult.FatalError)
         End If
@@ -302,7 +302,7 @@ Public Class PSFBO_Currencies_Base
   End Function
 
   <AutoComplete()>
-  Public Function CurrencyList(ByVal filter As String, ByVal order As String, ByVal securityFilter As MELRETIXNetEnums.SecurityAccessFilter) As IPSFNetDataList Implements IPSFBO_Currencies_Base.CurrencyList
+  Public Function CurrencyList(ByVal filter As String, ByVal order As String, ByVal securityFilter As SecurityAccessFilter) As IPSFNetDataList Implements IPSFBO_Currencies_Base.CurrencyList
     Return CreateNewDataList(GetType(PSFCL_Currencies), filter, order, False, securityFilter)
   End Function
 
@@ -312,7 +312,7 @@ Public Class PSFBO_Currencies_Base
   End Function
 
   <AutoComplete()>
-  Public Function CurrencyList(ByVal securityFilter As MELRETIXNetEnums.SecurityAccessFilter) As IPSFNetDataList Implements IPSFBO_Currencies_Base.CurrencyList
+  Public Function CurrencyList(ByVal securityFilter As SecurityAccessFilter) As IPSFNetDataList Implements IPSFBO_Currencies_Base.CurrencyList
     Return CurrencyList(String.Empty, String.Empty, securityFilter)
   End Function
 
@@ -426,7 +426,7 @@ Public Class PSFBO_Currencies_Base
     End Try
     ' This is reached only when no rate starts on or before the document date, and it runs after
     ' CompleteTransaction.
-    Throw New MelretixInvalidArgumentException(FormatMessage(2200, currencyCode))
+    Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(2200, currencyCode))
   End Function
 
   <AutoComplete()>

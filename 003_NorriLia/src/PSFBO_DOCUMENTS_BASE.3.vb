@@ -181,7 +181,7 @@ Partial Public Class PSFBO_Documents_Base
                 'so the detail line location must match the header location
                 Dim locationDataItem As IPSFNetDataItem = salesDocumentDataItem.AssocItem(DataTypes.PSFDT_LOCATION)
 
-                If locationDataItem.State <> DataItemStates.PSFDIS_OK Then
+                If locationDataItem.State <> DataStates.PSFDS_OK Then
                     Errors.LogError(10630, locationId, ContextUtilities.Session.ActiveCompany)
                     SetUpdateResult(resultStatus, StatusUpdateResult.FatalError)
                 Else
@@ -192,7 +192,7 @@ Partial Public Class PSFBO_Documents_Base
                         'so the detail line contact must match the header contact
                         Dim contactDataItem As IPSFNetDataItem = salesDocumentDataItem.AssocItem(DataTypes.PSFDT_CONTACT)
 
-                        If contactDataItem.State <> DataItemStates.PSFDIS_OK Then
+                        If contactDataItem.State <> DataStates.PSFDS_OK Then
                             'We session-cache contacts, but cheaper to revalidate then pickup error than check cache first
                             Errors.LogError(10631, locationId, contactId, ContextUtilities.Session.ActiveCompany)
                             SetUpdateResult(resultStatus, StatusUpdateResult.FatalError)
@@ -237,10 +237,10 @@ Partial Public Class PSFBO_Documents_Base
             If resultStatus = StatusUpdateResult.OK AndAlso Not Options.DisableBudgetCheck Then
                 Using budget As IPSFBO_Budgets_Base = New PSFBO_Budgets_Base
                     Dim budStatus As PSFBO_Budgets_Base.BUDSTATUS = budget.CheckDocument(salesDocumentDataItem)
-                    ' Budget messages are copied for every outcome except BC_NOBUDGET, but only
+                    ' Budget messages are copied for every outcome except BC_OK, but only
                     ' BC_ERRORS lowers the result. Any other outcome adds messages without failing
                     ' the save.
-                    If budStatus <> PSFBO_Budgets_Base.BUDSTATUS.BC_NOBUDGET Then
+                    If budStatus <> PSFBO_Budgets_Base.BUDSTATUS.BC_OK Then
                         Errors.CopyFrom(budget.Errors)
                     End If
 
@@ -375,7 +375,7 @@ Partial Public Class PSFBO_Documents_Base
                 'so the detail line location must match the header location
                 Dim locationDataItem As IPSFNetDataItem = purchasingDocumentDataItem.AssocItem(DataTypes.PSFDT_LOCATION)
 
-                If locationDataItem.State <> DataItemStates.PSFDIS_OK Then
+                If locationDataItem.State <> DataStates.PSFDS_OK Then
                     Errors.LogError(10630, locationId, ContextUtilities.Session.ActiveCompany)
                     SetUpdateResult(resultStatus, StatusUpdateResult.FatalError)
                 Else
@@ -386,7 +386,7 @@ Partial Public Class PSFBO_Documents_Base
                         'so the detail line contact must match the header contact
                         Dim contactDataItem As IPSFNetDataItem = purchasingDocumentDataItem.AssocItem(DataTypes.PSFDT_CONTACT)
 
-                        If contactDataItem.State <> DataItemStates.PSFDIS_OK Then
+                        If contactDataItem.State <> DataStates.PSFDS_OK Then
                             'We session-cache contacts, but cheaper to revalidate then pickup error than check cache first
                             Errors.LogError(10631, locationId, contactId, ContextUtilities.Session.ActiveCompany)
                             SetUpdateResult(resultStatus, StatusUpdateResult.FatalError)
@@ -427,7 +427,7 @@ Partial Public Class PSFBO_Documents_Base
                 'LOCID (Location 2) is used for purchasing documents as the source location for Intco Transfer invoice document
                 Dim location2DataItem As IPSFNetDataItem = purchasingDocumentDataItem.AssocItem(DataTypes.PSFDT_LOCATION2)
 
-                If location2DataItem.State <> DataItemStates.PSFDIS_OK Then
+                If location2DataItem.State <> DataStates.PSFDS_OK Then
                     'Report error if location is not a valid location in the company, 
                     'note also that dept is supplied from the location table in data load
                     Errors.LogError(10633, location2Id, ContextUtilities.Session.ActiveCompany)
@@ -472,7 +472,7 @@ Partial Public Class PSFBO_Documents_Base
                 Using budget As IPSFBO_Budgets_Base = New PSFBO_Budgets_Base
                     Dim budStatus As PSFBO_Budgets_Base.BUDSTATUS = budget.CheckDocument(purchasingDocumentDataItem)
 
-                    If budStatus <> PSFBO_Budgets_Base.BUDSTATUS.BC_NOBUDGET Then
+                    If budStatus <> PSFBO_Budgets_Base.BUDSTATUS.BC_OK Then
                         Errors.CopyFrom(budget.Errors)
                     End If
 
@@ -587,9 +587,9 @@ Partial Public Class PSFBO_Documents_Base
     ''' Checks whether the user group may use the given status for the given document type.
     ''' </summary>
     Private Shared Function CheckDocStatus(ByVal documentType As String, ByVal documentStatus As String) As Boolean
-        ' In demo mode this always returns False, so ValidateData_RecurringDoc always goes on to
+        ' In accounts mode this always returns False, so ValidateData_RecurringDoc always goes on to
         ' CanCreate for the SINV status.
-        If ContextUtilities.Session.AppMode = AppModes.PSFS_DEMO Then
+        If ContextUtilities.Session.AppMode = AppModes.APPMODE_ACC Then
             Return False
         Else
 

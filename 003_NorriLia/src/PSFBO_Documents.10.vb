@@ -32,7 +32,7 @@ Partial Public Class PSFBO_Documents
         GetDocNum = DNERR.DNERR_UNKNOWN
 
         ' Holds and templates are passed to DocExists as not needing the fragment check.
-        Dim bNoFragmentCheck As Boolean = ((Me.Options.PostingDestination = PSFOpts_Documents.optPostingDestination.HOLD) OrElse (Me.Options.PostingDestination = PSFOpts_Documents.optPostingDestination.TEMPLATE))
+        Dim bNoFragmentCheck As Boolean = ((Me.Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD) OrElse (Me.Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE))
 
         ' Only a valid number, or an in-use number that may not be replaced, ends the loop early.
         ' Every other outcome sleeps for a short random time and tries again, up to maxAttempts
@@ -53,7 +53,7 @@ Partial Public Class PSFBO_Documents
                 If bCanProceed AndAlso sequenceType = SeqControlTypes.Automatic Then
                     ' In accounting mode an automatic number comes from the range search, with -1
                     ' as the starting number. Other modes take the next available number.
-                    If PSFNetSystem.ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_ACC Then
+                    If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC Then
                         selectedDocumentNumber = GetNextNumberInRange(documentType, -1)
                     Else
                         selectedDocumentNumber = GetNextNumberAvailable(documentType)
@@ -229,7 +229,7 @@ Partial Public Class PSFBO_Documents
 
             'Quick check on the data
             If dataList Is Nothing Then
-                Errors.LogError(PSFErrors.PSS_NODATALIST)
+                Errors.LogError(MELRETIXErrors.PSS_NODATALIST)
                 bCanProceed = False
                 Return StatusUpdateResult.FatalError
             ElseIf dataList.Count = 0 Then
@@ -291,7 +291,7 @@ Partial Public Class PSFBO_Documents
             Call Errors.BeginUse()
 
             If dataItem Is Nothing Then
-                Errors.LogError(PSFErrors.PSS_NODATAITEM)
+                Errors.LogError(MELRETIXErrors.PSS_NODATAITEM)
                 bCanProceed = False
                 Return StatusUpdateResult.FatalError
             Else
@@ -299,14 +299,14 @@ Partial Public Class PSFBO_Documents
                 ' transaction with False.
                 If dataItem.HasSession = False Then
                     bCanProceed = False
-                    Throw New PsfNullSessionStateException(TypeName(dataItem))
+                    Throw New MelretixNullSessionStateException(TypeName(dataItem))
                 End If
 
                 If dataItem.State = DataStates.PSFDS_ERROR OrElse _
                    dataItem.State = DataStates.PSFDS_UNAVAILABLE OrElse _
                    dataItem.State = DataStates.PSFDS_NOTSET Then
 
-                    Errors.LogError(PSFErrors.PSS_INVALIDDATASTATE, dataItem.DataType, dataItem.State)
+                    Errors.LogError(MELRETIXErrors.PSS_INVALIDDATASTATE, dataItem.DataType, dataItem.State)
                     bCanProceed = False
                     Return StatusUpdateResult.FatalError
                 Else
@@ -363,15 +363,15 @@ Partial Public Class PSFBO_Documents
                     Select Case dataItem.DataType
 
                         Case DataTypes.PSFDT_DOCUMENT
-                            Select Case PSFNetSystem.ContextUtilities.Session.AppMode
-                                Case PSFNetSystem.AppModes.APPMODE_ACC
-                                    Return UpdateData_PSFDoc_Accounting(dataItem)
+                            Select Case ContextUtilities.Session.AppMode
+                                Case MELRETIXNetSystem.AppModes.APPMODE_ACC
+                                    Return UpdateData_MELRETIXDoc_Accounting(dataItem)
 
-                                Case PSFNetSystem.AppModes.APPMODE_DIST
-                                    Return UpdateData_PSFDoc_Sales(dataItem)
+                                Case MELRETIXNetSystem.AppModes.APPMODE_DIST
+                                    Return UpdateData_MELRETIXDoc_Sales(dataItem)
 
-                                Case PSFNetSystem.AppModes.APPMODE_PURCH
-                                    Return UpdateData_PSFDoc_Purchasing(dataItem)
+                                Case MELRETIXNetSystem.AppModes.APPMODE_PURCH
+                                    Return UpdateData_MELRETIXDoc_Purchasing(dataItem)
 
                                 Case Else
                                     ' make the compiler happy, else fall through to return
@@ -387,14 +387,14 @@ Partial Public Class PSFBO_Documents
                             Return UpdateData_InterimDoc(dataItem)
 
                         Case Else
-                            Errors.LogError(PSFErrors.PSS_INVALIDDATATYPE, dataItem.DataType)
+                            Errors.LogError(MELRETIXErrors.PSS_INVALIDDATATYPE, dataItem.DataType)
                             Return StatusUpdateResult.FatalError
 
                     End Select
                 End If
 
 
-            Catch sqlEx As PsfDataAccessLayerException
+            Catch sqlEx As MelretixDataAccessLayerException
                 TraceException(sqlEx)
                 Errors.LogException(sqlEx)
                 updateTest = StatusUpdateResult.FatalError
@@ -406,7 +406,7 @@ Partial Public Class PSFBO_Documents
 
             Catch ex As Exception
                 TraceException(ex)
-                Errors.LogException(ex, PSFErrors.PSS_UNCAUGHT)
+                Errors.LogException(ex, MELRETIXErrors.PSS_UNCAUGHT)
                 updateTest = StatusUpdateResult.FatalError
                 ' For other exceptions the exception's own message is searched for the same text.
                 If ex.Message.IndexOf(Me.DeadlockIndicator, StringComparison.OrdinalIgnoreCase) >= 0 Then
@@ -472,26 +472,26 @@ Partial Public Class PSFBO_Documents
                 bCanProceed = False
                 ' The Catch block rethrows, and the Finally block then completes the transaction
                 ' with False.
-                Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1400, documentType), "documentType")
+                Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1400, documentType), "documentType")
             End If
 
             If bCanProceed AndAlso documentNumber < 1 Then
                 bCanProceed = False
-                Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1401, documentNumber), "documentNumber")
+                Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1401, documentNumber), "documentNumber")
             End If
 
             If bCanProceed Then
 
                 If [event] Is Nothing OrElse [event].Length < 2 Then
                     bCanProceed = False
-                    Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1008, [event]), "event")
+                    Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1008, [event]), "event")
                 End If
 
             End If
 
-            Using sql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
-                sql.AddStatement(PsfSqlHelper.TypeOfStatement.InsertStatement)
+                sql.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                 sql.AddTable("[MP_DOCEVENT]")
                 ' Events are stored in upper case.
                 sql.AddValue("[EVENT]", sql.AddParameter(CUtils.MakeUpper([event])))
@@ -523,7 +523,7 @@ Partial Public Class PSFBO_Documents
                     sql.AddValue("[DATA3]", "NULL")
                 End If
 
-                Using DAL As IPSFNetDal = PSFNetDal.CreateInstance
+                Using DAL As IPSFNetDal = MELRETIXNetDal.CreateInstance
                     DAL.ExecQuery(sql)
                 End Using
             End Using
@@ -613,23 +613,23 @@ Partial Public Class PSFBO_Documents
 
 
             'Carry out all sanity checks...
-            If ContextUtilities.Session.AppMode <> PSFNetSystem.AppModes.APPMODE_ACC Then
+            If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
                 ' The mode check runs before any argument is examined.
                 bCanProceed = False
-                Throw New PsfInvalidModeException(PSFErrors.FormatMessage(1006, "Accounting"))
+                Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1006, "Accounting"))
             End If
 
             If String.IsNullOrWhiteSpace(documentSelectionCriteria) Then
                 bCanProceed = False
-                Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1805), "documentSelectionCriteria")
+                Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1805), "documentSelectionCriteria")
             End If
 
             If String.IsNullOrWhiteSpace(nominalCode) Then
                 bCanProceed = False
-                Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1805), "nominalCode")
+                Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1805), "nominalCode")
             End If
 
-            Using sql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
 
                 ' Validate nominal
@@ -646,14 +646,14 @@ Partial Public Class PSFBO_Documents
 
                 If String.IsNullOrWhiteSpace(ledger) Then
                     bCanProceed = False
-                    Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1200, nominalCode), "nominalCode")
+                    Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1200, nominalCode), "nominalCode")
 
                 ElseIf ledger = "*" Then
                     ' Without a ledger you probably shouldn't specify an account
                     ledger = String.Empty
                     If String.IsNullOrWhiteSpace(accountCode) = False Then
                         bCanProceed = False
-                        Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1202, nominalCode), "accountCode")
+                        Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1202, nominalCode), "accountCode")
                     End If
                 End If
 
@@ -661,7 +661,7 @@ Partial Public Class PSFBO_Documents
                 ' be given one.
                 If String.IsNullOrWhiteSpace(ledger) = False AndAlso String.IsNullOrWhiteSpace(accountCode) Then
                     bCanProceed = False
-                    Throw New PsfInvalidArgumentException(PSFErrors.FormatMessage(1203, nominalCode), "accountCode")
+                    Throw New MelretixInvalidArgumentException(MELRETIXErrors.FormatMessage(1203, nominalCode), "accountCode")
                 End If
                 
 
@@ -673,18 +673,18 @@ Partial Public Class PSFBO_Documents
                     sql.NoTableLocks = True
                     sql.AddTable("[M_ACCOUNT]", "[A]")
                     sql.AddField("1")
-                    sql.AddJoin(PsfSqlHelper.JoinType.Inner, "[M_LEDGER]", "[L]")
+                    sql.AddJoin(MelretixSqlHelper.JoinType.Inner, "[M_LEDGER]", "[L]")
                     ' The account's ledger must exist with the same detail status as the account.
                     sql.AddJoinPredicate("[L].[LEDGER]=[A].[LEDGER] AND [L].[DETAILSTATUS]=[A].[DETAILSTATUS]")
                     sql.AddStatementPredicate(String.Format("[A].[LEDGER]={0} AND [A].[ACCOUNT]={1} AND [A].[DETAILSTATUS]={2}", sql.AddParameter(ledger), sql.AddParameter(accountCode), sql.AddParameter("O")))
 
-                    Dim accountOk As Integer = PSFBusinessObjectBase.QueryDataItemInteger(sql)
+                    Dim accountOk As Integer = MELRETIXBusinessObjectBase.QueryDataItemInteger(sql)
 
                     ' Anything other than 1 means the account is missing, not open, or has no
                     ' matching ledger.
                     If accountOk <> 1 Then
                         bCanProceed = False
-                        Throw New PsfInvalidOperationException(PSFErrors.FormatMessage(1204, accountCode, ledger))
+                        Throw New MelretixInvalidOperationException(MELRETIXErrors.FormatMessage(1204, accountCode, ledger))
                     End If
                 End If
 
@@ -718,11 +718,11 @@ Partial Public Class PSFBO_Documents
 
                 ' Receive detail Ids
                 '
-                Using result As DataSet = PSFBusinessObjectBase.QueryDataSet(sql)
+                Using result As DataSet = MELRETIXBusinessObjectBase.QueryDataSet(sql)
                     ' At least two matching details are needed to make an allocation.
                     If result.Tables(0).Rows.Count < 2 Then
                         bCanProceed = False
-                        Throw New PsfInvalidOperationException(PSFErrors.FormatMessage(1800))
+                        Throw New MelretixInvalidOperationException(MELRETIXErrors.FormatMessage(1800))
                     End If
 
                     Dim total As Decimal = 0
@@ -732,7 +732,7 @@ Partial Public Class PSFBO_Documents
                         ' reported by its REFNO, DOCTYPE and DOCNUM.
                         If CUtils.DsFieldString(result, "DS", idx) <> "O" Then
                             bCanProceed = False
-                            Throw New PsfInvalidOperationException(PSFErrors.FormatMessage(1806, CUtils.DsFieldInteger(result, "REFNO", idx), CUtils.DsFieldString(result, "DOCTYPE", idx), CUtils.DsFieldInteger(result, "DOCNUM", idx)))
+                            Throw New MelretixInvalidOperationException(MELRETIXErrors.FormatMessage(1806, CUtils.DsFieldInteger(result, "REFNO", idx), CUtils.DsFieldString(result, "DOCTYPE", idx), CUtils.DsFieldInteger(result, "DOCNUM", idx)))
                         Else
                             total += CUtils.DsFieldDecimal(result, "VALUE", idx)
                             If ids.Length > 0 Then ids.Append(CChar(","))
@@ -744,7 +744,7 @@ Partial Public Class PSFBO_Documents
                     ' 100.00 and -100.00 pass, but 100.00 and -99.99 are rejected.
                     If total <> 0 Then
                         bCanProceed = False
-                        Throw New PsfInvalidOperationException(PSFErrors.FormatMessage(1804))
+                        Throw New MelretixInvalidOperationException(MELRETIXErrors.FormatMessage(1804))
                     End If
 
                     ' ids holds the detail IDs in row order, for example "101,102".

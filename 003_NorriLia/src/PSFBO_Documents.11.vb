@@ -43,8 +43,8 @@ Public Function Allocate2(ByVal detailIds As String, _
     ' ReduceLocking is forced on for the call, and the earlier value is put back in Finally.
     ContextUtilities.Session.ReduceLocking() = True
 
-    ' Only SQL mode is supported; other modes fail with 1006.
-    If ContextUtilities.Session.AppMode <> MELRETIXSessionBaseInterface.MelretixSessionModes.MELRETIX_MODE_SQL Then
+    ' Only accounts mode is supported; other modes fail with 1006.
+    If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
       success = False
       Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1006, "Accounting"))
     End If
@@ -625,14 +625,14 @@ Public Function Allocate2(ByVal detailIds As String, _
 
                 ' The header carries the source document's ID, type, number, currency, year and
                 ' period rather than new ones.
-                .ISV(M_DOCUMENT.ID, CUtils.StrAsInt(xmlDtl.GetAttribute("DI")))
-                .ISV(M_DOCUMENT.DOCTYPE, xmlDtl.GetAttribute("DT"))
-                .ISV(M_DOCUMENT.DOCNUM, CUtils.StrAsInt(xmlDtl.GetAttribute("DN")))
-                .ISV(M_DOCUMENT.CURRENCY, xmlDtl.GetAttribute("DC"))
-                .ISV(M_DOCUMENT.YEARCODE, xmlDtl.GetAttribute("YR"))
-                .ISV(M_DOCUMENT.PERIOD, xmlDtl.GetAttribute("PD"))
-                .ISV(M_DOCUMENT.AUTHUSER, ContextUtilities.Session.LoggedUserId())
-                .ISV(M_DOCUMENT.DOCDATE, CUtils.StrAsDate(xmlDtl.GetAttribute("DD")))
+                .ISV(PSFCI_Document.FieldIndices.ciId, CUtils.StrAsInt(xmlDtl.GetAttribute("DI")))
+                .ISV(PSFCI_Document.FieldIndices.ciDocType, xmlDtl.GetAttribute("DT"))
+                .ISV(PSFCI_Document.FieldIndices.ciDocNum, CUtils.StrAsInt(xmlDtl.GetAttribute("DN")))
+                .ISV(PSFCI_Document.FieldIndices.ciCurrency, xmlDtl.GetAttribute("DC"))
+                .ISV(PSFCI_Document.FieldIndices.ciDocYear, xmlDtl.GetAttribute("YR"))
+                .ISV(PSFCI_Document.FieldIndices.ciDocPeriod, xmlDtl.GetAttribute("PD"))
+                .ISV(PSFCI_Document.FieldIndices.ciAuthUser, ContextUtilities.Session.LoggedUserId())
+                .ISV(PSFCI_Document.FieldIndices.ciDocDate, CUtils.StrAsDate(xmlDtl.GetAttribute("DD")))
 
                 ' Each SPT posts a pair of lines. Line i=0 carries the remainder values and is the
                 ' one recorded in ID and later allocated. Line i=1 carries the negated values and
@@ -645,70 +645,70 @@ Public Function Allocate2(ByVal detailIds As String, _
 
                   detl = .AssocList(DataTypes.PSFDT_DOCDETAIL).AddNew()
 
-                  detl.ISV(M_DOCDETAIL.PARENT_ID, CUtils.StrAsInt(xmlDtl.GetAttribute("DI")))
-                  detl.ISV(M_DOCDETAIL.PARENT_DTYPE, xmlDtl.GetAttribute("DT"))
-                  detl.ISV(M_DOCDETAIL.PARENT_DNUM, CUtils.StrAsInt(xmlDtl.GetAttribute("DN")))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDocId, CUtils.StrAsInt(xmlDtl.GetAttribute("DI")))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDocType, xmlDtl.GetAttribute("DT"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDocNum, CUtils.StrAsInt(xmlDtl.GetAttribute("DN")))
 
-                  detl.ISV(M_DOCDETAIL.USERFIELD1, xmlDtl.GetAttribute("U1"))
-                  detl.ISV(M_DOCDETAIL.USERFIELD2, xmlDtl.GetAttribute("U2"))
-                  detl.ISV(M_DOCDETAIL.USERFIELD3, xmlDtl.GetAttribute("U3"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciUF1, xmlDtl.GetAttribute("U1"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciUF2, xmlDtl.GetAttribute("U2"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciUF3, xmlDtl.GetAttribute("U3"))
 
-                  detl.ISV(M_DOCDETAIL.TAXTYPE, xmlDtl.GetAttribute("TX"))
-                  detl.ISV(M_DOCDETAIL.AUTHUSER, xmlDtl.GetAttribute("AU"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciTax, xmlDtl.GetAttribute("TX"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciAuthUser, xmlDtl.GetAttribute("AU"))
 
                   If Not String.IsNullOrWhiteSpace(xmlDtl.GetAttribute("DUE")) Then
-                    detl.ISV(M_DOCDETAIL.DUEDATE, CUtils.StrAsDate(xmlDtl.GetAttribute("DUE")))
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDueDate, CUtils.StrAsDate(xmlDtl.GetAttribute("DUE")))
                   End If
-                  detl.ISV(M_DOCDETAIL.XLEDGER, xmlDtl.GetAttribute("XL"))
-                  detl.ISV(M_DOCDETAIL.XACCOUNT, xmlDtl.GetAttribute("XA"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciXLedger, xmlDtl.GetAttribute("XL"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciXAccount, xmlDtl.GetAttribute("XA"))
 
                   ' SPT elements never get a DX attribute, so GetAttribute returns an empty string
                   ' here and the discount comes from StrAsDec's default.
                   If i = 1 Then
-                    detl.ISV(M_DOCDETAIL.DISCOUNT, CUtils.StrAsDec(xmlDtl.GetAttribute("DX"), 0))
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDiscountAmount, CUtils.StrAsDec(xmlDtl.GetAttribute("DX"), 0))
                   End If
 
                   'When we build the SUB, we need to pass the -ive value
                   docVal = CUtils.StrAsDec(xmlDtl.GetAttribute("HV"), 0)
                   If i = 1 Then docVal = -docVal
 
-                  detl.ISV(M_DOCDETAIL.[VALUE], docVal)
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Home, docVal)
 
                   If Not String.IsNullOrWhiteSpace(xmlDtl.GetAttribute("DC")) Then
                     docVal = CUtils.StrAsDec(xmlDtl.GetAttribute("DV"), 0)
                     If i = 1 Then docVal = -docVal
-                    detl.ISV(M_DOCDETAIL.DOCCURRENCY, docVal)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, docVal)
                   Else
-                    detl.ISV(M_DOCDETAIL.DOCCURRENCY, 0D)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, 0D)
                   End If
 
                   If Not String.IsNullOrWhiteSpace(accPldCurrencyCode) Then
                     docVal = CUtils.StrAsDec(xmlDtl.GetAttribute("AV"), 0)
                     If i = 1 Then docVal = -docVal
-                    detl.ISV(M_DOCDETAIL.ACCCURRENCY, docVal)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, docVal)
                   Else
-                    detl.ISV(M_DOCDETAIL.ACCCURRENCY, 0D)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, 0D)
                   End If
 
                   If Not String.IsNullOrWhiteSpace(currencyCode) Then
                     docVal = CUtils.StrAsDec(xmlDtl.GetAttribute("NV"), 0)
                     If i = 1 Then docVal = -docVal
-                    detl.ISV(M_DOCDETAIL.NOMCURRENCY, docVal)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, docVal)
                   Else
-                    detl.ISV(M_DOCDETAIL.NOMCURRENCY, 0D)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, 0D)
                   End If
 
-                  detl.ISV(M_DOCDETAIL.DETAIL, String.Format("Part pay {0} {1}", CUtils.FormatCurrency(CUtils.StrAsDec(xmlDtl.GetAttribute("FL"), 0), 2), ContextUtilities.Session.LoggedUserId()))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDescription, String.Format("Part pay {0} {1}", CUtils.FormatCurrency(CUtils.StrAsDec(xmlDtl.GetAttribute("FL"), 0), 2), ContextUtilities.Session.LoggedUserId()))
 
                   docVal = CUtils.StrAsDec(xmlDtl.GetAttribute("FL"), 0)
                   ' VALUE_2 runs opposite to VALUE: the first line gets -FL and the second gets
                   ' +FL.
                   If i = 0 Then docVal = -docVal
 
-                  detl.ISV(M_DOCDETAIL.VALUE_2, docVal)
-                  detl.ISV(M_DOCDETAIL.NOMINAL, nominalNumber)
-                  detl.ISV(M_DOCDETAIL.ACCOUNT, accountNumber)
-                  detl.ISV(M_DOCDETAIL.DETAILSTATUS, xmlDtl.GetAttribute("ST"))
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_User, docVal)
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciNominal, nominalNumber)
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciAccount, accountNumber)
+                  detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciStatus, xmlDtl.GetAttribute("ST"))
                 Next
 
                 'Need these for the SUC
@@ -722,10 +722,10 @@ Public Function Allocate2(ByVal detailIds As String, _
                 Options.IgnoreInputAllowed() = True
                 Options.RelaxValidation() = True
 
-                success = InsertMELRETIXDetails(partDoc, uniqueReference, .DataValueAsInt(M_DOCUMENT.DOCNUM), False, TriState.False, Nothing, Integer.MinValue)
+                success = InsertMELRETIXDetails(partDoc, uniqueReference, CUtils.DataValueAsInt(partDoc, PSFCI_Document.FieldIndices.ciDocNum), False, TriState.False, Nothing, Integer.MinValue)
 
                 If success Then
-                  xmlDtl.SetAttribute("ID", .AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0).DataValueAsInt(M_DOCDETAIL.ID).ToString(Globalization.CultureInfo.InvariantCulture))
+                  xmlDtl.SetAttribute("ID", CUtils.DataValueAsInt(.AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0), PSFCI_DocumentDetail.FieldIndices.ciId).ToString(Globalization.CultureInfo.InvariantCulture))
                 End If
 
               Next
@@ -794,26 +794,26 @@ Public Function Allocate2(ByVal detailIds As String, _
                   nomDtlTemplate = dtlTemplate.AssocItem(DataTypes.PSFDT_NOMINAL)
                   accDtlTemplate = dtlTemplate.AssocItem(DataTypes.PSFDT_ACCOUNT)
 
-                  nominalNumber_Template = nomDtlTemplate.DataValueAsStr(M_NOMINAL.NOMINAL)
-                  accountNumber_Template = accDtlTemplate.DataValueAsStr(M_ACCOUNT.ACCOUNT)
+                  nominalNumber_Template = CUtils.DataValueAsStr(nomDtlTemplate, PSFCI_Nominal.FieldIndices.ciNominal)
+                  accountNumber_Template = CUtils.DataValueAsStr(accDtlTemplate, PSFCI_Account.FieldIndices.ciAccount)
 
                   With awoDoc
-                    .ISV(M_DOCUMENT.DOCTYPE, allocationWriteoffDocumentType)
-                    .ISV(M_DOCUMENT.CURRENCY, allocationWriteoffCurrency)
-                    .ISV(M_DOCUMENT.AUTHUSER, ContextUtilities.Session.LoggedUserId())
+                    .ISV(PSFCI_Document.FieldIndices.ciDocType, allocationWriteoffDocumentType)
+                    .ISV(PSFCI_Document.FieldIndices.ciCurrency, allocationWriteoffCurrency)
+                    .ISV(PSFCI_Document.FieldIndices.ciAuthUser, ContextUtilities.Session.LoggedUserId())
 
                     If allocationWriteoffDate <> Nothing Then
-                      .ISV(M_DOCUMENT.DOCDATE, allocationWriteoffDate)
+                      .ISV(PSFCI_Document.FieldIndices.ciDocDate, allocationWriteoffDate)
                     End If
 
                     If Not String.IsNullOrEmpty(currentPeriod) Then
-                      .ISV(M_DOCUMENT.YEARCODE, currentYear)
-                      .ISV(M_DOCUMENT.PERIOD, currentPeriod)
+                      .ISV(PSFCI_Document.FieldIndices.ciDocYear, currentYear)
+                      .ISV(PSFCI_Document.FieldIndices.ciDocPeriod, currentPeriod)
                     End If
 
                     Dim label As String
 
-                    label = dtlTemplate.DataValueAsStr(M_DOCDETAIL.DETAIL, "Allocation write-off")
+                    label = CUtils.DataValueAsStr(dtlTemplate, PSFCI_DocumentDetail.FieldIndices.ciDescription, "Allocation write-off")
                     Dim detl As IPSFNetDataItem
 
                     ' The first line posts the write-off against the allocated nominal and account
@@ -821,84 +821,84 @@ Public Function Allocate2(ByVal detailIds As String, _
                     ' posts the negated values.
                     detl = .AssocList(DataTypes.PSFDT_DOCDETAIL).AddNew
 
-                    detl.ISV(M_DOCDETAIL.DETAIL, label)
-                    detl.ISV(M_DOCDETAIL.NOMINAL, nominalNumber)
-                    detl.ISV(M_DOCDETAIL.ACCOUNT, accountNumber)
-                    detl.ISV(M_DOCDETAIL.DETAILSTATUS, "O")
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDescription, label)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciNominal, nominalNumber)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciAccount, accountNumber)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciStatus, "O")
 
                     Dim docvalue As Decimal
                     Dim conversionRate As Decimal
 
                     docvalue = CUtils.StrAsDec(xmlAWO.GetAttribute("HV"), 0)
-                    detl.ISV(M_DOCDETAIL.[VALUE], docvalue)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Home, docvalue)
 
                     If Not String.IsNullOrWhiteSpace(allocationWriteoffCurrency) Then
                       docvalue = CUtils.StrAsDec(xmlAWO.GetAttribute("DV"), 0)
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, 0D)
                     End If
 
                     If Not String.IsNullOrWhiteSpace(accPldCurrencyCode) Then
                       docvalue = CUtils.StrAsDec(xmlAWO.GetAttribute("AV"), 0)
-                      detl.ISV(M_DOCDETAIL.ACCCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.ACCCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, 0D)
                     End If
 
                     If Not String.IsNullOrWhiteSpace(currencyCode) Then
                       docvalue = CUtils.StrAsDec(xmlAWO.GetAttribute("NV"), 0)
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, 0D)
                     End If
 
                     detl = .AssocList(DataTypes.PSFDT_DOCDETAIL).AddNew
 
                     detl.CopyData(dtlTemplate)
 
-                    detl.ISV(M_DOCDETAIL.DETAIL, label)
-                    detl.ISV(M_DOCDETAIL.DETAILSTATUS, "O")
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDescription, label)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciStatus, "O")
 
                     docvalue = -CUtils.StrAsDec(xmlAWO.GetAttribute("HV"), 0)
-                    detl.ISV(M_DOCDETAIL.[VALUE], docvalue)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Home, docvalue)
 
                     If Not String.IsNullOrWhiteSpace(allocationWriteoffCurrency) Then
                       docvalue = -CUtils.StrAsDec(xmlAWO.GetAttribute("DV"), 0)
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, 0D)
                     End If
 
                     If Not String.IsNullOrWhiteSpace(accountNumber_Template) Then
                       docvalue = -CUtils.StrAsDec(xmlAWO.GetAttribute("HV"), 0)
                       Dim tempDec2 As Decimal
                       tempDec2 = ConvertCurrency(docvalue, accountNumber_Template, Date.Now, CurrencyConversionDirection.FromBaseToCurrency, conversionRate)
-                      detl.ISV(M_DOCDETAIL.ACCCURRENCY, tempDec2)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, tempDec2)
                     Else
-                      detl.ISV(M_DOCDETAIL.ACCCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, 0D)
                     End If
 
                     If Not String.IsNullOrWhiteSpace(nominalNumber_Template) Then
                       docvalue = -CUtils.StrAsDec(xmlAWO.GetAttribute("HV"), 0)
                       Dim tempDec2 As Decimal
                       tempDec2 = ConvertCurrency(docvalue, nominalNumber_Template, Date.Now, CurrencyConversionDirection.FromBaseToCurrency, conversionRate)
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, tempDec2)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, tempDec2)
                     Else
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, 0D)
                     End If
 
                     success = (ValidateData_MELRETIXDoc_Accounting(awoDoc) = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
 
                     If success Then
-                      success = (Add_MELRETIXDoc_Accounting(awoDoc) = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
+                      success = (Add_PSFDoc_Accounting(awoDoc) = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
                     End If
 
                     ' The first line is the one on the allocated nominal and account, and it is
                     ' the line that joins the allocation.
                     If success Then
                       'Must initialise these AFTER the Add or it blanks the values.
-                      xmlAWO.SetAttribute("ID", .AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0).DataValueAsInt(M_DOCDETAIL.ID).ToString(Globalization.CultureInfo.InvariantCulture))
+                      xmlAWO.SetAttribute("ID", CUtils.DataValueAsInt(.AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0), PSFCI_DocumentDetail.FieldIndices.ciId).ToString(Globalization.CultureInfo.InvariantCulture))
                     End If
                   End With
                 Else
@@ -926,59 +926,59 @@ Public Function Allocate2(ByVal detailIds As String, _
                   dtlTemplate = docCWOTemplate.AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0)
 
                   With cwoDoc
-                    .ISV(M_DOCUMENT.DOCTYPE, currencyWriteoffDocumentType)
-                    .ISV(M_DOCUMENT.CURRENCY, currencyWriteoffCurrency)
-                    .ISV(M_DOCUMENT.AUTHUSER, ContextUtilities.Session.LoggedUserId())
+                    .ISV(PSFCI_Document.FieldIndices.ciDocType, currencyWriteoffDocumentType)
+                    .ISV(PSFCI_Document.FieldIndices.ciCurrency, currencyWriteoffCurrency)
+                    .ISV(PSFCI_Document.FieldIndices.ciAuthUser, ContextUtilities.Session.LoggedUserId())
 
                     If allocationWriteoffDate <> Nothing Then
-                      .ISV(M_DOCUMENT.DOCDATE, allocationWriteoffDate)
+                      .ISV(PSFCI_Document.FieldIndices.ciDocDate, allocationWriteoffDate)
                     End If
 
                     If Not String.IsNullOrEmpty(currentPeriod) Then
-                      .ISV(M_DOCUMENT.YEARCODE, currentYear)
-                      .ISV(M_DOCUMENT.PERIOD, currentPeriod)
+                      .ISV(PSFCI_Document.FieldIndices.ciDocYear, currentYear)
+                      .ISV(PSFCI_Document.FieldIndices.ciDocPeriod, currentPeriod)
                     End If
 
                     Dim label As String
 
-                    label = dtlTemplate.DataValueAsStr(M_DOCDETAIL.DETAIL, "Currency write-off")
+                    label = CUtils.DataValueAsStr(dtlTemplate, PSFCI_DocumentDetail.FieldIndices.ciDescription, "Currency write-off")
                     Dim detl As IPSFNetDataItem
 
                     detl = .AssocList(DataTypes.PSFDT_DOCDETAIL).AddNew
 
-                    detl.ISV(M_DOCDETAIL.DETAIL, label)
-                    detl.ISV(M_DOCDETAIL.NOMINAL, nominalNumber)
-                    detl.ISV(M_DOCDETAIL.ACCOUNT, accountNumber)
-                    detl.ISV(M_DOCDETAIL.DETAILSTATUS, "O")
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDescription, label)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciNominal, nominalNumber)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciAccount, accountNumber)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciStatus, "O")
 
                     Dim docvalue As Decimal
 
                     docvalue = CUtils.StrAsDec(xmlCWO.GetAttribute("HV"), 0)
-                    detl.ISV(M_DOCDETAIL.[VALUE], docvalue)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Home, docvalue)
 
                     If Not String.IsNullOrWhiteSpace(currencyWriteoffCurrency) Then
                       docvalue = CUtils.StrAsDec(xmlCWO.GetAttribute("DV"), 0)
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, 0D)
                     End If
 
                     ' A CWO has no account-currency value, so both lines carry zero there.
-                    detl.ISV(M_DOCDETAIL.ACCCURRENCY, 0D)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, 0D)
 
                     If Not String.IsNullOrWhiteSpace(currencyCode) Then
                       docvalue = CUtils.StrAsDec(xmlCWO.GetAttribute("NV"), 0)
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, 0D)
                     End If
 
                     Dim templateAccount As String
                     Dim templateLedger As String
 
                     With dtlTemplate
-                      templateAccount = .DataValueAsStr(M_DOCDETAIL.ACCOUNT)
-                      templateLedger = .DataValueAsStr(M_DOCDETAIL.LEDGER)
+                      templateAccount = CUtils.DataValueAsStr(dtlTemplate, PSFCI_DocumentDetail.FieldIndices.ciAccount)
+                      templateLedger = CUtils.DataValueAsStr(dtlTemplate, PSFCI_DocumentDetail.FieldIndices.ciLedger)
                       ' A template account is only used together with a template ledger.
                       If String.IsNullOrWhiteSpace(templateLedger) Then
                         templateAccount = String.Empty
@@ -1010,40 +1010,40 @@ Public Function Allocate2(ByVal detailIds As String, _
 
                     detl.CopyData(dtlTemplate)
 
-                    detl.ISV(M_DOCDETAIL.DETAIL, label)
-                    detl.ISV(M_DOCDETAIL.ACCOUNT, templateAccount)
-                    detl.ISV(M_DOCDETAIL.DETAILSTATUS, "O")
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciDescription, label)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciAccount, templateAccount)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciStatus, "O")
 
                     docvalue = -CUtils.StrAsDec(xmlCWO.GetAttribute("HV"), 0)
-                    detl.ISV(M_DOCDETAIL.[VALUE], docvalue)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Home, docvalue)
 
                     If Not String.IsNullOrWhiteSpace(currencyWriteoffCurrency) Then
                       docvalue = -CUtils.StrAsDec(xmlCWO.GetAttribute("DV"), 0)
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.DOCCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Doc, 0D)
                     End If
 
-                    detl.ISV(M_DOCDETAIL.ACCCURRENCY, 0D)
+                    detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Acc, 0D)
 
                     If Not String.IsNullOrWhiteSpace(currencyCode) Then
                       docvalue = -CUtils.StrAsDec(xmlCWO.GetAttribute("NV"), 0)
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, docvalue)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, docvalue)
                     Else
-                      detl.ISV(M_DOCDETAIL.NOMCURRENCY, 0D)
+                      detl.ISV(PSFCI_DocumentDetail.FieldIndices.ciValue_Nom, 0D)
                     End If
 
 
                     success = (ValidateData_MELRETIXDoc_Accounting(cwoDoc) = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
 
                     If success Then
-                      success = (Add_MELRETIXDoc_Accounting(cwoDoc) = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
+                      success = (Add_PSFDoc_Accounting(cwoDoc) = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
                     End If
 
                     ' As with the AWO, the first line is the one that joins the allocation.
                     If success Then
                       'Must initialise these AFTER the Add or it blanks the values.
-                      xmlCWO.SetAttribute("ID", .AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0).DataValueAsInt(M_DOCDETAIL.ID).ToString(Globalization.CultureInfo.InvariantCulture))
+                      xmlCWO.SetAttribute("ID", CUtils.DataValueAsInt(.AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0), PSFCI_DocumentDetail.FieldIndices.ciId).ToString(Globalization.CultureInfo.InvariantCulture))
                     End If
                   End With
                 Else

@@ -177,7 +177,7 @@ Partial Public Class PSFBO_Documents
             If String.IsNullOrWhiteSpace(yearCode) _
                         AndAlso String.IsNullOrWhiteSpace(periodCode) Then
                 If Not CBO.GetTodaysPeriod(yearCode, periodCode, True) Then
-                    Throw New MELRETIX.MelretixInvalidOperationException( _
+                    Throw New MelretixInvalidOperationException( _
                             MELRETIXErrors.FormatMessage(2400))
                 End If
                 ' Today's period always gives status O; it is not checked for the Register type.
@@ -191,7 +191,7 @@ Partial Public Class PSFBO_Documents
                     ' Register periods give detail status R; any other existing period gives O.
                     Select Case periodsObject.CheckPeriod(yearCode, periodCode, True)
                         Case PSFBO_Periods_Base.PeriodTypes.DoesNotExist
-                            Throw New MELRETIX.MelretixInvalidOperationException( _
+                            Throw New MelretixInvalidOperationException( _
                                 MELRETIXErrors.FormatMessage(2401, yearCode, periodCode))
 
                         Case PSFBO_Periods_Base.PeriodTypes.Register
@@ -348,7 +348,7 @@ Partial Public Class PSFBO_Documents
             ' This method works in accounting mode only. It throws error 1036 here, whereas
             ' PromoteDocumentToActuals logs that error and returns.
             If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
-                Throw New MELRETIX.MelretixInvalidOperationException( _
+                Throw New MelretixInvalidOperationException( _
                         MELRETIXErrors.FormatMessage(1036))
             End If
 
@@ -453,7 +453,7 @@ Partial Public Class PSFBO_Documents
             End If
 
             If transactionOK Then
-                SetUpdateResult(Result, Add_MELRETIXDoc_Accounting(actualDocument))
+                SetUpdateResult(Result, Add_PSFDoc_Accounting(actualDocument))
                 If Result <> StatusUpdateResult.OK Then
                     transactionOK = False
                 End If
@@ -481,7 +481,7 @@ Partial Public Class PSFBO_Documents
                 End If
 
                 If transactionOK Then
-                    SetUpdateResult(Result, Delete_MELRETIXDoc_Accounting(holdDocument))
+                    SetUpdateResult(Result, Delete_PSFDoc_Accounting(holdDocument))
                     If Result <> StatusUpdateResult.OK Then
                         transactionOK = False
                     End If

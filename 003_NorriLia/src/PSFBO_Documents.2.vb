@@ -19,13 +19,13 @@ Partial Public Class PSFBO_Documents
     ''' Posts an accounting document as live, held or template, optionally with a reversing copy.
     ''' Any number reserved here is released again if a later step fails.
     ''' </summary>
-    Private Function Add_PSFDoc_Accounting(ByVal doc As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
+    Private Function Add_PSFDoc_Accounting(ByVal doc As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
         Dim isOK As Boolean = True
         Dim docnum(1) As Integer
         ' isHold also covers templates, since both use the hold tables. isTemplate separates
         ' templates out for numbering.
-        Dim isHold As Boolean = (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.HOLD) OrElse (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.TEMPLATE)
-        Dim isTemplate As Boolean = (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.TEMPLATE)
+        Dim isHold As Boolean = (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD) OrElse (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
+        Dim isTemplate As Boolean = (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
         Dim revOK As Boolean
         Dim insertOK(1) As Boolean
 
@@ -46,22 +46,22 @@ Partial Public Class PSFBO_Documents
             BeginEventQueue()
             Errors.BeginUse()
 
-            Dim reverse As Boolean = (Options.ReversePosting <> PSFOpts_Documents.optReversePosting.OFF)
+            Dim reverse As Boolean = (Options.ReversePosting <> MELRETIXOpts_Documents.optReversePosting.OFF)
 
-            TheDocumentType(0) = DataValueAsStr(doc, PSFD_DOC.DOCTYPE)
+            TheDocumentType(0) = DataValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocType)
             TheDocumentType(1) = String.Empty
-            docnum(0) = DataValueAsInt(doc, PSFD_DOC.DOCNUM)
+            docnum(0) = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciDocNum)
             docnum(1) = Integer.MinValue
 
             If reverse Then
                 ' Any reversing value not supplied defaults to the forward document's value, and
                 ' an unset date is the zero date. These defaults are written into Options, so they
                 ' remain there after this call.
-                If Options.ReversingDocDate = #12:00:00 AM# Then Options.ReversingDocDate = DataValueAsDate(doc, PSFD_DOC.DOCDATE)
+                If Options.ReversingDocDate = #12:00:00 AM# Then Options.ReversingDocDate = DataValueAsDate(doc, PSFCI_Document.FieldIndices.ciDocDate)
                 If Options.ReversingDocNum < 0 Then Options.ReversingDocNum = docnum(0)
-                If String.IsNullOrWhiteSpace(Options.ReversingDocYear) Then Options.ReversingDocYear = DataValueAsStr(doc, PSFD_DOC.YEAR)
-                If String.IsNullOrWhiteSpace(Options.ReversingDocPeriod) Then Options.ReversingDocPeriod = DataValueAsStr(doc, PSFD_DOC.PERIOD)
-                If String.IsNullOrWhiteSpace(Options.ReversingDocType) Then Options.ReversingDocType = DataValueAsStr(doc, PSFD_DOC.DOCTYPE)
+                If String.IsNullOrWhiteSpace(Options.ReversingDocYear) Then Options.ReversingDocYear = DataValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocYear)
+                If String.IsNullOrWhiteSpace(Options.ReversingDocPeriod) Then Options.ReversingDocPeriod = DataValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocPeriod)
+                If String.IsNullOrWhiteSpace(Options.ReversingDocType) Then Options.ReversingDocType = DataValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocType)
             End If
 
             ' work out user-specified document numbers (in theory these will also be stored on the document
@@ -85,7 +85,7 @@ Partial Public Class PSFBO_Documents
             Else
                 ' Templates take no number, so 0 is forced on both the local copy and the item.
                 docnum(0) = 0
-                doc.ISV(PSFD_DOC.DOCNUM, 0)
+                doc.ISV(PSFCI_Document.FieldIndices.ciDocNum, 0)
             End If
 
             ' Check the DocNum for the main document
@@ -126,7 +126,7 @@ Partial Public Class PSFBO_Documents
                 If docAlreadyExists Then
                     Errors.LogError(1468, TheDocumentType(0), docnum(0))
                     isOK = False
-                    Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -149,7 +149,7 @@ Partial Public Class PSFBO_Documents
                             Errors.LogError(1465, TheDocumentType(0))
                             Errors.LogError(1465, TheDocumentType(1))
                             isOK = False
-                            Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                            Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                             Exit Try
                         End If
                     Else
@@ -163,7 +163,7 @@ Partial Public Class PSFBO_Documents
                                 Errors.LogError(1468, TheDocumentType(0), docnum(0))
                         End Select
                         isOK = False
-                        Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                        Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                         Exit Try
                     End If
                 Else
@@ -177,7 +177,7 @@ Partial Public Class PSFBO_Documents
                             Errors.LogError(1468, TheDocumentType(0), docnum(0))
                     End Select
                     isOK = False
-                    Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             Else
@@ -187,7 +187,7 @@ Partial Public Class PSFBO_Documents
                 If docAlreadyExists Then
                     Errors.LogError(1470, TheDocumentType(0))
                     isOK = False
-                    Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -207,12 +207,12 @@ Partial Public Class PSFBO_Documents
                 Else
                     ' In test mode the next internal ID is only read from the parameter, so no IDs
                     ' are used up.
-                    nomID = ValueOfNumericParameter(PSFBO_Params_Base.PSFNumericParams.PK_NEXTINTERNALID)
+                    nomID = ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTINTERNALID)
                 End If
                 If nomID < 0 Then
                     Errors.LogError(1469) '4.1 old 1401
                     isOK = False
-                    Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -223,12 +223,12 @@ Partial Public Class PSFBO_Documents
             ' (Must do this before creating DD_NOMINALS, since DOC_ID needs to be in the cache first)
 
             If Not Options.TestMode Then
-                If Not InsertPSFDoc(doc, docnum(0), False) Then
+                If Not InsertMELRETIXDoc(doc, docnum(0), False) Then
                     isOK = False
-                    Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 Else
-                    DOC_ID(0) = DataValueAsInt(doc, PSFD_DOC.DOC_ID)
+                    DOC_ID(0) = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciId)
                     insertOK(0) = True
 
                     If reverse Then
@@ -236,19 +236,19 @@ Partial Public Class PSFBO_Documents
                         ' it. The forward DOCNUM is kept here so that, together with DOC_ID(0), it
                         ' can be written back afterwards, and the item ends up describing the
                         ' forward document.
-                        Dim tempDocNum As Integer = DataValueAsInt(doc, PSFD_DOC.DOCNUM)
+                        Dim tempDocNum As Integer = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciDocNum)
                         ' Options.ReversingDocNum is brought in line with the number actually
                         ' chosen before the reversing insert runs.
                         Options.ReversingDocNum = docnum(1)
-                        If Not InsertPSFDoc(doc, docnum(1), True) Then
+                        If Not InsertMELRETIXDoc(doc, docnum(1), True) Then
                             isOK = False
-                            Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                            Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                             Exit Try
                         Else
-                            DOC_ID(1) = DataValueAsInt(doc, PSFD_DOC.DOC_ID)
+                            DOC_ID(1) = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciId)
                             insertOK(1) = True
-                            doc.ISV(PSFD_DOC.DOC_ID, DOC_ID(0))
-                            doc.ISV(PSFD_DOC.DOCNUM, tempDocNum)
+                            doc.ISV(PSFCI_Document.FieldIndices.ciId, DOC_ID(0))
+                            doc.ISV(PSFCI_Document.FieldIndices.ciDocNum, tempDocNum)
                         End If
                     End If
                 End If
@@ -264,22 +264,22 @@ Partial Public Class PSFBO_Documents
                 ' Only REVERSE_AND_ALLOC builds allocation XML. The same XmlDocument goes to both
                 ' detail inserts, so the forward and reversing lines share it. Otherwise Nothing
                 ' is passed.
-                If Options.ReversePosting = PSFOpts_Documents.optReversePosting.REVERSE_AND_ALLOC Then
+                If Options.ReversePosting = MELRETIXOpts_Documents.optReversePosting.REVERSE_AND_ALLOC Then
                     alloXml = New Xml.XmlDocument
                     alloXml.LoadXml("<PSFA />")
                 End If
 
-                If Not InsertPSFDetails(doc, nomID, docnum(0), False, TriState.False, alloXml, DOC_ID(0)) Then
+                If Not InsertMELRETIXDetails(doc, nomID, docnum(0), False, TriState.False, alloXml, DOC_ID(0)) Then
                     isOK = False
-                    Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
 
 
                 If reverse Then
-                    If Not InsertPSFDetails(doc, nomID, docnum(1), True, TriState.False, alloXml, DOC_ID(1)) Then
+                    If Not InsertMELRETIXDetails(doc, nomID, docnum(1), True, TriState.False, alloXml, DOC_ID(1)) Then
                         isOK = False
-                        Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                        Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                         Exit Try
                     Else
                         Debug.WriteLine("Insert RevDocDetails", "nominals")
@@ -291,14 +291,14 @@ Partial Public Class PSFBO_Documents
 
             ' The item always ends with the forward number, including in test mode where nothing
             ' was inserted.
-            doc.ISV(PSFD_DOC.DOCNUM, docnum(0))
+            doc.ISV(PSFCI_Document.FieldIndices.ciDocNum, docnum(0))
 
 
-            Add_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.OK
+            Add_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
         Finally
             ' The event queue is closed with isOK so it knows whether the posting succeeded.
-            PSFBusinessObjectBase.EndEventQueue(isOK)
+            MELRETIXBusinessObjectBase.EndEventQueue(isOK)
             Errors.EndUse()
 
             If Not isOK Then
@@ -322,10 +322,10 @@ Partial Public Class PSFBO_Documents
     ''' <summary>
     ''' Saves an edited accounting document: the header, then the deleted, changed and new lines.
     ''' </summary>
-    Private Function Update_PSFDoc_Accounting(ByVal doc As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
+    Private Function Update_PSFDoc_Accounting(ByVal doc As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
 
         Try
-            PSFBusinessObjectBase.BeginEventQueue()
+            MELRETIXBusinessObjectBase.BeginEventQueue()
             Errors.BeginUse()
 
             ' If the stored document changed since it was read, error 1489 is logged, the item is
@@ -333,20 +333,20 @@ Partial Public Class PSFBO_Documents
             If HasDocumentChangedInDatabase(doc) Then
                 Errors.LogError(1489)
                 doc.ResetAll()
-                Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
             ' An update never creates a reversing document or posts from hold, even when the
             ' document being edited is itself a reversing one. These options are reset on the
             ' shared Options object.
-            Options.ReversePosting = PSFOpts_Documents.optReversePosting.OFF ' even if it is an Update of a reverse doc (e.g. Composite)
+            Options.ReversePosting = MELRETIXOpts_Documents.optReversePosting.OFF ' even if it is an Update of a reverse doc (e.g. Composite)
             Options.PostingFromHold = False
 
             ' Original values identify the stored document even if the item's type or number has
             ' been edited.
-            Dim docType As String = DataOriginalValueAsStr(doc, PSFD_DOC.DOCTYPE)
-            Dim docNum As Integer = DataOriginalValueAsInt(doc, PSFD_DOC.DOCNUM)
+            Dim docType As String = DataOriginalValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocType)
+            Dim docNum As Integer = DataOriginalValueAsInt(doc, PSFCI_Document.FieldIndices.ciDocNum)
 
             TheDocumentType(0) = docType
             TheDocumentType(1) = String.Empty
@@ -375,7 +375,7 @@ Partial Public Class PSFBO_Documents
 
             ' A period or year change has to be carried to the detail cross-references of the
             ' existing lines.
-            Dim updateDocDetailXRef As Boolean = doc.ValueHasChanged(PSFD_DOC.PERIOD) OrElse doc.ValueHasChanged(PSFD_DOC.YEAR)
+            Dim updateDocDetailXRef As Boolean = doc.ValueHasChanged(PSFCI_Document.FieldIndices.ciDocPeriod) OrElse doc.ValueHasChanged(PSFCI_Document.FieldIndices.ciDocYear)
 
             Dim nomID As Integer = Integer.MinValue
 
@@ -385,17 +385,17 @@ Partial Public Class PSFBO_Documents
                 If Not Options.TestMode Then
                     nomID = GetUniqueReference(numNew)
                 Else
-                    nomID = ValueOfNumericParameter(PSFBO_Params_Base.PSFNumericParams.PK_NEXTINTERNALID)
+                    nomID = ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTINTERNALID)
                 End If
                 If nomID < 0 Then
                     Errors.LogError(1469) '4.1 old 1401
-                    Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
 
             If Not Options.TestMode AndAlso Not UpdatePsDocumentData(doc) Then
-                Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
@@ -403,18 +403,18 @@ Partial Public Class PSFBO_Documents
             ' inserted.
             If Not Options.TestMode Then
                 With doc
-                    If numDel > 0 AndAlso Not DeletePSFDetails_Acc(doc) Then
-                        Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    If numDel > 0 AndAlso Not DeleteMELRETIXDetails_Acc(doc) Then
+                        Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                         Exit Try
                     End If
                     If numMod > 0 AndAlso (Not UpdatePSFDetails_Acc(doc, updateDocDetailXRef)) Then
-                        Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                        Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                         Exit Try
                     End If
                     ' New lines take the original document number, with no split and no allocation
                     ' XML.
-                    If numNew > 0 AndAlso Not InsertPSFDetails(doc, nomID, docNum, False, TriState.False, Nothing, Integer.MinValue) Then
-                        Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                    If numNew > 0 AndAlso Not InsertMELRETIXDetails(doc, nomID, docNum, False, TriState.False, Nothing, Integer.MinValue) Then
+                        Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                         Exit Try
                     End If
                 End With
@@ -424,12 +424,12 @@ Partial Public Class PSFBO_Documents
             doc.ResetAll()
 
         Finally
-            PSFBusinessObjectBase.EndEventQueue(True)
+            MELRETIXBusinessObjectBase.EndEventQueue(True)
             Errors.EndUse()
 
         End Try
 
-        Update_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.OK
+        Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
     End Function
 
@@ -437,29 +437,29 @@ Partial Public Class PSFBO_Documents
     ''' Deletes an accounting, held or template document with its lines, userfield values, optional
     ''' comments and allocation links, then queues delete events.
     ''' </summary>
-    Private Function Delete_PSFDoc_Accounting(ByVal doc As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
+    Private Function Delete_PSFDoc_Accounting(ByVal doc As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
         Try
             Errors.BeginUse()
-            PSFBusinessObjectBase.BeginEventQueue()
+            MELRETIXBusinessObjectBase.BeginEventQueue()
             If HasDocumentChangedInDatabase(doc) Then
                 Errors.LogError(1489)
                 doc.ResetAll()
-                Delete_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Delete_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
-            Dim isHold As Boolean = (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.HOLD) OrElse (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.TEMPLATE)
+            Dim isHold As Boolean = (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD) OrElse (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
             ' Comments of held or template documents are kept only when NoDeleteHoldComments is
             ' set. Posted documents always lose theirs.
             Dim keepComments As Boolean = isHold AndAlso Options.NoDeleteHoldComments
 
             Dim company As String = DataItemCompany(doc)
             ' Original values are used so the stored row is found even if the item was edited.
-            Dim id As Integer = DataOriginalValueAsInt(doc, PSFD_DOC.DOC_ID)
-            Dim docType As String = DataOriginalValueAsStr(doc, PSFD_DOC.DOCTYPE)
-            Dim docNum As Integer = DataOriginalValueAsInt(doc, PSFD_DOC.DOCNUM)
+            Dim id As Integer = DataOriginalValueAsInt(doc, PSFCI_Document.FieldIndices.ciId)
+            Dim docType As String = DataOriginalValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocType)
+            Dim docNum As Integer = DataOriginalValueAsInt(doc, PSFCI_Document.FieldIndices.ciDocNum)
 
-            Using s As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using s As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 If Not keepComments Then
                     s.DefaultDatabase = ContextUtilities.Session.ActiveDatabase
                     ' All statements run as one batch at ExecQuery. The detail comment and
@@ -470,13 +470,13 @@ Partial Public Class PSFBO_Documents
                 End If
 
                 s.DefaultDatabase = ContextUtilities.Session.ActiveDatabase
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable(DetailUserfieldValueTable(isHold))
                 Dim detIDCol As Integer = s.AddFieldInSubSelect("[DETAIL_ID]", "[D].[ID]", DetailTable(isHold), "[D]")
                 s.AddPredicate(detIDCol, String.Empty, String.Concat("[DOC_ID]=", s.AddParameter(id)))
 
                 s.DefaultDatabase = ContextUtilities.Session.ActiveDatabase
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable(DetailTable(isHold))
                 s.AddStatementPredicate(String.Concat("[DOC_ID]=", s.AddParameter(id)))
 
@@ -493,12 +493,12 @@ Partial Public Class PSFBO_Documents
                     ' nominal and account (NULL account when blank) are reset to 0, so nothing
                     ' points at the deleted entry.
                     For Each detItem As IPSFNetDataItem In details
-                        Dim alloc As Integer = DataOriginalValueAsInt(detItem, PSFD_DET.ALLOCATION)
+                        Dim alloc As Integer = DataOriginalValueAsInt(detItem, PSFCI_DocumentDetail.FieldIndices.ciAllocation)
                         If alloc > 0 Then
-                            Dim nom As String = DataOriginalValueAsStr(detItem, PSFD_DET.NOMINAL)
-                            Dim acc As String = DataOriginalValueAsStr(detItem, PSFD_DET.ACCOUNT)
+                            Dim nom As String = DataOriginalValueAsStr(detItem, PSFCI_DocumentDetail.FieldIndices.ciNominal)
+                            Dim acc As String = DataOriginalValueAsStr(detItem, PSFCI_DocumentDetail.FieldIndices.ciAccount)
                             s.DefaultDatabase = ContextUtilities.Session.ActiveDatabase
-                            s.AddStatement(PsfSqlHelper.TypeOfStatement.UpdateStatement)
+                            s.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                             s.AddTable(DetailTable(isHold))
                             s.AddValue("[ALLOCATION]", s.AddParameter(0))
                             s.AddStatementPredicate(String.Format("[DOC_ID]<>{0} AND [ALLOCATION]={1} AND [NOMINAL]={2}", s.AddParameter(id), s.AddParameter(alloc), s.AddParameter(nom)))
@@ -514,11 +514,11 @@ Partial Public Class PSFBO_Documents
 
                 If Not keepComments Then
                     s.DefaultDatabase = ContextUtilities.Session.ActiveDatabase
-                    ZapCommentSql(s, DataOriginalValueAsInt(doc, PSFD_DOC.COMMID))
+                    ZapCommentSql(s, DataOriginalValueAsInt(doc, PSFCI_Document.FieldIndices.ciCommId))
                 End If
 
                 s.DefaultDatabase = ContextUtilities.Session.ActiveDatabase
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable(DocumentTable(isHold))
                 s.AddStatementPredicate(String.Concat("[ID]=", s.AddParameter(id)))
 
@@ -530,29 +530,29 @@ Partial Public Class PSFBO_Documents
                 Dim docEventString As String = String.Format("{0}|{1}|{2}", company, docType, docNum)
 
                 If Not isHold Then
-                    PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.AccountingDocument, PSFBO_Misc_Base.PSFEventType.Delete, id, docEventString)
+                    MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDocument, PSFBO_Misc_Base.MELRETIXEventType.Delete, id, docEventString)
                 Else
-                    PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.AccountingHoldDocument, PSFBO_Misc_Base.PSFEventType.Delete, id, docEventString)
+                    MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingHoldDocument, PSFBO_Misc_Base.MELRETIXEventType.Delete, id, docEventString)
                 End If
 
                 Dim detEventString As String
 
                 For Each detItem As IPSFNetDataItem In details
-                    detEventString = String.Format("{0}|{1}|{2}|{3}", docEventString, DataOriginalValueAsStr(detItem, PSFD_DET.NOMINAL), DataOriginalValueAsStr(detItem, PSFD_DET.ACCOUNT), DataOriginalValueAsStr(detItem, PSFD_DET.TAXCODE))
+                    detEventString = String.Format("{0}|{1}|{2}|{3}", docEventString, DataOriginalValueAsStr(detItem, PSFCI_DocumentDetail.FieldIndices.ciNominal), DataOriginalValueAsStr(detItem, PSFCI_DocumentDetail.FieldIndices.ciAccount), DataOriginalValueAsStr(detItem, PSFCI_DocumentDetail.FieldIndices.ciTax))
                     If Not isHold Then
-                        PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.AccountingDetail, PSFBO_Misc_Base.PSFEventType.Delete, DataOriginalValueAsInt(detItem, PSFD_DET.DETAIL_ID), detEventString)
+                        MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, DataOriginalValueAsInt(detItem, PSFCI_DocumentDetail.FieldIndices.ciId), detEventString)
                     Else
-                        PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.AccountingHoldDetail, PSFBO_Misc_Base.PSFEventType.Delete, DataOriginalValueAsInt(detItem, PSFD_DET.DETAIL_ID), detEventString)
+                        MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingHoldDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, DataOriginalValueAsInt(detItem, PSFCI_DocumentDetail.FieldIndices.ciId), detEventString)
                     End If
                 Next
 
             End Using
         Finally
-            PSFBusinessObjectBase.EndEventQueue(True)
+            MELRETIXBusinessObjectBase.EndEventQueue(True)
             Errors.EndUse()
         End Try
 
-        Delete_PSFDoc_Accounting = PSFBusinessObjectBase.StatusUpdateResult.OK
+        Delete_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
     End Function
 
@@ -568,21 +568,21 @@ Partial Public Class PSFBO_Documents
     ''' <summary>
     ''' Adds a document with its number, header, lines and status cascade.
     ''' </summary>
-    Private Function Add_PSFDoc_Sales(ByVal doc As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
-        Dim status As PSFBusinessObjectBase.StatusUpdateResult = PSFBusinessObjectBase.StatusUpdateResult.OK
+    Private Function Add_PSFDoc_Sales(ByVal doc As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
+        Dim status As MELRETIXBusinessObjectBase.StatusUpdateResult = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
         Try
-            PSFBusinessObjectBase.BeginEventQueue()
+            MELRETIXBusinessObjectBase.BeginEventQueue()
             Errors.BeginUse()
 
-            Dim docType As String = DataValueAsStr(doc, PSFD_DOC.DOCTYPE)
-            Dim docNum As Integer = DataValueAsInt(doc, PSFD_DOC.DOCNUM, -1)
+            Dim docType As String = DataValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocType)
+            Dim docNum As Integer = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciDocNum, -1)
 
             ' GetDocNum reserves the number unless in test mode. docNum starts at -1 when the item
             ' has none, and a number that is still negative afterwards counts as a failure.
             Dim docNumRes As PSFBO_Documents.DNERR = GetDocNum(docType, docNum, Not Options.TestMode, Options.UseAlternateDocNum)
             If docNumRes <> PSFBO_Documents.DNERR.DNERR_OK OrElse docNum < 0 Then
-                status = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                status = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Errors.LogError(1465, docType)
                 Select Case docNumRes
                     Case PSFBO_Documents.DNERR.DNERR_OUTOFRANGE
@@ -603,18 +603,18 @@ Partial Public Class PSFBO_Documents
                 ' ID parameter.
                 nomID = GetUniqueReference(doc.AssocList(DataTypes.PSFDT_DOCDETAIL).Count)
             Else
-                nomID = ValueOfNumericParameter(PSFBO_Params_Base.PSFNumericParams.PK_NEXTSDETAILID)
+                nomID = ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTSDETAILID)
             End If
 
             If nomID < 0 Then
                 Errors.LogError(1469, docType, docNum)
-                Add_PSFDoc_Sales = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
             If Not Options.TestMode Then
-                If Not InsertPSFDoc(doc, docNum, False) Then
-                    Add_PSFDoc_Sales = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                If Not InsertMELRETIXDoc(doc, docNum, False) Then
+                    Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -623,7 +623,7 @@ Partial Public Class PSFBO_Documents
 
             ' The commitment document type parameter is tested first, so if the type also equals
             ' the inter-database type, UseDefault wins.
-            If docType = ValueOfStringParameter(PSFBO_Params_Base.PSFStringParams.PK_INT_COMMITMENT_DOCTYPE) Then
+            If docType = ValueOfStringParameter(PSFBO_Params_Base.MELRETIXStringParams.PK_INT_COMMITMENT_DOCTYPE) Then
                 split = TriState.UseDefault
             ElseIf docType = InterDatabaseCommitmentDocumentType Then
                 split = TriState.True
@@ -632,8 +632,8 @@ Partial Public Class PSFBO_Documents
             End If
 
             If Not Options.TestMode Then
-                If Not InsertPSFDetails(doc, nomID, docNum, False, split, Nothing, Integer.MinValue) Then
-                    Add_PSFDoc_Sales = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                If Not InsertMELRETIXDetails(doc, nomID, docNum, False, split, Nothing, Integer.MinValue) Then
+                    Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -641,15 +641,15 @@ Partial Public Class PSFBO_Documents
             ' Grid changes Now Cascade to change header
 
             If Not Options.TestMode AndAlso Not CascadeStatuses(doc) Then
-                Add_PSFDoc_Sales = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
             ' Writes back the number obtained from GetDocNum.
-            doc.ISV(PSFD_DOC.DOCNUM, docNum)
+            doc.ISV(PSFCI_Document.FieldIndices.ciDocNum, docNum)
 
         Finally
-            PSFBusinessObjectBase.EndEventQueue(status = PSFBusinessObjectBase.StatusUpdateResult.OK)
+            MELRETIXBusinessObjectBase.EndEventQueue(status = MELRETIXBusinessObjectBase.StatusUpdateResult.OK)
             Errors.EndUse()
         End Try
 
@@ -661,11 +661,11 @@ Partial Public Class PSFBO_Documents
     ''' Deletes a sales or purchase document with its commitments, nominal splits, cross-references,
     ''' comments and lines, then queues delete events.
     ''' </summary>
-    Private Function Delete_PSFDoc_SalesPurch(ByVal doc As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
+    Private Function Delete_PSFDoc_SalesPurch(ByVal doc As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
 
         Try
             Errors.BeginUse()
-            PSFBusinessObjectBase.BeginEventQueue()
+            MELRETIXBusinessObjectBase.BeginEventQueue()
             ' A separate document event queue is opened here, and it is closed first in the
             ' Finally block, ahead of the general queue.
             BeginDocumentEventQueue()
@@ -673,23 +673,23 @@ Partial Public Class PSFBO_Documents
             If HasDocumentChangedInDatabase(doc) Then
                 Errors.LogError(1489)
                 doc.ResetAll()
-                Delete_PSFDoc_SalesPurch = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Delete_PSFDoc_SalesPurch = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
             ' Current values, not original values, identify the document here.
-            Dim docType As String = DataValueAsStr(doc, PSFD_DOC.DOCTYPE)
-            Dim docNum As Integer = DataValueAsInt(doc, PSFD_DOC.DOCNUM)
+            Dim docType As String = DataValueAsStr(doc, PSFCI_Document.FieldIndices.ciDocType)
+            Dim docNum As Integer = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciDocNum)
 
             ' A status above 1 on the header or on any line blocks deletion with error 1410.
             If Not SalesPurchDocDeletionAllowed(doc) Then
                 Errors.LogError(1410, docType, docNum)
-                Delete_PSFDoc_SalesPurch = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+                Delete_PSFDoc_SalesPurch = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
             Dim details As IPSFNetDataList = doc.AssocList(DataTypes.PSFDT_DOCDETAIL)
-            Dim id As Integer = DataValueAsInt(doc, PSFD_DOC.DOC_ID)
+            Dim id As Integer = DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciId)
 
             ' The event key is "company|doctype|docnum". Detail events append the customer in
             ' distribution mode and the supplier otherwise.
@@ -697,20 +697,20 @@ Partial Public Class PSFBO_Documents
 
             ' Delete events are queued as sales events in distribution mode and as purchasing
             ' events otherwise. They are queued before the SQL is built and run.
-            If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_DIST Then
-                PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.SalesDocument, PSFBO_Misc_Base.PSFEventType.Delete, DataValueAsInt(doc, PSFD_DOC.DOC_ID), ourCo)
+            If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
+                MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDocument, PSFBO_Misc_Base.MELRETIXEventType.Delete, DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciId), ourCo)
             Else
-                PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.PurchasingDocument, PSFBO_Misc_Base.PSFEventType.Delete, DataValueAsInt(doc, PSFD_DOC.DOC_ID), ourCo)
+                MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDocument, PSFBO_Misc_Base.MELRETIXEventType.Delete, DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciId), ourCo)
             End If
 
-            Using s As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using s As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 ' Commitment and nominal split rows are matched by type and number in the active
                 ' company, not the company of the document item.
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable("[M_COMMITMENTS]")
                 s.AddCompanyPredicate(ContextUtilities.Session.ActiveCompany)
                 s.AddStatementPredicate(String.Format("[DOCTYPE]={0} AND [DOCNUM]={1}", s.AddParameter(docType), s.AddParameter(docNum)))
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable("[DD_NOMINALSPLIT]")
                 s.AddCompanyPredicate(ContextUtilities.Session.ActiveCompany)
                 s.AddStatementPredicate(String.Format("[DOCTYPE]={0} AND [DOCNUM]={1}", s.AddParameter(docType), s.AddParameter(docNum)))
@@ -723,20 +723,20 @@ Partial Public Class PSFBO_Documents
                     ' (REFNOFROM) and rows from each linked line pointing to it (linked REFNOFROM,
                     ' this REFNOTO).
                     Dim docDet As IPSFNetDataItem = details.Item(d)
-                    s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                    s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                     s.AddTable(PSFBO_Documents_Base.DetailRefTable)
-                    s.AddStatementPredicate(String.Concat("[REFNOFROM]=", s.AddParameter(DataValueAsInt(docDet, PSFD_DET.REFNO))))
+                    s.AddStatementPredicate(String.Concat("[REFNOFROM]=", s.AddParameter(DataValueAsInt(docDet, PSFCI_DocumentDetail.FieldIndices.ciRefNo))))
                     Dim docRefs As IPSFNetDataList = docDet.AssocList(DataTypes.PSFDT_DOCDETAIL2)
                     For r As Integer = 0 To docRefs.Count - 1
-                        s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                        s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                         s.AddTable(PSFBO_Documents_Base.DetailRefTable)
-                        s.AddStatementPredicate(String.Format("[REFNOFROM]={0} AND [REFNOTO]={1}", s.AddParameter(DataValueAsInt(docRefs.Item(r), PSFD_DET.REFNO)), s.AddParameter(DataValueAsInt(docDet, PSFD_DET.REFNO))))
+                        s.AddStatementPredicate(String.Format("[REFNOFROM]={0} AND [REFNOTO]={1}", s.AddParameter(DataValueAsInt(docRefs.Item(r), PSFCI_DocumentDetail.FieldIndices.ciRefNo)), s.AddParameter(DataValueAsInt(docDet, PSFCI_DocumentDetail.FieldIndices.ciRefNo))))
                     Next
                     QueueDocumentEvent(doc, docDet, Nothing, -1)
-                    If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_DIST Then
-                        PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.SalesDetail, PSFBO_Misc_Base.PSFEventType.Delete, DataValueAsInt(docDet, PSFD_DET.DETAIL_ID), String.Format("{0}|{1}", ourCo, DataOriginalValueAsStr(docDet, PSFD_DET.CUSTOMER)))
+                    If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
+                        MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, DataValueAsInt(docDet, PSFCI_DocumentDetail.FieldIndices.ciId), String.Format("{0}|{1}", ourCo, DataOriginalValueAsStr(docDet, PSFCI_DocumentDetail.FieldIndices.ciAccount)))
                     Else
-                        PSFBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.PurchasingDetail, PSFBO_Misc_Base.PSFEventType.Delete, DataValueAsInt(docDet, PSFD_DET.DETAIL_ID), String.Format("{0}|{1}", ourCo, DataOriginalValueAsStr(docDet, PSFD_DET.SUPPLIER)))
+                        MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, DataValueAsInt(docDet, PSFCI_DocumentDetail.FieldIndices.ciId), String.Format("{0}|{1}", ourCo, DataOriginalValueAsStr(docDet, PSFCI_DocumentDetail.FieldIndices.ciAccount)))
                     End If
                 Next
 
@@ -746,20 +746,20 @@ Partial Public Class PSFBO_Documents
                                                 ContextUtilities.Session.ActiveDatabase, PSFBO_Documents_Base.DetailTable, s.AddParameter(id)))
 
                 ' Detail userfield values are deleted only in purchasing mode.
-                If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_PURCH Then
-                    s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
+                    s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                     s.AddTable(PSFBO_Documents_Base.DetailUserfieldValueTable(False))
                     Dim detIDCol As Integer = s.AddFieldInSubSelect("[DETAIL_ID]", "[D].[ID]", PSFBO_Documents_Base.DetailTable(False), "[D]")
                     s.AddPredicate(detIDCol, String.Empty, String.Concat("[DOC_ID]=", s.AddParameter(id)))
                 End If
 
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable(PSFBO_Documents_Base.DetailTable)
                 s.AddStatementPredicate(String.Concat("[DOC_ID]=", s.AddParameter(id)))
 
-                ZapCommentSql(s, DataValueAsInt(doc, PSFD_DOC.COMMID))
+                ZapCommentSql(s, DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciCommId))
 
-                s.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                s.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 s.AddTable(PSFBO_Documents_Base.DocumentTable)
                 s.AddStatementPredicate(String.Concat("[ID]=", s.AddParameter(id)))
 
@@ -769,11 +769,11 @@ Partial Public Class PSFBO_Documents
             End Using
         Finally
             EndDocumentEventQueue(True)
-            PSFBusinessObjectBase.EndEventQueue(True)
+            MELRETIXBusinessObjectBase.EndEventQueue(True)
             Errors.EndUse()
         End Try
 
-        Delete_PSFDoc_SalesPurch = PSFBusinessObjectBase.StatusUpdateResult.OK
+        Delete_PSFDoc_SalesPurch = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
     End Function
 
@@ -782,7 +782,7 @@ Partial Public Class PSFBO_Documents
     ''' </summary>
     Private Shared Function SalesPurchDocDeletionAllowed(ByVal doc As IPSFNetDataItem) As Boolean
 
-        If DataValueAsInt(doc, PSFD_DOC.STATUS) > 1 Then
+        If DataValueAsInt(doc, PSFCI_Document.FieldIndices.ciOpStatus) > 1 Then
             Return False
         End If
 
@@ -790,7 +790,7 @@ Partial Public Class PSFBO_Documents
 
         For d As Integer = 0 To details.Count - 1
             Dim docDet As IPSFNetDataItem = details.Item(d)
-            If DataValueAsInt(docDet, PSFD_DET.STATUS) > 1 Then
+            If DataValueAsInt(docDet, PSFCI_DocumentDetail.FieldIndices.ciOpStatus) > 1 Then
                 Return False
             End If
         Next

@@ -2,8 +2,8 @@
 Imports PSFNetInterfaces
 Imports PSFNetInterfaces.DataTypes
 Imports PSFNetInterfaces.DataUtils
-Imports NorriLia.PSFBusinessObjectBase
-Imports PSFNetSystem
+Imports NorriLia.MELRETIXBusinessObjectBase
+Imports MELRETIXNetSystem
 #End Region
 
 Partial Public Class PSFBO_Documents
@@ -23,7 +23,7 @@ Partial Public Class PSFBO_Documents
         ' Thrown before the event queue and error scope begin, so the Finally block has nothing to
         ' end.
         If Not documentDataItem.HasSession Then
-            Throw New PsfNullSessionStateException(TypeName(documentDataItem))
+            Throw New MelretixNullSessionStateException(TypeName(documentDataItem))
         End If
 
 
@@ -47,8 +47,8 @@ Partial Public Class PSFBO_Documents
             Dim lDNerr As DNERR
             lDNerr = GetDocNum(pstrDocument, lintNewDocNum, Not Options.TestMode, Options.UseAlternateDocNum)
 
-            ' A negative number is treated as a failure even when GetDocNum reports DNERR_NONE.
-            If Not lDNerr = DNERR.DNERR_NONE OrElse lintNewDocNum < 0 Then
+            ' A negative number is treated as a failure even when GetDocNum reports DNERR_OK.
+            If Not lDNerr = DNERR.DNERR_OK OrElse lintNewDocNum < 0 Then
                 Add_PSFDoc_Purchasing = StatusUpdateResult.FatalError
 
                 ' 1465 is logged for every failure. Only the three cases below add a more specific
@@ -77,7 +77,7 @@ Partial Public Class PSFBO_Documents
             Else
                 ' In test mode no rows are written below, but the document number is still written
                 ' back to the item at the end.
-                lNextPDetailId = ValueOfNumericParameter(PSFNumericParams.PK_NEXTPDETAILID)
+                lNextPDetailId = ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTPDETAILID)
             End If
 
             If lNextPDetailId < 0 Then
@@ -89,7 +89,7 @@ Partial Public Class PSFBO_Documents
 
             ' Insert document header record.
             If Not Options.TestMode Then
-                If Not InsertPSFDoc(documentDataItem, lintNewDocNum) Then
+                If Not InsertMELRETIXDoc(documentDataItem, lintNewDocNum, False) Then
                     Add_PSFDoc_Purchasing = StatusUpdateResult.FatalError
                     Exit Function
                 End If
@@ -99,7 +99,7 @@ Partial Public Class PSFBO_Documents
 
             ' The add path always compares against the purchasing commitment type, while the
             ' update path chooses the commitment parameter by application mode.
-            If pstrDocument = ValueOfStringParameter(PSFStringParams.PK_PURCH_COMMITMENT_DOCTYPE) Then
+            If pstrDocument = ValueOfStringParameter(PSFBO_Params_Base.MELRETIXStringParams.PK_PURCH_COMMITMENT_DOCTYPE) Then
                 theInterCompanyDocument = TriState.UseDefault
             ElseIf pstrDocument = InterDatabaseCommitmentDocumentType Then
                 theInterCompanyDocument = TriState.True
@@ -110,7 +110,7 @@ Partial Public Class PSFBO_Documents
             If Not Options.TestMode Then
                 ' The header is inserted before its details, and statuses are cascaded only after
                 ' both succeed.
-                If Not InsertPSFDetails(documentDataItem, lNextPDetailId, lintNewDocNum, False, theInterCompanyDocument) Then
+                If Not InsertMELRETIXDetails(documentDataItem, lNextPDetailId, lintNewDocNum, False, theInterCompanyDocument, Nothing, Integer.MinValue) Then
                     Add_PSFDoc_Purchasing = StatusUpdateResult.FatalError
                     Exit Function
                 End If
@@ -201,9 +201,9 @@ Partial Public Class PSFBO_Documents
                     ' Distribution mode reads the sales detail counter, and other modes read the
                     ' purchasing one.
                     If ContextUtilities.Session.AppMode = AppModes.APPMODE_DIST Then
-                        lNextPDetailID = ValueOfNumericParameter(PSFNumericParams.PK_NEXTSDETAILID)
+                        lNextPDetailID = ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTSDETAILID)
                     Else
-                        lNextPDetailID = ValueOfNumericParameter(PSFNumericParams.PK_NEXTPDETAILID)
+                        lNextPDetailID = ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTPDETAILID)
                     End If
                 End If
 
@@ -231,9 +231,9 @@ Partial Public Class PSFBO_Documents
             Dim iCommitmentDocumentType As String
 
             If ContextUtilities.Session.AppMode = AppModes.APPMODE_DIST Then
-                iCommitmentDocumentType = ValueOfStringParameter(PSFStringParams.PK_INT_COMMITMENT_DOCTYPE)
+                iCommitmentDocumentType = ValueOfStringParameter(PSFBO_Params_Base.MELRETIXStringParams.PK_INT_COMMITMENT_DOCTYPE)
             Else
-                iCommitmentDocumentType = ValueOfStringParameter(PSFStringParams.PK_PURCH_COMMITMENT_DOCTYPE)
+                iCommitmentDocumentType = ValueOfStringParameter(PSFBO_Params_Base.MELRETIXStringParams.PK_PURCH_COMMITMENT_DOCTYPE)
             End If
 
             If TheDocumentType(0) = iCommitmentDocumentType Then
@@ -248,15 +248,15 @@ Partial Public Class PSFBO_Documents
                 ' Detail changes run in the order delete, update, insert, each only when its count
                 ' is above zero, and the first failure stops the remaining steps and the status
                 ' cascade.
-                If lNumDeleted > 0 AndAlso Not DeletePSFDetails_SalesPurch(documentItem) Then
+                If lNumDeleted > 0 AndAlso Not DeleteMELRETIXDetails_SalesPurch(documentItem) Then
                     Return StatusUpdateResult.FatalError
                 End If
-                If lNumUpdated > 0 AndAlso Not UpdatePSFDetails_SalesPurch(documentItem, theInterCompanyDocument, TheDocumentType(0), lintOrigDocNum) Then
+                If lNumUpdated > 0 AndAlso Not UpdateMELRETIXDetails_SalesPurch(documentItem, theInterCompanyDocument, TheDocumentType(0), lintOrigDocNum) Then
                     Return StatusUpdateResult.FatalError
                 End If
                 ' New lines are attached to the original document number, and the first detail ID
                 ' reserved above is passed in.
-                If lNumInsert > 0 AndAlso Not InsertPSFDetails(documentItem, lNextPDetailID, lintOrigDocNum, , theInterCompanyDocument) Then
+                If lNumInsert > 0 AndAlso Not InsertMELRETIXDetails(documentItem, lNextPDetailID, lintOrigDocNum, False, theInterCompanyDocument, Nothing, Integer.MinValue) Then
                     Return StatusUpdateResult.FatalError
                 End If
             End If
@@ -297,8 +297,8 @@ Partial Public Class PSFBO_Documents
 
             lcSName = CUtils.DataValueAsStr(documentItem, 0)
 
-            ' Any result other than CHKERR_NONE rejects the name, and nothing is inserted.
-            If (CheckRecurringInvoice(lcSName) <> CHKERR.CHKERR_NONE) Then
+            ' Any result other than DoesNotExist rejects the name, and nothing is inserted.
+            If (CheckRecurringInvoice(lcSName) <> IsInUse.DoesNotExist) Then
 
                 Errors.LogError(1411, lcSName)
                 Add_RecurringDoc = StatusUpdateResult.FatalError
@@ -306,9 +306,9 @@ Partial Public Class PSFBO_Documents
 
             End If
 
-            Using lSQL As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using lSQL As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
-                lSQL.AddStatement(PsfSqlHelper.TypeOfStatement.InsertStatement)
+                lSQL.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                 lSQL.AddTable("[M_DOCRECUR]")
 
                 lSQL.AddValue("[NAME]", lSQL.AddParameter(lcSName))
@@ -348,7 +348,7 @@ Partial Public Class PSFBO_Documents
     Private Shared Function CheckRecurringInvoice(ByVal name As String) As IsInUse
         ' Existence test only: it selects the constant 1 for at most one row with matching [NAME],
         ' read without table locks so it does not block writers.
-        Using lSQL As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+        Using lSQL As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
             lSQL.AddStatement()
 
             lSQL.NoTableLocks = True
@@ -379,9 +379,9 @@ Partial Public Class PSFBO_Documents
 
             ' When nothing changed, no statement is run and OK is still returned.
             If documentItem.DataChanged Then
-                Using lSQL As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+                Using lSQL As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
-                    lSQL.AddStatement(PsfSqlHelper.TypeOfStatement.UpdateStatement)
+                    lSQL.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                     lSQL.AddTable("[M_DOCRECUR]")
                     ' The name is the key and is never in the SET list; the row is matched on the
                     ' current value of field 0.
@@ -453,9 +453,9 @@ Partial Public Class PSFBO_Documents
 
             Errors.BeginUse()
 
-            Using lSQL As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using lSQL As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
-                lSQL.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                lSQL.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 lSQL.AddTable("[M_DOCRECUR]")
                 lSQL.AddStatementPredicate("[NAME]=" & lSQL.AddParameter(CUtils.DataValueAsStr(documentItem, 0)))
 
@@ -486,8 +486,8 @@ Partial Public Class PSFBO_Documents
             Dim lcSDocType As String = CUtils.DataValueAsStr(documentTypeItem, 0)
 
 
-            ' Any result other than CHKERR_NONE rejects the new type, and nothing is written.
-            If (CheckDocType(lcSDocType) <> CHKERR.CHKERR_NONE) Then
+            ' Any result other than DoesNotExist rejects the new type, and nothing is written.
+            If (CheckDocType(lcSDocType) <> IsInUse.DoesNotExist) Then
 
                 ' Outta here, can't have the same as an existing document
                 Errors.LogError(1412, lcSDocType)
@@ -500,9 +500,9 @@ Partial Public Class PSFBO_Documents
             SaveCommentData(documentTypeItem, 25)
 
             ' Comment data is saved before this insert, which reads field 25 for [COMMID].
-            Using lSQL As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using lSQL As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
-                lSQL.AddStatement(PsfSqlHelper.TypeOfStatement.InsertStatement)
+                lSQL.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                 lSQL.AddTable(DocTypeTable)
                 lSQL.AddValue("[DOCTYPE]", lSQL.AddParameter(lcSDocType))
                 lSQL.AddValue("[TITLE]", lSQL.AddParameter(CUtils.DataValueAsStr(documentTypeItem, 12)))
@@ -510,10 +510,10 @@ Partial Public Class PSFBO_Documents
                 ' A new document type always starts with a count of zero.
                 lSQL.AddValue("[DOCCOUNT]", lSQL.AddParameter(0))
 
-                ' ACCS mode writes its own columns and every other mode writes only the UF
+                ' ACC mode writes its own columns and every other mode writes only the UF
                 ' columns, so the set not written is left to the table's defaults.
                 Select Case ContextUtilities.Session.AppMode
-                    Case AppModes.APPMODE_ACCS
+                    Case AppModes.APPMODE_ACC
                         lSQL.AddValue("[RANGETYPE]", lSQL.AddParameter(CUtils.DataValueAsStr(documentTypeItem, 7, "A")))
                         lSQL.AddValue("[DETAILSTATUS]", lSQL.AddParameter(CUtils.DataValueAsStr(documentTypeItem, 4, "N")))
                         lSQL.AddValue("[CURRENCY]", lSQL.AddParameterN(CUtils.DataValueAsStr(documentTypeItem, 3)), True)
@@ -571,9 +571,9 @@ Partial Public Class PSFBO_Documents
                 ' Save comment data.
                 SaveCommentData(documentTypeItem, 25)
 
-                Using lSql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+                Using lSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
-                    lSql.AddStatement(PsfSqlHelper.TypeOfStatement.UpdateStatement)
+                    lSql.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                     lSql.AddTable(DocTypeTable)
                     lSql.AddStatementPredicate("[DOCTYPE]=" & lSql.AddParameter(lcSDocType))
 
@@ -586,7 +586,7 @@ Partial Public Class PSFBO_Documents
                     End If
 
                     Select Case ContextUtilities.Session.AppMode
-                        Case AppModes.APPMODE_ACCS
+                        Case AppModes.APPMODE_ACC
                             If documentTypeItem.ValueHasChanged(1) Then
                                 lSql.AddValue("[ACCESS]", lSql.AddParameter(CUtils.DataValueAsInt(documentTypeItem, 1, 3)))
                             End If
@@ -676,20 +676,20 @@ Partial Public Class PSFBO_Documents
                         ' reads [COMMID] from the range table, so the range rows must still exist
                         ' when it runs.
                         ZapCommentSql(lSql, String.Format("[COMMID] IN (SELECT [COMMID] FROM [{0}]..{1} WITH (NOLOCK) WHERE [DOCTYPE]={2})", ContextUtilities.Session.ActiveDatabase, RangeTable, lSql.AddParameter(lcSDocType)))
-                        lSql.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                        lSql.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                         lSql.AddTable(RangeTable)
                         lSql.AddStatementPredicate("[DOCTYPE]=" & lSql.AddParameter(lcSDocType))
                         ' Keeps the in-memory range list in step with the rows deleted above.
-                        documentTypeItem.AssocList(PSFDT_DOCTYPERANGE).ClearAll()
+                        documentTypeItem.AssocList(DataTypes.PSFDT_DOCTYPERANGE).ClearAll()
                     End If
 
-                    If ContextUtilities.Session.AppMode = AppModes.APPMODE_ACCS Then
+                    If ContextUtilities.Session.AppMode = AppModes.APPMODE_ACC Then
 
                         ' This runs after any range delete queued above in the same batch, so when
                         ' the range type has just become "N" this update matches no range rows.
                         If documentTypeItem.ValueHasChanged(4) OrElse documentTypeItem.ValueHasChanged(7) Then
 
-                            lSql.AddStatement(PsfSqlHelper.TypeOfStatement.UpdateStatement)
+                            lSql.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                             lSql.AddTable(RangeTable)
                             lSql.AddValue("[DETAILSTATUS]", lSql.AddParameter(CUtils.DataValueAsStr(documentTypeItem, 4, "N")))
                             lSql.AddValue("[RANGETYPE]", lSql.AddParameter(CUtils.DataValueAsStr(documentTypeItem, 7)))
@@ -725,23 +725,23 @@ Partial Public Class PSFBO_Documents
 
             Dim lcSDocType As String = CUtils.DataValueAsStr(documentTypeItem, 0)
 
-            Using lSql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using lSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
                 ' Deletion order is the document type's comment, the document type, the range
                 ' comments, then the ranges.
                 ZapCommentSql(lSql, CUtils.DataValueAsInt(documentTypeItem, 25))
-                lSql.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                lSql.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 lSql.AddTable(DocTypeTable)
                 lSql.AddStatementPredicate("[DOCTYPE]=" & lSql.AddParameter(lcSDocType))
 
                 ' As in the update path, this must stay ahead of the range delete below, because
                 ' the subquery finds the comment IDs through the range rows.
                 ZapCommentSql(lSql, String.Format("[COMMID] IN (SELECT [COMMID] FROM [{0}]..{1} WITH (NOLOCK) WHERE [DOCTYPE]={2})", ContextUtilities.Session.ActiveDatabase, RangeTable, lSql.AddParameter(lcSDocType)))
-                lSql.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                lSql.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 lSql.AddTable(RangeTable)
                 lSql.AddStatementPredicate("[DOCTYPE]=" & lSql.AddParameter(lcSDocType))
                 ' The in-memory range list is cleared before ExecQuery runs.
-                documentTypeItem.AssocList(PSFDT_DOCTYPERANGE).ClearAll() ' All the doc type range records for this document type have been deleted.
+                documentTypeItem.AssocList(DataTypes.PSFDT_DOCTYPERANGE).ClearAll() ' All the doc type range records for this document type have been deleted.
 
                 ExecQuery(lSql)
 

@@ -43,17 +43,17 @@ Partial Public Class PSFBO_Documents
     Dim blnFromHold As Boolean
 
     'Complain as necessary if we are not in the correct state.
-    If Not documentDataItem.HasSession Then Throw New PsfNullSessionStateException(TypeName(documentDataItem))
-    ' Detail changes are only written in live mode; any other mode throws before anything is
+    If Not documentDataItem.HasSession Then Throw New MelretixNullSessionStateException(TypeName(documentDataItem))
+    ' Detail changes are only written in accounts mode; any other mode throws before anything is
     ' sent.
-    If Session.AppMode <> PsfAppMode.PSF_APPMODE_LIVE Then
-      Throw New PsfInvalidModeException(PSFErrors.FormatMessage(1009, Session.AppMode))
+    If Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
+      Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, Session.AppMode))
     End If
 
     ' Hold and template postings both use the hold tables and raise hold-detail events instead
     ' of live ones.
-    blnFromHold = (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.HOLD) OrElse _
-        (Options.PostingDestination = PSFOpts_Documents.optPostingDestination.TEMPLATE)
+    blnFromHold = (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD) OrElse _
+        (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
 
     ' Paired with EndUse in the Finally block, so it is released even when an exception is
     ' caught.
@@ -84,7 +84,7 @@ Partial Public Class PSFBO_Documents
       'Loop round the data items in the business document detail data list
       'and update as necessary
       Dim XRefChanged As Boolean = False
-      Using mySqlCommand As New PsfSqlHelper(Session.ActiveDatabase)
+      Using mySqlCommand As New MelretixSqlHelper(Session.ActiveDatabase)
         'Useful to have a nominals object to hand
         Using bNominals As IPSFBO_Nominals_Base = New PSFBO_Nominals_Base
           mySqlCommand.NoAutoValueParameters = True
@@ -100,14 +100,14 @@ Partial Public Class PSFBO_Documents
                 If Not Options.PostingFromHold Then
                   ' Runs before field 49 is checked below, so any comment ID it stores there is
                   ' picked up as COMMID.
-                  PSFBusinessObjectBase.SaveCommentData(bDetailDataItem, 49)
+                  MELRETIXBusinessObjectBase.SaveCommentData(bDetailDataItem, 49)
                 End If
                 Dim lDetailID As Integer = CUtils.DataOriginalValueAsInt(bDetailDataItem, 0)
                 ' A period change rewrites every OK line, even unmodified ones, because YEARCODE
                 ' and PERIOD are stored on each detail row.
                 If periodHasChanged OrElse bDetailDataItem.Modified Then
                   'Start an update statement
-                  mySqlCommand.AddStatement(PsfSqlHelper.TypeOfStatement.UpdateStatement)
+                  mySqlCommand.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                   mySqlCommand.AddTable(PSFBO_Documents_Base.DetailTable(blnFromHold))
                   ' The row is found by the original ID, so the update still targets the stored
                   ' row if field 0 was edited.
@@ -156,7 +156,7 @@ Partial Public Class PSFBO_Documents
                   If bDetailDataItem.ValueHasChanged(14) Then mySqlCommand.AddValue("[DETAILSTATUS]", mySqlCommand.AddParameter(newStatus))
                   If bDetailDataItem.ValueHasChanged(31) Then mySqlCommand.AddValue("[DISCOUNT]", mySqlCommand.AddParameter(CUtils.DataValueAsDecimal(bDetailDataItem, 31)))
                   ' When cross-referencing is off, changes to fields 46 and 47 are not saved.
-                  If Options.XRefMode <> PSFOpts_Documents.optXRefMode.None Then
+                  If Options.XRefMode <> MELRETIXOpts_Documents.optXRefMode.None Then
                     If bDetailDataItem.ValueHasChanged(47) Then
                       mySqlCommand.AddValue("[XLEDGER]", mySqlCommand.AddParameter(CUtils.DataValueAsStr(bDetailDataItem, 47)))
                     End If
@@ -190,9 +190,9 @@ Partial Public Class PSFBO_Documents
                   If bDetailDataItem.ValueHasChanged(22) Then mySqlCommand.AddValue("[DOCCURRENCY]", mySqlCommand.AddParameter(CUtils.DataValueAsDecimal(bDetailDataItem, 22)))
                   If bDetailDataItem.ValueHasChanged(25) Then mySqlCommand.AddValue("[USERVALUE]", mySqlCommand.AddParameter(CUtils.DataValueAsDecimal(bDetailDataItem, 25)))
                   If Not blnFromHold Then
-                    QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.AccountingDetail, PSFBO_Misc_Base.PSFEventType.Change, lDetailID, String.Empty)
+                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, lDetailID, String.Empty)
                   Else
-                    QueueEvent(PSFBO_Misc_Base.PSFEventObjectType.AccountingHoldDetail, PSFBO_Misc_Base.PSFEventType.Change, lDetailID, String.Empty)
+                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingHoldDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, lDetailID, String.Empty)
                   End If
                   XRefChanged = True
                 End If
@@ -203,7 +203,7 @@ Partial Public Class PSFBO_Documents
                   Select Case duvDataItem.State
                     Case DataStates.PSFDS_NEW
                       'Need to add a new userfield valuerow
-                      mySqlCommand.AddStatement(PsfSqlHelper.TypeOfStatement.InsertStatement)
+                      mySqlCommand.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                       mySqlCommand.AddTable(PSFBO_Documents_Base.DetailUserfieldValueTable(blnFromHold))
                       mySqlCommand.AddValue("[DETAIL_ID]", mySqlCommand.AddParameter(lDetailID))
                       mySqlCommand.AddValue("[USERFIELD_ID]", mySqlCommand.AddParameter(CUtils.DataValueAsInt(duvDataItem, 2)))
@@ -215,7 +215,7 @@ Partial Public Class PSFBO_Documents
                     Case DataStates.PSFDS_OK
                       If duvDataItem.Modified Then
                         'The value has changed
-                        mySqlCommand.AddStatement(PsfSqlHelper.TypeOfStatement.UpdateStatement)
+                        mySqlCommand.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                         mySqlCommand.AddTable(PSFBO_Documents_Base.DetailUserfieldValueTable(blnFromHold))
                         mySqlCommand.AddStatementPredicate("[ID]=" & mySqlCommand.AddParameter(CUtils.DataOriginalValueAsInt(duvDataItem, 0)))
                         mySqlCommand.AddValue("[USERFIELD_VALUE]", mySqlCommand.AddParameter(CUtils.DataValueAsStr(duvDataItem, 3)))
@@ -223,7 +223,7 @@ Partial Public Class PSFBO_Documents
                         XRefChanged = True
                       End If
                     Case DataStates.PSFDS_FORDELETION
-                      mySqlCommand.AddStatement(PsfSqlHelper.TypeOfStatement.DeleteStatement)
+                      mySqlCommand.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                       mySqlCommand.AddTable(PSFBO_Documents_Base.DetailUserfieldValueTable(blnFromHold))
                       mySqlCommand.AddStatementPredicate("[ID]=" & mySqlCommand.AddParameter(CUtils.DataOriginalValueAsInt(duvDataItem, 0)))
                       'no changes to ISV0 or ISV1 (while deleting would be nice, we don't want to miss another row needing insert)
@@ -239,7 +239,7 @@ Partial Public Class PSFBO_Documents
         End Using
       End Using
 
-    Catch ex As PsfDataAccessLayerException
+    Catch ex As MelretixDataAccessLayerException
       ' Data access failures are logged and reported through the False result rather than
       ' rethrown. The deadlock test uses the inner exception's message.
       CUtils.TraceException(ex)

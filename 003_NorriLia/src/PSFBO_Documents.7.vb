@@ -55,7 +55,7 @@ Partial Public Class PSFBO_Documents
         ' A session is required, and this method rejects accounting mode. The delete method
         ' below accepts only accounting mode.
         If Not (documentDataItem.HasSession) Then Throw New MelretixNullSessionStateException(TypeName(documentDataItem))
-        If ContextUtilities.Session.AppMode = AppModes.APPMODE_ACCT Then Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, ContextUtilities.Session.AppMode))
+        If ContextUtilities.Session.AppMode = AppModes.APPMODE_ACC Then Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, ContextUtilities.Session.AppMode))
         Dim success As Boolean = True
 
         Try
@@ -63,11 +63,11 @@ Partial Public Class PSFBO_Documents
             BeginDocumentEventQueue()
 
             ' Do we need to update commitments?
-            Dim documentDateChange As Boolean = documentDataItem.ValueHasChanged(DH_DOCDATE)
+            Dim documentDateChange As Boolean = documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciDocDate)
 
             ' The document date is used for all detail changes. This is consistent with the audit trail
             ' (which should reflect changes in the commitments)
-            documentDate = CUtils.DataValueAsDate(documentDataItem, DH_DOCDATE)
+            documentDate = CUtils.DataValueAsDate(documentDataItem, PSFCI_Document.FieldIndices.ciDocDate)
             ' The commitment currency is read once per document and is used for every split's
             ' commitment.
             commitCurrency = GetCommitmentCurrency(documentDataItem)
@@ -100,17 +100,17 @@ Partial Public Class PSFBO_Documents
                             Case TriState.UseDefault
                                 ' With no override from the caller, the line's status decides
                                 ' whether commitments are made.
-                                commitOrder = CanCommit(CUtils.DataValueAsStr(detailItem, DD_SOPSTATUS))
+                                commitOrder = CanCommit(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus))
                         End Select
 
-                        If detailItem.State = DataStates.PSFDS_NEW Then
-                            SaveCommentData(detailItem, DD_COMMID)
+                        If detailItem.State = DataStates.PSFDS_OK Then
+                            SaveCommentData(detailItem, PSFCI_DocumentDetail.FieldIndices.ciCommId)
                             ' Original values are used because these are the keys of the
                             ' stored row, even if they were edited in memory.
-                            pointerO = CUtils.DataOriginalValueAsInt(detailItem, DD_ID)
+                            pointerO = CUtils.DataOriginalValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciId)
                             ' This parent line number is written to the split's REFNO and is
                             ' used as REFNOTO in the link table.
-                            detailId = CUtils.DataOriginalValueAsInt(detailItem, DD_PARENTIID)
+                            detailId = CUtils.DataOriginalValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciRefNo)
                             If detailItem.Modified Then
                                 .AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                                 .AddTable(DetailTable(False))
@@ -128,84 +128,84 @@ Partial Public Class PSFBO_Documents
 
                                 '[ICTS-64
                                 'Adding YearCode and Period to document detail
-                                If detailItem.ValueHasChanged(DD_YEARCODE) Then
-                                    .AddValue("[YEARCODE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_YEARCODE)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Year", DD_YEARCODE)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciYearCode) Then
+                                    .AddValue("[YEARCODE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciYearCode)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Year", PSFCI_DocumentDetail.FieldIndices.ciYearCode)
                                 End If
 
-                                If detailItem.ValueHasChanged(DD_PERIOD) Then
-                                    .AddValue("[PERIOD]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_PERIOD)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Period", DD_PERIOD)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciPeriod) Then
+                                    .AddValue("[PERIOD]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciPeriod)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Period", PSFCI_DocumentDetail.FieldIndices.ciPeriod)
                                 End If
                                 '/ICTS-64
 
                                 ' V621 the detail follows the document header date if that changed
                                 If documentDateChange Then .AddValue("[DOCDATE]", .AddParameter(documentDate))
-                                If detailItem.ValueHasChanged(DD_COMMID) Then
-                                    .AddValue("[COMMID]", .AddParameter(CUtils.DataValueAsInt(detailItem, DD_COMMID)))
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciCommId) Then
+                                    .AddValue("[COMMID]", .AddParameter(CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciCommId)))
                                 End If
-                                If detailItem.ValueHasChanged(DD_DESCRIPTION) Then
-                                    .AddValue("[DESCRIPTION]", .AddParameter(CUtils.DataValueAsStr(detailItem, DD_DESCRIPTION)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Description", DD_DESCRIPTION)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciDescription) Then
+                                    .AddValue("[DESCRIPTION]", .AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDescription)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Description", PSFCI_DocumentDetail.FieldIndices.ciDescription)
                                 End If
-                                If detailItem.ValueHasChanged(DD_DUEDATE) Then
-                                    .AddValue("[DUEDATE]", .AddParameter(CUtils.DataValueAsDate(detailItem, DD_DUEDATE, False)))
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciDueDate) Then
+                                    .AddValue("[DUEDATE]", .AddParameter(CUtils.DataValueAsDate(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDueDate, False)))
                                 End If
-                                If detailItem.ValueHasChanged(DD_TAXTYPE) Then
-                                    .AddValue("[TAXTYPE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_TAXTYPE)))
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciTax) Then
+                                    .AddValue("[TAXTYPE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciTax)))
                                 End If
-                                If detailItem.ValueHasChanged(DD_USERFIELD1) Then
-                                    .AddValue("[USERFIELD1]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_USERFIELD1)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "User Field 1", DD_USERFIELD1)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciUF1) Then
+                                    .AddValue("[USERFIELD1]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciUF1)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "User Field 1", PSFCI_DocumentDetail.FieldIndices.ciUF1)
                                 End If
-                                If detailItem.ValueHasChanged(DD_USERFIELD2) Then
-                                    .AddValue("[USERFIELD2]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_USERFIELD2)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "User Field 2", DD_USERFIELD2)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciUF2) Then
+                                    .AddValue("[USERFIELD2]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciUF2)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "User Field 2", PSFCI_DocumentDetail.FieldIndices.ciUF2)
                                 End If
-                                If detailItem.ValueHasChanged(DD_USERFIELD3) Then
-                                    .AddValue("[USERFIELD3]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_USERFIELD3)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "User Field 3", DD_USERFIELD3)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciUF3) Then
+                                    .AddValue("[USERFIELD3]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciUF3)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "User Field 3", PSFCI_DocumentDetail.FieldIndices.ciUF3)
                                 End If
-                                If detailItem.ValueHasChanged(DD_AUTHUSER) Then
-                                    .AddValue("[AUTHUSER]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_AUTHUSER)))
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciAuthUser) Then
+                                    .AddValue("[AUTHUSER]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciAuthUser)))
                                 End If
 
                                 Dim quantityChanged As Boolean = False
 
-                                If detailItem.ValueHasChanged(DD_QUANTITY) Then
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciQuantity) Then
                                     ' A missing quantity is stored as 0.
-                                    .AddValue("[QUANTITY]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_QUANTITY, 0D)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Quantity", DD_QUANTITY)
+                                    .AddValue("[QUANTITY]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciQuantity, 0D)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Quantity", PSFCI_DocumentDetail.FieldIndices.ciQuantity)
                                     quantityChanged = True
                                 End If
 
-                                If detailItem.ValueHasChanged(DD_BUDGETCODE) Then
-                                    .AddValue("[BUDGETCODE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_BUDGETCODE)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Budget Code", DD_BUDGETCODE)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciBudgetCode) Then
+                                    .AddValue("[BUDGETCODE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciBudgetCode)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Budget Code", PSFCI_DocumentDetail.FieldIndices.ciBudgetCode)
                                 End If
 
-                                If detailItem.ValueHasChanged(DD_DISCAMOUNT) Then
-                                    .AddValue("[DISCOUNTAMOUNT]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_DISCAMOUNT, 0D)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Discount Amount", DD_DISCAMOUNT)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciDiscountAmount) Then
+                                    .AddValue("[DISCOUNTAMOUNT]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDiscountAmount, 0D)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Discount Amount", PSFCI_DocumentDetail.FieldIndices.ciDiscountAmount)
                                 End If
-                                If detailItem.ValueHasChanged(DD_DISCRATE) Then
-                                    .AddValue("[DISCOUNTRATE]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_DISCRATE, 0D)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Discount Rate", DD_DISCRATE)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciDiscountRate) Then
+                                    .AddValue("[DISCOUNTRATE]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDiscountRate, 0D)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Discount Rate", PSFCI_DocumentDetail.FieldIndices.ciDiscountRate)
                                 End If
-                                If detailItem.ValueHasChanged(DD_STOCKITEM) Then
-                                    .AddValue("[STOCKITEM]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_STOCKITEM)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Stock Item", DD_STOCKITEM)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciStockItem) Then
+                                    .AddValue("[STOCKITEM]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciStockItem)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Stock Item", PSFCI_DocumentDetail.FieldIndices.ciStockItem)
                                 End If
-                                If detailItem.ValueHasChanged(DD_STOCKTYPE) Then
-                                    .AddValue("[STOCKTYPE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_STOCKTYPE)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "Stock Type", DD_STOCKTYPE)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciStockType) Then
+                                    .AddValue("[STOCKTYPE]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciStockType)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "Stock Type", PSFCI_DocumentDetail.FieldIndices.ciStockType)
                                 End If
-                                If detailItem.ValueHasChanged(DD_UNIT) Then
-                                    .AddValue("[UNIT]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_UNIT)))
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciUnit) Then
+                                    .AddValue("[UNIT]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciUnit)))
                                 End If
-                                If detailItem.ValueHasChanged(DD_VATRATE) Then
-                                    .AddValue("[VATRATE]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_VATRATE, 0D)))
-                                    QueueDocumentEvent(documentDataItem, detailItem, "VAT Rate", DD_VATRATE)
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciVatRate) Then
+                                    .AddValue("[VATRATE]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciVatRate, 0D)))
+                                    QueueDocumentEvent(documentDataItem, detailItem, "VAT Rate", PSFCI_DocumentDetail.FieldIndices.ciVatRate)
                                 End If
 
                                 ' The counter is incremented in SQL, so the increment applies
@@ -213,48 +213,48 @@ Partial Public Class PSFBO_Documents
                                 .AddValue("[UPCOUNT]", "[UPCOUNT]+1")
 
                                 If ContextUtilities.Session.AppMode = AppModes.APPMODE_DIST Then
-                                    If detailItem.ValueHasChanged(DD_NOMINAL) Then
-                                        .AddValue("[NOMINAL]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_NOMINAL)))
-                                        QueueDocumentEvent(documentDataItem, detailItem, "Nominal", DD_NOMINAL)
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciNominal) Then
+                                        .AddValue("[NOMINAL]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciNominal)))
+                                        QueueDocumentEvent(documentDataItem, detailItem, "Nominal", PSFCI_DocumentDetail.FieldIndices.ciNominal)
                                     End If
-                                    If detailItem.ValueHasChanged(DD_ACCOUNT) Then
-                                        .AddValue("[ACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_ACCOUNT)))
-                                        QueueDocumentEvent(documentDataItem, detailItem, "Account", DD_ACCOUNT)
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciAccount) Then
+                                        .AddValue("[ACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciAccount)))
+                                        QueueDocumentEvent(documentDataItem, detailItem, "Account", PSFCI_DocumentDetail.FieldIndices.ciAccount)
                                     End If
-                                    If detailItem.ValueHasChanged(DD_AMOUNT) Then
-                                        .AddValue("[AMOUNT]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_AMOUNT, 0D)))
-                                        QueueDocumentEvent(documentDataItem, detailItem, "Amount", DD_AMOUNT)
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciAmount) Then
+                                        .AddValue("[AMOUNT]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciAmount, 0D)))
+                                        QueueDocumentEvent(documentDataItem, detailItem, "Amount", PSFCI_DocumentDetail.FieldIndices.ciAmount)
                                         ' A change of amount also forces the total amount to
                                         ' be recomputed below, just as a quantity change does.
                                         quantityChanged = True
                                     End If
                                     ' The same status value goes to SOPSTATUS in distribution
                                     ' mode and to POPSTATUS in purchasing mode.
-                                    If detailItem.ValueHasChanged(DD_SOPSTATUS) Then .AddValue("[SOPSTATUS]", .AddParameter(CUtils.DataValueAsStr(detailItem, DD_SOPSTATUS)))
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciOpStatus) Then .AddValue("[SOPSTATUS]", .AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))
                                     If quantityChanged Then
                                         ' This may need to change if we allow variable (exchange)
-                                        .AddValue("[TOTALAMOUNT]", .AddParameter(CUtils.Round(CUtils.DataValueAsDecimal(detailItem, DD_QUANTITY) * CUtils.DataValueAsDecimal(detailItem, DD_AMOUNT), 2)))
+                                        .AddValue("[TOTALAMOUNT]", .AddParameter(CUtils.Round(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciQuantity) * CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciAmount), 2)))
                                     End If
                                 End If ' APPMODE_DIST
                                 If ContextUtilities.Session.AppMode = AppModes.APPMODE_PURCH Then
-                                    If detailItem.ValueHasChanged(DD_NOMINAL) Then
-                                        .AddValue("[PNOMINAL]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_NOMINAL)))
-                                        QueueDocumentEvent(documentDataItem, detailItem, "Posting Nominal", DD_NOMINAL)
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciNominal) Then
+                                        .AddValue("[PNOMINAL]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciNominal)))
+                                        QueueDocumentEvent(documentDataItem, detailItem, "Posting Nominal", PSFCI_DocumentDetail.FieldIndices.ciNominal)
                                     End If
-                                    If detailItem.ValueHasChanged(DD_ACCOUNT) Then
-                                        .AddValue("[PACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(detailItem, DD_ACCOUNT)))
-                                        QueueDocumentEvent(documentDataItem, detailItem, "Posting Account", DD_ACCOUNT)
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciAccount) Then
+                                        .AddValue("[PACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciAccount)))
+                                        QueueDocumentEvent(documentDataItem, detailItem, "Posting Account", PSFCI_DocumentDetail.FieldIndices.ciAccount)
                                     End If
-                                    If detailItem.ValueHasChanged(DD_SOPSTATUS) Then .AddValue("[POPSTATUS]", .AddParameter(CUtils.DataValueAsStr(detailItem, DD_SOPSTATUS)))
-                                    If detailItem.ValueHasChanged(DD_PRICE) Then
-                                        .AddValue("[PRICEPERBATCH]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_PRICE, 0D)))
-                                        QueueDocumentEvent(documentDataItem, detailItem, "Price", DD_PRICE)
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciOpStatus) Then .AddValue("[POPSTATUS]", .AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciPricePerBatch) Then
+                                        .AddValue("[PRICEPERBATCH]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciPricePerBatch, 0D)))
+                                        QueueDocumentEvent(documentDataItem, detailItem, "Price", PSFCI_DocumentDetail.FieldIndices.ciPricePerBatch)
                                     End If
                                     ' The flag is stored as Y/N. A missing value counts as
                                     ' True.
-                                    If detailItem.ValueHasChanged(DD_SHOWPRICES) Then .AddValue("[SHOWPRICES]", .AddParameterYN(CUtils.DataValueAsBoolean(detailItem, DD_SHOWPRICES, True)))
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciShowPrices) Then .AddValue("[SHOWPRICES]", .AddParameterYN(CUtils.DataValueAsBoolean(detailItem, PSFCI_DocumentDetail.FieldIndices.ciShowPrices, True)))
                                     If detailItem.ValueHasChanged(19) Then .AddValue("[TOTALCOST]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, 19, 0D)))
-                                    If detailItem.ValueHasChanged(DD_BULK) Then .AddValue("[ITEMSPERBATCH]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, DD_BULK, 0D)))
+                                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciItemsPerBatch) Then .AddValue("[ITEMSPERBATCH]", .AddParameter(CUtils.DataValueAsDecimal(detailItem, PSFCI_DocumentDetail.FieldIndices.ciItemsPerBatch, 0D)))
                                 End If ' APPMODE_PURCH
 
                                 ' Delete any commitments and recreate them as necessary (we assume that the nominal
@@ -282,11 +282,11 @@ Partial Public Class PSFBO_Documents
                                     ' If the user hasn't chosen a new database (e.g. if the default value remains
                                     ' the active one), set the value to the default database to enable normal searches
 
-                                    If CUtils.DataValueAsInt(nominalItem, ID_NOMINAL_DB_ID, ContextUtilities.Session.ActiveDatabaseId) = ContextUtilities.Session.ActiveDatabaseId Then nominalItem.ISV(ID_NOMINAL_DB_ID, -1)
+                                    If CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciDbId, ContextUtilities.Session.ActiveDatabaseId) = ContextUtilities.Session.ActiveDatabaseId Then nominalItem.ISV(PSFCI_NominalSplit.FieldIndices.ciDbId, -1)
 
                                     ' The original id identifies the stored split row for the
                                     ' update and delete statements below.
-                                    nominalId = CUtils.DataOriginalValueAsInt(nominalItem, DS_ID)
+                                    nominalId = CUtils.DataOriginalValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciId)
 
                                     Select Case nominalItem.State
 
@@ -294,11 +294,11 @@ Partial Public Class PSFBO_Documents
                                             ' The keys and counter are written back into the
                                             ' item, so that after the save it matches the
                                             ' inserted row (UPCOUNT starts at 1).
-                                            nominalItem.ISV(ID_DETAIL_ID, pointerO)
-                                            nominalItem.ISV(ID_DOC_TYPE, documentType)
-                                            nominalItem.ISV(ID_DOC_NUMBER, documentNumber)
-                                            nominalItem.ISV(ID_DETAIL_LINENO, detailId)
-                                            nominalItem.ISV(ID_UPCOUNT, 1)
+                                            nominalItem.ISV(PSFCI_NominalSplit.FieldIndices.ciDetailId, pointerO)
+                                            nominalItem.ISV(PSFCI_NominalSplit.FieldIndices.ciDocType, documentType)
+                                            nominalItem.ISV(PSFCI_NominalSplit.FieldIndices.ciDocNum, documentNumber)
+                                            nominalItem.ISV(PSFCI_NominalSplit.FieldIndices.ciRefNo, detailId)
+                                            nominalItem.ISV(PSFCI_NominalSplit.FieldIndices.ciUpCount, 1)
 
                                             .AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                                             .AddTable("[DD_NOMINALSPLIT]")
@@ -310,28 +310,28 @@ Partial Public Class PSFBO_Documents
                                             ' The insert and update branches map each split
                                             ' field to the same column. Keep the two branches
                                             ' matched.
-                                            .AddValue("[NOMINAL]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_ACCOUNT)), True)
-                                            .AddValue("[LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_LEDGER)), True)
-                                            .AddValue("[ACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_NOMINAL)), True)
-                                            .AddValue("[TYPE]", .AddParameter(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_CODETYPE)))
+                                            .AddValue("[NOMINAL]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciNominal)), True)
+                                            .AddValue("[LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciLedger)), True)
+                                            .AddValue("[ACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciAccount)), True)
+                                            .AddValue("[TYPE]", .AddParameter(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciType)))
                                             ' ICBM-25 remove rounding
-                                            .AddValue("[VALUE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, ID_NSPLIT_VALUE)))
-                                            ' The split line number is kept in the RATE column,
+                                            .AddValue("[VALUE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, PSFCI_NominalSplit.FieldIndices.ciValue)))
+                                            ' The split's rate (percentage) goes to the RATE column,
                                             ' here and in the update branch.
-                                            .AddValue("[RATE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, ID_NSPLIT_LINENUMBER))) ' Line number
+                                            .AddValue("[RATE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, PSFCI_NominalSplit.FieldIndices.ciRate)))
                                             .AddValue("[COMPANYCODE]", .AddParameter(ContextUtilities.Session.ActiveCompany))
                                             .AddValue("[DETAIL_ID]", .AddParameter(pointerO))
-                                            .AddValue("[NOMINAL_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, ID_NOMINAL_ID)))
+                                            .AddValue("[NOMINAL_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciNominalId)))
                                             ' Integer.MinValue is the fallback when the split
                                             ' holds no account id.
-                                            .AddValue("[ACCOUNT_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalItem, ID_ACCOUNT_ID, Integer.MinValue)))
-                                            .AddValue("[NOMINAL_DB_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, ID_NOMINAL_DB_ID)))
-                                            .AddValue("[AUTHUSER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_AUTHUSER)), True)
+                                            .AddValue("[ACCOUNT_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciAccountId, Integer.MinValue)))
+                                            .AddValue("[NOMINAL_DB_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciDbId)))
+                                            .AddValue("[AUTHUSER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciAuthUser)), True)
 
                                             ' V6.x: commitments
                                             ' We create a commitment SQL per split (nominal)
 
-                                            If commitOrder = True AndAlso Not String.IsNullOrEmpty(CUtils.DataValueAsStr(detailItem, DD_YEARCODE)) Then AddCommitmentSQL(melretixSQL, detailItem, nominalItem, documentDate, commitCurrency)
+                                            If commitOrder = True AndAlso Not String.IsNullOrEmpty(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciYearCode)) Then AddCommitmentSQL(melretixSQL, detailItem, nominalItem, documentDate, commitCurrency)
 
                                         Case DataStates.PSFDS_OK
                                             ' V621 Update the split for changes in the following fields
@@ -341,27 +341,27 @@ Partial Public Class PSFBO_Documents
                                                 .AddTable("[DD_NOMINALSPLIT]")
                                                 .AddStatementPredicate("[ID]=" & .AddParameter(nominalId))
 
-                                                If nominalItem.ValueHasChanged(ID_NSPLIT_ACCOUNT) Then .AddValue("[NOMINAL]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_ACCOUNT)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciNominal) Then .AddValue("[NOMINAL]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciNominal)))
 
-                                                If nominalItem.ValueHasChanged(ID_NSPLIT_LEDGER) Then .AddValue("[LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_LEDGER)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciLedger) Then .AddValue("[LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciLedger)))
 
-                                                If nominalItem.ValueHasChanged(ID_NSPLIT_NOMINAL) Then .AddValue("[ACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_NOMINAL)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciAccount) Then .AddValue("[ACCOUNT]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciAccount)))
 
-                                                If nominalItem.ValueHasChanged(ID_NSPLIT_CODETYPE) Then .AddValue("[TYPE]", .AddParameter(CUtils.DataValueAsStr(nominalItem, ID_NSPLIT_CODETYPE)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciType) Then .AddValue("[TYPE]", .AddParameter(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciType)))
 
                                                 ' ICBM-25 remove rounding
-                                                If nominalItem.ValueHasChanged(ID_NSPLIT_VALUE) Then .AddValue("[VALUE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, ID_NSPLIT_VALUE)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciValue) Then .AddValue("[VALUE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, PSFCI_NominalSplit.FieldIndices.ciValue)))
 
-                                                ' Line number
-                                                If nominalItem.ValueHasChanged(ID_NSPLIT_LINENUMBER) Then .AddValue("[RATE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, ID_NSPLIT_LINENUMBER)))
+                                                ' Rate (percentage)
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciRate) Then .AddValue("[RATE]", .AddParameter(CUtils.DataValueAsDecimal(nominalItem, PSFCI_NominalSplit.FieldIndices.ciRate)))
 
-                                                If nominalItem.ValueHasChanged(ID_NOMINAL_ID) Then .AddValue("[NOMINAL_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, ID_NOMINAL_ID)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciNominalId) Then .AddValue("[NOMINAL_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciNominalId)))
 
-                                                If nominalItem.ValueHasChanged(ID_ACCOUNT_ID) Then .AddValue("[ACCOUNT_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalItem, ID_ACCOUNT_ID, Integer.MinValue)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciAccountId) Then .AddValue("[ACCOUNT_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciAccountId, Integer.MinValue)))
 
-                                                If nominalItem.ValueHasChanged(ID_NOMINAL_DB_ID) Then .AddValue("[NOMINAL_DB_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, ID_NOMINAL_DB_ID)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciDbId) Then .AddValue("[NOMINAL_DB_ID]", .AddParameter(CUtils.DataValueAsInt(nominalItem, PSFCI_NominalSplit.FieldIndices.ciDbId)))
 
-                                                If nominalItem.ValueHasChanged(ID_AUTHUSER) Then .AddValue("[AUTHUSER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, ID_AUTHUSER)))
+                                                If nominalItem.ValueHasChanged(PSFCI_NominalSplit.FieldIndices.ciAuthUser) Then .AddValue("[AUTHUSER]", .AddParameterN(CUtils.DataValueAsStr(nominalItem, PSFCI_NominalSplit.FieldIndices.ciAuthUser)))
 
                                                 .AddValue("[UPCOUNT]", "[UPCOUNT]+1")
 
@@ -371,7 +371,7 @@ Partial Public Class PSFBO_Documents
                                             ' re-added, because all of the line's commitments
                                             ' were deleted above. Skipping this for unmodified
                                             ' splits would drop their commitments.
-                                            If commitOrder = True AndAlso Not String.IsNullOrEmpty(CUtils.DataValueAsStr(detailItem, DD_YEARCODE)) Then AddCommitmentSQL(melretixSQL, detailItem, nominalItem, documentDate, commitCurrency)
+                                            If commitOrder = True AndAlso Not String.IsNullOrEmpty(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciYearCode)) Then AddCommitmentSQL(melretixSQL, detailItem, nominalItem, documentDate, commitCurrency)
 
                                         Case DataStates.PSFDS_FORDELETION
                                             ' V621 delete the split
@@ -409,8 +409,8 @@ Partial Public Class PSFBO_Documents
                                             .AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                                             .AddTable(DetailUserfieldValueTable(False))
                                             .AddValue("[DETAIL_ID]", .AddParameter(pointerO))
-                                            .AddValue("[USERFIELD_ID]", .AddParameter(CUtils.DataValueAsInt(ufvNewItem, ISV_UDV_USERFIELDID)))
-                                            .AddValue("[USERFIELD_VALUE]", .AddParameter(CUtils.DataValueAsStr(ufvNewItem, ISV_UDV_VALUE)))
+                                            .AddValue("[USERFIELD_ID]", .AddParameter(CUtils.DataValueAsInt(ufvNewItem, PSFCI_DAUserfieldValue.FieldIndices.ciUserfieldId)))
+                                            .AddValue("[USERFIELD_VALUE]", .AddParameter(CUtils.DataValueAsStr(ufvNewItem, PSFCI_DAUserfieldValue.FieldIndices.ciValue)))
                                             ufvNewItem.ISV(1, pointerO)
                                             processedSomething = True
 
@@ -421,15 +421,15 @@ Partial Public Class PSFBO_Documents
                                                 ' Updates and deletes use the value's original ID,
                                                 ' so the stored row is matched even if the ID was
                                                 ' edited.
-                                                .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataOriginalValueAsInt(ufvNewItem, ISV_UDV_ID)))
-                                                .AddValue("[USERFIELD_VALUE]", .AddParameter(CUtils.DataValueAsStr(ufvNewItem, ISV_UDV_VALUE)))
+                                                .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataOriginalValueAsInt(ufvNewItem, PSFCI_DAUserfieldValue.FieldIndices.ciId)))
+                                                .AddValue("[USERFIELD_VALUE]", .AddParameter(CUtils.DataValueAsStr(ufvNewItem, PSFCI_DAUserfieldValue.FieldIndices.ciValue)))
                                                 processedSomething = True
                                             End If
 
                                         Case DataStates.PSFDS_FORDELETION
                                             .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                                             .AddTable(DetailUserfieldValueTable(False))
-                                            .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataOriginalValueAsInt(ufvNewItem, ISV_UDV_ID)))
+                                            .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataOriginalValueAsInt(ufvNewItem, PSFCI_DAUserfieldValue.FieldIndices.ciId)))
                                             processedSomething = True
 
                                     End Select
@@ -443,14 +443,14 @@ Partial Public Class PSFBO_Documents
                                 ' referential integrity table data M_DETAILREF. Where the quantity changes we
                                 ' update the value for the line to reflect changed quantities on the invoice side
 
-                                If detailItem.ValueHasChanged(DD_QUANTITY) Then
+                                If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciQuantity) Then
 
                                     ' Retrieve the order reference for the line we've changed
                                     Dim referenceFromDetailId As Integer
 
                                     ' The line's reference id falls back to Integer.MinValue
                                     ' when it holds none.
-                                    referenceFromDetailId = RefNoFromDetailId(CUtils.DataValueAsInt(detailItem, ISV_DD_REFSL_ID,
+                                    referenceFromDetailId = RefNoFromDetailId(CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciSrcDetailId,
                                                                                                     Integer.MinValue))
 
                                     ' Integer.MinValue means the line has no order reference,
@@ -468,7 +468,7 @@ Partial Public Class PSFBO_Documents
                                         ' then overwritten with the new invoice quantity.
                                         .AddStatementPredicate("[REFNOTO]=" & .AddParameter(detailId))
                                         .AddValue("[LINKQTY]", .AddParameter(CUtils.DataValueAsDecimal(detailItem,
-                                                                                    DD_QUANTITY, 0D)))
+                                                                                    PSFCI_DocumentDetail.FieldIndices.ciQuantity, 0D)))
 
                                     End If
 
@@ -533,7 +533,7 @@ Partial Public Class PSFBO_Documents
 
         ' A session is required, and this method only runs in accounting mode.
         If Not (documentDataItem.HasSession) Then Throw New MelretixNullSessionStateException(TypeName(documentDataItem))
-        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACCT Then Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, ContextUtilities.Session.AppMode))
+        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, ContextUtilities.Session.AppMode))
 
         Dim success As Boolean = True
 
@@ -541,7 +541,7 @@ Partial Public Class PSFBO_Documents
 
         Dim usingPostingDestinationTable As Boolean = (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD OrElse
                                                        Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
-        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACCT Then usingPostingDestinationTable = False
+        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then usingPostingDestinationTable = False
 
         Try
             Errors.BeginUse()
@@ -560,8 +560,8 @@ Partial Public Class PSFBO_Documents
 
             ' Original values are used so the event reference describes the document as
             ' stored, not as edited.
-            Dim documentType As String = CUtils.DataOriginalValueAsStr(documentDataItem, DH_DOCTYPE)
-            Dim documentNumber As Integer = CUtils.DataOriginalValueAsInt(documentDataItem, DH_DOCNUMBER)
+            Dim documentType As String = CUtils.DataOriginalValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocType)
+            Dim documentNumber As Integer = CUtils.DataOriginalValueAsInt(documentDataItem, PSFCI_Document.FieldIndices.ciDocNum)
 
             ' For efficiency reasons we store the company used during event generation locally
             Dim state_company As String = CUtils.DataItemCompany(documentDataItem)
@@ -580,14 +580,14 @@ Partial Public Class PSFBO_Documents
 
                             ' The original ID is the key of the stored row. It is used for the
                             ' detail delete, the user field delete and the event.
-                            detailId = CUtils.DataOriginalValueAsInt(detailItem, DD_ID)
+                            detailId = CUtils.DataOriginalValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciId)
 
                             ' The default database is set before each line's statements, so
                             ' every delete targets the active database.
                             .DefaultDatabase = ContextUtilities.Session.ActiveDatabase
 
                             ' Delete document comment data
-                            MELRETIXBusinessObjectBase.ZapCommentSql(melretixSQL, CUtils.DataValueAsInt(detailItem, DD_COMMID))
+                            MELRETIXBusinessObjectBase.ZapCommentSql(melretixSQL, CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciCommId))
 
                             ' Delete user field data
                             .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
@@ -608,8 +608,8 @@ Partial Public Class PSFBO_Documents
                                                               state_company,
                                                               documentType,
                                                               documentNumber,
-                                                              CUtils.DataOriginalValueAsStr(detailItem, DD_NOMINAL),
-                                                              CUtils.DataOriginalValueAsStr(detailItem, DD_ACCOUNT),
+                                                              CUtils.DataOriginalValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciNominal),
+                                                              CUtils.DataOriginalValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciAccount),
                                                               CUtils.DataOriginalValueAsStr(detailItem, 23))
 
                             ' Held or template lines raise an AccountingHoldDetail event

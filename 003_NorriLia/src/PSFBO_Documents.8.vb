@@ -39,8 +39,8 @@ Partial Public Class PSFBO_Documents
             Dim detailDataItem As IPSFNetDataItem
             ' Original values are used, so the event key names the document as stored even if
             ' its type or number was edited in memory.
-            Dim documentType As String = DataOriginalValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.DOCTYPE)
-            Dim documentNumber As Int32 = DataOriginalValueAsInt(documentDataItem, PSFBO_Documents_Base.Columns.DOCNUM)
+            Dim documentType As String = DataOriginalValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocType)
+            Dim documentNumber As Int32 = DataOriginalValueAsInt(documentDataItem, PSFCI_Document.FieldIndices.ciDocNum)
             Dim companyCode As String = DataItemCompany(documentDataItem)
 
             Dim anyDeleted As Boolean = False
@@ -67,7 +67,7 @@ Partial Public Class PSFBO_Documents
                     If (detailDataItem.State = DataStates.PSFDS_FORDELETION) Then
                         ' The original hidden ID is the key for every delete of this line's
                         ' dependent rows and of the line itself.
-                        Dim detailId As Integer = DataOriginalValueAsInt(detailDataItem, MELRETIXBusinessObjectBase.Data_HiddenID)
+                        Dim detailId As Integer = DataOriginalValueAsInt(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciId)
 
                         ' Reassigned on every pass, so each line's statements target the
                         ' session's current active database.
@@ -75,7 +75,7 @@ Partial Public Class PSFBO_Documents
 
                         ' The comment is found through the line's current COMMID value, not
                         ' its original one.
-                        ZapCommentSql(sql, DataValueAsInt(detailDataItem, PSFBO_Documents_Base.Columns.COMMID))
+                        ZapCommentSql(sql, DataValueAsInt(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciCommId))
 
                         ' Dependent rows are deleted before the detail row itself, which is
                         ' the last statement added for each line.
@@ -98,7 +98,7 @@ Partial Public Class PSFBO_Documents
                         sql.AddTable(PSFBO_Documents_Base.DetailRefTable())
                         ' Removes the links this line holds to other lines, where the link's
                         ' REFNOFROM is this line's REFNO.
-                        sql.AddStatementPredicate("[REFNOFROM]=" & sql.AddParameter(DataValueAsInt(detailDataItem, PSFBO_Documents_Base.Columns.REFNO)))
+                        sql.AddStatementPredicate("[REFNOFROM]=" & sql.AddParameter(DataValueAsInt(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciRefNo)))
 
                         ' in the MELRETIX_DOCDETAILREF table, also delete the reference to 
                         ' this detail line from any other Detail lines' 'references to' lists
@@ -108,7 +108,7 @@ Partial Public Class PSFBO_Documents
                         For q As Integer = 0 To relatedDetails.Count - 1
                             sql.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                             sql.AddTable(PSFBO_Documents_Base.DetailRefTable())
-                            sql.AddStatementPredicate(String.Format("[REFNOFROM]={0} AND [REFNOTO]={1}", sql.AddParameter(DataValueAsInt(relatedDetails.Item(q), PSFBO_Documents_Base.Columns.REFNO)), sql.AddParameter(DataValueAsInt(detailDataItem, PSFBO_Documents_Base.Columns.REFNO))))
+                            sql.AddStatementPredicate(String.Format("[REFNOFROM]={0} AND [REFNOTO]={1}", sql.AddParameter(DataValueAsInt(relatedDetails.Item(q), PSFCI_DocumentDetail.FieldIndices.ciRefNo)), sql.AddParameter(DataValueAsInt(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciRefNo))))
                         Next
 
                         sql.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
@@ -120,9 +120,9 @@ Partial Public Class PSFBO_Documents
                         ' mode, ACC included, a PurchasingDetail event is queued and the key
                         ' ends with the VAT code.
                         If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
-                            MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, detailId, String.Format("{0}|{1}", documentActualKey, DataOriginalValueAsStr(detailDataItem, PSFBO_Documents_Base.Columns.STOCKREF)))
+                            MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, detailId, String.Format("{0}|{1}", documentActualKey, DataOriginalValueAsStr(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciStockItem)))
                         Else
-                            MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, detailId, String.Format("{0}|{1}", documentActualKey, DataOriginalValueAsStr(detailDataItem, PSFBO_Documents_Base.Columns.VATCODE)))
+                            MELRETIXBusinessObjectBase.QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDetail, PSFBO_Misc_Base.MELRETIXEventType.Delete, detailId, String.Format("{0}|{1}", documentActualKey, DataOriginalValueAsStr(detailDataItem, PSFCI_DocumentDetail.FieldIndices.ciTax)))
                         End If
 
                         ' Flag an actual delete
@@ -169,7 +169,7 @@ Partial Public Class PSFBO_Documents
         End If
         'START MOD DIST-5796 Issue 4
         'Is this a linked split, in which case, is it from this database?
-        Dim dbId As Integer = DataValueAsInt(split, DataColumns.LinkedDbId)
+        Dim dbId As Integer = DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciDbId)
         ' A negative LinkedDbId means the split is not linked. A split linked from another
         ' database gets no commitment here.
         If dbId >= 0 AndAlso dbId <> ContextUtilities.Session.ActiveDatabaseId Then
@@ -184,7 +184,7 @@ Partial Public Class PSFBO_Documents
 
         'START MOD PSFNB-232
         If detailLine.AssocList(DataTypes.PSFDT_NOMSPLIT).Count > 1 Then
-            linkedActual = GetLinkedActualValue(detailLine, DataValueAsInt(split, DataColumns.NominalId))
+            linkedActual = GetLinkedActualValue(detailLine, DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciNominalId))
         Else
             linkedActual = GetLinkedActualValue(detailLine, Integer.MinValue)
         End If
@@ -215,17 +215,17 @@ Partial Public Class PSFBO_Documents
         sql.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
         sql.AddTable("M_COMMITMENTS")
         sql.AddValue("[COMPANYCODE]", sql.AddParameter(ContextUtilities.Session.ActiveCompany))
-        sql.AddValue("[DOCTYPE]", sql.AddParameter(DataValueAsStr(detailLine, PSFBO_Documents_Base.Columns.DOCTYPE)))
-        sql.AddValue("[DOCNUM]", sql.AddParameter(DataValueAsInt(detailLine, PSFBO_Documents_Base.Columns.DOCNUM)))
-        sql.AddValue("[REFNO]", sql.AddParameter(DataValueAsInt(detailLine, PSFBO_Documents_Base.Columns.REFNO)))
-        sql.AddValue("[LEDGER]", sql.AddParameterN(DataValueAsStr(split, DataColumns.Ledger)))
-        sql.AddValue("[NOMINAL]", sql.AddParameter(DataValueAsStr(split, DataColumns.Nominal)))
-        sql.AddValue("[NOMINAL_ID]", sql.AddParameter(DataValueAsInt(split, DataColumns.NominalId)))
-        sql.AddValue("[ACCOUNT]", sql.AddParameterN(DataValueAsStr(split, DataColumns.MELRETIXDetailAccount)), True)
-        sql.AddValue("YEARCODE", sql.AddParameterN(DataValueAsStr(detailLine, PSFBO_Documents_Base.Columns.YEAR_CODE)), True)
-        sql.AddValue("PERIOD", sql.AddParameterN(DataValueAsStr(detailLine, PSFBO_Documents_Base.Columns.PERIOD)), True)
+        sql.AddValue("[DOCTYPE]", sql.AddParameter(DataValueAsStr(detailLine, PSFCI_DocumentDetail.FieldIndices.ciDocType)))
+        sql.AddValue("[DOCNUM]", sql.AddParameter(DataValueAsInt(detailLine, PSFCI_DocumentDetail.FieldIndices.ciDocNum)))
+        sql.AddValue("[REFNO]", sql.AddParameter(DataValueAsInt(detailLine, PSFCI_DocumentDetail.FieldIndices.ciRefNo)))
+        sql.AddValue("[LEDGER]", sql.AddParameterN(DataValueAsStr(split, PSFCI_NominalSplit.FieldIndices.ciLedger)))
+        sql.AddValue("[NOMINAL]", sql.AddParameter(DataValueAsStr(split, PSFCI_NominalSplit.FieldIndices.ciNominal)))
+        sql.AddValue("[NOMINAL_ID]", sql.AddParameter(DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciNominalId)))
+        sql.AddValue("[ACCOUNT]", sql.AddParameterN(DataValueAsStr(split, PSFCI_NominalSplit.FieldIndices.ciAccount)), True)
+        sql.AddValue("YEARCODE", sql.AddParameterN(DataValueAsStr(detailLine, PSFCI_DocumentDetail.FieldIndices.ciYearCode)), True)
+        sql.AddValue("PERIOD", sql.AddParameterN(DataValueAsStr(detailLine, PSFCI_DocumentDetail.FieldIndices.ciPeriod)), True)
         ' DETAIL_ID is written as -1 when the line has no hidden ID.
-        sql.AddValue("[DETAIL_ID]", sql.AddParameter(DataValueAsInt(detailLine, MELRETIXBusinessObjectBase.Data_HiddenID, -1)))
+        sql.AddValue("[DETAIL_ID]", sql.AddParameter(DataValueAsInt(detailLine, PSFCI_DocumentDetail.FieldIndices.ciId, -1)))
         sql.AddValue("COMMITVAL", sql.AddParameter(valueOfSplit))
     End Sub
 
@@ -244,14 +244,14 @@ Partial Public Class PSFBO_Documents
         Dim returnValue As Decimal = 0
         ' A line with no linked lines contributes 0.
         For Each refTo As IPSFNetDataItem In startingDetailLine.AssocList(DataTypes.PSFDT_DOCDETAIL)
-            Dim docType As String = DataValueAsStr(refTo, DataColumns.DocType)
+            Dim docType As String = DataValueAsStr(refTo, PSFCI_DocumentDetail.FieldIndices.ciDocType)
             If docType = "INV" Then
                 'START MOD PSFNB-232
                 'START MOD PSFNB-233
                 'Get the Actual for the split being reduced
                 If nominalId = Integer.MinValue Then
                     'Maybe being called the pre-PSFNB-233 way, just do the whole value
-                    returnValue += DataValueAsDecimal(refTo, PurchVatNet)
+                    returnValue += DataValueAsDecimal(refTo, PSFCI_DocumentDetail.FieldIndices.ciTotalCost)
                 Else
                     'Find the individual matching splits
                     For Each spl As IPSFNetDataItem In refTo.AssocList(DataTypes.PSFDT_NOMSPLIT)
@@ -277,17 +277,17 @@ Partial Public Class PSFBO_Documents
     Private Shared Function GetValueOfSplit(ByVal detail As IPSFNetDataItem, ByVal split As IPSFNetDataItem) As Decimal
         If detail Is Nothing OrElse split Is Nothing Then Return 0
 
-        If DataValueAsStr(split, DataColumns.MELRETIXSplitType) = "A" Then
+        If DataValueAsStr(split, PSFCI_NominalSplit.FieldIndices.ciType) = "A" Then
             'It's the whole value, not a percentage
-            Return DataValueAsDecimal(split, DataColumns.Value)
+            Return DataValueAsDecimal(split, PSFCI_NominalSplit.FieldIndices.ciValue)
         End If
 
         'It's a percentage of the line value.
         Dim lineValue As Decimal
         If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
-            lineValue = DataValueAsDecimal(detail, SalesNet)
+            lineValue = DataValueAsDecimal(detail, PSFCI_DocumentDetail.FieldIndices.ciTotalAmount)
         Else
-            lineValue = DataValueAsDecimal(detail, PurchVatNet)
+            lineValue = DataValueAsDecimal(detail, PSFCI_DocumentDetail.FieldIndices.ciTotalCost)
         End If
         Dim percentage As Decimal = DataValueAsDecimal(split, 8)
         Return CUtils.Round(lineValue * (percentage / 100), 2)
@@ -303,7 +303,7 @@ Partial Public Class PSFBO_Documents
         If sql Is Nothing OrElse split Is Nothing Then Return
         'START MOD DIST-5796 Issue 4 revert
         'Is this a linked split from a different database, in which case, don't delete the commitment. It's our own we want to remove, if it's still ours to delete!
-        Dim dbId As Integer = DataValueAsInt(split, DataColumns.LinkedDbId, -1)
+        Dim dbId As Integer = DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciDbId, -1)
         If dbId >= 0 AndAlso dbId <> ContextUtilities.Session.ActiveDatabaseId Then Return
         'START MOD DIST-5796 Issue 4 revert
         If CInt(split.AssocItem(DataTypes.PSFDT_COMMITMENT).State) = 0 Then 'START MOD DIST-8972
@@ -311,9 +311,9 @@ Partial Public Class PSFBO_Documents
             sql.AddTable("[M_COMMITMENTS]")
             ' The original DOCTYPE, REFNO and NominalId are used, so the stored row is still
             ' matched after those values are edited in memory.
-            sql.AddStatementPredicate(String.Format("[DOCTYPE]={0} AND [REFNO]={1} AND [NOMINAL_ID]={2}", sql.AddParameter(DataOriginalValueAsStr(split, DataColumns.DocType)), sql.AddParameter(DataOriginalValueAsInt(split, DataColumns.REFNO)), sql.AddParameter(DataOriginalValueAsInt(split, DataColumns.NominalId))))
+            sql.AddStatementPredicate(String.Format("[DOCTYPE]={0} AND [REFNO]={1} AND [NOMINAL_ID]={2}", sql.AddParameter(DataOriginalValueAsStr(split, PSFCI_NominalSplit.FieldIndices.ciDocType)), sql.AddParameter(DataOriginalValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciRefNo)), sql.AddParameter(DataOriginalValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciNominalId))))
             Dim acc As String
-            acc = DataValueAsStr(split, DataColumns.Account)
+            acc = DataValueAsStr(split, PSFCI_NominalSplit.FieldIndices.ciAccount)
             ' The account filter uses the current value, and only when it is not blank. A
             ' blank account removes commitments for every account under that document type,
             ' reference and nominal.
@@ -365,7 +365,7 @@ Partial Public Class PSFBO_Documents
             BeginEventQueue()
             BeginDocumentEventQueue()
             Dim documentId As Integer = DataOriginalValueAsInt(documentDataItem, 0)
-            SaveCommentData(documentDataItem, PSFBO_Documents_Base.Columns.COMMID)
+            SaveCommentData(documentDataItem, PSFCI_Document.FieldIndices.ciCommId)
 
             Using sql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 ' Each value below is either wrapped with AddParameter or given as a raw SQL
@@ -387,117 +387,117 @@ Partial Public Class PSFBO_Documents
                         sql.AddValue("[PREVIOUSTIME]", "[INPUTTIME]")
                     End If
                     'Delete routine will restore it to the value other applications used
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.INPUTDATE), "convert(nvarchar(11),getdate(),106)")
+                    sql.AddValue("[INPUTDATE]", "convert(nvarchar(11),getdate(),106)")
                     ' INPUTDATE above is stored as text in style 106: day, short month name
                     ' and four-digit year, which fits the 11 characters. INPUTTIME takes the
                     ' full getdate() value.
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.INPUTTIME), "getdate()")
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.USERID), sql.AddParameter(ContextUtilities.Session.LoggedUserId))
+                    sql.AddValue("[INPUTTIME]", "getdate()")
+                    sql.AddValue("[USERID]", sql.AddParameter(ContextUtilities.Session.LoggedUserId))
                 End If
 
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.DOCDATE) Then
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.DOCDATE), sql.AddParameter(DataValueAsDate(documentDataItem, PSFBO_Documents_Base.Columns.DOCDATE)))
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciDocDate) Then
+                    sql.AddValue("[DOCDATE]", sql.AddParameter(DataValueAsDate(documentDataItem, PSFCI_Document.FieldIndices.ciDocDate)))
                 End If
 
                 ' A COMMID change is written without queuing an event.
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.COMMID) Then sql.AddValue("[COMMID]", sql.AddParameter(DataValueAsInt(documentDataItem, PSFBO_Documents_Base.Columns.COMMID)))
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciCommId) Then sql.AddValue("[COMMID]", sql.AddParameter(DataValueAsInt(documentDataItem, PSFCI_Document.FieldIndices.ciCommId)))
 
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.YEAR_CODE) Then
-                    sql.AddValue("[YEARCODE]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.YEAR_CODE)))
-                    QueueDocumentEvent(documentDataItem, Nothing, "Year", PSFBO_Documents_Base.Columns.YEAR_CODE)
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciDocYear) Then
+                    sql.AddValue("[YEARCODE]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocYear)))
+                    QueueDocumentEvent(documentDataItem, Nothing, "Year", PSFCI_Document.FieldIndices.ciDocYear)
                 End If
 
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.PERIOD) Then
-                    sql.AddValue("[PERIOD]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.PERIOD)))
-                    QueueDocumentEvent(documentDataItem, Nothing, "Period", PSFBO_Documents_Base.Columns.PERIOD)
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciDocPeriod) Then
+                    sql.AddValue("[PERIOD]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciDocPeriod)))
+                    QueueDocumentEvent(documentDataItem, Nothing, "Period", PSFCI_Document.FieldIndices.ciDocPeriod)
                 End If
 
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.USERFIELD_1) Then
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.USERFIELD_1), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.USERFIELD_1)))
-                    QueueDocumentEvent(documentDataItem, Nothing, "User Field 1", PSFBO_Documents_Base.Columns.USERFIELD_1)
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciUF1) Then
+                    sql.AddValue("[USERFIELD1]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciUF1)))
+                    QueueDocumentEvent(documentDataItem, Nothing, "User Field 1", PSFCI_Document.FieldIndices.ciUF1)
                 End If
 
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.USERFIELD_2) Then
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.USERFIELD_2), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.USERFIELD_2)))
-                    QueueDocumentEvent(documentDataItem, Nothing, "User Field 2", PSFBO_Documents_Base.Columns.USERFIELD_2)
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciUF2) Then
+                    sql.AddValue("[USERFIELD2]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciUF2)))
+                    QueueDocumentEvent(documentDataItem, Nothing, "User Field 2", PSFCI_Document.FieldIndices.ciUF2)
                 End If
 
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.USERFIELD_3) Then
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.USERFIELD_3), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.USERFIELD_3)))
-                    QueueDocumentEvent(documentDataItem, Nothing, "User Field 3", PSFBO_Documents_Base.Columns.USERFIELD_3)
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciUF3) Then
+                    sql.AddValue("[USERFIELD3]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciUF3)))
+                    QueueDocumentEvent(documentDataItem, Nothing, "User Field 3", PSFCI_Document.FieldIndices.ciUF3)
                 End If
 
                 'AUTHUSER is updated by MELRETIX.
-                If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.AUTHUSER) OrElse
-                   documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.AUTH_STATUS) Then
+                If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciAuthUser) OrElse
+                   documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciAuthStatus) Then
                     ' AUTHUSER is rewritten when either AUTHUSER or AUTH_STATUS changed.
                     ' AUTH_STATUS is never written to the hold or template table.
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.AUTHUSER), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.AUTHUSER)))
+                    sql.AddValue("[AUTHUSER]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciAuthUser)))
                     If Not holdTable Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.AUTH_STATUS), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.AUTH_STATUS)))
+                        sql.AddValue("[AUTHSTATUS]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciAuthStatus)))
                     End If
                 End If
 
                 ' Currency is written only in ACC mode, and no event is queued for it.
                 If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC Then
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.CURRENCY) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.CURRENCY), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.CURRENCY)))
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciCurrency) Then
+                        sql.AddValue("[CURRENCY]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciCurrency)))
                     End If
                 End If
 
                 'This update concerns the header part of the MELRETIX table, but the data logically belongs to detail level (nominal, sales/purch. amount)
                 If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_NONE Then
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.NOMINAL) Then
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciNominal) Then
                         'Updates on the content (empty if more than one) of the "Nominal" field
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.NOMINAL), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.NOMINAL)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Nominal", PSFBO_Documents_Base.Columns.NOMINAL)
+                        sql.AddValue("[NOMINAL]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciNominal)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Nominal", PSFCI_Document.FieldIndices.ciNominal)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.CONTACTCODE) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.CONTACTCODE), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.CONTACTCODE)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Contact Code", PSFBO_Documents_Base.Columns.CONTACTCODE)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciContact) Then
+                        sql.AddValue("[CONTACTCODE]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciContact)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Contact Code", PSFCI_Document.FieldIndices.ciContact)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.LOCATION) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.LOCATION), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.LOCATION)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Location", PSFBO_Documents_Base.Columns.LOCATION)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciLocation) Then
+                        sql.AddValue("[LOCATION]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciLocation)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Location", PSFCI_Document.FieldIndices.ciLocation)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.PERSON) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.PERSON), sql.AddParameter(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.PERSON)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Person", PSFBO_Documents_Base.Columns.PERSON)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciPerson) Then
+                        sql.AddValue("[PERSON]", sql.AddParameter(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciPerson)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Person", PSFCI_Document.FieldIndices.ciPerson)
                     End If
 
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.REQUIRED_DATE) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.REQUIRED_DATE), sql.AddParameter(DataValueAsDate(documentDataItem, PSFBO_Documents_Base.Columns.REQUIRED_DATE, False)))
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciReqDate) Then
+                        sql.AddValue("[REQUIREDDATE]", sql.AddParameter(DataValueAsDate(documentDataItem, PSFCI_Document.FieldIndices.ciReqDate, False)))
                     End If
 
                     ' A missing settlement amount is written as -1.
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.SETTLEMENT_AMOUNT) Then sql.AddValue(DataName(PSFBO_Documents_Base.Columns.SETTLEMENT_AMOUNT), sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFBO_Documents_Base.Columns.SETTLEMENT_AMOUNT, -1)))
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.SOURCEREF) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.SOURCEREF), sql.AddParameter(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.SOURCEREF)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Customer Ref.", PSFBO_Documents_Base.Columns.SOURCEREF)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciSAmount) Then sql.AddValue("[SETTLEMENTAMOUNT]", sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFCI_Document.FieldIndices.ciSAmount, -1)))
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciSourceRef) Then
+                        sql.AddValue("[SOURCEREF]", sql.AddParameter(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciSourceRef)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Customer Ref.", PSFCI_Document.FieldIndices.ciSourceRef)
                     End If
                     ' UPCOUNT goes up on every save in any mode except NONE, even when no
                     ' other column changed.
-                    sql.AddValue(DataName(PSFBO_Documents_Base.Columns.UPCOUNT), "[UPCOUNT]+1")
+                    sql.AddValue("[UPCOUNT]", "[UPCOUNT]+1")
                 End If
 
                 If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.ACCOUNT) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.ACCOUNT), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.ACCOUNT)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Account", PSFBO_Documents_Base.Columns.ACCOUNT)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciAccount) Then
+                        sql.AddValue("[ACCOUNT]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciAccount)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Account", PSFCI_Document.FieldIndices.ciAccount)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.DELIVERY_COST) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.DELIVERY_COST), sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFBO_Documents_Base.Columns.DELIVERY_COST, 0)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Delivery Cost", PSFBO_Documents_Base.Columns.DELIVERY_COST)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciExtraCost) Then
+                        sql.AddValue("[DELIVERYCOST]", sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFCI_Document.FieldIndices.ciExtraCost, 0)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Delivery Cost", PSFCI_Document.FieldIndices.ciExtraCost)
                     End If
 
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.NOTES) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.NOTES), sql.AddParameter(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.NOTES)))
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciNotes) Then
+                        sql.AddValue("[NOTES]", sql.AddParameter(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciNotes)))
                     End If
 
                     'Have to know more about timing of writing header vs. detail OS etc. with respect to this implicit update of header status value. E.g, events are fired by MELRETIX on all documents.
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.STATUS) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.STATUS), sql.AddParameter(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.STATUS)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Status", PSFBO_Documents_Base.Columns.STATUS)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciOpStatus) Then
+                        sql.AddValue("[SOPSTATUS]", sql.AddParameter(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciOpStatus)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Status", PSFCI_Document.FieldIndices.ciOpStatus)
                     End If
                 End If     'APPMODE_DIST
 
@@ -506,25 +506,25 @@ Partial Public Class PSFBO_Documents
                 ' each column is set at most once.
                 If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
 
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.ACCOUNT_PO) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.ACCOUNT), sql.AddParameterN(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.ACCOUNT_PO)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Account", PSFBO_Documents_Base.Columns.ACCOUNT_PO)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciLocation2) Then
+                        sql.AddValue("[ACCOUNT]", sql.AddParameterN(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciLocation2)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Account", PSFCI_Document.FieldIndices.ciLocation2)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.ADDRESS) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.ADDRESS), sql.AddParameter(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.ADDRESS)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Address", PSFBO_Documents_Base.Columns.ADDRESS)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciAddress) Then
+                        sql.AddValue("[ADDRESS]", sql.AddParameter(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciAddress)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Address", PSFCI_Document.FieldIndices.ciAddress)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.AMOUNT) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.AMOUNT), sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFBO_Documents_Base.Columns.AMOUNT, 0)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Amount", PSFBO_Documents_Base.Columns.AMOUNT)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciAmount) Then
+                        sql.AddValue("[AMOUNT]", sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFCI_Document.FieldIndices.ciAmount, 0)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Amount", PSFCI_Document.FieldIndices.ciAmount)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.STATUS) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.STATUS), sql.AddParameter(DataValueAsStr(documentDataItem, PSFBO_Documents_Base.Columns.STATUS)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Status", PSFBO_Documents_Base.Columns.STATUS)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciOpStatus) Then
+                        sql.AddValue("[POPSTATUS]", sql.AddParameter(DataValueAsStr(documentDataItem, PSFCI_Document.FieldIndices.ciOpStatus)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Status", PSFCI_Document.FieldIndices.ciOpStatus)
                     End If
-                    If documentDataItem.ValueHasChanged(PSFBO_Documents_Base.Columns.DELIVERY_COST) Then
-                        sql.AddValue(DataName(PSFBO_Documents_Base.Columns.DELIVERY_COST), sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFBO_Documents_Base.Columns.DELIVERY_COST, 0)))
-                        QueueDocumentEvent(documentDataItem, Nothing, "Delivery Cost", PSFBO_Documents_Base.Columns.DELIVERY_COST)
+                    If documentDataItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciExtraCost) Then
+                        sql.AddValue("[SOURCINGCOST]", sql.AddParameter(DataValueAsDecimal(documentDataItem, PSFCI_Document.FieldIndices.ciExtraCost, 0)))
+                        QueueDocumentEvent(documentDataItem, Nothing, "Delivery Cost", PSFCI_Document.FieldIndices.ciExtraCost)
                     End If
                 End If     'APPMODE_PURCH
 

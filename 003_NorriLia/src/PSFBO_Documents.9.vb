@@ -35,7 +35,7 @@ Partial Public Class PSFBO_Documents
 
         ' The method returns before any queue is opened, so nothing is written or queued for these
         ' documents.
-        If (CUtils.DataValueAsStr(sourceDocumentDataItem, DI.Doc.TYPE) = InterDatabaseCommitmentDocumentType) Then
+        If (CUtils.DataValueAsStr(sourceDocumentDataItem, PSFCI_Document.FieldIndices.ciDocType) = InterDatabaseCommitmentDocumentType) Then
             ' Commitment / inter-db documents do not cascade (POs/SOs/DOCs)
             Return True
         End If
@@ -46,7 +46,7 @@ Partial Public Class PSFBO_Documents
 
         ' Only an "INV" document sets the invoice flag. That flag is what lets an advance status
         ' be reapplied further down.
-        Dim isFromInvoice As Boolean = (CUtils.DataValueAsStr(sourceDocumentDataItem, DI.Doc.TYPE) = "INV")
+        Dim isFromInvoice As Boolean = (CUtils.DataValueAsStr(sourceDocumentDataItem, PSFCI_Document.FieldIndices.ciDocType) = "INV")
 
         ' Add the changed Document
         Dim documentList As IPSFNetDataList = CreateNewDataList(GetType(PSFCL_Documents), "1=0", String.Empty, False, SecurityAccessFilter.ShowAll)
@@ -102,12 +102,12 @@ Partial Public Class PSFBO_Documents
                     docItem = documentList.Item(docCount)
                     detailItems = docItem.AssocList(DataTypes.PSFDT_DOCDETAIL)
 
-                    Dim docPeriod As String = CUtils.DataValueAsStr(docItem, DI.Doc.PERIOD)
-                    Dim docYear As String = CUtils.DataValueAsStr(docItem, DI.Doc.YEAR)
-                    Dim docDate As Date = CUtils.DataValueAsDate(docItem, DI.Doc.DATETIME)
+                    Dim docPeriod As String = CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciDocPeriod)
+                    Dim docYear As String = CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciDocYear)
+                    Dim docDate As Date = CUtils.DataValueAsDate(docItem, PSFCI_Document.FieldIndices.ciDocDate)
                     Dim commitmentCurrency As String = GetCommitmentCurrency(docItem)
 
-                    Dim docHeaderStatusChanged As Boolean = (docItem.ValueHasChanged(DI.Doc.POPSTATUS))
+                    Dim docHeaderStatusChanged As Boolean = (docItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciOpStatus))
 
                     If String.IsNullOrWhiteSpace(docPeriod) OrElse String.IsNullOrWhiteSpace(docYear) Then
                         ' Used to get the transaction period/year to commit to G/L
@@ -122,13 +122,13 @@ Partial Public Class PSFBO_Documents
 
                         ' This session ensures the detail status is updated to reflect the header status...
 
-                        If detailItem.IsNewValue(DI.DocDetail.POPSTATUS) = False AndAlso _
-                          (docHeaderStatusChanged OrElse detailItem.ValueHasChanged(DI.DocDetail.POPSTATUS)) Then
+                        If detailItem.IsNewValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus) = False AndAlso _
+                          (docHeaderStatusChanged OrElse detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciOpStatus)) Then
 
                             ' The changed document status is cascaded to the detail
                             sqlScript.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                             sqlScript.AddTable(PSFBO_Documents_Base.DetailTable)
-                            sqlScript.AddStatementPredicate("[ID]=" & sqlScript.AddParameter(CUtils.DataValueAsInt(detailItem, DI.DocDetail.ID)))
+                            sqlScript.AddStatementPredicate("[ID]=" & sqlScript.AddParameter(CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciId)))
 
                             If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
                                 ' The status inequality in the WHERE clause means no row that
@@ -136,11 +136,11 @@ Partial Public Class PSFBO_Documents
                                 ' stay as they are. PURCH writes the POPSTATUS column and every
                                 ' other mode writes SOPSTATUS, while the value always comes from
                                 ' the item's POPSTATUS field.
-                                sqlScript.AddStatementPredicate("[POPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS)))
-                                sqlScript.AddValue("[POPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS)))
+                                sqlScript.AddStatementPredicate("[POPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))
+                                sqlScript.AddValue("[POPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))
                             Else
-                                sqlScript.AddStatementPredicate("[SOPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS)))
-                                sqlScript.AddValue("[SOPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS)))
+                                sqlScript.AddStatementPredicate("[SOPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))
+                                sqlScript.AddValue("[SOPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))
                             End If
 
                             ' UPCOUNT is raised from the stored row value inside the statement,
@@ -153,7 +153,7 @@ Partial Public Class PSFBO_Documents
 
                             updatesMade = True
 
-                            QueueDocumentEvent(docItem, detailItem, "Status", DI.DocDetail.POPSTATUS)
+                            QueueDocumentEvent(docItem, detailItem, "Status", PSFCI_DocumentDetail.FieldIndices.ciOpStatus)
 
                             Select Case ContextUtilities.Session.AppMode
                                 Case MELRETIXNetSystem.AppModes.APPMODE_ACC
@@ -162,21 +162,21 @@ Partial Public Class PSFBO_Documents
                                     ' stops the header branch below from queueing it a second
                                     ' time.
                                     If detailStatusesChanged = False Then
-                                        QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, DI.Doc.ID), String.Empty)
+                                        QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId), String.Empty)
                                     End If
-                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(detailItem, DI.Doc.ID), String.Empty)
+                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciId), String.Empty)
 
                                 Case MELRETIXNetSystem.AppModes.APPMODE_DIST
                                     If detailStatusesChanged = False Then
-                                        QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, DI.Doc.ID), String.Empty)
+                                        QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId), String.Empty)
                                     End If
-                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(detailItem, DI.Doc.ID), String.Empty)
+                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciId), String.Empty)
 
                                 Case MELRETIXNetSystem.AppModes.APPMODE_PURCH
                                     If detailStatusesChanged = False Then
-                                        QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, DI.Doc.ID), String.Empty)
+                                        QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId), String.Empty)
                                     End If
-                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(detailItem, DI.Doc.ID), String.Empty)
+                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDetail, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(detailItem, PSFCI_DocumentDetail.FieldIndices.ciId), String.Empty)
                             End Select
 
                             detailStatusesChanged = True
@@ -187,24 +187,24 @@ Partial Public Class PSFBO_Documents
                         Dim sourceDocCommits As Boolean = False
                         ' A line of the configured commitment type commits only if its status
                         ' allows it. An inter-database commitment line always commits.
-                        If positiveCommitmentType = CUtils.DataValueAsStr(detailItem, DI.DocDetail.DOCTYPE) Then
-                            sourceDocCommits = CanCommit(CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS))   ' doc status if required.
+                        If positiveCommitmentType = CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDocType) Then
+                            sourceDocCommits = CanCommit(CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus))   ' doc status if required.
 
-                        ElseIf InterDatabaseCommitmentDocumentType = CUtils.DataValueAsStr(detailItem, DI.DocDetail.DOCTYPE) Then
+                        ElseIf InterDatabaseCommitmentDocumentType = CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDocType) Then
                             sourceDocCommits = True
                         End If
 
                         Dim sourceCommitPreviously As Boolean = False
                         Dim statusHasBeenAssigned As Boolean = False
-                        If (detailItem.IsNewValue(DI.DocDetail.POPSTATUS)) Then
+                        If (detailItem.IsNewValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus)) Then
                             ' If the status has been assigned, then don't try and interpret the original.
                             statusHasBeenAssigned = True
-                        ElseIf positiveCommitmentType = CUtils.DataValueAsStr(detailItem, DI.DocDetail.DOCTYPE) Then
+                        ElseIf positiveCommitmentType = CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDocType) Then
                             ' The original stored status shows whether the line committed before
                             ' this change.
-                            sourceCommitPreviously = CanCommit(CUtils.VarAsStr(detailItem.OriginalValue(DI.DocDetail.POPSTATUS)))  ' doc status if required.
+                            sourceCommitPreviously = CanCommit(CUtils.VarAsStr(detailItem.OriginalValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus)))  ' doc status if required.
 
-                        ElseIf InterDatabaseCommitmentDocumentType = CUtils.DataValueAsStr(detailItem, DI.DocDetail.DOCTYPE) Then
+                        ElseIf InterDatabaseCommitmentDocumentType = CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciDocType) Then
                             sourceCommitPreviously = True
                         End If
 
@@ -222,7 +222,7 @@ Partial Public Class PSFBO_Documents
                                 ' A split without a DATABASEID counts as the active database.
                                 ' Splits held for another positive database id are neither deleted
                                 ' nor recreated here.
-                                Dim commitDbId As Integer = CUtils.DataValueAsInt(nomSplitItem, DI.Nom.DATABASEID, ContextUtilities.Session.ActiveDatabaseId)
+                                Dim commitDbId As Integer = CUtils.DataValueAsInt(nomSplitItem, PSFCI_NominalSplit.FieldIndices.ciDbId, ContextUtilities.Session.ActiveDatabaseId)
                                 If commitDbId < 0 OrElse commitDbId = ContextUtilities.Session.ActiveDatabaseId Then
                                     ' Existing commitments are always deleted first, so recreating
                                     ' them cannot leave a duplicate. When the line no longer
@@ -244,18 +244,18 @@ Partial Public Class PSFBO_Documents
 
                     ' We should not pass detail statuses back up to the header - the cascade session has done this.
 
-                    If (docItem.IsNewValue(DI.Doc.POPSTATUS) = False AndAlso docItem.ValueHasChanged(DI.Doc.POPSTATUS)) Then
+                    If (docItem.IsNewValue(PSFCI_Document.FieldIndices.ciOpStatus) = False AndAlso docItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciOpStatus)) Then
                         updatesMade = True
 
                         sqlScript.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                         sqlScript.AddTable(PSFBO_Documents_Base.DocumentTable)
-                        sqlScript.AddStatementPredicate("[ID]=" & sqlScript.AddParameter(CUtils.DataValueAsInt(docItem, DI.Doc.ID)))
+                        sqlScript.AddStatementPredicate("[ID]=" & sqlScript.AddParameter(CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId)))
                         If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
-                            sqlScript.AddStatementPredicate("[POPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)))
-                            sqlScript.AddValue("[POPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)))
+                            sqlScript.AddStatementPredicate("[POPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)))
+                            sqlScript.AddValue("[POPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)))
                         Else
-                            sqlScript.AddStatementPredicate("[SOPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)))
-                            sqlScript.AddValue("[SOPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)))
+                            sqlScript.AddStatementPredicate("[SOPSTATUS]<>" & sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)))
+                            sqlScript.AddValue("[SOPSTATUS]", sqlScript.AddParameter(CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)))
                         End If
 
                         If Not Options.PreserveInputDate Then
@@ -264,22 +264,22 @@ Partial Public Class PSFBO_Documents
                         sqlScript.AddValue("[UPCOUNT]", "[UPCOUNT]+1")
 
                         ' Statuses have changed...
-                        QueueDocumentEvent(docItem, Nothing, "Status", DI.Doc.POPSTATUS)
+                        QueueDocumentEvent(docItem, Nothing, "Status", PSFCI_Document.FieldIndices.ciOpStatus)
 
                         Select Case ContextUtilities.Session.AppMode
                             Case MELRETIXNetSystem.AppModes.APPMODE_ACC
                                 ' The document-level event is skipped when the detail loop has
                                 ' already queued it for this document.
                                 If detailStatusesChanged = False Then
-                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, DI.Doc.ID), String.Empty)
+                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.AccountingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId), String.Empty)
                                 End If
                             Case MELRETIXNetSystem.AppModes.APPMODE_DIST
                                 If detailStatusesChanged = False Then
-                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, DI.Doc.ID), String.Empty)
+                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.SalesDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId), String.Empty)
                                 End If
                             Case MELRETIXNetSystem.AppModes.APPMODE_PURCH
                                 If detailStatusesChanged = False Then
-                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, DI.Doc.ID), String.Empty)
+                                    QueueEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.PurchasingDocument, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(docItem, PSFCI_Document.FieldIndices.ciId), String.Empty)
                                 End If
                         End Select
                     End If
@@ -328,14 +328,14 @@ Partial Public Class PSFBO_Documents
         Dim hasChanged As Boolean = False
 
         Dim docItem As IPSFNetDataItem = docs.Item(docIndex)
-        Dim headerChanged As Boolean = docItem.ValueHasChanged(DI.Doc.POPSTATUS)
+        Dim headerChanged As Boolean = docItem.ValueHasChanged(PSFCI_Document.FieldIndices.ciOpStatus)
 
-        If CUtils.DataValueAsStr(docItem, DI.Doc.TYPE) <> InterDatabaseCommitmentDocumentType Then
+        If CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciDocType) <> InterDatabaseCommitmentDocumentType Then
             ' Commitment / inter-db documents do not cascade (POs/SOs/DOCs)
 
-            Dim previousDetailStatus As String = CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)
+            Dim previousDetailStatus As String = CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)
 
-            If DoesStatusSetDetails(CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)) Then
+            If DoesStatusSetDetails(CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)) Then
                 ' Only cascade the changes if the main Document status cascades to the Document Detail level.
 
                 Dim documentDetail As IPSFNetDataList = docItem.AssocList(DataTypes.PSFDT_DOCDETAIL)
@@ -345,9 +345,9 @@ Partial Public Class PSFBO_Documents
                     ' reached through links, only lines whose status differs from the header are
                     ' visited. The header status is written onto a line only when the header
                     ' itself changed.
-                    If (docIndex = 0) OrElse (CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS) <> previousDetailStatus) Then
-                        If headerChanged AndAlso CUtils.DataValueAsStr(detailItem, DI.DocDetail.POPSTATUS) <> previousDetailStatus Then
-                            detailItem.SetValue(DI.DocDetail.POPSTATUS, previousDetailStatus)
+                    If (docIndex = 0) OrElse (CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus) <> previousDetailStatus) Then
+                        If headerChanged AndAlso CUtils.DataValueAsStr(detailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus) <> previousDetailStatus Then
+                            detailItem.SetValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus, previousDetailStatus)
                             hasChanged = True
                         End If
 
@@ -365,7 +365,7 @@ Partial Public Class PSFBO_Documents
                     Dim detailItem As IPSFNetDataItem = documentDetail.Item(detailCount)
                     ' When the header status does not set the details, only lines whose own status
                     ' changed spread to their links.
-                    If detailItem.ValueHasChanged(DI.DocDetail.POPSTATUS) Then
+                    If detailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciOpStatus) Then
                         ' Only cascade the link status changes of the detail if the LINE status has changed.
                         If CascadeLinkStatusFromDetail(detailItem, docs, 1, triggeredByInvoice) Then
                             hasChanged = True
@@ -412,14 +412,14 @@ Partial Public Class PSFBO_Documents
             Return False
         End If
 
-        If detailLineItem.State = DataStates.PSFDS_NEW AndAlso detailLineItem.ValueHasChanged(DI.DocDetail.POPSTATUS) = False Then
+        If detailLineItem.State = DataStates.PSFDS_NEW AndAlso detailLineItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciOpStatus) = False Then
             ' A new item with the default status in visually "unchanged"
             Return False
         End If
 
         ' The linked attribute of the line's status picks the direction: "F" means forward links,
         ' "B" backward links and "A" both. A blank value or "N" stops here.
-        Dim linkStatus As String = GetCachedDocStatus(CUtils.DataValueAsStr(detailLineItem, DI.DocDetail.POPSTATUS), Nothing).GetAttribute(AttributeSetLinked)
+        Dim linkStatus As String = GetCachedDocStatus(CUtils.DataValueAsStr(detailLineItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus), Nothing).GetAttribute(AttributeSetLinked)
         If String.IsNullOrWhiteSpace(linkStatus) OrElse linkStatus = "N" Then
             ' The current detail line status does not affect the linked document.
             ' A changed in the detail status does not affect any Documents connected to this detail.
@@ -427,7 +427,7 @@ Partial Public Class PSFBO_Documents
         End If
 
         Dim returnValue As Boolean = False
-        Dim parentStatus As String = CUtils.DataValueAsStr(detailLineItem, DI.DocDetail.POPSTATUS)
+        Dim parentStatus As String = CUtils.DataValueAsStr(detailLineItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)
 
         If linkStatus = "F" OrElse linkStatus = "A" Then
             ' If the current document status, MP_DOCUMENT.POPSTATUS is one that causes a forward propagation, then look for changes to Forward links.
@@ -446,7 +446,7 @@ Partial Public Class PSFBO_Documents
                 Else
                     ' Forward lines take the parent status with no value test. The cascade goes on
                     ' from them with triggeredByInvoice set to False.
-                    linkedDetailItem.SetValue(DI.DocDetail.POPSTATUS, parentStatus)
+                    linkedDetailItem.SetValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus, parentStatus)
                     returnValue = True
 
                     ' A link has changed so changes the owner document (L or H) status for the owner document linked details.
@@ -485,22 +485,22 @@ Partial Public Class PSFBO_Documents
                 ' status; with remaining 30 the sum is 90 and the line keeps its own.
                 If value + remainingValueOfThisLine >= amountToAllocate Then
 
-                    linkedBackDetailItem.SetValue(DI.DocDetail.POPSTATUS, parentStatus)
+                    linkedBackDetailItem.SetValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus, parentStatus)
 
                     ' A link has changed so changes the owner document (L or H) status for the linked details.
                     CascadeStatusFromDetails(linkedBackDetailPositionInList, documentList, triggeredByInvoice)
                     CascadeLinkStatusFromDetail(linkedBackDetailItem, documentList, depth + 1, triggeredByInvoice)
 
                     returnValue = True
-                ElseIf linkedBackDetailItem.ValueHasChanged(DI.DocDetail.POPSTATUS) Then
+                ElseIf linkedBackDetailItem.ValueHasChanged(PSFCI_DocumentDetail.FieldIndices.ciOpStatus) Then
                     ' We are lowering or moving the status of the previous document.
 
                     ' Change the current detail of the linked document to a status previous to our own if applicable.
 
                     ' Get the current status, the document type and the sob as I'll need them to find the next doctype, then find the lowest status for that doc.
-                    Dim currentStatus As String = CUtils.DataValueAsStr(linkedBackDetailItem, DI.DocDetail.POPSTATUS)
-                    Dim currentDocType As String = CUtils.DataValueAsStr(linkedBackDetailItem, DI.DocDetail.DOCTYPE)
-                    Dim currentSob As String = CUtils.DataValueAsStr(linkedBackDetailItem, DI.DocDetail.SOB)
+                    Dim currentStatus As String = CUtils.DataValueAsStr(linkedBackDetailItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus)
+                    Dim currentDocType As String = CUtils.DataValueAsStr(linkedBackDetailItem, PSFCI_DocumentDetail.FieldIndices.ciDocType)
+                    Dim currentSob As String = CUtils.DataValueAsStr(linkedBackDetailItem, PSFCI_DocumentDetail.FieldIndices.ciUserId)
 
                     Dim nextDocType As String = GetNextDocType(currentDocType)
 
@@ -516,7 +516,7 @@ Partial Public Class PSFBO_Documents
                             ' If we have an Advancing status (i.e. our next Doc has an ADVANCE status, and our current doctype has a user
                             ' with access to that ADVANCE Status and the doctype), then set the current doctype status to that STATUS.
                             If currentStatus <> advanceStatus OrElse triggeredByInvoice Then
-                                linkedBackDetailItem.SetValue(DI.DocDetail.POPSTATUS, advanceStatus)
+                                linkedBackDetailItem.SetValue(PSFCI_DocumentDetail.FieldIndices.ciOpStatus, advanceStatus)
 
                                 ' A link has changed so changes the owner document (L or H) status for the linked details.
                                 CascadeStatusFromDetails(linkedBackDetailPositionInList, documentList, triggeredByInvoice)
@@ -557,16 +557,16 @@ Partial Public Class PSFBO_Documents
         Dim hasChanged As Boolean = False
 
         Dim docItem As IPSFNetDataItem = docs.Item(docIndex)
-        If CUtils.DataValueAsStr(docItem, DI.Doc.TYPE) <> InterDatabaseCommitmentDocumentType Then
+        If CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciDocType) <> InterDatabaseCommitmentDocumentType Then
             ' Commitment / inter-db documents do not cascade (POs/SOs/DOCs)
 
-            Dim previousDocStatus As String = CUtils.DataValueAsStr(docItem, DI.Doc.POPSTATUS)
+            Dim previousDocStatus As String = CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)
 
             Dim detailItems As IPSFNetDataList = docItem.AssocList(DataTypes.PSFDT_DOCDETAIL)
 
             For detailCount As Integer = 0 To detailItems.Count - 1
                 ' Get the status session for the detail.
-                Dim detailStatus As String = CUtils.DataValueAsStr(detailItems.Item(detailCount), DI.DocDetail.POPSTATUS)
+                Dim detailStatus As String = CUtils.DataValueAsStr(detailItems.Item(detailCount), PSFCI_DocumentDetail.FieldIndices.ciOpStatus)
                 If detailStatus <> previousDocStatus Then
                     ' Will only stop at "A" or "N" status lines.
                     Dim detailStatusSet As XmlElement = GetCachedDocStatus(detailStatus, Nothing)
@@ -583,7 +583,7 @@ Partial Public Class PSFBO_Documents
                     ' header status, so the last differing line of this kind wins.
                     If detailStatusDocument = "N" Then
                         ' If the detail line is not recorded for status then just take it's status.
-                        docItem.SetValue(DI.Doc.POPSTATUS, detailStatus)
+                        docItem.SetValue(PSFCI_Document.FieldIndices.ciOpStatus, detailStatus)
                         previousDocStatus = detailStatus  ' Reset because it is now changed...
                         hasChanged = True
 
@@ -596,7 +596,7 @@ Partial Public Class PSFBO_Documents
                         ' then no further lines are examined. Lines with any other attribute value
                         ' leave the header as it is.
                         For inner = 0 To detailItems.Count - 1
-                            If CUtils.DataValueAsStr(detailItems.Item(inner), DI.DocDetail.POPSTATUS) <> detailStatus Then
+                            If CUtils.DataValueAsStr(detailItems.Item(inner), PSFCI_DocumentDetail.FieldIndices.ciOpStatus) <> detailStatus Then
                                 allMatch = False
                                 Exit For
                             End If
@@ -604,7 +604,7 @@ Partial Public Class PSFBO_Documents
 
                         If allMatch Then
                             ' All detail items have this status.
-                            docItem.SetValue(DI.Doc.POPSTATUS, detailStatus)
+                            docItem.SetValue(PSFCI_Document.FieldIndices.ciOpStatus, detailStatus)
                             hasChanged = True
                             Exit For
                         End If
@@ -721,7 +721,7 @@ Partial Public Class PSFBO_Documents
         Dim account As IPSFNetDataItem = location2.AssocItem(DataTypes.PSFDT_ACCOUNT)
         If account Is Nothing OrElse account.State <> DataStates.PSFDS_OK Then Return Nothing
         ' The result is also Nothing when the account holds no currency value.
-        Return CUtils.DataValueAsStr(account, DI.Acc.CURRENCY, Nothing)
+        Return CUtils.DataValueAsStr(account, PSFCI_Account.FieldIndices.ciCurrency, Nothing)
     End Function
 
 

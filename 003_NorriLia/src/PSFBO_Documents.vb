@@ -37,7 +37,7 @@ Partial Public Class PSFBO_Documents
                 If Options.RelaxValidation Then
                     stmt.Reset()
                     stmt.NoTableLocks = True
-                    stmt.AddStatement(TypeOfStatement.UpdateStatement)
+                    stmt.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                     stmt.AddTable("[M_PARAMNUMS]")
                     stmt.AddValue("[PARAMVALUE]", "[PARAMVALUE]+" & stmt.AddParameter(count))
                     stmt.AddStatementPredicate("[PARAMKEY]=" & stmt.AddParameter(CInt(nextKey)))
@@ -93,7 +93,7 @@ Partial Public Class PSFBO_Documents
                     If UpdateRequired Then
                         stmt.Reset()
                         stmt.NoTableLocks = True
-                        stmt.AddStatement(TypeOfStatement.UpdateStatement)
+                        stmt.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
                         stmt.AddTable("[M_PARAMNUMS]")
                         ' This reserves the block nextRef to nextRef+count-1. For example, with
                         ' the counter at 100 and count 5, it stores 105 and returns 100. If the
@@ -135,7 +135,7 @@ Partial Public Class PSFBO_Documents
 
             ' The increment runs first and is read back in the same batch, so the value returned
             ' is the one this call just reserved.
-            stmt.AddStatement(TypeOfStatement.UpdateStatement)
+            stmt.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
             ' A blank or whitespace-only account selects the nominal row of the active company.
             ' Otherwise the ledger/account row is used, with no company filter.
             If Not String.IsNullOrWhiteSpace(account) Then
@@ -186,13 +186,13 @@ Partial Public Class PSFBO_Documents
 
             Select Case documentDataItem.State
                 Case DataStates.PSFDS_NEW
-                    SetUpdateResult(rc, Add_MELRETIXDoc_Accounting(documentDataItem))
+                    SetUpdateResult(rc, Add_PSFDoc_Accounting(documentDataItem))
 
                 Case DataStates.PSFDS_OK
-                    SetUpdateResult(rc, Update_MELRETIXDoc_Accounting(documentDataItem))
+                    SetUpdateResult(rc, Update_PSFDoc_Accounting(documentDataItem))
 
                 Case DataStates.PSFDS_FORDELETION
-                    SetUpdateResult(rc, Delete_MELRETIXDoc_Accounting(documentDataItem))
+                    SetUpdateResult(rc, Delete_PSFDoc_Accounting(documentDataItem))
             End Select
 
             If rc = StatusUpdateResult.OK Then
@@ -232,13 +232,13 @@ Partial Public Class PSFBO_Documents
 
             Select Case documentDataItem.State
                 Case DataStates.PSFDS_NEW
-                    SetUpdateResult(rc, Add_MELRETIXDoc_Sales(documentDataItem))
+                    SetUpdateResult(rc, Add_PSFDoc_Sales(documentDataItem))
 
                 Case DataStates.PSFDS_OK
-                    SetUpdateResult(rc, Update_MELRETIXDoc_SalesPurch(documentDataItem))
+                    SetUpdateResult(rc, Update_PSFDoc_SalesPurch(documentDataItem))
 
                 Case DataStates.PSFDS_FORDELETION
-                    SetUpdateResult(rc, Delete_MELRETIXDoc_SalesPurch(documentDataItem))
+                    SetUpdateResult(rc, Delete_PSFDoc_SalesPurch(documentDataItem))
             End Select
 
             If rc = StatusUpdateResult.OK Then
@@ -308,13 +308,13 @@ Partial Public Class PSFBO_Documents
 
             Select Case documentDataItem.State
                 Case DataStates.PSFDS_NEW
-                    SetUpdateResult(rc, Add_MELRETIXDoc_Purchasing(documentDataItem))
+                    SetUpdateResult(rc, Add_PSFDoc_Purchasing(documentDataItem))
 
                 Case DataStates.PSFDS_OK
-                    SetUpdateResult(rc, Update_MELRETIXDoc_SalesPurch(documentDataItem))
+                    SetUpdateResult(rc, Update_PSFDoc_SalesPurch(documentDataItem))
 
                 Case DataStates.PSFDS_FORDELETION
-                    SetUpdateResult(rc, Delete_MELRETIXDoc_SalesPurch(documentDataItem))
+                    SetUpdateResult(rc, Delete_PSFDoc_SalesPurch(documentDataItem))
             End Select
 
             If isInvoice AndAlso rc = StatusUpdateResult.OK Then
@@ -345,7 +345,7 @@ Partial Public Class PSFBO_Documents
 
 #Region "ScanForSourceItems"
     Private Shared Function DoesStatusSetDetails(ByVal orderProcessingStatus As String) As Boolean
-        Dim itemDocStatus As IPSFNetDataItem = GetCachedDocStatus(orderProcessingStatus, Nothing)
+        Dim itemDocStatus As Xml.XmlElement = GetCachedDocStatus(orderProcessingStatus, Nothing)
         Return StrAsBoolean(itemDocStatus.GetAttribute(AttributeSetDetails))
     End Function
 
@@ -453,7 +453,7 @@ Partial Public Class PSFBO_Documents
                         ' Existing commitments for the line are always deleted. New ones are added
                         ' per nominal split only when the status can commit and value 52 is
                         ' non-empty, so a line that no longer qualifies loses its commitments.
-                        stmt.AddStatement(TypeOfStatement.DeleteStatement)
+                        stmt.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                         stmt.AddTable("[M_COMMITMENTS]")
                         stmt.AddStatementPredicate("[DETAIL_ID]=" & stmt.AddParameter(nDetailID))
                         stmt.AddStatementPredicate("[DOCTYPE]=" & stmt.AddParameter(sDocType))

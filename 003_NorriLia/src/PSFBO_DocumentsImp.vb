@@ -23,6 +23,14 @@ Partial Public Class PSFBO_Documents
     Private _documentEventQueueUsage As Integer = 0
 
     ''' <summary>
+    ''' Message numbers for the texts in MelretixErrors.resx.
+    ''' </summary>
+    Private Enum ErrorNumbers
+        ErriAuthByBlocksStatusTransition = 3400
+        ErriUnexpectedError = 3401
+    End Enum
+
+    ''' <summary>
     ''' Returns this same object, so authorisation calls run on this component with its transaction
     ''' settings.
     ''' </summary>
@@ -132,7 +140,7 @@ Partial Public Class PSFBO_Documents
     End Function
 
     <AutoComplete()>
-    Private Function IsAuthorisationMatch(ByVal authorisingUser As String) As Boolean _
+    Private Overloads Function IsAuthorisationMatch(ByVal authorisingUser As String) As Boolean _
        Implements IPSFBO_Authorisation.IsAuthorisationMatch
 
         ' The interface overload never applies an admin override.
@@ -151,7 +159,7 @@ Partial Public Class PSFBO_Documents
         If document.DataType <> DataTypes.PSFDT_DOCUMENT Then
             Throw New ArgumentException("A document was expected", "document")
         End If
-        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACCT Then
+        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then
             Throw New System.InvalidOperationException("This method is only valid in Accounting mode")
         End If
         ' An override is only accepted from a session already in admin mode.
@@ -197,7 +205,7 @@ Partial Public Class PSFBO_Documents
         If detail.DataType <> DataTypes.PSFDT_DOCDETAIL Then
             Throw New ArgumentException("A document detail was expected", "detail")
         End If
-        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACCT Then
+        If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then
             Throw New System.InvalidOperationException("This method is only valid in Accounting mode")
         End If
         If adminOverride AndAlso Not ContextUtilities.Session.InAdminMode Then
@@ -529,7 +537,7 @@ Partial Public Class PSFBO_Documents
             End Select
         End If
 
-        For Each split In detail.AssocList(DataTypes.PSFDT_NOMSPLIT)
+        For Each split As IPSFNetDataItem In detail.AssocList(DataTypes.PSFDT_NOMSPLIT)
             Dim splitStatus As String = CUtils.DataValueAsStr(DirectCast(split, IPSFNetDataItem), 15)
             If Not String.IsNullOrWhiteSpace(splitStatus) Then
                 Select Case splitStatus
@@ -629,7 +637,7 @@ Partial Public Class PSFBO_Documents
         Dim foundAuthorised As Boolean = False
         Dim foundRejected As Boolean = False
         Dim foundNotYetAuthorised As Boolean = False
-        Dim doDetailedChecks As Boolean = ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACCT
+        Dim doDetailedChecks As Boolean = ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC
         Dim docHeaderADStatus As String = CUtils.DataValueAsStr(document, 29)
         If Not String.IsNullOrWhiteSpace(docHeaderADStatus) Then
             Select Case docHeaderADStatus
@@ -651,7 +659,7 @@ Partial Public Class PSFBO_Documents
             End If
 
             If doDetailedChecks Then
-                For Each split In detail.AssocList(DataTypes.PSFDT_NOMSPLIT)
+                For Each split As IPSFNetDataItem In detail.AssocList(DataTypes.PSFDT_NOMSPLIT)
                     'split's level of authorisation
                     Dim splitADStatus As String = CUtils.DataValueAsStr(DirectCast(split, IPSFNetDataItem), 15)
                     If Not String.IsNullOrWhiteSpace(splitADStatus) Then
@@ -714,7 +722,7 @@ Partial Public Class PSFBO_Documents
 
         ' Only a document that this pass has just set to Authorised, in Accounting mode, gets a
         ' new period and posting.
-        If hasValidDocState AndAlso (ContextUtilities.Session.AppMode = AppModes.APPMODE_ACCT) AndAlso _
+        If hasValidDocState AndAlso (ContextUtilities.Session.AppMode = AppModes.APPMODE_ACC) AndAlso _
             (CUtils.DataValueAsStr(document, 30) = AuthorisationStatusAuthorised) Then
 
             'for acc mode only, recalculate period and posting if doc's fully authorised
@@ -765,21 +773,21 @@ Partial Public Class PSFBO_Documents
             ' The status must be recomputed first so that the completion test below sees the
             ' result of this call.
             UpdateDocumentAuthorisationStatus(mode, document)
-            Dim docStatusCode As String = CUtils.DataValueAsStr(document, DocumentAndDetailFieldIDs.BaseDocumentDocHeaderAuthorisationStatus)
+            Dim docStatusCode As String = CUtils.DataValueAsStr(document, PSFCI_Document.FieldIndices.ciAuthStatus)
             ' The document's order processing status is only changed once authorisation is final,
             ' and only when a status was supplied.
             If Not String.IsNullOrWhiteSpace(orderProcessingStatus) AndAlso IsCompletedStatus(docStatusCode) Then
                 'automatically set the order processing status if authorisation is completed
                 If (mode = AuthorisationMode.DetailLevel) AndAlso (docStatusCode = AuthorisationStatusMixed) AndAlso (Not String.IsNullOrWhiteSpace(mixedOrderProcessingStatus)) Then
                     'if fully authorised, but both Authorised and Rejected statuses exist, then set to mixedOrderProcessingStatus
-                    document.ISV(DocumentAndDetailFieldIDs.BaseDocumentStatus, mixedOrderProcessingStatus)
+                    document.ISV(PSFCI_Document.FieldIndices.ciOpStatus, mixedOrderProcessingStatus)
                 Else
                     'if fully authorised and same Authorised and Rejected statuses exist, then set to orderProcessingStatus
-                    document.ISV(DocumentAndDetailFieldIDs.BaseDocumentStatus, orderProcessingStatus)
+                    document.ISV(PSFCI_Document.FieldIndices.ciOpStatus, orderProcessingStatus)
                 End If
             End If
 
-            Dim newDocStatusCode As String = CUtils.DataValueAsStr(document, DocumentAndDetailFieldIDs.BaseDocumentStatus)
+            Dim newDocStatusCode As String = CUtils.DataValueAsStr(document, PSFCI_Document.FieldIndices.ciOpStatus)
             ' In detail-level mode the call fails if the document did not end up with the
             ' requested status (for example because the mixed status was used or authorisation is
             ' still partial) and that status has the AttributeSetDetails attribute. Returning

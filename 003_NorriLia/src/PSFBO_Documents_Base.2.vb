@@ -67,8 +67,8 @@ Partial Public Class PSFBO_Documents_Base
     ''' Does a docStatus exists (calls GetCachedDocStatus).
     ''' </summary>
     Protected Shared Function DocStatusExists(documentStatus As String) As Boolean
-        ' In Run mode this always reports False without consulting the cache.
-        If ContextUtilities.Session.AppMode = MelretixAppMode.Run Then Return False
+        ' In accounts mode this always reports False without consulting the cache.
+        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC Then Return False
         Return Not GetCachedDocStatus(documentStatus, Nothing) Is Nothing
     End Function
 
@@ -230,9 +230,9 @@ Partial Public Class PSFBO_Documents_Base
     Protected Function NominalBalanceCheck(documentDataItem As IPSFNetDataItem, minimumCheck As NomBalanceCheckType, maximumCheck As NomBalanceCheckType) As StatusUpdateResult
         NominalBalanceCheck = StatusUpdateResult.OK
         If documentDataItem Is Nothing Then Exit Function
-        ' This throws outside Run mode. When called from ValidateData_MELRETIXDoc_Accounting, the
+        ' This throws outside accounts mode. When called from ValidateData_MELRETIXDoc_Accounting, the
         ' exception is caught there and reported as a fatal error with message 1037.
-        If ContextUtilities.Session.AppMode <> MelretixAppMode.Run Then Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, ContextUtilities.Session.AppMode))
+        If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then Throw New MelretixInvalidModeException(MELRETIXErrors.FormatMessage(1009, ContextUtilities.Session.AppMode))
         Dim xmlBalanceValues As New Xml.XmlDocument
         xmlBalanceValues.LoadXml("<BALANCES />")
         Dim detailDataList = documentDataItem.AssocList(DataTypes.PSFDT_DOCDETAIL)

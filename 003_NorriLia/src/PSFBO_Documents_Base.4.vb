@@ -299,7 +299,7 @@ Partial Public Class PSFBO_Documents_Base
                 Dim lockedFields As Integer() = New Integer() {13, 12, 8, 31, 32, 10, 5, 7, 16, 15}
                 ' Only the first modified locked field is reported, because the loop returns
                 ' on it.
-                For Each field As Integer In lockedFields.Where(Function(f) detailLine.IsFieldModified(f))
+                For Each field As Integer In lockedFields.Where(Function(f) detailLine.ValueHasChanged(f))
                     Errors.LogError(1495, lineNum, detailLine.FieldName(field))
                     Return StatusUpdateResult.FatalError
                 Next

@@ -22,8 +22,8 @@ Partial Public Class PSFBO_Documents_Base
     ' Hold and template postings are not saved, so most errors are skipped for them.
     Dim doNotSaveToDatabase As Boolean = (Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD _
                                       OrElse Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
-    ' Outside Normal mode the line is always checked as if it would be saved.
-    If ContextUtilities.Session.AppMode <> AppModes.Normal Then doNotSaveToDatabase = False
+    ' Outside accounts mode the line is always checked as if it would be saved.
+    If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then doNotSaveToDatabase = False
 
     Try
       Errors.BeginUse()
@@ -157,7 +157,7 @@ Partial Public Class PSFBO_Documents_Base
       Using nominals As IPSFBO_Nominals_Base = New PSFBO_Nominals_Base
         ' The user value is cleared before its decimal check, so a value the nominal does not use
         ' is never reported.
-        If Not Options.ForceUserValues AndAlso nominals.IsUserValueRequired(nominalCode) = UserCodeModes.NotApplicable Then
+        If Not Options.ForceUserValues AndAlso nominals.IsUserValueRequired(nominalCode) = IsRequiredStates.NotRequired Then
           userValue = 0D
         End If
 
@@ -271,7 +271,7 @@ Partial Public Class PSFBO_Documents_Base
                                       OrElse Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE)
     ' With the nominal cleared, the nominal's set is never looked up and only the global set is
     ' checked.
-    If ContextUtilities.Session.AppMode <> AppModes.Normal Then
+    If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then
       doNotSaveToDatabase = False
       'clear nominal code so that all userfields in global are validated
       nominalCode = String.Empty
@@ -395,14 +395,14 @@ Exit_Function:
 
   ''' <summary>
   ''' Every path here returns True, so a line never fails on payment terms once it gets here.
-  ''' Outside Normal mode, with ignoreTerms, or with no nominal or account, nothing is written to
+  ''' Outside accounts mode, with ignoreTerms, or with no nominal or account, nothing is written to
   ''' the line.
   ''' </summary>
   Private Function ComputePaymentTerms(ByVal doc As IPSFNetDataItem, ByVal detailLine As IPSFNetDataItem, _
                                        ByVal nominalCode As String, ByVal accountCode As String, _
                                        ByVal ignoreTerms As Boolean, _
                                        ByVal netDiscountLines As ICollection(Of IPSFNetDataItem)) As Boolean
-    If ContextUtilities.Session.AppMode <> AppModes.Normal Then Return True
+    If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then Return True
 
     'Cannot check payment terms.. so get out
     If ignoreTerms OrElse String.IsNullOrWhiteSpace(accountCode) OrElse String.IsNullOrWhiteSpace(nominalCode) Then Return True
@@ -511,9 +511,9 @@ Exit_Function:
         If String.IsNullOrWhiteSpace(nominal) AndAlso Not String.IsNullOrWhiteSpace(account) Then nominal = nominals.AccountNominal(account)
 
         If String.IsNullOrWhiteSpace(nominal) Then
-          ' Outside Normal mode a missing nominal is accepted, and the account is cleared to
+          ' Outside accounts mode a missing nominal is accepted, and the account is cleared to
           ' match.
-          If ContextUtilities.Session.AppMode <> AppModes.Normal Then
+          If ContextUtilities.Session.AppMode <> AppModes.APPMODE_ACC Then
             account = String.Empty
             Return True
           Else

@@ -18,8 +18,8 @@ Partial Public Class PSFBO_Documents_Base
     ByVal lineNum As Integer,
       ByVal detailLine As IPSFNetDataItem) As Boolean
 
-    '  Only validate nominal split data when posting
-    If ContextUtilities.Session.GetMode("POST") = False Then
+    '  Only validate nominal split data when posting to the books
+    If Options.PostingDestination <> MELRETIXOpts_Documents.optPostingDestination.BOOKS Then
       ValidateNomSplits = True
       Exit Function
     End If
@@ -138,7 +138,7 @@ Partial Public Class PSFBO_Documents_Base
               ' The company owning the nominal feeds the user posting-rights check further down.
               Dim nomCompany As String = docHelper.CompanyFromNomId(ContextUtilities.Session.Database(splitLineDbId), splitNomId)
 
-              If splitNomAccess = NominalAccessStatus.NOMACCESS_NONE Then
+              If splitNomAccess = NominalAccessStatus.InvalidNominal Then
                 Errors.LogError(1460, lineNum, n + 1, nominalCode)
                 ValidateNomSplits = False
                 Exit Function
@@ -159,7 +159,7 @@ Partial Public Class PSFBO_Documents_Base
                 '  Validate the code and convert to id
                 Using accountHelper As IPSFBO_Accounts = New PSFBO_Accounts
                   If accountId = Integer.MinValue Then accountId = accountHelper.AccountId(ledger, accountCode, splitLineDbId)
-                  If accountHelper.CheckAccount(accountId, splitLineDbId) = ACCESS_NONE Then
+                  If accountHelper.CheckAccount(accountId, splitLineDbId) = IsInUse.DoesNotExist Then
                     Errors.LogError(1461, lineNum, n + 1, accountCode)
                     ValidateNomSplits = False
                     Exit Function

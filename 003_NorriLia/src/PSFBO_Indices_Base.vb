@@ -131,7 +131,7 @@ Imports System.Runtime.InteropServices
 					Using ledgerBO As IPSFBO_Ledgers_Base = New PSFBO_Ledgers_Base()
 						' Only a definite DoesNotExist rejects the ledger. Both the ledger
 						' error and the index error are logged.
-						If ledgerBO.CheckLedger(associatedList) = PSFBO_Ledgers_Base.LedgerExists.DoesNotExist Then
+						If ledgerBO.CheckLedger(associatedList) = MELRETIXBusinessObjectBase.IsInUse.DoesNotExist Then
 							Errors.LogError(1209, associatedList)
 							Errors.LogError(2602, name)
 							SetUpdateResult(res, StatusUpdateResult.FatalError)

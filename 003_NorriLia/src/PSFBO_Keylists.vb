@@ -106,11 +106,11 @@ Public Class PSFBO_Keylists
                 parendNodeId = CUtils.DataValueAsInt(parentFolderDataItem, 0)
             End If
 
-            ' The insert is refused unless the check answers DefinitelyNotInUse, so an uncertain
+            ' The insert is refused unless the check answers DoesNotExist, so an uncertain
             ' answer also blocks it. The check is scoped to the active company and the parent
             ' node.
             If CheckKeylist(keylistCode, keylistKey,
-                            ContextUtilities.Session.ActiveCompanyId, parendNodeId) <> MELRETIXBusinessObjectBase.IsInUse.DefinitelyNotInUse Then
+                            ContextUtilities.Session.ActiveCompanyId, parendNodeId) <> MELRETIXBusinessObjectBase.IsInUse.DoesNotExist Then
                 Errors.LogError(2610, keylistCode, keylistKey)
                 MELRETIXBusinessObjectBase.SetUpdateResult(sur, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
                 Return sur
@@ -192,7 +192,7 @@ Public Class PSFBO_Keylists
             Errors.BeginUse()
             Dim hierarchical As Boolean = CUtils.DataValueAsBoolean(keyListDataItem, 2)
             Dim keylist As String = CUtils.DataValueAsStr(keyListDataItem, 0)
-            If CheckKeylist(keylist) <> MELRETIXBusinessObjectBase.IsInUse.DefinitelyNotInUse Then
+            If CheckKeylist(keylist) <> MELRETIXBusinessObjectBase.IsInUse.DoesNotExist Then
                 Errors.LogError(2612, keylist)
                 MELRETIXBusinessObjectBase.SetUpdateResult(sur, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
                 Return sur
@@ -264,8 +264,8 @@ Public Class PSFBO_Keylists
             keyListItem.AssocList(DataTypes.PSFDT_KEYLISTKEY).MarkAllDeleted()
             Dim keylist As String = CUtils.DataValueAsStr(keyListItem, 0)
             ' The keylist is deleted only when the check returns something other than
-            ' DefinitelyNotInUse. Otherwise 2609 is logged and nothing is removed.
-            If CheckKeylist(keylist) = MELRETIXBusinessObjectBase.IsInUse.DefinitelyNotInUse Then
+            ' DoesNotExist. Otherwise 2609 is logged and nothing is removed.
+            If CheckKeylist(keylist) = MELRETIXBusinessObjectBase.IsInUse.DoesNotExist Then
                 Errors.LogError(2609, keylist)
                 MELRETIXBusinessObjectBase.SetUpdateResult(sur, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
                 Return sur

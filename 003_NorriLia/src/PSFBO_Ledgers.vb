@@ -12,6 +12,20 @@ Public Class PSFBO_Ledgers
     Inherits PSFBO_Ledgers_Base
     Implements IPSFBO_Ledgers
 
+    ''' <summary>Message numbers this object logs (texts in MelretixErrors.resx).</summary>
+    Friend Enum MISCCONSTANTS
+        PSFERR_MISCCONSTANTS_CANTADDTOLDLEDGER_SI = 3100
+        PSFERR_MISCCONSTANTS_CANTADDTOLDPAYTERMSPROFILE_SS = 3101
+        PSFERR_MISCCONSTANTS_CANTDELACCOUNTSFROMLEDGER_SS = 3102
+        PSFERR_MISCCONSTANTS_CANTDELFROMOLDLEDGER_S = 3103
+        PSFERR_MISCCONSTANTS_NOREADYUPDDATATYPE_I = 3104
+        PSFERR_MISCCONSTANTS_NULLDATAPARMSUPPLIED = 3105
+        PSFERR_MISCCONSTANTS_SECURITYFORDELETENOTVALID_SS = 3106
+        PSFERR_MISCCONSTANTS_SECURITYFORUPDATENOTVALID_SS = 3107
+        PSFERR_MISCCONSTANTS_UFDEFEXTSETFORLEDGER_SI = 3108
+        PSFERR_MISCCONSTANTS_UNEXPECTEDSTATEFORUPDATE_IS = 3109
+    End Enum
+
     Public Sub New()
         Mybase.New()
 
@@ -69,20 +83,20 @@ Public Class PSFBO_Ledgers
         Dim db As String
         Try
             Errors.BeginUse()
-            db = CUtils.DataValueAsStr(ledgerDataItem, LEDGER.LEDGER)
+            db = CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciLedger)
             ' Type defaults to S when the item has none, and the ADDRESSFORMAT rule below depends
             ' on this value.
-            Dim ledgerType As String = CUtils.DataValueAsStr(ledgerDataItem, LEDGER.TYPE, "S")
+            Dim ledgerType As String = CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciType, "S")
 
             ' A refused code returns before SaveCommentData or any insert, so nothing is written.
-            If CheckLedger(db) <> CheckIdErrors.NoError Then
+            If CheckLedger(db) <> IsInUse.DoesNotExist Then
                 Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_CANTADDTOLDLEDGER_SI, db)
                 SetUpdateResult(retVal, StatusUpdateResult.FatalError)
                 Return retVal
             End If
 
             ' Runs before the insert is built, which reads LEDGER.COMMID from the item afterwards.
-            SaveCommentData(ledgerDataItem, LEDGER.COMMID)
+            SaveCommentData(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciCommId)
 
             ' To prevent SQL injection checked data converted to integer, decimal or date values, and otherwise to string parameters:
             Dim ledgerID As Integer
@@ -90,48 +104,48 @@ Public Class PSFBO_Ledgers
                 sqlInsUpd.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                 sqlInsUpd.AddTable("[M_LEDGER]")
                 sqlInsUpd.AddValue("[LEDGER]", sqlInsUpd.AddParameter(db))
-                sqlInsUpd.AddValue("[TITLE]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.TITLE)))
+                sqlInsUpd.AddValue("[TITLE]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciTitle)))
                 sqlInsUpd.AddValue("[TYPE]", sqlInsUpd.AddParameter(ledgerType))
-                sqlInsUpd.AddValue("[NOMINAL]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.NOMINAL)), True)
-                sqlInsUpd.AddValue("[ACCOUNTRANGE]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ACCOUNTRANGE, "O")))
-                sqlInsUpd.AddValue("[FROMACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.FROMACCOUNT)), True)
-                sqlInsUpd.AddValue("[TOACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.TOACCOUNT)))
-                sqlInsUpd.AddValue("[ACCESS]", sqlInsUpd.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.ACCESS, 0)))
-                sqlInsUpd.AddValue("[COMMID]", sqlInsUpd.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.COMMID, 0)))
-                sqlInsUpd.AddValue("[VATDEFCTRYCODE]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.VATDEFCTRYCODE, "No")))
+                sqlInsUpd.AddValue("[NOMINAL]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciNominal)), True)
+                sqlInsUpd.AddValue("[ACCOUNTRANGE]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAccountRange, "O")))
+                sqlInsUpd.AddValue("[FROMACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciFromAccount)), True)
+                sqlInsUpd.AddValue("[TOACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciToAccount)))
+                sqlInsUpd.AddValue("[ACCESS]", sqlInsUpd.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAccess, 0)))
+                sqlInsUpd.AddValue("[COMMID]", sqlInsUpd.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciCommId, 0)))
+                sqlInsUpd.AddValue("[VATDEFCTRYCODE]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciVatDefCtryCode, "No")))
                 ' For types X and Y the ADDRESSFORMAT column is left out of the insert. For any
                 ' other type an absent value is saved as GB.
                 If Not ledgerType = "X" AndAlso Not ledgerType = "Y" Then
-                    sqlInsUpd.AddValue("[ADDRESSFORMAT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ADDRESSFORMAT, "GB")), True)
+                    sqlInsUpd.AddValue("[ADDRESSFORMAT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAddressFormat, "GB")), True)
                 End If
                 ' A new ledger always starts with CHANGEREF 0.
                 sqlInsUpd.AddValue("[CHANGEREF]", sqlInsUpd.AddParameter(0))
-                sqlInsUpd.AddValue("[DETAILSTATUS]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.DETAILSTATUS, "O")))
-                sqlInsUpd.AddValue("[EXTERNALALLOC]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.EXTERNALALLOC, "N")))
-                sqlInsUpd.AddValue("[WRITEOFFLIMIT]", sqlInsUpd.AddParameter(CUtils.DataValueAsDecimal(ledgerDataItem, LEDGER.WRITEOFFLIMIT, Decimal.Zero)))
-                sqlInsUpd.AddValue("[WRITEOFFDOCTYPE]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.WRITEOFFDOCTYPE)), True)
-                sqlInsUpd.AddValue("[CURRDIFFDOCTYPE]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.CURRDIFFDOCTYPE)), True)
+                sqlInsUpd.AddValue("[DETAILSTATUS]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciDetailStatus, "O")))
+                sqlInsUpd.AddValue("[EXTERNALALLOC]", sqlInsUpd.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciExternalAlloc, "N")))
+                sqlInsUpd.AddValue("[WRITEOFFLIMIT]", sqlInsUpd.AddParameter(CUtils.DataValueAsDecimal(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciWriteoffLimit, Decimal.Zero)))
+                sqlInsUpd.AddValue("[WRITEOFFDOCTYPE]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciWriteoffDocType)), True)
+                sqlInsUpd.AddValue("[CURRDIFFDOCTYPE]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciCurrDiffDocType)), True)
                 ' INPUTALLOWED and ADVANCEDSEARCH go through AddParameterYN, while the *_REQUIRED
                 ' flags go through AddParameter10. Update_Ledger uses the same helper for each
                 ' column, so keep them matched.
-                sqlInsUpd.AddValue("[INPUTALLOWED]", sqlInsUpd.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.INPUTALLOWED)))
-                sqlInsUpd.AddValue("[ADVANCEDSEARCH]", sqlInsUpd.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.ADVANCEDSEARCH)))
-                sqlInsUpd.AddValue("[FLAGS]", sqlInsUpd.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.FLAGS, 0)))
-                sqlInsUpd.AddValue("[VALIDATION]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.VALIDATION)), True)
-                sqlInsUpd.AddValue("[ACC_DEFAULT_TAB]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ACC_DEFAULT_TAB)), True)
-                sqlInsUpd.AddValue("[BANK_DETAILS_REQUIRED]", sqlInsUpd.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.BANK_DETAILS_REQUIRED)))
-                sqlInsUpd.AddValue("[PAYMENT_TERMS_REQUIRED]", sqlInsUpd.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.PAYMENT_TERMS_REQUIRED)))
-                sqlInsUpd.AddValue("[ROLE_VIEW]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_VIEW)), True)
-                sqlInsUpd.AddValue("[ROLE_MODIFY]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_MODIFY)), True)
-                sqlInsUpd.AddValue("[ROLE_VIEW_ACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_VIEW_ACCOUNT)), True)
-                sqlInsUpd.AddValue("[ROLE_MODIFY_ACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_MODIFY_ACCOUNT)), True)
-                sqlInsUpd.AddValue("[ROLE_POST]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_POST)), True)
+                sqlInsUpd.AddValue("[INPUTALLOWED]", sqlInsUpd.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciInputAllowed)))
+                sqlInsUpd.AddValue("[ADVANCEDSEARCH]", sqlInsUpd.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAdvancedSearch)))
+                sqlInsUpd.AddValue("[FLAGS]", sqlInsUpd.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciFlags, 0)))
+                sqlInsUpd.AddValue("[VALIDATION]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciValidation)), True)
+                sqlInsUpd.AddValue("[ACC_DEFAULT_TAB]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAccDefaultTab)), True)
+                sqlInsUpd.AddValue("[BANK_DETAILS_REQUIRED]", sqlInsUpd.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciBankDetailsRequired)))
+                sqlInsUpd.AddValue("[PAYMENT_TERMS_REQUIRED]", sqlInsUpd.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciPaymentTermsRequired)))
+                sqlInsUpd.AddValue("[ROLE_VIEW]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleView)), True)
+                sqlInsUpd.AddValue("[ROLE_MODIFY]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleModify)), True)
+                sqlInsUpd.AddValue("[ROLE_VIEW_ACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleViewAccount)), True)
+                sqlInsUpd.AddValue("[ROLE_MODIFY_ACCOUNT]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleModifyAccount)), True)
+                sqlInsUpd.AddValue("[ROLE_POST]", sqlInsUpd.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRolePost)), True)
                 sqlInsUpd.SelectIdentity()
                 ' SelectIdentity makes ExecQuery return the new row's identity. It is stored in
                 ' LEDGER.ID and used for the Insert event and as the parent ID of every new user
                 ' field below.
                 ledgerID = ExecQuery(sqlInsUpd)
-                ledgerDataItem.ISV(LEDGER.ID, ledgerID)
+                ledgerDataItem.ISV(PSFCI_Ledger.FieldIndices.ciId, ledgerID)
             End Using
 
             ' Do the event handling.
@@ -174,15 +188,15 @@ Public Class PSFBO_Ledgers
             ' skip the test, as do sessions where ledger security is not enabled.
             If Not ContextUtilities.Session.UserIsInAdminGroup AndAlso _
                     ContextUtilities.Session.IsSecurityEnabled(MELRETIXNetSession.SecurityEntity.Ledgers) _
-                    AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(ledgerDataItem, LEDGER.ROLE_MODIFY)) Then
+                    AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleModify)) Then
 
-                Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_SECURITYFORUPDATENOTVALID_SS, "Ledger", CUtils.DataOriginalValueAsStr(ledgerDataItem, LEDGER.LEDGER))
+                Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_SECURITYFORUPDATENOTVALID_SS, "Ledger", CUtils.DataOriginalValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciLedger))
                 SetUpdateResult(retVal, StatusUpdateResult.FatalError)
                 Return retVal
 
             End If
 
-            SaveCommentData(ledgerDataItem, LEDGER.COMMID)
+            SaveCommentData(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciCommId)
 
             ' DataChanged covers the ledger row itself. When it is false no UPDATE and no Change
             ' event are issued, but the user field and payment term lists below are still
@@ -195,52 +209,52 @@ Public Class PSFBO_Ledgers
                     ' if its value changed. LEDGER, TYPE, NOMINAL, ADDRESSFORMAT, DETAILSTATUS,
                     ' EXTERNALALLOC and CHANGEREF are not part of this statement, so edits to them
                     ' on an existing ledger are not saved.
-                    sqlUpdate.AddValue("[COMMID]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.COMMID, 0)))
+                    sqlUpdate.AddValue("[COMMID]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciCommId, 0)))
 
-                    If ledgerDataItem.ValueHasChanged(LEDGER.TITLE) Then _
-                    sqlUpdate.AddValue("[TITLE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.TITLE)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.VATDEFCTRYCODE) Then _
-                    sqlUpdate.AddValue("[VATDEFCTRYCODE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.VATDEFCTRYCODE, "No")))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ACCESS) Then _
-                    sqlUpdate.AddValue("[ACCESS]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.ACCESS, 0)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ACCOUNTRANGE) Then _
-                    sqlUpdate.AddValue("[ACCOUNTRANGE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ACCOUNTRANGE, "O")))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.FROMACCOUNT) Then _
-                    sqlUpdate.AddValue("[FROMACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.FROMACCOUNT)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.TOACCOUNT) Then _
-                    sqlUpdate.AddValue("[TOACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.TOACCOUNT)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.WRITEOFFLIMIT) Then _
-                    sqlUpdate.AddValue("[WRITEOFFLIMIT]", sqlUpdate.AddParameter(CUtils.DataValueAsDecimal(ledgerDataItem, LEDGER.WRITEOFFLIMIT, Decimal.Zero)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.CURRDIFFDOCTYPE) Then _
-                    sqlUpdate.AddValue("[CURRDIFFDOCTYPE]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.CURRDIFFDOCTYPE)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.INPUTALLOWED) Then _
-                    sqlUpdate.AddValue("[INPUTALLOWED]", sqlUpdate.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.INPUTALLOWED)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ADVANCEDSEARCH) Then _
-                    sqlUpdate.AddValue("[ADVANCEDSEARCH]", sqlUpdate.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.ADVANCEDSEARCH)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.FLAGS) Then _
-                    sqlUpdate.AddValue("[FLAGS]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.FLAGS, 0)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.WRITEOFFDOCTYPE) Then _
-                    sqlUpdate.AddValue("[WRITEOFFDOCTYPE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.WRITEOFFDOCTYPE)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.VALIDATION) Then _
-                    sqlUpdate.AddValue("[VALIDATION]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.VALIDATION)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ACC_DEFAULT_TAB) Then _
-                    sqlUpdate.AddValue("[ACC_DEFAULT_TAB]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ACC_DEFAULT_TAB)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.BANK_DETAILS_REQUIRED) Then _
-                    sqlUpdate.AddValue("[BANK_DETAILS_REQUIRED]", sqlUpdate.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.BANK_DETAILS_REQUIRED)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.PAYMENT_TERMS_REQUIRED) Then _
-                    sqlUpdate.AddValue("[PAYMENT_TERMS_REQUIRED]", sqlUpdate.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, LEDGER.PAYMENT_TERMS_REQUIRED)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ROLE_VIEW) Then _
-                    sqlUpdate.AddValue("[ROLE_VIEW]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_VIEW)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ROLE_MODIFY) Then _
-                    sqlUpdate.AddValue("[ROLE_MODIFY]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_MODIFY)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ROLE_VIEW_ACCOUNT) Then _
-                    sqlUpdate.AddValue("[ROLE_VIEW_ACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_VIEW_ACCOUNT)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ROLE_MODIFY_ACCOUNT) Then _
-                    sqlUpdate.AddValue("[ROLE_MODIFY_ACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_MODIFY_ACCOUNT)))
-                    If ledgerDataItem.ValueHasChanged(LEDGER.ROLE_POST) Then _
-                    sqlUpdate.AddValue("[ROLE_POST]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, LEDGER.ROLE_POST)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciTitle) Then _
+                    sqlUpdate.AddValue("[TITLE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciTitle)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciVatDefCtryCode) Then _
+                    sqlUpdate.AddValue("[VATDEFCTRYCODE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciVatDefCtryCode, "No")))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciAccess) Then _
+                    sqlUpdate.AddValue("[ACCESS]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAccess, 0)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciAccountRange) Then _
+                    sqlUpdate.AddValue("[ACCOUNTRANGE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAccountRange, "O")))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciFromAccount) Then _
+                    sqlUpdate.AddValue("[FROMACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciFromAccount)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciToAccount) Then _
+                    sqlUpdate.AddValue("[TOACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciToAccount)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciWriteoffLimit) Then _
+                    sqlUpdate.AddValue("[WRITEOFFLIMIT]", sqlUpdate.AddParameter(CUtils.DataValueAsDecimal(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciWriteoffLimit, Decimal.Zero)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciCurrDiffDocType) Then _
+                    sqlUpdate.AddValue("[CURRDIFFDOCTYPE]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciCurrDiffDocType)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciInputAllowed) Then _
+                    sqlUpdate.AddValue("[INPUTALLOWED]", sqlUpdate.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciInputAllowed)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciAdvancedSearch) Then _
+                    sqlUpdate.AddValue("[ADVANCEDSEARCH]", sqlUpdate.AddParameterYN(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAdvancedSearch)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciFlags) Then _
+                    sqlUpdate.AddValue("[FLAGS]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciFlags, 0)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciWriteoffDocType) Then _
+                    sqlUpdate.AddValue("[WRITEOFFDOCTYPE]", sqlUpdate.AddParameter(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciWriteoffDocType)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciValidation) Then _
+                    sqlUpdate.AddValue("[VALIDATION]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciValidation)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciAccDefaultTab) Then _
+                    sqlUpdate.AddValue("[ACC_DEFAULT_TAB]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciAccDefaultTab)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciBankDetailsRequired) Then _
+                    sqlUpdate.AddValue("[BANK_DETAILS_REQUIRED]", sqlUpdate.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciBankDetailsRequired)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciPaymentTermsRequired) Then _
+                    sqlUpdate.AddValue("[PAYMENT_TERMS_REQUIRED]", sqlUpdate.AddParameter10(CUtils.DataValueAsBoolean(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciPaymentTermsRequired)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciRoleView) Then _
+                    sqlUpdate.AddValue("[ROLE_VIEW]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleView)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciRoleModify) Then _
+                    sqlUpdate.AddValue("[ROLE_MODIFY]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleModify)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciRoleViewAccount) Then _
+                    sqlUpdate.AddValue("[ROLE_VIEW_ACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleViewAccount)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciRoleModifyAccount) Then _
+                    sqlUpdate.AddValue("[ROLE_MODIFY_ACCOUNT]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleModifyAccount)))
+                    If ledgerDataItem.ValueHasChanged(PSFCI_Ledger.FieldIndices.ciRolePost) Then _
+                    sqlUpdate.AddValue("[ROLE_POST]", sqlUpdate.AddParameterN(CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRolePost)))
 
-                    sqlUpdate.AddStatementPredicate("[ID]=" + sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, LEDGER.ID)))
+                    sqlUpdate.AddStatementPredicate("[ID]=" + sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciId)))
 
                     ExecQuery(sqlUpdate)
                 End Using
@@ -248,14 +262,14 @@ Public Class PSFBO_Ledgers
                 ' Do the event handling.
 
                 Using pBOMisc As IPSFBO_Misc = New PSFBO_Misc
-                    pBOMisc.RaiseMELRETIXEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.Ledger, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(ledgerDataItem, LEDGER.ID))
+                    pBOMisc.RaiseMELRETIXEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.Ledger, PSFBO_Misc_Base.MELRETIXEventType.Change, CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciId))
                 End Using
             End If
 
             ' Deal with any ledger userfields.
 
-            Dim ledgerID As Integer = CUtils.DataValueAsInt(ledgerDataItem, LEDGER.ID)
-            db = CUtils.DataValueAsStr(ledgerDataItem, LEDGER.LEDGER)
+            Dim ledgerID As Integer = CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciId)
+            db = CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciLedger)
 
             For Each ledgerUserFieldItem As IPSFNetDataItem In ledgerDataItem.AssocList(DataTypes.PSFDT_LEDGERUFDEFN)
                 SetUpdateResult(retVal, Me.UpdateData_LedgerUserfield(ledgerID, db, ledgerUserFieldItem))
@@ -293,20 +307,20 @@ Public Class PSFBO_Ledgers
             ' not from the edited value.
             If Not ContextUtilities.Session.UserIsInAdminGroup AndAlso _
                     ContextUtilities.Session.IsSecurityEnabled(MELRETIXNetSession.SecurityEntity.Ledgers) _
-                    AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(ledgerDataItem, LEDGER.ROLE_MODIFY)) Then
+                    AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciRoleModify)) Then
 
-                Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_SECURITYFORDELETENOTVALID_SS, "Ledger", CUtils.DataOriginalValueAsStr(ledgerDataItem, LEDGER.LEDGER))
+                Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_SECURITYFORDELETENOTVALID_SS, "Ledger", CUtils.DataOriginalValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciLedger))
                 SetUpdateResult(retVal, StatusUpdateResult.FatalError)
                 Return retVal
             End If
 
-            db = CUtils.DataValueAsStr(ledgerDataItem, LEDGER.LEDGER)
-            ledgerID = CUtils.DataValueAsInt(ledgerDataItem, LEDGER.ID)
+            db = CUtils.DataValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciLedger)
+            ledgerID = CUtils.DataValueAsInt(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciId)
 
             ' This test is the reverse of the one in Add_Ledger. Deletion goes on only when
-            ' CheckLedger returns something other than NoError, the same result that makes
+            ' CheckLedger returns something other than DoesNotExist, the same result that makes
             ' Add_Ledger refuse the code.
-            If CheckLedger(db) = CheckIdErrors.NoError Then
+            If CheckLedger(db) = IsInUse.DoesNotExist Then
                 Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_CANTDELFROMOLDLEDGER_S, db)
                 SetUpdateResult(retVal, StatusUpdateResult.FatalError)
                 Return retVal
@@ -432,7 +446,7 @@ Public Class PSFBO_Ledgers
                 ' Raised after the delete and given the original ledger code, as the row it
                 ' describes no longer exists.
                 pBOMisc.RaiseMELRETIXEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.Ledger, PSFBO_Misc_Base.MELRETIXEventType.Delete, ledgerID, _
-                                      CUtils.DataOriginalValueAsStr(ledgerDataItem, LEDGER.LEDGER))
+                                      CUtils.DataOriginalValueAsStr(ledgerDataItem, PSFCI_Ledger.FieldIndices.ciLedger))
             End Using
 
         Finally
@@ -480,11 +494,11 @@ Public Class PSFBO_Ledgers
             ' A ledger code passed in by the caller overrides the item's own LEDGER value. When
             ' the passed code is blank, the item's value is used instead.
             If Not String.IsNullOrWhiteSpace(ledgerCode) Then
-                termProfile.ISV(ACCTTERMS.LEDGER, ledgerCode)
+                termProfile.ISV(PSFCI_AccountTerm.FieldIndices.ciLedger, ledgerCode)
             Else
-                ledgerCode = CUtils.DataValueAsStr(termProfile, ACCTTERMS.LEDGER)
+                ledgerCode = CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciLedger)
             End If
-            Dim profile As String = CUtils.DataValueAsStr(termProfile, ACCTTERMS.PROFILE)
+            Dim profile As String = CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciProfile)
             ' The duplicate check covers only ledger-level rows (ACCOUNT IS NULL) of the active
             ' company. A duplicate leaves retVal as FatalError and skips the insert.
             If PaymentTermsProfileExists(ledgerCode, profile) Then
@@ -499,22 +513,22 @@ Public Class PSFBO_Ledgers
                     sqlInsPaymentTerm.AddTable("[D_NAMETERMS]")
                     sqlInsPaymentTerm.AddValue("[COMPANYCODE]", sqlInsPaymentTerm.AddParameter(ContextUtilities.Session.ActiveCompany))
                     sqlInsPaymentTerm.AddValue("[LEDGER]", sqlInsPaymentTerm.AddParameter(ledgerCode))
-                    sqlInsPaymentTerm.AddValue("[TERMS]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.TERMS)))
-                    sqlInsPaymentTerm.AddValue("[TERMMONTHS]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, ACCTTERMS.TERMMONTHS, 0)))
-                    sqlInsPaymentTerm.AddValue("[TERMDAYS]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, ACCTTERMS.TERMDAYS, 0)))
-                    sqlInsPaymentTerm.AddValue("[TERMRATE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, ACCTTERMS.TERMRATE, Decimal.Zero)))
-                    sqlInsPaymentTerm.AddValue("[TERMTYPE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.TERMTYPE)))
+                    sqlInsPaymentTerm.AddValue("[TERMS]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciTerms)))
+                    sqlInsPaymentTerm.AddValue("[TERMMONTHS]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermMonths, 0)))
+                    sqlInsPaymentTerm.AddValue("[TERMDAYS]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermDays, 0)))
+                    sqlInsPaymentTerm.AddValue("[TERMRATE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermRate, Decimal.Zero)))
+                    sqlInsPaymentTerm.AddValue("[TERMTYPE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermType)))
                     sqlInsPaymentTerm.AddValue("[PROFILE]", sqlInsPaymentTerm.AddParameter(profile))
-                    sqlInsPaymentTerm.AddValue("[TITLE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.TITLE)))
-                    sqlInsPaymentTerm.AddValue("[GRACEPERIOD]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, ACCTTERMS.GRACEPERIOD, 0)))
-                    sqlInsPaymentTerm.AddValue("[WRITEOFFTYPE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.WRITEOFFTYPE)))
-                    sqlInsPaymentTerm.AddValue("[WRITEOFFVALUE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, ACCTTERMS.WRITEOFFVALUE, Decimal.Zero)))
-                    sqlInsPaymentTerm.AddValue("[DISCOUNT_NOMINAL]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.DISCOUNT_NOMINAL)))    'MELRETIX572.36
+                    sqlInsPaymentTerm.AddValue("[TITLE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciTitle)))
+                    sqlInsPaymentTerm.AddValue("[GRACEPERIOD]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, PSFCI_AccountTerm.FieldIndices.ciGracePeriod, 0)))
+                    sqlInsPaymentTerm.AddValue("[WRITEOFFTYPE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciWriteoffType)))
+                    sqlInsPaymentTerm.AddValue("[WRITEOFFVALUE]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, PSFCI_AccountTerm.FieldIndices.ciWriteoffValue, Decimal.Zero)))
+                    sqlInsPaymentTerm.AddValue("[DISCOUNT_NOMINAL]", sqlInsPaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciDiscountNominal)))    'MELRETIX572.36
 
                     sqlInsPaymentTerm.SelectIdentity()
                     Dim apId As Integer = ExecQuery(sqlInsPaymentTerm)
                     ' An identity of 0 is not written back, leaving ACCTTERMS.ID as it was.
-                    If apId <> 0 Then termProfile.ISV(ACCTTERMS.ID, apId)
+                    If apId <> 0 Then termProfile.ISV(PSFCI_AccountTerm.FieldIndices.ciId, apId)
                 End Using
             End If
         Finally
@@ -549,34 +563,34 @@ Public Class PSFBO_Ledgers
                 sqlUpdatePaymentTerm.AddTable("[D_NAMETERMS]")
                 ' Rows are found by the original profile because PROFILE itself may be changed by
                 ' this statement.
-                Dim oldProfile As String = CUtils.DataOriginalValueAsStr(termProfile, ACCTTERMS.PROFILE)
+                Dim oldProfile As String = CUtils.DataOriginalValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciProfile)
                 ' No ACCOUNT predicate is added, so account rows carrying the same ledger and
                 ' profile receive the same changes.
                 sqlUpdatePaymentTerm.AddStatementPredicate(String.Format("[LEDGER]={0}", sqlUpdatePaymentTerm.AddParameter(ledgerCode)))
                 sqlUpdatePaymentTerm.AddStatementPredicate(String.Format("[PROFILE]={0}", sqlUpdatePaymentTerm.AddParameter(oldProfile)))
                 sqlUpdatePaymentTerm.AddCompanyPredicate(ContextUtilities.Session.ActiveCompany)
-                If termProfile.ValueHasChanged(ACCTTERMS.TERMS) Then _
-                    sqlUpdatePaymentTerm.AddValue("[TERMS]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.TERMS)))
-                If termProfile.ValueHasChanged(ACCTTERMS.TERMMONTHS) Then _
-                    sqlUpdatePaymentTerm.AddValue("[TERMMONTHS]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, ACCTTERMS.TERMMONTHS, 0)))
-                If termProfile.ValueHasChanged(ACCTTERMS.TERMDAYS) Then _
-                    sqlUpdatePaymentTerm.AddValue("[TERMDAYS]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, ACCTTERMS.TERMDAYS, 0)))
-                If termProfile.ValueHasChanged(ACCTTERMS.TERMRATE) Then _
-                    sqlUpdatePaymentTerm.AddValue("[TERMRATE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, ACCTTERMS.TERMRATE, Decimal.Zero)))
-                If termProfile.ValueHasChanged(ACCTTERMS.TERMTYPE) Then _
-                    sqlUpdatePaymentTerm.AddValue("[TERMTYPE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.TERMTYPE)))
-                If termProfile.ValueHasChanged(ACCTTERMS.PROFILE) Then _
-                    sqlUpdatePaymentTerm.AddValue("[PROFILE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.PROFILE)))
-                If termProfile.ValueHasChanged(ACCTTERMS.TITLE) Then _
-                    sqlUpdatePaymentTerm.AddValue("[TITLE]", sqlUpdatePaymentTerm.AddParameterN(CUtils.DataValueAsStr(termProfile, ACCTTERMS.TITLE)))
-                If termProfile.ValueHasChanged(ACCTTERMS.GRACEPERIOD) Then _
-                    sqlUpdatePaymentTerm.AddValue("[GRACEPERIOD]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, ACCTTERMS.GRACEPERIOD, 0)))
-                If termProfile.ValueHasChanged(ACCTTERMS.WRITEOFFTYPE) Then _
-                    sqlUpdatePaymentTerm.AddValue("[WRITEOFFTYPE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.WRITEOFFTYPE)))
-                If termProfile.ValueHasChanged(ACCTTERMS.WRITEOFFVALUE) Then _
-                    sqlUpdatePaymentTerm.AddValue("[WRITEOFFVALUE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, ACCTTERMS.WRITEOFFVALUE, Decimal.Zero)))
-                If termProfile.ValueHasChanged(ACCTTERMS.DISCOUNT_NOMINAL) Then _
-                    sqlUpdatePaymentTerm.AddValue("[DISCOUNT_NOMINAL]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, ACCTTERMS.DISCOUNT_NOMINAL))) 'MELRETIX572.36
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciTerms) Then _
+                    sqlUpdatePaymentTerm.AddValue("[TERMS]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciTerms)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciTermMonths) Then _
+                    sqlUpdatePaymentTerm.AddValue("[TERMMONTHS]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermMonths, 0)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciTermDays) Then _
+                    sqlUpdatePaymentTerm.AddValue("[TERMDAYS]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermDays, 0)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciTermRate) Then _
+                    sqlUpdatePaymentTerm.AddValue("[TERMRATE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermRate, Decimal.Zero)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciTermType) Then _
+                    sqlUpdatePaymentTerm.AddValue("[TERMTYPE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciTermType)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciProfile) Then _
+                    sqlUpdatePaymentTerm.AddValue("[PROFILE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciProfile)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciTitle) Then _
+                    sqlUpdatePaymentTerm.AddValue("[TITLE]", sqlUpdatePaymentTerm.AddParameterN(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciTitle)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciGracePeriod) Then _
+                    sqlUpdatePaymentTerm.AddValue("[GRACEPERIOD]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsInt(termProfile, PSFCI_AccountTerm.FieldIndices.ciGracePeriod, 0)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciWriteoffType) Then _
+                    sqlUpdatePaymentTerm.AddValue("[WRITEOFFTYPE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciWriteoffType)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciWriteoffValue) Then _
+                    sqlUpdatePaymentTerm.AddValue("[WRITEOFFVALUE]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsDecimal(termProfile, PSFCI_AccountTerm.FieldIndices.ciWriteoffValue, Decimal.Zero)))
+                If termProfile.ValueHasChanged(PSFCI_AccountTerm.FieldIndices.ciDiscountNominal) Then _
+                    sqlUpdatePaymentTerm.AddValue("[DISCOUNT_NOMINAL]", sqlUpdatePaymentTerm.AddParameter(CUtils.DataValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciDiscountNominal))) 'MELRETIX572.36
 
                 ExecQuery(sqlUpdatePaymentTerm)
             End Using
@@ -591,7 +605,7 @@ Public Class PSFBO_Ledgers
             Errors.BeginUse()
             Using sqlDeletePaymentTerm As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 ' Both statements use the original profile, as the item may hold an edited one.
-                Dim profile As String = CUtils.DataOriginalValueAsStr(termProfile, ACCTTERMS.PROFILE)
+                Dim profile As String = CUtils.DataOriginalValueAsStr(termProfile, PSFCI_AccountTerm.FieldIndices.ciProfile)
 
                 ' Amend any account payment terms using the profile to be deleted.
                 sqlDeletePaymentTerm.AddStatement(MelretixSqlHelper.TypeOfStatement.UpdateStatement)
@@ -663,11 +677,11 @@ Public Class PSFBO_Ledgers
         Dim updatestatus As StatusUpdateResult = StatusUpdateResult.OK
         Try
             Errors.BeginUse()
-            Dim userFieldId As Integer = CUtils.DataValueAsInt(ledgerUserFieldItem, LEDGERUSERFIELDS.USERFIELD_ID)
+            Dim userFieldId As Integer = CUtils.DataValueAsInt(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciUserFieldId)
 
-            ' Refused when CheckLedgerUserFieldDef reports anything but NoError for this ledger
+            ' Refused when CheckLedgerUserFieldDef reports anything but DoesNotExist for this ledger
             ' and user field pair, and the insert is then skipped.
-            If CheckLedgerUserFieldDef(ledgerId, userFieldId) <> CheckIdErrors.NoError Then
+            If CheckLedgerUserFieldDef(ledgerId, userFieldId) <> IsInUse.DoesNotExist Then
                 Errors.LogError(MISCCONSTANTS.PSFERR_MISCCONSTANTS_UFDEFEXTSETFORLEDGER_SI, ledgerCode, userFieldId)
                 SetUpdateResult(updatestatus, StatusUpdateResult.FatalError)
                 Return updatestatus
@@ -675,7 +689,7 @@ Public Class PSFBO_Ledgers
 
             ' Writes the parent ID back onto the item. When called from Add_Ledger, this is the
             ' identity just created.
-            ledgerUserFieldItem.ISV(LEDGERUSERFIELDS.LEDGER_ID, ledgerId)
+            ledgerUserFieldItem.ISV(PSFCI_LedgerUFDefn.FieldIndices.ciLedgerId, ledgerId)
 
             ' To prevent SQL injection checked data converted to integer, decimal or date values, and otherwise to string parameters:
 
@@ -684,8 +698,8 @@ Public Class PSFBO_Ledgers
                 sqlInsUserField.AddTable("[M_LEDGERUSERFIELDS]")
                 sqlInsUserField.AddValue("[LEDGER_ID]", sqlInsUserField.AddParameter(ledgerId))
                 sqlInsUserField.AddValue("[USERFIELD_ID]", sqlInsUserField.AddParameter(userFieldId))
-                sqlInsUserField.AddValue("[USERFIELD_POSITION]", sqlInsUserField.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, LEDGERUSERFIELDS.USERFIELD_POSITION)))
-                sqlInsUserField.AddValue("[MANDATORY]", sqlInsUserField.AddParameter10(CUtils.DataValueAsBoolean(ledgerUserFieldItem, LEDGERUSERFIELDS.MANDATORY)))
+                sqlInsUserField.AddValue("[USERFIELD_POSITION]", sqlInsUserField.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciUserFieldPos)))
+                sqlInsUserField.AddValue("[MANDATORY]", sqlInsUserField.AddParameter10(CUtils.DataValueAsBoolean(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciMandatory)))
 
                 ExecQuery(sqlInsUserField)
             End Using
@@ -719,10 +733,10 @@ Public Class PSFBO_Ledgers
                     ' Rows are keyed by ledger ID and user field ID together. Both
                     ' USERFIELD_POSITION and MANDATORY are rewritten whenever anything changed.
                     sqlUpdate.AddStatementPredicate(String.Format("[LEDGER_ID]={0} AND [USERFIELD_ID]={1}",
-                            sqlUpdate.AddParameter(ledgerId), sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, LEDGERUSERFIELDS.USERFIELD_ID))))
+                            sqlUpdate.AddParameter(ledgerId), sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciUserFieldId))))
 
-                    sqlUpdate.AddValue("[USERFIELD_POSITION]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, LEDGERUSERFIELDS.USERFIELD_POSITION)))
-                    sqlUpdate.AddValue("[MANDATORY]", sqlUpdate.AddParameter10(CUtils.DataValueAsBoolean(ledgerUserFieldItem, LEDGERUSERFIELDS.MANDATORY)))
+                    sqlUpdate.AddValue("[USERFIELD_POSITION]", sqlUpdate.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciUserFieldPos)))
+                    sqlUpdate.AddValue("[MANDATORY]", sqlUpdate.AddParameter10(CUtils.DataValueAsBoolean(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciMandatory)))
 
                     ExecQuery(sqlUpdate)
                 End Using
@@ -755,13 +769,13 @@ Public Class PSFBO_Ledgers
                 sqlDelete.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 sqlDelete.AddTable("[M_LEDGERUSERFIELDS]")
                 sqlDelete.AddStatementPredicate(String.Format("[LEDGER_ID]={0} AND [USERFIELD_ID]={1}",
-                        sqlDelete.AddParameter(ledgerId), sqlDelete.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, LEDGERUSERFIELDS.USERFIELD_ID))))
+                        sqlDelete.AddParameter(ledgerId), sqlDelete.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciUserFieldId))))
 
                 ' Also removes the values of this user field held for accounts of this ledger.
                 ' Values held for accounts of other ledgers are kept.
                 sqlDelete.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                 sqlDelete.AddTable("[D_ACCOUNTUSERFIELDS]")
-                sqlDelete.AddStatementPredicate("[USERFIELD_ID]=" + sqlDelete.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, LEDGERUSERFIELDS.USERFIELD_ID)))
+                sqlDelete.AddStatementPredicate("[USERFIELD_ID]=" + sqlDelete.AddParameter(CUtils.DataValueAsInt(ledgerUserFieldItem, PSFCI_LedgerUFDefn.FieldIndices.ciUserFieldId)))
                 Dim uDefPredicate As Integer = sqlDelete.AddExistsSubSelect("[M_ACCOUNT]", String.Empty)
                 sqlDelete.AddPredicate(uDefPredicate, "AND", "[ID]=[ACCOUNT_ID] AND [LEDGER_ID]=" + sqlDelete.AddParameter(ledgerId))
 

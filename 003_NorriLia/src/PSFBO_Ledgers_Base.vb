@@ -7,9 +7,9 @@ Imports System.Runtime.InteropServices
 
 ''' <summary>Ledger business component</summary>
 <ComVisible(False), Transaction(TransactionOption.NotSupported)> _
-<PSFContext> _
+<MELRETIXContext> _
 Public Class PSFBO_Ledgers_Base
-  Inherits PSFBusinessObjectBase
+  Inherits MELRETIXBusinessObjectBase
   Implements IPSFBO_Ledgers_Base
 
 #Region "Class Constants"
@@ -49,9 +49,9 @@ Public Class PSFBO_Ledgers_Base
   ''' <summary>Determines the binding status of the ledger userfield given a ledger and user field identifier</summary>
   ''' <param name="ledgerId">The ID of the ledger to check</param>
   ''' <param name="userFieldId">The identifier of the userfield to check</param>
-  ''' <returns>Returns a <c>PSFBusinessObjectBase.IsInUse</c></returns>
-  Protected Shared Function CheckLedgerUserFieldDef(ByVal ledgerId As Integer, ByVal userFieldId As Integer) As PSFBusinessObjectBase.IsInUse
-    Using pSql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+  ''' <returns>Returns a <c>MELRETIXBusinessObjectBase.IsInUse</c></returns>
+  Protected Shared Function CheckLedgerUserFieldDef(ByVal ledgerId As Integer, ByVal userFieldId As Integer) As MELRETIXBusinessObjectBase.IsInUse
+    Using pSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
       'First we try to  find the userfield attached to active accounts on the given ledger
       pSql.AddStatement()
 
@@ -68,7 +68,7 @@ Public Class PSFBO_Ledgers_Base
       pSql.AddTable(cAlias, "[D_ACCOUNTUSERFIELDS]", "[AF]")
       pSql.SetLimit(cAlias, 1, False)
       pSql.AddField(cAlias, "1")
-      pSql.AddJoin(PsfSqlHelper.JoinType.Inner, "[M_ACCOUNT]", "[A]")
+      pSql.AddJoin(MelretixSqlHelper.JoinType.Inner, "[M_ACCOUNT]", "[A]")
       pSql.AddJoinPredicate(String.Format("[A].[ID]=[AF].[ACCOUNT_ID] AND [A].[LEDGER_ID]={0}", pSql.AddParameter(ledgerId)))
       pSql.AddPredicate(cAlias, String.Empty, "[AF].[USERFIELD_ID]=[LF].[USERFIELD_ID]")
 
@@ -93,8 +93,8 @@ Public Class PSFBO_Ledgers_Base
   ''' <summary>Validate a given <c>PSFDT_LEDGER</c></summary>
   ''' <param name="ledgerDataItem"></param>
   ''' <returns>A <c>StatusUpdateResult</c></returns>
-  Protected Function ValidateData_Ledger(ByVal ledgerDataItem As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
-    Dim returnStatus As PSFBusinessObjectBase.StatusUpdateResult = PSFBusinessObjectBase.StatusUpdateResult.OK 'Default return is A-OK
+  Protected Function ValidateData_Ledger(ByVal ledgerDataItem As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
+    Dim returnStatus As MELRETIXBusinessObjectBase.StatusUpdateResult = MELRETIXBusinessObjectBase.StatusUpdateResult.OK 'Default return is A-OK
     Try
       Errors.BeginUse()
 
@@ -106,9 +106,9 @@ Public Class PSFBO_Ledgers_Base
       Dim ledgerCode As String = DataValueAsStr(ledgerDataItem, 0)
       ' Only new ledgers have their code pattern checked. The code of an existing ledger is
       ' accepted as stored.
-      If ledgerDataItem.State = DataStates.PSFDS_NEW AndAlso Not PSFNetSystem.IsCodeValidPattern(ledgerCode, 12) Then
+      If ledgerDataItem.State = DataStates.PSFDS_NEW AndAlso Not MELRETIXNetSystem.IsCodeValidPattern(ledgerCode, 12) Then
         Errors.LogError(1066, ledgerCode, "ledger code") 'Valid ledger codes need to consist of A-Z,0-9 and .-# only
-        SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+        SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
       End If
 
       'If no description, set the ledger code
@@ -120,7 +120,7 @@ Public Class PSFBO_Ledgers_Base
       ' well as a single letter.
       If ValidLedgerTypes.IndexOf(ledgerType, StringComparison.OrdinalIgnoreCase) < 0 Then
         Errors.LogError(1219, ledgerType)
-        SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+        SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
       End If
 
       'Validate the default nominal, nothing to validate if nothing is given
@@ -131,7 +131,7 @@ Public Class PSFBO_Ledgers_Base
           'We need to know the nominal exsists on at least one ledger and is not deleted..
           If CInt(bo.CheckNominalAccess(SecurityCheckType.NoCheck, defaultNominal)) = 0 Then
             Errors.LogError(1200, defaultNominal)
-            SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+            SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
           End If
         End Using
       End If
@@ -139,7 +139,7 @@ Public Class PSFBO_Ledgers_Base
       Dim acctRange As String = DataValueAsStr(ledgerDataItem, 7)
       If ValidAcctRanges.IndexOf(acctRange, StringComparison.OrdinalIgnoreCase) < 0 Then
         Errors.LogError(1220, acctRange)
-        SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+        SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
       End If
 
       'Now validate the user's right to create the object at the given level.
@@ -148,7 +148,7 @@ Public Class PSFBO_Ledgers_Base
       ' and 6 or -1 fail.
       If requestedAccessLevel < 0 OrElse requestedAccessLevel > ContextUtilities.Session.GroupAccessLevel Then
         Errors.LogError(1038, requestedAccessLevel, ContextUtilities.Session.GroupAccessLevel) '"Nominal Access Level of %1 is out of range [0-%2], access denied."
-        SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+        SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
       End If
       ' An unknown status gets no error. It is silently replaced with "N".
       Dim status As String = DataValueAsStr(ledgerDataItem, 5)
@@ -177,7 +177,7 @@ Public Class PSFBO_Ledgers_Base
         If Not String.IsNullOrWhiteSpace(dt) Then
           If CInt(bo.CheckDocType(dt)) = 0 Then
             Errors.LogError(1400, dt)
-            SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+            SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
           End If
         End If
 
@@ -185,7 +185,7 @@ Public Class PSFBO_Ledgers_Base
         If Not String.IsNullOrWhiteSpace(dt) Then
           If CInt(bo.CheckDocType(dt)) = 0 Then
             Errors.LogError(1400, dt)
-            SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+            SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
           End If
         End If
       End Using
@@ -200,7 +200,7 @@ Public Class PSFBO_Ledgers_Base
         Catch ex As Exception
           Errors.LogError(1221, re)
           Errors.LogException(ex)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
         End Try
       End If
 
@@ -211,7 +211,7 @@ Public Class PSFBO_Ledgers_Base
       If Not String.IsNullOrWhiteSpace(role) AndAlso ledgerDataItem.ValueHasChanged(25) Then
         If GetCachedRole(role) Is Nothing Then
           Errors.LogError(8014, "View", role)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
         End If
       End If
 
@@ -220,7 +220,7 @@ Public Class PSFBO_Ledgers_Base
       If Not String.IsNullOrWhiteSpace(role) AndAlso ledgerDataItem.ValueHasChanged(26) Then
         If GetCachedRole(role) Is Nothing Then
           Errors.LogError(8014, "Modify", role)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
         End If
       End If
 
@@ -229,7 +229,7 @@ Public Class PSFBO_Ledgers_Base
       If Not String.IsNullOrWhiteSpace(role) AndAlso ledgerDataItem.ValueHasChanged(29) Then
         If GetCachedRole(role) Is Nothing Then
           Errors.LogError(8014, "Post", role)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
         End If
       End If
 
@@ -238,7 +238,7 @@ Public Class PSFBO_Ledgers_Base
       If Not String.IsNullOrWhiteSpace(role) AndAlso ledgerDataItem.ValueHasChanged(27) Then
         If GetCachedRole(role) Is Nothing Then
           Errors.LogError(8014, "View Account", role)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
         End If
       End If
 
@@ -247,14 +247,14 @@ Public Class PSFBO_Ledgers_Base
       If Not String.IsNullOrWhiteSpace(role) AndAlso ledgerDataItem.ValueHasChanged(28) Then
         If GetCachedRole(role) Is Nothing Then
           Errors.LogError(8014, "Modify Account", role)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
         End If
       End If
 
       ' Ledger field checks all run and each logs its own error before this point. A failure in
       ' any of them stops here, so user-field and payment-term errors only show once the ledger
       ' fields pass.
-      If Not returnStatus = PSFBusinessObjectBase.StatusUpdateResult.OK Then Return returnStatus
+      If Not returnStatus = MELRETIXBusinessObjectBase.StatusUpdateResult.OK Then Return returnStatus
 
       'Now the associated user field didding
       Dim ufdefn As IPSFNetDataList = ledgerDataItem.AssocList(DataTypes.PSFDT_LEDGERUFDEFN)
@@ -269,14 +269,14 @@ Public Class PSFBO_Ledgers_Base
             'Duplicate detection..
             If lustDefn.Contains(defnId) Then
               Errors.LogError(1222) 'User Field allocations for ledgers must be unique
-              SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+              SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
               ' Only the first duplicate is reported. Later items in the list are not validated.
               Exit For
             End If
             'Exists..
-            If CheckUserfieldDef(String.Empty, defnId, False) = PSFBusinessObjectBase.IsInUse.DoesNotExist Then
+            If CheckUserfieldDef(String.Empty, defnId, False) = MELRETIXBusinessObjectBase.IsInUse.DoesNotExist Then
               Errors.LogError(1223, defnId) 'Invalid user field code specified.
-              SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+              SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
             End If
           End If
           lustDefn.Add(defnId)
@@ -296,7 +296,7 @@ Public Class PSFBO_Ledgers_Base
             If paymentTermNames.Contains(templ) Then
               ' The error carries the ledger code, not the duplicated template name.
               Errors.LogError(1288, ledgerCode) '"Payment Terms Duplicate Entry
-              SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+              SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
               Exit For
             End If
             'Validate them..
@@ -306,14 +306,14 @@ Public Class PSFBO_Ledgers_Base
         Next
       End If
 
-    Catch ex As PSF.PsfDataAccessLayerException
+    Catch ex As MelretixDataAccessLayerException
       TraceException(ex)
       Errors.LogException(ex)
-      returnStatus = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+      returnStatus = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
     Catch ex As Exception
       TraceException(ex)
       Errors.LogException(ex, 1037)
-      returnStatus = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+      returnStatus = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
     Finally
       Errors.EndUse()
     End Try
@@ -323,11 +323,11 @@ Public Class PSFBO_Ledgers_Base
   ''' <summary>Validate a given payment term template profile for a ledger</summary>
   ''' <param name="paymentTermProfile">The data item to sanity check</param>
   ''' <returns></returns>
-  Private Function ValidatePaymentTermProfile(ByVal paymentTermProfile As IPSFNetDataItem) As PSFBusinessObjectBase.StatusUpdateResult
+  Private Function ValidatePaymentTermProfile(ByVal paymentTermProfile As IPSFNetDataItem) As MELRETIXBusinessObjectBase.StatusUpdateResult
     ' Unmodified items and items being deleted pass unchanged, so the method can be called on any
     ' item in the list.
-    If Not paymentTermProfile.Modified OrElse paymentTermProfile.State = DataStates.PSFDS_FORDELETION Then Return PSFBusinessObjectBase.StatusUpdateResult.OK
-    Dim returnStatus As PSFBusinessObjectBase.StatusUpdateResult = PSFBusinessObjectBase.StatusUpdateResult.OK 'Default return is A-OK
+    If Not paymentTermProfile.Modified OrElse paymentTermProfile.State = DataStates.PSFDS_FORDELETION Then Return MELRETIXBusinessObjectBase.StatusUpdateResult.OK
+    Dim returnStatus As MELRETIXBusinessObjectBase.StatusUpdateResult = MELRETIXBusinessObjectBase.StatusUpdateResult.OK 'Default return is A-OK
     Try
       ' Pairs with EndUse in Finally, including when an exception or early exit leaves the Try.
       Errors.BeginUse()
@@ -337,7 +337,7 @@ Public Class PSFBO_Ledgers_Base
         If String.IsNullOrWhiteSpace(templateName) Then
           ' The template name is blank here, so the error reports the description field.
           Errors.LogError(1289, DataValueAsStr(paymentTermProfile, 5)) '"Missing template identifier for payment terms"
-          returnStatus = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+          returnStatus = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
         End If
         ' A new term with no description takes its template name as the description.
         If String.IsNullOrWhiteSpace(DataValueAsStr(paymentTermProfile, 5)) AndAlso templateName.Length >= 0 AndAlso paymentTermProfile.State = DataStates.PSFDS_NEW Then
@@ -349,7 +349,7 @@ Public Class PSFBO_Ledgers_Base
         ' goes to the check.
         If CInt(bo.CheckNominalAccess(SecurityCheckType.NoCheck, defaultNominal)) = 0 Then
           Errors.LogError(1200, defaultNominal)
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.FatalError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError)
         End If
 
         Dim vendorType As String = DataValueAsStr(paymentTermProfile, 4)
@@ -357,7 +357,7 @@ Public Class PSFBO_Ledgers_Base
         ' empty string returns 0 and would otherwise pass.
         If String.IsNullOrWhiteSpace(vendorType) OrElse "ONDM".IndexOf(vendorType, StringComparison.OrdinalIgnoreCase) < 0 Then
           Errors.LogError(1212, vendorType, "O,N,D,M") '"Invalid vendor type %1, expected one of %2"
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
         End If
 
         Dim daysPayment As Integer = DataValueAsInt(paymentTermProfile, 7)
@@ -377,7 +377,7 @@ Public Class PSFBO_Ledgers_Base
         Dim payMethod As String = DataValueAsStr(paymentTermProfile, 6)
         If String.IsNullOrWhiteSpace(payMethod) OrElse "NG".IndexOf(payMethod, StringComparison.OrdinalIgnoreCase) < 0 Then
           Errors.LogError(1213, payMethod, "N,G") '"Invalid Legacy Payment Method %1 expected one of %2"
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
         End If
 
 
@@ -390,7 +390,7 @@ Public Class PSFBO_Ledgers_Base
         Dim settlementType As String = DataValueAsStr(paymentTermProfile, 11)
         If String.IsNullOrWhiteSpace(settlementType) OrElse "PA".IndexOf(settlementType, StringComparison.OrdinalIgnoreCase) < 0 Then
           Errors.LogError(1215, settlementType, "P,A") '"Invalid Settlement Terms Method %1 expected one of %2"
-          SetUpdateResult(returnStatus, PSFBusinessObjectBase.StatusUpdateResult.RecoverableError)
+          SetUpdateResult(returnStatus, MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError)
         End If
 
         Dim stlDiscPc As Decimal = DataValueAsDecimal(paymentTermProfile, 12)
@@ -398,14 +398,14 @@ Public Class PSFBO_Ledgers_Base
 
       End Using
 
-    Catch ex As PSF.PsfDataAccessLayerException
+    Catch ex As MelretixDataAccessLayerException
       TraceException(ex)
       Errors.LogException(ex)
-      returnStatus = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+      returnStatus = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
     Catch ex As Exception
       TraceException(ex)
       Errors.LogException(ex, 1037)
-      returnStatus = PSFBusinessObjectBase.StatusUpdateResult.FatalError
+      returnStatus = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
     Finally
       Errors.EndUse()
     End Try
@@ -427,9 +427,9 @@ Public Class PSFBO_Ledgers_Base
   ''' If given a valid ledger code, a filled <c>PSFCI_Ledger</c> is returned
   ''' </remarks>
   <AutoComplete()> _
-  Public Function Ledger(ByVal ledgerCode As String) As PSF.IPSFNetDataItem Implements IPSFBO_Ledgers_Base.Ledger
+  Public Function Ledger(ByVal ledgerCode As String) As IPSFNetDataItem Implements IPSFBO_Ledgers_Base.Ledger
     Try
-      Dim ldg As PSF.IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Ledger), False)
+      Dim ldg As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Ledger), False)
       ' Field 0 holds the ledger code. The overload taking an id sets field 18 instead.
       ldg.InitValue(0, ledgerCode)
       ' The item is marked OK rather than new, so it is not treated as a ledger to be created.
@@ -449,9 +449,9 @@ Public Class PSFBO_Ledgers_Base
   ''' If given a valid ledger Id, a filled <c>PSFCI_Ledger</c> is returned
   ''' </remarks>
   <AutoComplete()> _
-  Public Function Ledger(ByVal ledgerId As Integer) As PSF.IPSFNetDataItem Implements IPSFBO_Ledgers_Base.Ledger
+  Public Function Ledger(ByVal ledgerId As Integer) As IPSFNetDataItem Implements IPSFBO_Ledgers_Base.Ledger
     Try
-      Dim ldg As PSF.IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Ledger), False)
+      Dim ldg As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Ledger), False)
       ' Field 18 holds the ledger id.
       ldg.InitValue(18, ledgerId)
       ldg.State = DataStates.PSFDS_OK
@@ -471,7 +471,7 @@ Public Class PSFBO_Ledgers_Base
   ''' Applies the relevant <c>ReadLedger</c> access based on the group access level to filter the list based on privilege
   ''' </remarks>
   <AutoComplete()> _
-  Public Function LedgerList(ByVal filter As String, ByVal order As String, ByVal securityFilter As SecurityAccessFilter) As PSF.IPSFNetDataList Implements IPSFBO_Ledgers_Base.LedgerList
+  Public Function LedgerList(ByVal filter As String, ByVal order As String, ByVal securityFilter As SecurityAccessFilter) As IPSFNetDataList Implements IPSFBO_Ledgers_Base.LedgerList
     Try
       Return CreateNewDataList(GetType(PSFCL_Ledgers), filter, order, False, securityFilter)
     Catch ex As Exception
@@ -491,7 +491,7 @@ Public Class PSFBO_Ledgers_Base
   ''' Applies the relevant <c>ReadLedger</c> access based on the group access level to filter the list based on privilege
   ''' </remarks>
   <AutoComplete()> _
-  Public Function LedgerList(ByVal filter As String, ByVal order As String) As PSF.IPSFNetDataList Implements IPSFBO_Ledgers_Base.LedgerList
+  Public Function LedgerList(ByVal filter As String, ByVal order As String) As IPSFNetDataList Implements IPSFBO_Ledgers_Base.LedgerList
     ' No security filter is applied when none is given.
     Return LedgerList(filter, order, SecurityAccessFilter.ShowAll)
   End Function
@@ -503,7 +503,7 @@ Public Class PSFBO_Ledgers_Base
   ''' Applies the relevant <c>ReadLedger</c> access based on the group access level to filter the list based on privilege
   ''' </remarks>
   <AutoComplete()> _
-  Public Function LedgerList(ByVal filter As String) As PSF.IPSFNetDataList Implements IPSFBO_Ledgers_Base.LedgerList
+  Public Function LedgerList(ByVal filter As String) As IPSFNetDataList Implements IPSFBO_Ledgers_Base.LedgerList
     ' No order and no security filter are applied when none are given.
     Return LedgerList(filter, String.Empty, SecurityAccessFilter.ShowAll)
   End Function
@@ -516,7 +516,7 @@ Public Class PSFBO_Ledgers_Base
     ' A blank code returns DoesNotExist without querying.
     If String.IsNullOrWhiteSpace(ledgerCode) Then Return IsInUse.DoesNotExist
     Try
-      Using pSql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+      Using pSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
         'Security implications? - There site is essnetially trusted
         pSql.NoTableLocks = True
 
@@ -576,7 +576,7 @@ Public Class PSFBO_Ledgers_Base
     ' Integer.MinValue is treated as "no id" and returns DoesNotExist without querying.
     If ledgerId = Integer.MinValue Then Return IsInUse.DoesNotExist
     Try
-      Using pSql As New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+      Using pSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
         'Security implications? - There site is essnetially trusted
         pSql.NoTableLocks = True
 

@@ -29,6 +29,21 @@ Public Class PSFBO_Locations_Base
     Inherits MELRETIXBusinessObjectBase
     Implements IPSFBO_Locations_Base
 
+    ''' <summary>
+    ''' Numbers of the messages this object logs; the texts are in MelretixErrors.resx.
+    ''' </summary>
+    Friend Enum MELRETIXErrNumbers
+        PSFERR_INV_DATA_VALUE_PP = 3200
+        PSFERR_INV_VALUE_PP = 3201
+        PSFERR_NO_ACCESS_PERM_P = 3202
+        PSFERR_NO_A_ACCESS_PERM_PP = 3203
+        PSFERR_NO_DATA_ITEM = 3204
+        PSFERR_NO_DATA_LIST = 3205
+        PSFERR_NO_PROJ_ACCESS_PERM_P = 3206
+        PSFERR_OBJECT_TYPE_NOT_SUPPORTED_P = 3207
+        PSFERR_UNEXPECTED_ERROR = 3208
+    End Enum
+
     Public Sub New()
         MyBase.New()
     End Sub
@@ -124,7 +139,7 @@ Public Class PSFBO_Locations_Base
             If locationDataItem Is Nothing OrElse locationDataItem.State = DataStates.PSFDS_FORDELETION Then Exit Try
 
             'Perform simple checks on our main data object before looking at associated ones
-            Dim locnCode As String = DataValueAsStr(locationDataItem, CInt(AT_Location.locationCode))
+            Dim locnCode As String = DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciLocation))
             'Generate location code if necessary. This doesn't need an identity allocation so we can do it at validation time.
             If String.IsNullOrWhiteSpace(locnCode) Then
                 ' The generated code is written back into the item, so later steps and the
@@ -135,7 +150,7 @@ Public Class PSFBO_Locations_Base
                 Errors.LogError(MELRETIXErrNumbers.PSFERR_INV_VALUE_PP, locnCode, "location code")
                 SetUpdateResult(uRes, StatusUpdateResult.FatalError)
             End If
-            Dim locnType As String = DataValueAsStr(locationDataItem, CInt(AT_Location.locationType))
+            Dim locnType As String = DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciLocationType))
             ' A blank type defaults by app mode. The tax billing and delivery names then
             ' default to the same type value when blank.
             If String.IsNullOrWhiteSpace(locnType) Then
@@ -144,47 +159,47 @@ Public Class PSFBO_Locations_Base
                 Else
                     locnType = "SUPPLIERS"
                 End If
-                locationDataItem.ISV(AT_Location.locationType, locnType)
+                locationDataItem.ISV(PSFCI_Location.FieldIndices.ciLocationType, locnType)
             End If
-            If String.IsNullOrWhiteSpace(DataValueAsStr(locationDataItem, CInt(AT_Location.taxBillingName))) Then
-                locationDataItem.ISV(AT_Location.taxBillingName, locnType)
+            If String.IsNullOrWhiteSpace(DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciTaxBillingName))) Then
+                locationDataItem.ISV(PSFCI_Location.FieldIndices.ciTaxBillingName, locnType)
             End If
-            If String.IsNullOrWhiteSpace(DataValueAsStr(locationDataItem, CInt(AT_Location.taxDeliveryName))) Then
-                locationDataItem.ISV(AT_Location.taxDeliveryName, locnType)
+            If String.IsNullOrWhiteSpace(DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciTaxDeliveryName))) Then
+                locationDataItem.ISV(PSFCI_Location.FieldIndices.ciTaxDeliveryName, locnType)
             End If
             Using nbo As IPSFBO_Nominals_Base = New PSFBO_Nominals_Base
                 'Check existing nominal access permission for this operator. This raises the appropriate error if not ok.
-                Dim nomCode As String = DataValueAsStr(locationDataItem, CInt(AT_Location.nominalCode))
+                Dim nomCode As String = DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciNominal))
                 ' After a failed nominal check nomCode is cleared, so the account check below
                 ' is skipped for that nominal.
-                If Not String.IsNullOrWhiteSpace(nomCode) AndAlso nbo.CheckNominalAccess(SecurityCheckType.NoCheck, nomCode) = False Then
+                If Not String.IsNullOrWhiteSpace(nomCode) AndAlso nbo.CheckNominalAccess(SecurityCheckType.NoCheck, nomCode) = NominalAccessStatus.InvalidNominal Then
                     Errors.LogError(MELRETIXErrNumbers.PSFERR_NO_ACCESS_PERM_P, nomCode)
                     SetUpdateResult(uRes, StatusUpdateResult.FatalError)
                     nomCode = String.Empty
                 End If
                 'Check existing account access permission for this combo if account is specified.
                 If Not String.IsNullOrWhiteSpace(nomCode) Then
-                    Dim accCode As String = DataValueAsStr(locationDataItem, CInt(AT_Location.locationAccount))
-                    If Not String.IsNullOrWhiteSpace(accCode) AndAlso nbo.CheckNominalAccountAccess(SecurityCheckType.NoCheck, nomCode, accCode) <= AccountAccessTypes.NoAccess Then
+                    Dim accCode As String = DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciAccount))
+                    If Not String.IsNullOrWhiteSpace(accCode) AndAlso nbo.CheckNominalAccountAccess(SecurityCheckType.NoCheck, nomCode, accCode) <= NominalAccountAccessStatus.InvalidNominal Then
                         Errors.LogError(MELRETIXErrNumbers.PSFERR_NO_A_ACCESS_PERM_PP, nomCode, accCode)
                         SetUpdateResult(uRes, StatusUpdateResult.FatalError)
                     End If
                 End If
                 'Check existing nominal access permission for this operator. This raises the appropriate error if not ok.
-                Dim plNom As Integer = DataValueAsInt(locationDataItem, CInt(AT_Location.projectLedgerNominal), Integer.MinValue)
-                If plNom <> Integer.MinValue AndAlso nbo.CheckNominalAccess(SecurityCheckType.NoCheck, plNom) = False Then
+                Dim plNom As Integer = DataValueAsInt(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciVatNominalId), Integer.MinValue)
+                If plNom <> Integer.MinValue AndAlso nbo.CheckNominalAccess(SecurityCheckType.NoCheck, plNom) = NominalAccessStatus.InvalidNominal Then
                     Errors.LogError(MELRETIXErrNumbers.PSFERR_NO_PROJ_ACCESS_PERM_P, plNom)
                     SetUpdateResult(uRes, StatusUpdateResult.FatalError)
                 End If
                 '06/06/2016 Performance 600.21
                 Using aBO As IPSFBO_Accounts_Base = New PSFBO_Accounts_Base
-                    Dim accTitle As String = DataValueAsStr(locationDataItem, CInt(AT_Location.locationAccountName))
+                    Dim accTitle As String = DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciTitle))
                     Errors.LogError(MELRETIXErrNumbers.PSFERR_NO_A_ACCESS_PERM_PP, nomCode, accTitle)
                     ' The account name is looked up only when blank, so a caller-supplied name
                     ' is kept.
                     If String.IsNullOrWhiteSpace(accTitle) Then
-                        accTitle = aBO.AccountTitle(nbo.Ledger(nomCode), DataValueAsStr(locationDataItem, CInt(AT_Location.locationAccount)))
-                        locationDataItem.ISV(AT_Location.locationAccountName, accTitle)
+                        accTitle = aBO.AccountTitle(nbo.Ledger(nomCode), DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciAccount)))
+                        locationDataItem.ISV(PSFCI_Location.FieldIndices.ciTitle, accTitle)
                     End If
                 End Using
             End Using
@@ -192,7 +207,7 @@ Public Class PSFBO_Locations_Base
             If Not String.IsNullOrWhiteSpace(locnCode) Then
                 Dim contactList As IPSFNetDataList = locationDataItem.AssocList(DataTypes.PSFDT_CONTACT)
                 For Each contactDataItem As IPSFNetDataItem In contactList
-                    contactDataItem.ISV(AT_Contact.locationCode, locnCode)
+                    contactDataItem.ISV(PSFCI_Contact.FieldIndices.ciLocation, locnCode)
                     SetUpdateResult(uRes, ValidateData_Contact(contactDataItem))
                 Next
             End If
@@ -222,7 +237,7 @@ Public Class PSFBO_Locations_Base
     ''' </summary>
     Protected Shared Function GenerateLocationCode(ByVal locationDataItem As IPSFNetDataItem) As String
         Dim newCode As String = String.Empty
-        Dim baseCode As String = DataValueAsStr(locationDataItem, AT_Location.locationAccount)
+        Dim baseCode As String = DataValueAsStr(locationDataItem, PSFCI_Location.FieldIndices.ciAccount)
         ' With no account code the base is the literal NEWLOCN.
         If String.IsNullOrWhiteSpace(baseCode) Then baseCode = "NEWLOCN"
         Using sh As New MelretixSqlHelper(Session.ActiveDatabase)
@@ -285,7 +300,7 @@ Public Class PSFBO_Locations_Base
                 End If
             End If
         End Using
-        locationDataItem.ISV(AT_Location.locationCode, newCode)
+        locationDataItem.ISV(PSFCI_Location.FieldIndices.ciLocation, newCode)
         Return newCode
     End Function
 
@@ -296,15 +311,15 @@ Public Class PSFBO_Locations_Base
     ''' and so on when taken.
     ''' </summary>
     Protected Shared Function GenerateContactCode(ByVal locationCode As String, ByVal contactDataItem As IPSFNetDataItem) As String
-        Dim newCode As String = DataValueAsStr(contactDataItem, AT_Contact.contactName)
+        Dim newCode As String = DataValueAsStr(contactDataItem, PSFCI_Contact.FieldIndices.ciForenames)
         If Not String.IsNullOrWhiteSpace(newCode) Then
-            Dim endName As String = DataValueAsStr(contactDataItem, AT_Contact.contactSurname)
+            Dim endName As String = DataValueAsStr(contactDataItem, PSFCI_Contact.FieldIndices.ciSurname)
             If Not String.IsNullOrWhiteSpace(endName) Then
                 newCode = newCode & endName.Substring(0, 1)
             End If
         Else
             'No contact name - fall back on surname instead.
-            newCode = DataValueAsStr(contactDataItem, AT_Contact.contactSurname)
+            newCode = DataValueAsStr(contactDataItem, PSFCI_Contact.FieldIndices.ciSurname)
         End If
         If Not String.IsNullOrWhiteSpace(newCode) Then
             If newCode.Length > 12 Then newCode = newCode.Substring(0, 12)
@@ -366,9 +381,9 @@ Public Class PSFBO_Locations_Base
                 End If
             End If
         End Using
-        contactDataItem.ISV(AT_Contact.contactCode, autoCode)
+        contactDataItem.ISV(PSFCI_Contact.FieldIndices.ciContactCode, autoCode)
         ' Returns the value as read back from the item, not the local autoCode.
-        Return DataValueAsStr(contactDataItem, AT_Contact.contactCode)
+        Return DataValueAsStr(contactDataItem, PSFCI_Contact.FieldIndices.ciContactCode)
     End Function
 
     ''' <summary>
@@ -382,7 +397,7 @@ Public Class PSFBO_Locations_Base
             If contactDataItem Is Nothing OrElse contactDataItem.State = DataStates.PSFDS_FORDELETION Then Exit Try
 
             'Perform simple checks on our main data object before looking at associated ones
-            Dim contCode As String = DataValueAsStr(contactDataItem, AT_Contact.contactCode)
+            Dim contCode As String = DataValueAsStr(contactDataItem, PSFCI_Contact.FieldIndices.ciContactCode)
             If contactDataItem.State = DataStates.PSFDS_NEW AndAlso Not IsCodeValidPattern(contCode, MELRETIXNetSystem.PatternCheckCode.ContactCode) Then
                 Errors.LogError(MELRETIXErrNumbers.PSFERR_INV_VALUE_PP, contCode, "contact code")
                 SetUpdateResult(uRes, StatusUpdateResult.FatalError)
@@ -421,7 +436,7 @@ Public Class PSFBO_Locations_Base
             ' The item is returned with state OK rather than NEW, so ValidateData_Location
             ' does not apply the new-item code pattern check to it.
             Dim returnData As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Location), False)
-            returnData.InitValue(AT_Location.locationCode, locationCode)
+            returnData.InitValue(PSFCI_Location.FieldIndices.ciLocation, locationCode)
             returnData.State = DataStates.PSFDS_OK
             Return returnData
 
@@ -486,8 +501,8 @@ Public Class PSFBO_Locations_Base
     <AutoComplete()>
     Public Function Contact(ByVal locationCode As String, ByVal contactCode As String) As IPSFNetDataItem Implements IPSFBO_Locations_Base.Contact
         Dim returnData As IPSFNetDataItem = CreateNewDataItem(GetType(PSFCI_Contact), False)
-        returnData.InitValue(AT_Contact.locationCode, locationCode)
-        returnData.InitValue(AT_Contact.contactCode, contactCode)
+        returnData.InitValue(PSFCI_Contact.FieldIndices.ciLocation, locationCode)
+        returnData.InitValue(PSFCI_Contact.FieldIndices.ciContactCode, contactCode)
         returnData.State = DataStates.PSFDS_OK
         Return returnData
     End Function
@@ -526,7 +541,7 @@ Public Class PSFBO_Locations_Base
             For lp As Integer = 0 To dataList.Count - 1
                 ' Each item goes through the single-item overload, so the Validated
                 ' short-circuit and the type checks apply per item.
-                SetUpdateResult(uRes, ValidateData(dataList(lp)))
+                SetUpdateResult(uRes, ValidateData(dataList.Item(lp)))
             Next
             Return uRes
         Finally

@@ -415,7 +415,7 @@ Public Class PSFBO_Misc
             '--------------------------------------------------------
             '   Validate userfield title
             '--------------------------------------------------------
-            Dim userfieldTitle As String = CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.TITLE)
+            Dim userfieldTitle As String = CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciTitle)
 
             ' Any result other than NotInUse blocks the insert, so a title whose status is
             ' anything but clearly free is refused too. Error 1050 carries the title. Deleting
@@ -439,12 +439,12 @@ Public Class PSFBO_Misc
                 sqlHelper.AddTable("[M_USERFIELDS]")
 
                 sqlHelper.AddValue("[TITLE]", sqlHelper.AddParameter(userfieldTitle))
-                sqlHelper.AddValue("[DATA_TYPE]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, udt_UserfieldDefinition.DATA_TYPE)))
-                sqlHelper.AddValue("[KEYLIST]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.KEYLIST)), True)
-                sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.DESCRIPTION)), True)
+                sqlHelper.AddValue("[DATA_TYPE]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciType)))
+                sqlHelper.AddValue("[KEYLIST]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciKeyList)), True)
+                sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciDescription)), True)
                 ' A missing ledger ID is read as Integer.MinValue and goes through
                 ' AddParameterN, the same way as the optional KEYLIST and DESCRIPTION columns.
-                sqlHelper.AddValue("[LEDGER_ID]", sqlHelper.AddParameterN(CUtils.DataValueAsInt(userfieldDefinitionDataItem, udt_UserfieldDefinition.LEDGER_ID, Integer.MinValue)))
+                sqlHelper.AddValue("[LEDGER_ID]", sqlHelper.AddParameterN(CUtils.DataValueAsInt(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciLedgerId, Integer.MinValue)))
 
                 ' execute query
                 ExecQuery(sqlHelper)
@@ -486,22 +486,22 @@ Public Class PSFBO_Misc
 
                     sqlHelper.AddTable("[M_USERFIELDS]")
 
-                    sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, udt_UserfieldDefinition.ID)))
+                    sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciId)))
 
-                    If userfieldDefinitionDataItem.ValueHasChanged(udt_UserfieldDefinition.TITLE) Then _
-                        sqlHelper.AddValue("[TITLE]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.TITLE)))
+                    If userfieldDefinitionDataItem.ValueHasChanged(PSFCI_UserFieldDefinition.FieldIndices.ciTitle) Then _
+                        sqlHelper.AddValue("[TITLE]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciTitle)))
 
-                    If userfieldDefinitionDataItem.ValueHasChanged(udt_UserfieldDefinition.DATA_TYPE) Then _
-                        sqlHelper.AddValue("[DATA_TYPE]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, udt_UserfieldDefinition.DATA_TYPE)))
+                    If userfieldDefinitionDataItem.ValueHasChanged(PSFCI_UserFieldDefinition.FieldIndices.ciType) Then _
+                        sqlHelper.AddValue("[DATA_TYPE]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciType)))
 
-                    If userfieldDefinitionDataItem.ValueHasChanged(udt_UserfieldDefinition.KEYLIST) Then _
-                        sqlHelper.AddValue("[KEYLIST]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.KEYLIST)))
+                    If userfieldDefinitionDataItem.ValueHasChanged(PSFCI_UserFieldDefinition.FieldIndices.ciKeyList) Then _
+                        sqlHelper.AddValue("[KEYLIST]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciKeyList)))
 
-                    If userfieldDefinitionDataItem.ValueHasChanged(udt_UserfieldDefinition.DESCRIPTION) Then _
-                        sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.DESCRIPTION)))
+                    If userfieldDefinitionDataItem.ValueHasChanged(PSFCI_UserFieldDefinition.FieldIndices.ciDescription) Then _
+                        sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciDescription)))
 
-                    If userfieldDefinitionDataItem.ValueHasChanged(udt_UserfieldDefinition.LEDGER_ID) Then _
-                        sqlHelper.AddValue("[LEDGER_ID]", sqlHelper.AddParameterN(CUtils.DataValueAsInt(userfieldDefinitionDataItem, udt_UserfieldDefinition.LEDGER_ID, Integer.MinValue)))
+                    If userfieldDefinitionDataItem.ValueHasChanged(PSFCI_UserFieldDefinition.FieldIndices.ciLedgerId) Then _
+                        sqlHelper.AddValue("[LEDGER_ID]", sqlHelper.AddParameterN(CUtils.DataValueAsInt(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciLedgerId, Integer.MinValue)))
 
                     ' execute query
                     ExecQuery(sqlHelper)
@@ -540,7 +540,7 @@ Public Class PSFBO_Misc
             '--------------------------------------------------------
             '   Validate userfield title
             '--------------------------------------------------------
-            udTitle = CUtils.DataValueAsStr(userfieldDefinitionDataItem, udt_UserfieldDefinition.TITLE)
+            udTitle = CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciTitle)
 
             ' Only DefinitelyInUse stops the delete, logging error 1051 with the title. Any
             ' other IsInUse result lets the row be removed. Adding uses the stricter NotInUse
@@ -563,7 +563,7 @@ Public Class PSFBO_Misc
                 sqlHelper.AddTable("[M_USERFIELDS]")
 
                 ' The row is removed by ID, although the in-use check above was made by title.
-                sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, udt_UserfieldDefinition.ID)))
+                sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciId)))
 
                 ' execute query
                 ExecQuery(sqlHelper)
@@ -605,14 +605,14 @@ Public Class PSFBO_Misc
             '--------------------------------------------------------
             '   Get comment text
             '--------------------------------------------------------
-            Dim commentText As String = CUtils.DataValueAsStr(commentDataItem, udt_Comment.COMMTEXT)
+            Dim commentText As String = CUtils.DataValueAsStr(commentDataItem, PSFCI_Comment.FieldIndices.ciCommText)
 
             ' if no text, do not store comment
             If String.IsNullOrWhiteSpace(commentText) Then
 
                 ' we have to set ID to zero here, because the value of the comment ID is checked in UpdateData() 
                 ' (if it is zero or not); this is generic MELRETIX code and cannot be easily changed without side effects
-                commentDataItem.ISV(udt_Comment.COMMID, 0)
+                commentDataItem.ISV(PSFCI_Comment.FieldIndices.ciCommId, 0)
 
                 Return retVal
             End If
@@ -629,13 +629,13 @@ Public Class PSFBO_Misc
                 ' The value is a column expression, not a parameter, so the increment is done
                 ' on the stored row value itself.
                 sqlHelper.AddValue("[PARAMVALUE]", "[PARAMVALUE]+1")
-                sqlHelper.AddStatementPredicate("[PARAMKEY]=" & sqlHelper.AddParameter(CInt(PARAMNUMSKey.COMMENT_ID)))
+                sqlHelper.AddStatementPredicate("[PARAMKEY]=" & sqlHelper.AddParameter(CInt(PSFBO_Params_Base.MELRETIXNumericParams.PK_LASTCOMMENT)))
 
                 ' get new comment identifier
                 sqlHelper.AddStatement()
                 sqlHelper.AddTable("[M_PARAMNUMS]")
                 sqlHelper.AddField("[PARAMVALUE]")
-                sqlHelper.AddStatementPredicate("[PARAMKEY]=" & sqlHelper.AddParameter(CInt(PARAMNUMSKey.COMMENT_ID)))
+                sqlHelper.AddStatementPredicate("[PARAMKEY]=" & sqlHelper.AddParameter(CInt(PSFBO_Params_Base.MELRETIXNumericParams.PK_LASTCOMMENT)))
 
                 Dim commentId As Integer = QueryDataItemInteger(sqlHelper)
 
@@ -659,7 +659,7 @@ Public Class PSFBO_Misc
                 ExecQuery(sqlHelper)
 
                 ' save comment identifier
-                commentDataItem.ISV(udt_Comment.COMMID, commentId)
+                commentDataItem.ISV(PSFCI_Comment.FieldIndices.ciCommId, commentId)
 
             End Using
 
@@ -704,24 +704,24 @@ Public Class PSFBO_Misc
                     sqlHelper.AddTable("[M_COMMENTS]")
                     ' The original value is used, so the stored row is found even when the
                     ' item's current COMMID differs.
-                    sqlHelper.AddStatementPredicate("[COMMID]=" & sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(commentDataItem, udt_Comment.COMMID)))
+                    sqlHelper.AddStatementPredicate("[COMMID]=" & sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(commentDataItem, PSFCI_Comment.FieldIndices.ciCommId)))
 
                     ' insert new comment
-                    If Not String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(commentDataItem, udt_Comment.COMMTEXT)) Then
+                    If Not String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(commentDataItem, PSFCI_Comment.FieldIndices.ciCommText)) Then
 
                         sqlHelper.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
 
                         sqlHelper.AddTable("[M_COMMENTS]")
 
-                        sqlHelper.AddValue("[COMMID]", sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(commentDataItem, udt_Comment.COMMID)))
-                        sqlHelper.AddValue("[COMMTEXT]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(commentDataItem, udt_Comment.COMMTEXT)), True)
+                        sqlHelper.AddValue("[COMMID]", sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(commentDataItem, PSFCI_Comment.FieldIndices.ciCommId)))
+                        sqlHelper.AddValue("[COMMTEXT]", sqlHelper.AddParameterN(CUtils.DataValueAsStr(commentDataItem, PSFCI_Comment.FieldIndices.ciCommText)), True)
 
 
                     Else
 
                         ' we have to set ID to zero here, because the value of the comment ID is checked in UpdateData() 
                         ' (if it is zero or not); this is generic MELRETIX code and cannot be easily changed without side effects
-                        commentDataItem.ISV(udt_Comment.COMMID, 0)
+                        commentDataItem.ISV(PSFCI_Comment.FieldIndices.ciCommId, 0)
 
                     End If
 
@@ -759,7 +759,7 @@ Public Class PSFBO_Misc
             '---------------------------------------------------
             '   Delete from M_COMMENTS
             '---------------------------------------------------
-            If CUtils.DataValueAsInt(commentDataItem, udt_Comment.COMMID) > 0 Then
+            If CUtils.DataValueAsInt(commentDataItem, PSFCI_Comment.FieldIndices.ciCommId) > 0 Then
 
                 Using sqlHelper As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
 
@@ -767,7 +767,7 @@ Public Class PSFBO_Misc
 
                     sqlHelper.AddTable("[M_COMMENTS]")
 
-                    sqlHelper.AddStatementPredicate("[COMMID]=" & sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(commentDataItem, udt_Comment.COMMID)))
+                    sqlHelper.AddStatementPredicate("[COMMID]=" & sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(commentDataItem, PSFCI_Comment.FieldIndices.ciCommId)))
 
                     ' execute query
                     ExecQuery(sqlHelper)
@@ -808,7 +808,7 @@ Public Class PSFBO_Misc
             Errors.BeginUse()
 
             ' normalise the set name code
-            Dim userfieldSet As String = CUtils.FixMelretixCode(CUtils.DataValueAsStr(userfieldSetDataItem, udt_UserfieldSet.SETNAME))
+            Dim userfieldSet As String = CUtils.FixMelretixCode(CUtils.DataValueAsStr(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciSetName))
 
             Dim newUserfieldSetId As Integer
 
@@ -838,7 +838,7 @@ Public Class PSFBO_Misc
                 sqlHelper.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
                 sqlHelper.AddTable("[M_USERFIELD_SETS]")
                 sqlHelper.AddValue("[SET_NAME]", sqlHelper.AddParameter(userfieldSet))
-                sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldSetDataItem, udt_UserfieldSet.DESCRIPTION)))
+                sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciDescription)))
                 ' SelectIdentity makes ExecQuery return the new set ID, which the entries
                 ' below need as their SET_ID.
                 sqlHelper.SelectIdentity()
@@ -861,8 +861,8 @@ Public Class PSFBO_Misc
             Next
 
             ' save set name and ID
-            userfieldSetDataItem.ISV(udt_UserfieldSet.SETNAME, userfieldSet)
-            userfieldSetDataItem.ISV(udt_UserfieldSet.ID, newUserfieldSetId)
+            userfieldSetDataItem.ISV(PSFCI_UserfieldSet.FieldIndices.ciSetName, userfieldSet)
+            userfieldSetDataItem.ISV(PSFCI_UserfieldSet.FieldIndices.ciId, newUserfieldSetId)
 
         Finally
             Errors.EndUse()
@@ -894,7 +894,7 @@ Public Class PSFBO_Misc
             Errors.BeginUse()
 
             ' get data
-            userfieldSetId = CUtils.DataOriginalValueAsInt(userfieldSetDataItem, udt_UserfieldSet.ID)
+            userfieldSetId = CUtils.DataOriginalValueAsInt(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciId)
 
             '---------------------------------------------------
             '   Update M_USERFIELD_SETS
@@ -912,8 +912,8 @@ Public Class PSFBO_Misc
                     sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(userfieldSetId))
 
                     ' SET
-                    sqlHelper.AddValue("[SET_NAME]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldSetDataItem, udt_UserfieldSet.SETNAME)))
-                    sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldSetDataItem, udt_UserfieldSet.DESCRIPTION)))
+                    sqlHelper.AddValue("[SET_NAME]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciSetName)))
+                    sqlHelper.AddValue("[DESCRIPTION]", sqlHelper.AddParameter(CUtils.DataValueAsStr(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciDescription)))
 
                     ' execute query
                     ExecQuery(sqlHelper)
@@ -933,7 +933,7 @@ Public Class PSFBO_Misc
                 ' commas and minus signs.
                 If userfieldSetEntryItem.State = DataStates.PSFDS_FORDELETION Then
                     If deletedUserfieldList.Length > 0 Then deletedUserfieldList.Append(","c)
-                    deletedUserfieldList.Append(CUtils.DataOriginalValueAsInt(userfieldSetEntryItem, udt_UserfieldSetEntry.ID))
+                    deletedUserfieldList.Append(CUtils.DataOriginalValueAsInt(userfieldSetEntryItem, PSFCI_UserfieldSetEntry.FieldIndices.ciId))
                 End If
 
             Next
@@ -957,7 +957,7 @@ Public Class PSFBO_Misc
             End If
 
             ' insert, update userfield set entries
-            Dim userfieldSet As String = CUtils.DataValueAsStr(userfieldSetDataItem, udt_UserfieldSet.SETNAME)
+            Dim userfieldSet As String = CUtils.DataValueAsStr(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciSetName)
 
             ' Entries marked for deletion were handled above and fall through here. The set
             ' name is passed on only for the duplicate-entry error message.
@@ -1003,12 +1003,12 @@ Public Class PSFBO_Misc
             Errors.BeginUse()
 
             ' get data
-            Dim userfieldSetId As Integer = CUtils.DataOriginalValueAsInt(userfieldSetDataItem, udt_UserfieldSet.ID)
+            Dim userfieldSetId As Integer = CUtils.DataOriginalValueAsInt(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciId)
 
             ' Original values are used, so a rename in the same save cannot get a built-in set
             ' past the name check. Built-in names match case-insensitively, so a differently
             ' cased name is still protected (error 1079).
-            Dim userfieldSet As String = CUtils.DataOriginalValueAsStr(userfieldSetDataItem, udt_UserfieldSet.SETNAME)
+            Dim userfieldSet As String = CUtils.DataOriginalValueAsStr(userfieldSetDataItem, PSFCI_UserfieldSet.FieldIndices.ciSetName)
 
             ' prevent delete of built-in sets
             If (String.Compare(GlobalUserfieldSetName, userfieldSet, StringComparison.OrdinalIgnoreCase) = 0) OrElse _
@@ -1083,7 +1083,7 @@ Public Class PSFBO_Misc
         Try
             Errors.BeginUse()
 
-            Dim userfieldId As Integer = CUtils.DataValueAsInt(userfieldSetEntryDataItem, udt_UserfieldSetEntry.USERFIELD_ID)
+            Dim userfieldId As Integer = CUtils.DataValueAsInt(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciUserFieldId)
 
             Dim newUserfieldSetEntryId As Integer
 
@@ -1115,8 +1115,8 @@ Public Class PSFBO_Misc
                 sqlHelper.AddValue("[SET_ID]", sqlHelper.AddParameter(setId))
                 sqlHelper.AddValue("[USERFIELD_ID]", sqlHelper.AddParameter(userfieldId))
                 ' MANDATORY goes through AddParameter10 because the item holds a boolean.
-                sqlHelper.AddValue("[MANDATORY]", sqlHelper.AddParameter10(CUtils.DataValueAsBoolean(userfieldSetEntryDataItem, udt_UserfieldSetEntry.MANDATORY)))
-                sqlHelper.AddValue("[VISIBILITY]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldSetEntryDataItem, udt_UserfieldSetEntry.VISIBILITY)))
+                sqlHelper.AddValue("[MANDATORY]", sqlHelper.AddParameter10(CUtils.DataValueAsBoolean(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciMandatory)))
+                sqlHelper.AddValue("[VISIBILITY]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciVisibility)))
                 ' SelectIdentity makes ExecQuery return the new entry ID. That ID and the set
                 ' ID are both written back to the item, which covers an entry built before its
                 ' set had an ID.
@@ -1126,10 +1126,10 @@ Public Class PSFBO_Misc
                 newUserfieldSetEntryId = ExecQuery(sqlHelper)
 
                 ' set new row ID 
-                userfieldSetEntryDataItem.ISV(udt_UserfieldSetEntry.ID, newUserfieldSetEntryId)
+                userfieldSetEntryDataItem.ISV(PSFCI_UserfieldSetEntry.FieldIndices.ciId, newUserfieldSetEntryId)
 
                 ' fix SetID just in case
-                userfieldSetEntryDataItem.ISV(udt_UserfieldSetEntry.SET_ID, setId)
+                userfieldSetEntryDataItem.ISV(PSFCI_UserfieldSetEntry.FieldIndices.ciSetId, setId)
 
             End Using
         Finally
@@ -1167,14 +1167,14 @@ Public Class PSFBO_Misc
 
                     sqlHelper.AddTable("[D_USERFIELD_SETS]")
 
-                    sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(userfieldSetEntryDataItem, udt_UserfieldSetEntry.ID)))
+                    sqlHelper.AddStatementPredicate("[ID]=" & sqlHelper.AddParameter(CUtils.DataOriginalValueAsInt(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciId)))
 
-                    If userfieldSetEntryDataItem.ValueHasChanged(udt_UserfieldSetEntry.USERFIELD_ID) Then _
-                        sqlHelper.AddValue("[USERFIELD_ID]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldSetEntryDataItem, udt_UserfieldSetEntry.USERFIELD_ID)))
-                    If userfieldSetEntryDataItem.ValueHasChanged(udt_UserfieldSetEntry.MANDATORY) Then _
-                        sqlHelper.AddValue("[MANDATORY]", sqlHelper.AddParameter10(CUtils.DataValueAsBoolean(userfieldSetEntryDataItem, udt_UserfieldSetEntry.MANDATORY)))
-                    If userfieldSetEntryDataItem.ValueHasChanged(udt_UserfieldSetEntry.VISIBILITY) Then _
-                        sqlHelper.AddValue("[VISIBILITY]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldSetEntryDataItem, udt_UserfieldSetEntry.VISIBILITY)))
+                    If userfieldSetEntryDataItem.ValueHasChanged(PSFCI_UserfieldSetEntry.FieldIndices.ciUserFieldId) Then _
+                        sqlHelper.AddValue("[USERFIELD_ID]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciUserFieldId)))
+                    If userfieldSetEntryDataItem.ValueHasChanged(PSFCI_UserfieldSetEntry.FieldIndices.ciMandatory) Then _
+                        sqlHelper.AddValue("[MANDATORY]", sqlHelper.AddParameter10(CUtils.DataValueAsBoolean(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciMandatory)))
+                    If userfieldSetEntryDataItem.ValueHasChanged(PSFCI_UserfieldSetEntry.FieldIndices.ciVisibility) Then _
+                        sqlHelper.AddValue("[VISIBILITY]", sqlHelper.AddParameter(CUtils.DataValueAsInt(userfieldSetEntryDataItem, PSFCI_UserfieldSetEntry.FieldIndices.ciVisibility)))
 
                     ' execute query
                     ExecQuery(sqlHelper)

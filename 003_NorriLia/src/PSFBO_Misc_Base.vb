@@ -60,7 +60,7 @@ Imports System.Xml
 
     Protected Shared Function IsComplexType(ByVal userfieldType As UFTypes) As Boolean
         Select Case userfieldType
-            Case UFTypes.PSFUFT_YN, UFTypes.PSFUFT_TXNVALUE, UFTypes.PSFUFT_DOUBLE, UFTypes.PSFUFT_NUMERIC, UFTypes.PSFUFT_TEXT
+            Case UFTypes.PSFUFT_YN, UFTypes.PSFUFT_DATE, UFTypes.PSFUFT_DEC, UFTypes.PSFUFT_INT, UFTypes.PSFUFT_TEXT
                 Return False
             Case Else
                 Return True
@@ -86,7 +86,7 @@ Imports System.Xml
             If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(taskDataItem, 3)) Then
                 taskDataItem.SetValue(3, "A Task")
             End If
-        Catch ex As DA.MelretixDataAccessLayerException
+        Catch ex As MelretixDataAccessLayerException
             CUtils.TraceException(ex)
             Errors.LogException(ex)
             result = StatusUpdateResult.FatalError
@@ -164,7 +164,7 @@ Imports System.Xml
                 userfieldDefinitionDataItem.ISV(5, Integer.MinValue)
             End If
 
-        Catch ex As DA.MelretixDataAccessLayerException
+        Catch ex As MelretixDataAccessLayerException
             CUtils.TraceException(ex)
             Errors.LogException(ex)
             result = StatusUpdateResult.FatalError
@@ -189,7 +189,7 @@ Imports System.Xml
 
             Dim state As DataStates = commentDataItem.State
 
-        Catch ex As DA.MelretixDataAccessLayerException
+        Catch ex As MelretixDataAccessLayerException
             CUtils.TraceException(ex)
             Errors.LogException(ex)
             result = StatusUpdateResult.FatalError
@@ -227,7 +227,7 @@ Imports System.Xml
                 SetUpdateResult(result, ValidateData_UserFieldSetEntry(setName, userfieldSetEntryDataItem))
             Next
 
-        Catch ex As DA.MelretixDataAccessLayerException
+        Catch ex As MelretixDataAccessLayerException
             CUtils.TraceException(ex)
             Errors.LogException(ex)
             result = StatusUpdateResult.FatalError
@@ -281,7 +281,7 @@ Imports System.Xml
                 End Select
 
                 Select Case CheckUserfieldDef(String.Empty, userfieldId, False)
-                    Case ItemDataCheckResult.DoesNotExistAtAll
+                    Case IsInUse.DoesNotExist
                         Errors.LogError(1074, userfieldId, setName)
                         '§1074|A user defined field with internal ID '§Na§' does not exist.  Cannot add it to user field set '§Nb§'.
                         SetUpdateResult(result, StatusUpdateResult.FatalError)
@@ -289,7 +289,7 @@ Imports System.Xml
 
             End If
 
-        Catch ex As DA.MelretixDataAccessLayerException
+        Catch ex As MelretixDataAccessLayerException
             CUtils.TraceException(ex)
             Errors.LogException(ex)
             result = StatusUpdateResult.FatalError
@@ -410,7 +410,7 @@ Imports System.Xml
 #End If
         EnsureHaveSession()
         Try
-            Using iSql As New DA.MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using iSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 iSql.AddStatement()
                 iSql.SetLimit(1)
                 iSql.NoTableLocks = True
@@ -670,7 +670,7 @@ Imports System.Xml
         EnsureHaveSession()
         Try
             Errors.BeginUse()
-            Using myStatement As New DA.MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using myStatement As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 myStatement.AddStatement()
                 myStatement.SetLimit(1)
                 myStatement.NoTableLocks = True
@@ -710,7 +710,7 @@ Imports System.Xml
         EnsureHaveSession()
         Try
             Errors.BeginUse()
-            Using myStatement As New DA.MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using myStatement As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 myStatement.AddStatement()
                 myStatement.SetLimit(1)
                 myStatement.NoTableLocks = True
@@ -750,7 +750,7 @@ Imports System.Xml
         EnsureHaveSession()
         Try
             Errors.BeginUse()
-            Using iSql As New DA.MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using iSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 iSql.AddStatement()
                 iSql.SetLimit(1)
                 iSql.NoTableLocks = True
@@ -774,7 +774,7 @@ Imports System.Xml
         EnsureHaveSession()
         Try
             Errors.BeginUse()
-            Using iSql As New DA.MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using iSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 iSql.AddStatement()
                 iSql.SetLimit(1)
                 iSql.NoTableLocks = True
@@ -800,12 +800,12 @@ Imports System.Xml
         EnsureHaveSession()
         Try
             Errors.BeginUse()
-            Using iSql As New DA.MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using iSql As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 iSql.AddStatement()
                 iSql.SetLimit(3, True)
                 iSql.NoTableLocks = True
                 iSql.AddTable("[D_USERFIELD_SETS]", "[E]")
-                iSql.AddJoin(DA.MelretixSqlHelper.JoinType.Inner, "[M_USERFIELD_SETS]", "[S]")
+                iSql.AddJoin(MelretixSqlHelper.JoinType.Inner, "[M_USERFIELD_SETS]", "[S]")
                 iSql.AddJoinPredicate("[S].[ID]=[E].[SET_ID]")
                 iSql.AddStatementPredicate("[E].[USERFIELD_ID]=" & iSql.AddParameter(userfieldId))
 

@@ -9,6 +9,36 @@ Imports MelretixSql
 Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_Nominals
 
     ''' <summary>
+    ''' Numbers of the messages this object logs; the texts are in MelretixErrors.resx.
+    ''' </summary>
+    Private Const errMELRETIXNominalAlreadyExistsForCompany As Integer = 3700
+    Private Const errMELRETIXNominalAnalysisCodeAlreadyExistsForCode As Integer = 3701
+    Private Const errMELRETIXNominalAnalysisCodeIsInUse As Integer = 3702
+    Private Const errMELRETIXNominalDoesNotExistForCompany As Integer = 3703
+    Private Const errMELRETIXNominalIndexAlreadyExistsForNom As Integer = 3704
+    Private Const errMELRETIXNominalIndexCannotBeUpdated As Integer = 3705
+    Private Const errNominalIsInUseForCompany As Integer = 3706
+    Private Const errPbCOInvalidItemState As Integer = 3707
+    Private Const errPbCOdoesntYetSupportDataTypeInUpdate As Integer = 3708
+    Private Const errUserDoesNotHaveAccessToEntity As Integer = 3709
+    Private Const errUserDoesNotHaveAdditionalRightsToChangeTheLedger As Integer = 3710
+
+    ''' <summary>
+    ''' ACCESS (lock level 0 to 9) written for a new nominal that has none: 3, the level a new
+    ''' nominal of PSFCL_Nominals starts with.
+    ''' </summary>
+    Private Enum NominalAccess
+        MELRETIX_NOMACC_EXTERNAL_ONLY = 3
+    End Enum
+
+    ''' <summary>
+    ''' ALLOCATION written for a new nominal that has none.
+    ''' </summary>
+    Private Enum NominalAllocationState
+        MELRETIX_NOMALC_NORMAL = 0
+    End Enum
+
+    ''' <summary>
     ''' Saves one nominal according to its state: new rows are inserted, OK rows updated, and
     ''' rows marked for deletion deleted.
     ''' </summary>
@@ -142,7 +172,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
         Try
             Errors.BeginUse()
 
-            Dim val As String = CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMINAL)
+            Dim val As String = CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNominal)
 
             ' NoCheck makes this a pure existence test with no role checks. Any result other
             ' than NotInUse means the code already exists for the active company.
@@ -155,7 +185,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
             ' The comment is saved before the insert, so the COMMID read below reflects the
             ' saved comment.
-            SaveCommentData(nominalDataItem, NominalProps.MELRETIX_NOMDP_COMMID)
+            SaveCommentData(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCommId)
 
             Dim nomID As Integer
             Using sqlHelper As New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
@@ -166,65 +196,64 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
                     .AddValue("[NOMINAL]", .AddParameter(val))
                     .AddValue("[COMPANYCODE]", .AddParameter(ContextUtilities.Session.ActiveCompany))
-                    .AddValue("[TITLE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_TITLE)))
-                    .AddValue("[LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_LEDGER)))
+                    .AddValue("[TITLE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciTitle)))
+                    .AddValue("[LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciLedger)))
 
                     ' A ledger ID below 1 leaves LEDGER_ID out of the insert entirely, rather
                     ' than writing a value.
-                    If CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_LEDGERID) >= 1 Then
-                        .AddValue("[LEDGER_ID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_LEDGERID)))
+                    If CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciLedgerId) >= 1 Then
+                        .AddValue("[LEDGER_ID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciLedgerId)))
                     End If
 
-                    .AddValue("[TYPE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_TYPE, "T")))
-                    .AddValue("[ALLOCATION]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_ALLOCATIONSTAT, NominalAllocationState.MELRETIX_NOMALC_NORMAL)))
-                    .AddValue("[DETAILSTATUS]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_DETAILSTATUS, "O")))
-                    .AddValue("[EXTERNALALLOC]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_EXTERNALALLOC, "N")))
-                    .AddValue("[SHOWUSERVALUE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_SHOWUSERVALUE, "N")))
-                    .AddValue("[CURRENCY]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_CURRENCY)))
+                    .AddValue("[TYPE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciType, "T")))
+                    .AddValue("[ALLOCATION]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciAllocation, NominalAllocationState.MELRETIX_NOMALC_NORMAL)))
+                    .AddValue("[DETAILSTATUS]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciDetailStatus, "O")))
+                    .AddValue("[EXTERNALALLOC]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciExternalAlloc, "N")))
+                    .AddValue("[SHOWUSERVALUE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciShowUserValue, "N")))
+                    .AddValue("[CURRENCY]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCurrency)))
 
 
-                    .AddValue("[ACCESS]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_ACCESS, NominalAccess.MELRETIX_NOMACC_EXTERNAL_ONLY)))
-                    .AddValue("[COMMID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_COMMID, 0)))
-                    .AddValue("[INPUTALLOWED]", .AddParameterYN(CUtils.DataValueAsBoolean(nominalDataItem, NominalProps.MELRETIX_NOMDP_INPUTALLOWED)))
+                    .AddValue("[ACCESS]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciAccess, NominalAccess.MELRETIX_NOMACC_EXTERNAL_ONLY)))
+                    .AddValue("[COMMID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCommId, 0)))
+                    .AddValue("[INPUTALLOWED]", .AddParameterYN(CUtils.DataValueAsBoolean(nominalDataItem, PSFCI_Nominal.FieldIndices.ciInputAllowed)))
 
-                    .AddValue("[NOMAN1]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN1)))
-                    .AddValue("[NOMAN2]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN2)))
-                    .AddValue("[NOMAN3]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN3)))
-                    .AddValue("[NOMAN4]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN4)))
-                    .AddValue("[NOMAN5]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN5)))
-                    .AddValue("[NOMAN6]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN6)))
-                    .AddValue("[NOMAN7]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN7)))
-                    .AddValue("[NOMAN8]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN8)))
-                    .AddValue("[NOMAN9]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN9)))
-                    .AddValue("[NOMAN10]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN10)))
+                    .AddValue("[NOMAN1]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn1)))
+                    .AddValue("[NOMAN2]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn2)))
+                    .AddValue("[NOMAN3]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn3)))
+                    .AddValue("[NOMAN4]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn4)))
+                    .AddValue("[NOMAN5]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn5)))
+                    .AddValue("[NOMAN6]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn6)))
+                    .AddValue("[NOMAN7]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn7)))
+                    .AddValue("[NOMAN8]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn8)))
+                    .AddValue("[NOMAN9]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn9)))
+                    .AddValue("[NOMAN10]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn10)))
 
 
-                    .AddValue("[PROFILE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_PROFILE, "Manual")))
+                    .AddValue("[PROFILE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciProfile, "Manual")))
 
                     ' When the balance check is on, a missing limit is stored as 0. When it is
                     ' off, all three columns are still written as 0.
-                    If CUtils.DataValueAsBoolean(nominalDataItem, NominalProps.MELRETIX_NOMDP_SET_MIN_MAX_VALUES) Then
+                    If CUtils.DataValueAsBoolean(nominalDataItem, PSFCI_Nominal.FieldIndices.ciUseBalanceCheck) Then
                         .AddValue("[USE_BALANCE_CHECK]", .AddParameter(1))
 
-                        .AddValue("[MINIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, NominalProps.MELRETIX_NOMDP_MIN_VALUE, Decimal.Zero)))
-                        .AddValue("[MAXIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, NominalProps.MELRETIX_NOMDP_MAX_VALUE, Decimal.Zero)))
+                        .AddValue("[MINIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, PSFCI_Nominal.FieldIndices.ciMinBalance, Decimal.Zero)))
+                        .AddValue("[MAXIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, PSFCI_Nominal.FieldIndices.ciMaxBalance, Decimal.Zero)))
                     Else
                         .AddValue("[USE_BALANCE_CHECK]", .AddParameter(0))
                         .AddValue("[MINIMUM_BALANCE]", .AddParameter(0))
                         .AddValue("[MAXIMUM_BALANCE]", .AddParameter(0))
                     End If
 
-                    .AddValue("[ROLE_VIEW]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_VIEW_ROLE)))
-                    .AddValue("[ROLE_MODIFY]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_MODIFY_ROLE)))
-                    .AddValue("[ROLE_ADD_LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_ADDLEDGER_ROLE)))
-                    .AddValue("[ROLE_POST]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_POST_ROLE)))
+                    .AddValue("[ROLE_VIEW]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleView)))
+                    .AddValue("[ROLE_MODIFY]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleModify)))
+                    .AddValue("[ROLE_ADD_LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleAddLedger)))
+                    .AddValue("[ROLE_POST]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRolePost)))
 
                     ' Integer.MinValue is the default returned when no user-field set is
                     ' given. USERFIELD_SET_ID is written only when a real value exists.
-                    If CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_USERFIELDSETID, Integer.MinValue, 
-                                             False) <> Integer.MinValue Then
+                    If CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciUserfieldSetId, Integer.MinValue) <> Integer.MinValue Then
                         .AddValue("[USERFIELD_SET_ID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem,
-                                                                                       NominalProps.MELRETIX_NOMDP_USERFIELDSETID)))
+                                                                                       PSFCI_Nominal.FieldIndices.ciUserfieldSetId)))
                     End If
 
                     ' ExecQuery returns the new identity because of this. nomID is then used
@@ -237,7 +266,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
             End Using
 
             Using misc As IPSFBO_Misc = New PSFBO_Misc
-                misc.RaiseMELRETIXEvent(MELRETIXEventObjectType.Nominal, MELRETIXEventType.Insert, nomID)
+                misc.RaiseMELRETIXEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.Nominal, PSFBO_Misc_Base.MELRETIXEventType.Insert, nomID)
             End Using
 
             ' The nominal's index items are saved only after the nominal row exists. A Nothing
@@ -261,15 +290,15 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
         Try
             Errors.BeginUse()
 
-            Dim val As String = CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMINAL)
-            Dim ID As Integer = CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_ID)
+            Dim val As String = CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNominal)
+            Dim ID As Integer = CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciId)
 
             ' Admins skip this check, and so does everyone when Nominals security is off. The
             ' role is read from the original value, so a role changed in this same edit cannot
             ' grant the right to make the edit.
             If Not ContextUtilities.Session.UserIsInAdminGroup AndAlso ContextUtilities.Session.IsSecurityEnabled(MELRETIXNetSession.SecurityEntity.Nominals) _
                         AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(nominalDataItem, 
-                                                                                 NominalProps.MELRETIX_NOMDP_MODIFY_ROLE)) Then
+                                                                                 PSFCI_Nominal.FieldIndices.ciRoleModify)) Then
                 'User does not have access to this role
                 Errors.LogError(errUserDoesNotHaveAccessToEntity, "Nominal", val)
                 SetUpdateResult(up, StatusUpdateResult.FatalError)
@@ -278,7 +307,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
             ' The comment is saved before the DataChanged test, so comment edits persist even
             ' when no nominal column changed. COMMID is then rewritten only if DataChanged.
-            SaveCommentData(nominalDataItem, NominalProps.MELRETIX_NOMDP_COMMID)
+            SaveCommentData(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCommId)
 
             If nominalDataItem.DataChanged Then
 
@@ -301,35 +330,35 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
                         ' COMMID and the three balance columns are written on every update.
                         ' All other columns are written only when their value changed.
-                        .AddValue("[COMMID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_COMMID, 0)))
+                        .AddValue("[COMMID]", .AddParameter(CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCommId, 0)))
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_TITLE) Then
-                            .AddValue("[TITLE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_TITLE)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciTitle) Then
+                            .AddValue("[TITLE]", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciTitle)))
                         End If
 
                         ' With min/max checking off, both limits are reset to 0. Turning the
                         ' check off clears the stored limits.
-                        If CUtils.DataValueAsBoolean(nominalDataItem, NominalProps.MELRETIX_NOMDP_SET_MIN_MAX_VALUES) Then
+                        If CUtils.DataValueAsBoolean(nominalDataItem, PSFCI_Nominal.FieldIndices.ciUseBalanceCheck) Then
                             .AddValue("[USE_BALANCE_CHECK]", .AddParameter(1))
 
-                            .AddValue("[MINIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, NominalProps.MELRETIX_NOMDP_MIN_VALUE, Decimal.Zero)))
-                            .AddValue("[MAXIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, NominalProps.MELRETIX_NOMDP_MAX_VALUE, Decimal.Zero)))
+                            .AddValue("[MINIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, PSFCI_Nominal.FieldIndices.ciMinBalance, Decimal.Zero)))
+                            .AddValue("[MAXIMUM_BALANCE]", .AddParameter(CUtils.DataValueAsDecimal(nominalDataItem, PSFCI_Nominal.FieldIndices.ciMaxBalance, Decimal.Zero)))
                         Else
                             .AddValue("[USE_BALANCE_CHECK]", .AddParameter(0))
                             .AddValue("[MINIMUM_BALANCE]", .AddParameter(0))
                             .AddValue("[MAXIMUM_BALANCE]", .AddParameter(0))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_LEDGER) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciLedger) Then
 
                             'User may not change the ledger of a nominal unless they have rights to add ledgers
-                            Dim ledgerString As String = CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_LEDGER)
+                            Dim ledgerString As String = CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciLedger)
                             ' The ledger can only be changed by a user holding the add-ledger
                             ' role. Like the modify check, it uses the role stored before this
                             ' edit.
                             If Not ContextUtilities.Session.UserIsInAdminGroup AndAlso ContextUtilities.Session.IsSecurityEnabled(MELRETIXNetSession.SecurityEntity.Nominals) _
                                     AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(nominalDataItem, 
-                                                                                            NominalProps.MELRETIX_NOMDP_ADDLEDGER_ROLE)) Then
+                                                                                            PSFCI_Nominal.FieldIndices.ciRoleAddLedger)) Then
                                 Errors.LogError(errUserDoesNotHaveAdditionalRightsToChangeTheLedger, val)
                                 SetUpdateResult(up, StatusUpdateResult.FatalError)
                                 ' Returning here leaves the partly built UPDATE in sqlHelper
@@ -339,102 +368,102 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
                             End If
 
                             .AddValue("[LEDGER]", .AddParameterN(ledgerString))
-                            .AddValue("[LEDGER_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_LEDGERID)))
+                            .AddValue("[LEDGER_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciLedgerId)))
 
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_DETAILSTATUS) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciDetailStatus) Then
                             .AddValue("DETAILSTATUS", .AddParameter(CUtils.DataValueAsStr(nominalDataItem,
-                                                                                          NominalProps.MELRETIX_NOMDP_DETAILSTATUS, "O")))
+                                                                                          PSFCI_Nominal.FieldIndices.ciDetailStatus, "O")))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_EXTERNALALLOC) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciExternalAlloc) Then
                             .AddValue("EXTERNALALLOC", .AddParameter(CUtils.DataValueAsStr(nominalDataItem,
-                                                                                           NominalProps.MELRETIX_NOMDP_EXTERNALALLOC, 
+                                                                                           PSFCI_Nominal.FieldIndices.ciExternalAlloc, 
                                                                                            "N")))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_SHOWUSERVALUE) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciShowUserValue) Then
                             .AddValue("SHOWUSERVALUE", .AddParameter(CUtils.DataValueAsStr(nominalDataItem,
-                                                                                           NominalProps.MELRETIX_NOMDP_SHOWUSERVALUE, 
+                                                                                           PSFCI_Nominal.FieldIndices.ciShowUserValue, 
                                                                                            "N")))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_CURRENCY) Then
-                            .AddValue("CURRENCY", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_CURRENCY)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciCurrency) Then
+                            .AddValue("CURRENCY", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCurrency)))
                         End If
 
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_ACCESS) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciAccess) Then
                             .AddValue("ACCESS", .AddParameter(CUtils.DataValueAsInt(nominalDataItem,
-                                                                                          NominalProps.MELRETIX_NOMDP_ACCESS,
+                                                                                          PSFCI_Nominal.FieldIndices.ciAccess,
                                                                                           NominalAccess.MELRETIX_NOMACC_EXTERNAL_ONLY)))
                         End If
                         'INPUTALLOWED
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_INPUTALLOWED) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciInputAllowed) Then
                             .AddValue("INPUTALLOWED", .AddParameterYN(CUtils.DataValueAsBoolean(nominalDataItem,
-                                                                                                NominalProps.MELRETIX_NOMDP_INPUTALLOWED)))
+                                                                                                PSFCI_Nominal.FieldIndices.ciInputAllowed)))
                         End If
 
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN1) Then
-                            .AddValue("NOMAN1", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN1)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn1) Then
+                            .AddValue("NOMAN1", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn1)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN2) Then
-                            .AddValue("NOMAN2", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN2)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn2) Then
+                            .AddValue("NOMAN2", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn2)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN3) Then
-                            .AddValue("NOMAN3", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN3)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn3) Then
+                            .AddValue("NOMAN3", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn3)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN4) Then
-                            .AddValue("NOMAN4", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN4)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn4) Then
+                            .AddValue("NOMAN4", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn4)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN5) Then
-                            .AddValue("NOMAN5", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN5)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn5) Then
+                            .AddValue("NOMAN5", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn5)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN6) Then
-                            .AddValue("NOMAN6", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN6)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn6) Then
+                            .AddValue("NOMAN6", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn6)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN7) Then
-                            .AddValue("NOMAN7", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN7)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn7) Then
+                            .AddValue("NOMAN7", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn7)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN8) Then
-                            .AddValue("NOMAN8", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN8)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn8) Then
+                            .AddValue("NOMAN8", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn8)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN9) Then
-                            .AddValue("NOMAN9", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN9)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn9) Then
+                            .AddValue("NOMAN9", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn9)))
                         End If
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_NOMAN10) Then
-                            .AddValue("NOMAN10", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMAN10)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciNomAn10) Then
+                            .AddValue("NOMAN10", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNomAn10)))
                         End If
 
                         'Profile
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_PROFILE) Then
-                            .AddValue("PROFILE", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_PROFILE, 
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciProfile) Then
+                            .AddValue("PROFILE", .AddParameter(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciProfile, 
                                                                                      "Manual")))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_VIEW_ROLE) Then
-                            .AddValue("[ROLE_VIEW]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_VIEW_ROLE)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciRoleView) Then
+                            .AddValue("[ROLE_VIEW]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleView)))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_MODIFY_ROLE) Then
-                            .AddValue("[ROLE_MODIFY]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_MODIFY_ROLE)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciRoleModify) Then
+                            .AddValue("[ROLE_MODIFY]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleModify)))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_ADDLEDGER_ROLE) Then
-                            .AddValue("[ROLE_ADD_LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_ADDLEDGER_ROLE)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciRoleAddLedger) Then
+                            .AddValue("[ROLE_ADD_LEDGER]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleAddLedger)))
                         End If
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_POST_ROLE) Then
-                            .AddValue("[ROLE_POST]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_POST_ROLE)))
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciRolePost) Then
+                            .AddValue("[ROLE_POST]", .AddParameterN(CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRolePost)))
                         End If
 
 
-                        If nominalDataItem.ValueHasChanged(NominalProps.MELRETIX_NOMDP_USERFIELDSETID) Then
+                        If nominalDataItem.ValueHasChanged(PSFCI_Nominal.FieldIndices.ciUserfieldSetId) Then
                             .AddValue("[USERFIELD_SET_ID]", .AddParameterN(CUtils.DataValueAsInt(nominalDataItem,
-                                                                                            NominalProps.MELRETIX_NOMDP_USERFIELDSETID, 
+                                                                                            PSFCI_Nominal.FieldIndices.ciUserfieldSetId, 
                                                                                             Integer.MinValue)))
                         End If
 
@@ -447,7 +476,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
                 ' The Change event is raised only when the row was actually updated, and it
                 ' carries the row ID rather than the nominal code.
                 Using misc As IPSFBO_Misc = New PSFBO_Misc
-                    misc.RaiseMELRETIXEvent(MELRETIXEventObjectType.Nominal, MELRETIXEventType.Change, ID)
+                    misc.RaiseMELRETIXEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.Nominal, PSFBO_Misc_Base.MELRETIXEventType.Change, ID)
                 End Using
 
             End If
@@ -473,12 +502,12 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
             ' Original values are used so that edits made to the code or company before the
             ' item was marked for deletion do not redirect the in-use check or the key delete.
-            Dim nomVal As String = CUtils.DataOriginalValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_NOMINAL)
-            Dim companyVal As String = CUtils.DataOriginalValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_COMPANYCODE)
-            Dim ID As Integer = CUtils.DataValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_ID)
+            Dim nomVal As String = CUtils.DataOriginalValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNominal)
+            Dim companyVal As String = CUtils.DataOriginalValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCompany)
+            Dim ID As Integer = CUtils.DataValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciId)
 
             If Not ContextUtilities.Session.UserIsInAdminGroup AndAlso ContextUtilities.Session.IsSecurityEnabled(MELRETIXNetSession.SecurityEntity.Nominals) _
-                AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(nominalDataItem, NominalProps.MELRETIX_NOMDP_MODIFY_ROLE)) Then
+                AndAlso Not ContextUtilities.Session.UserHasSecurityRole(CUtils.DataOriginalValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciRoleModify)) Then
                 'User does not have access to this role
                 Errors.LogError(1056, "Nominal", nomVal)
                 SetUpdateResult(up, StatusUpdateResult.FatalError)
@@ -498,7 +527,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
                     ' The comment delete is queued into the same helper as the key and nominal
                     ' deletes, so all of them run in the single ExecQuery below.
-                    ZapCommentSql(sqlHelper, CUtils.DataOriginalValueAsInt(nominalDataItem, NominalProps.MELRETIX_NOMDP_COMMID))
+                    ZapCommentSql(sqlHelper, CUtils.DataOriginalValueAsInt(nominalDataItem, PSFCI_Nominal.FieldIndices.ciCommId))
 
                     .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                     .AddTable("[D_NOMKEYS]")
@@ -518,7 +547,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
                 End With
             End Using
             Using misc As IPSFBO_Misc = New PSFBO_Misc
-                misc.RaiseMELRETIXEvent(MELRETIXEventObjectType.Nominal, MELRETIXEventType.Delete, ID)
+                misc.RaiseMELRETIXEvent(PSFBO_Misc_Base.MELRETIXEventObjectType.Nominal, PSFBO_Misc_Base.MELRETIXEventType.Delete, ID)
             End Using
 
         Finally
@@ -537,9 +566,9 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
         Try
             Errors.BeginUse()
 
-            Dim nominalVal As String = CUtils.DataValueAsStr(nominalIndexDataItem, NominalIndexProps.MELRETIX_NOMDK_NOMINAL)
-            Dim keyNameVal As String = CUtils.DataValueAsStr(nominalIndexDataItem, NominalIndexProps.MELRETIX_NOMDK_KEYNAME)
-            Dim keyValueVal As String = CUtils.DataValueAsStr(nominalIndexDataItem, NominalIndexProps.MELRETIX_NOMDK_KEYVALUE)
+            Dim nominalVal As String = CUtils.DataValueAsStr(nominalIndexDataItem, PSFCI_NominalIndex.FieldIndices.ciNominal)
+            Dim keyNameVal As String = CUtils.DataValueAsStr(nominalIndexDataItem, PSFCI_NominalIndex.FieldIndices.ciName)
+            Dim keyValueVal As String = CUtils.DataValueAsStr(nominalIndexDataItem, PSFCI_NominalIndex.FieldIndices.ciValue)
 
             ' The duplicate test covers nominal, key name and key value together. The same key
             ' name with a different value is allowed.
@@ -617,7 +646,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
         Try
             Errors.BeginUse()
 
-            Dim anCode As Integer = CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_CODE)
+            Dim anCode As Integer = CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciCode)
 
             ' Any result other than NotInUse counts as a duplicate for this code, and nothing
             ' is inserted.
@@ -638,25 +667,25 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
                     .AddValue("[ANALYSISCODE]", .AddParameter(anCode))
                     .AddValue("[COMPANYCODE]", .AddParameter(ContextUtilities.Session.ActiveCompany))
-                    .AddValue("[TITLE]", .AddParameterN(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_TITLE)))
+                    .AddValue("[TITLE]", .AddParameterN(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciTitle)))
                     .AddValue("[POSFROM]", .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_POSFROM, 0)))
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciPosFrom, 0)))
                     .AddValue("[POSTO]", .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_POSTO, 0)))
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciPosTo, 0)))
 
                     .AddValue("[NAVIGATE]", .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_NAVIGATE, 
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciNavigate, 
                                                                                0)))
 
                     .AddValue("[PROTECTED]", .AddParameter(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_PROTECTED, 
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciProtected, 
                                                                                "N")))
                     .AddValue("[REQUIRED]", .AddParameter(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_REQUIRED, 
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciRequired, 
                                                                                "N")))
 
                     .AddValue("[KEYLIST]", .AddParameterN(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_KEYLIST)), True)
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciKeyList)), True)
 
                     .SelectIdentity()
 
@@ -664,7 +693,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
                     ' The new identity is written back to the item so that later updates and
                     ' deletes, which match on MELRETIX_NOMANC_ID, find this row.
-                    nominalAnalysisCodeDataItem.ISV(NominalAnalysisCodeProps.MELRETIX_NOMANC_ID, nomID)
+                    nominalAnalysisCodeDataItem.ISV(PSFCI_NominalAnalysis.FieldIndices.ciId, nomID)
                 End With
             End Using
 
@@ -691,24 +720,24 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
                         ' The row is matched on the stored ID, and ANALYSISCODE and
                         ' COMPANYCODE are never written here. The code of an existing analysis
                         ' row cannot change through this method.
-                        .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_ID)))
+                        .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciId)))
 
 
-                        .AddValue("[TITLE]", .AddParameter(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_TITLE)))
+                        .AddValue("[TITLE]", .AddParameter(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciTitle)))
                         .AddValue("[POSFROM]", .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_POSFROM, 0)))
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciPosFrom, 0)))
                         .AddValue("[POSTO]", .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_POSTO, 0)))
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciPosTo, 0)))
 
                         .AddValue("[NAVIGATE]", .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_NAVIGATE, 0)))
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciNavigate, 0)))
 
                         .AddValue("[PROTECTED]", .AddParameter(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem,
-                                                                               NominalAnalysisCodeProps.MELRETIX_NOMANC_PROTECTED, "N")))
+                                                                               PSFCI_NominalAnalysis.FieldIndices.ciProtected, "N")))
                         .AddValue("[REQUIRED]", .AddParameter(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem,
-                               NominalAnalysisCodeProps.MELRETIX_NOMANC_REQUIRED, "N")))
+                               PSFCI_NominalAnalysis.FieldIndices.ciRequired, "N")))
 
-                        .AddValue("[KEYLIST]", .AddParameterN(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_KEYLIST)))
+                        .AddValue("[KEYLIST]", .AddParameterN(CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciKeyList)))
 
 
                         ExecQuery(sqlHelper)
@@ -732,7 +761,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
         Try
             Errors.BeginUse()
 
-            Dim anCode As Integer = CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_CODE)
+            Dim anCode As Integer = CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciCode)
 
             Dim anCodeIsInUse As IsInUse = CheckNominalAnalysisCode(anCode)
             ' Only DefinitelyInUse blocks the delete. Any other CheckNominalAnalysisCode
@@ -748,7 +777,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
                     .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                     .AddTable("[D_NOMANALYSIS]")
-                    .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, NominalAnalysisCodeProps.MELRETIX_NOMANC_ID)))
+                    .AddStatementPredicate("[ID]=" & .AddParameter(CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciId)))
 
                     ExecQuery(sqlHelper)
 

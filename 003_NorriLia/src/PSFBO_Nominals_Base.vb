@@ -138,7 +138,7 @@ Public Class PSFBO_Nominals_Base
         Try
             ' BeginUse is paired with the EndUse in Finally, which also runs on Exit Try and
             ' Return.
-            NorriLia.Errors.BeginUse()
+            Me.Errors.BeginUse()
             '  Nothing to test?
             If nominalDataItem Is Nothing OrElse nominalDataItem.State = DataStates.PSFDS_FORDELETION Then
                 Exit Try
@@ -148,7 +148,7 @@ Public Class PSFBO_Nominals_Base
             ' Only new nominals are pattern-checked, so an existing code is never rejected on
             ' edit.
             If nominalDataItem.State = DataStates.PSFDS_NEW AndAlso Not NorriLia.MELRETIXNetSystem.IsCodeValidPattern(nominalCode, 12) Then
-                NorriLia.Errors.LogError(1066, nominalCode, "nominal code")
+                Me.Errors.LogError(1066, nominalCode, "nominal code")
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             '  Ledger code
@@ -158,8 +158,8 @@ Public Class PSFBO_Nominals_Base
             Dim ledgerId As Int32 = CUtils.DataValueAsInt(nominalDataItem, 4, Int32.MinValue)
             If Not String.IsNullOrWhiteSpace(ledgerCode) Then
                 Using ledgerHandler = New PSFBO_Ledgers_Base
-                    If ledgerHandler.CheckLedger(ledgerCode) = CheckResult.DoesNotExist Then
-                        NorriLia.Errors.LogError(1209, ledgerCode)
+                    If ledgerHandler.CheckLedger(ledgerCode) = IsInUse.DoesNotExist Then
+                        Me.Errors.LogError(1209, ledgerCode)
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
                     ' r also reflects the pattern check above, so a bad nominal code also skips
@@ -174,12 +174,12 @@ Public Class PSFBO_Nominals_Base
             ElseIf ledgerId > 0 Then
                 '  Validate the ledger ID then extract the code and set both
                 Using ledgerHandler = New PSFBO_Ledgers_Base
-                    If ledgerHandler.CheckLedger(ledgerId) = CheckResult.DoesNotExist Then
-                        NorriLia.Errors.LogError(1209, String.Format("ID:{0}", ledgerId))
+                    If ledgerHandler.CheckLedger(ledgerId) = IsInUse.DoesNotExist Then
+                        Me.Errors.LogError(1209, String.Format("ID:{0}", ledgerId))
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
                     If r = StatusUpdateResult.OK Then
-                        Using ledgerData = ledgerHandler.Ledger(ledgerCode)
+                        Using ledgerData = ledgerHandler.Ledger(ledgerId)
                             nominalDataItem.SetValue(9, CUtils.DataValueAsStr(ledgerData, 5))
                             nominalDataItem.SetValue(3, CUtils.DataValueAsStr(ledgerData, 0))   '  Set the code field
                         End Using
@@ -191,7 +191,7 @@ Public Class PSFBO_Nominals_Base
             End If
             '  Don't allow changes to the ledger code if this nominal has any data posted to it
             If nominalDataItem.State = DataStates.PSFDS_OK AndAlso nominalDataItem.ValueHasChanged(3) AndAlso NominalIsInUse(nominalCode) Then
-                NorriLia.Errors.LogError(1287, nominalCode)
+                Me.Errors.LogError(1287, nominalCode)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             '  If the title is blank then make it up
@@ -218,15 +218,15 @@ Public Class PSFBO_Nominals_Base
                 groupAccessLevel = 99999
             End If
             If lockLevel < 0 OrElse lockLevel > groupAccessLevel Then
-                NorriLia.Errors.LogError(1230, lockLevel, groupAccessLevel)
+                Me.Errors.LogError(1230, lockLevel, groupAccessLevel)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             '  Validate any currency data
             ledgerCode = CUtils.DataValueAsStr(nominalDataItem, 12)
             If Not String.IsNullOrWhiteSpace(ledgerCode) Then
                 Using currencyHandler = New PSFBO_Currencies_Base
-                    If currencyHandler.CheckCurrency(ledgerCode) = CheckResult.DoesNotExist Then
-                        NorriLia.Errors.LogError(2201, ledgerCode)
+                    If currencyHandler.CheckCurrency(ledgerCode) = IsInUse.DoesNotExist Then
+                        Me.Errors.LogError(2201, ledgerCode)
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
                 End Using
@@ -260,11 +260,11 @@ Public Class PSFBO_Nominals_Base
                 Using ufHandler = New PSFBO_Misc_Base
                     '  If the UF is global then it cannot be ledger specific, so we have a problem
                     If ufHandler.IsAnyGlobalUserfieldSet(lockLevel) Then
-                        NorriLia.Errors.LogError(1080, lockLevel)
+                        Me.Errors.LogError(1080, lockLevel)
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
-                    If ufHandler.IsUserfieldSetInUse(lockLevel, False) = CheckResult.DoesNotExist Then
-                        NorriLia.Errors.LogError(1075, lockLevel)
+                    If ufHandler.IsUserfieldSetInUse(lockLevel, False) = IsInUse.DoesNotExist Then
+                        Me.Errors.LogError(1075, lockLevel)
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
                 End Using
@@ -276,8 +276,8 @@ Public Class PSFBO_Nominals_Base
             '  Check that the profile used can be found
             ledgerCode = CUtils.DataValueAsStr(nominalDataItem, 27, "Manual")
             Using profileHandler = New PSFBO_Budgets_Base
-                If profileHandler.CheckProfile(ledgerCode) = CheckResult.DoesNotExist Then
-                    NorriLia.Errors.LogError(1611, ledgerCode)
+                If profileHandler.CheckProfile(ledgerCode) = IsInUse.DoesNotExist Then
+                    Me.Errors.LogError(1611, ledgerCode)
                     MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                 End If
             End Using
@@ -287,22 +287,22 @@ Public Class PSFBO_Nominals_Base
             ' resolves does not block other edits. The label passed to error 8014 names the role
             ' that failed.
             If Not String.IsNullOrWhiteSpace(ledgerCode) AndAlso nominalDataItem.ValueHasChanged(31) AndAlso Me.GetCachedRole(ledgerCode) Is Nothing Then
-                NorriLia.Errors.LogError(8014, "Add Ledger", ledgerCode)
+                Me.Errors.LogError(8014, "Add Ledger", ledgerCode)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             ledgerCode = CUtils.DataValueAsStr(nominalDataItem, 29)
             If Not String.IsNullOrWhiteSpace(ledgerCode) AndAlso nominalDataItem.ValueHasChanged(29) AndAlso Me.GetCachedRole(ledgerCode) Is Nothing Then
-                NorriLia.Errors.LogError(8014, "View", ledgerCode)
+                Me.Errors.LogError(8014, "View", ledgerCode)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             ledgerCode = CUtils.DataValueAsStr(nominalDataItem, 30)
             If Not String.IsNullOrWhiteSpace(ledgerCode) AndAlso nominalDataItem.ValueHasChanged(30) AndAlso Me.GetCachedRole(ledgerCode) Is Nothing Then
-                NorriLia.Errors.LogError(8014, "Modify", ledgerCode)
+                Me.Errors.LogError(8014, "Modify", ledgerCode)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             ledgerCode = CUtils.DataValueAsStr(nominalDataItem, 32)
             If Not String.IsNullOrWhiteSpace(ledgerCode) AndAlso nominalDataItem.ValueHasChanged(32) AndAlso Me.GetCachedRole(ledgerCode) Is Nothing Then
-                NorriLia.Errors.LogError(8014, "Post", ledgerCode)
+                Me.Errors.LogError(8014, "Post", ledgerCode)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             '  Validate the analysis codes assigned - these are not set here so if the analysis definitions are not cached then we
@@ -317,14 +317,14 @@ Public Class PSFBO_Nominals_Base
             Next
         Catch eMelretix As MelretixDataAccessLayerException
             NorriLia.CUtils.TraceException(eMelretix)
-            NorriLia.Errors.LogException(eMelretix)
+            Me.Errors.LogException(eMelretix)
             r = StatusUpdateResult.FatalError
         Catch eX As Exception
             NorriLia.CUtils.TraceException(eX)
-            NorriLia.Errors.LogException(eX, 1037)
+            Me.Errors.LogException(eX, 1037)
             r = StatusUpdateResult.FatalError
         Finally
-            NorriLia.Errors.EndUse()
+            Me.Errors.EndUse()
         End Try
         Return r
     End Function
@@ -333,7 +333,7 @@ Public Class PSFBO_Nominals_Base
         Dim r As StatusUpdateResult
         r = StatusUpdateResult.OK
         Try
-            NorriLia.Errors.BeginUse()
+            Me.Errors.BeginUse()
             ' Records which of the ten analysis code slots have a definition, for the pass over
             ' undefined slots after the query.
             Dim fields(9) As Boolean
@@ -370,7 +370,7 @@ Public Class PSFBO_Nominals_Base
                                 ' rejected with 1231, and the method returns at once, so the
                                 ' remaining definitions are not examined.
                                 If position > nominalCode.Length OrElse length > nominalCode.Length Then
-                                    NorriLia.Errors.LogError(1231, nominalCode, acNumber, acName)
+                                    Me.Errors.LogError(1231, nominalCode, acNumber, acName)
                                     MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                                     Return r
                                 End If
@@ -390,13 +390,13 @@ Public Class PSFBO_Nominals_Base
                             If String.IsNullOrWhiteSpace(value) Then
                                 If CUtils.DsFieldBoolean(ds, "REQUIRED", rowIndex) Then
                                     '  This AC value is required
-                                    NorriLia.Errors.LogError(1233, nominalCode, acNumber, acName)
+                                    Me.Errors.LogError(1233, nominalCode, acNumber, acName)
                                     MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                                 End If
                             Else
                                 key = CUtils.DsFieldString(ds, "KEYLIST", rowIndex)
-                                If Not String.IsNullOrWhiteSpace(key) AndAlso keylistHandler.CheckKeylist(key, value) = CheckResult.DoesNotExist Then
-                                    NorriLia.Errors.LogError(1232, nominalCode, acNumber, acName, value)
+                                If Not String.IsNullOrWhiteSpace(key) AndAlso keylistHandler.CheckKeylist(key, value) = IsInUse.DoesNotExist Then
+                                    Me.Errors.LogError(1232, nominalCode, acNumber, acName, value)
                                     MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                                 End If
                             End If
@@ -413,21 +413,21 @@ Public Class PSFBO_Nominals_Base
                 If Not fields(acIndex) Then
                     value = CUtils.DataValueAsStr(nominalDataItem, 17 + acIndex)
                     If Not String.IsNullOrWhiteSpace(value) Then
-                        NorriLia.Errors.LogError(1234, nominalCode, acIndex + 1, value)
+                        Me.Errors.LogError(1234, nominalCode, acIndex + 1, value)
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
                 End If
             Next
         Catch eMelretix As MelretixDataAccessLayerException
             NorriLia.CUtils.TraceException(eMelretix)
-            NorriLia.Errors.LogException(eMelretix)
+            Me.Errors.LogException(eMelretix)
             r = StatusUpdateResult.FatalError
         Catch eX As Exception
             NorriLia.CUtils.TraceException(eX)
-            NorriLia.Errors.LogException(eX, 1037)
+            Me.Errors.LogException(eX, 1037)
             r = StatusUpdateResult.FatalError
         Finally
-            NorriLia.Errors.EndUse()
+            Me.Errors.EndUse()
         End Try
         Return r
     End Function
@@ -440,7 +440,7 @@ Public Class PSFBO_Nominals_Base
         Dim r As StatusUpdateResult
         r = StatusUpdateResult.OK
         Try
-            NorriLia.Errors.BeginUse()
+            Me.Errors.BeginUse()
             ' Nothing to test?
             If nominalIndexDataItem Is Nothing OrElse nominalIndexDataItem.State = DataStates.PSFDS_FORDELETION Then
                 Exit Try
@@ -449,28 +449,28 @@ Public Class PSFBO_Nominals_Base
             Dim nominalCode As String = CUtils.DataValueAsStr(nominalIndexDataItem, 1)
             Dim nominalIndexName As String = CUtils.DataValueAsStr(nominalIndexDataItem, 2)
             If String.IsNullOrWhiteSpace(nominalIndexName) Then
-                NorriLia.Errors.LogError(1235, nominalCode)
+                Me.Errors.LogError(1235, nominalCode)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                 Return r
             End If
             If String.IsNullOrWhiteSpace(nominalCode) Then
-                NorriLia.Errors.LogError(1236, nominalIndexName)
+                Me.Errors.LogError(1236, nominalIndexName)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(nominalIndexDataItem, 3)) Then
-                NorriLia.Errors.LogError(1237, nominalCode, nominalIndexName)
+                Me.Errors.LogError(1237, nominalCode, nominalIndexName)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
         Catch eMelretix As MelretixDataAccessLayerException
             NorriLia.CUtils.TraceException(eMelretix)
-            NorriLia.Errors.LogException(eMelretix)
+            Me.Errors.LogException(eMelretix)
             r = StatusUpdateResult.FatalError
         Catch eX As Exception
             NorriLia.CUtils.TraceException(eX)
-            NorriLia.Errors.LogException(eX, 1037)
+            Me.Errors.LogException(eX, 1037)
             r = StatusUpdateResult.FatalError
         Finally
-            NorriLia.Errors.EndUse()
+            Me.Errors.EndUse()
         End Try
         Return r
     End Function
@@ -479,7 +479,7 @@ Public Class PSFBO_Nominals_Base
         Dim r As StatusUpdateResult
         r = StatusUpdateResult.OK
         Try
-            NorriLia.Errors.BeginUse()
+            Me.Errors.BeginUse()
             If nominalAnalysisCodeDataItem Is Nothing OrElse nominalAnalysisCodeDataItem.State = DataStates.PSFDS_FORDELETION Then
                 Exit Try
             End If
@@ -488,7 +488,7 @@ Public Class PSFBO_Nominals_Base
             ' Definitions are numbered 1 to 10, the same ten slots held in fields 17 to 26 of a
             ' nominal.
             If analysisCodeNumber < 1 OrElse analysisCodeNumber > 10 Then
-                NorriLia.Errors.LogError(1238, analysisCodeNumber)
+                Me.Errors.LogError(1238, analysisCodeNumber)
                 MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
             End If
             '  Make sure the position data is sensible
@@ -538,22 +538,22 @@ Public Class PSFBO_Nominals_Base
             Dim keylist As String = CUtils.DataValueAsStr(nominalAnalysisCodeDataItem, 8)
             If Not String.IsNullOrWhiteSpace(keylist) Then
                 Using keylistHandler = New PSFBO_Keylists_Base
-                    If keylistHandler.CheckKeylist(keylist) = CheckResult.DoesNotExist Then
-                        NorriLia.Errors.LogError(1239, analysisCodeNumber, keylist)
+                    If keylistHandler.CheckKeylist(keylist) = IsInUse.DoesNotExist Then
+                        Me.Errors.LogError(1239, analysisCodeNumber, keylist)
                         MELRETIXBusinessObjectBase.SetUpdateResult(r, StatusUpdateResult.FatalError)
                     End If
                 End Using
             End If
         Catch eMelretix As MelretixDataAccessLayerException
             NorriLia.CUtils.TraceException(eMelretix)
-            NorriLia.Errors.LogException(eMelretix)
+            Me.Errors.LogException(eMelretix)
             r = StatusUpdateResult.FatalError
         Catch eX As Exception
             NorriLia.CUtils.TraceException(eX)
-            NorriLia.Errors.LogException(eX, 1037)
+            Me.Errors.LogException(eX, 1037)
             r = StatusUpdateResult.FatalError
         Finally
-            NorriLia.Errors.EndUse()
+            Me.Errors.EndUse()
         End Try
         Return r
     End Function
@@ -1378,11 +1378,11 @@ Public Class PSFBO_Nominals_Base
 
     <AutoComplete()> _
     Public Overrides Function ValidateData(dataList As IPSFNetDataList) As StatusUpdateResult
-        NorriLia.Errors.BeginUse()
+        Me.Errors.BeginUse()
         Try
             ' A null list is fatal error 1041. An empty list is OK.
             If dataList Is Nothing Then
-                NorriLia.Errors.LogError(1041)
+                Me.Errors.LogError(1041)
                 Return StatusUpdateResult.FatalError
             End If
             If dataList.Count = 0 Then
@@ -1396,23 +1396,23 @@ Public Class PSFBO_Nominals_Base
             Next
             Return r
         Finally
-            NorriLia.Errors.EndUse()
+            Me.Errors.EndUse()
         End Try
     End Function
 
     <AutoComplete()> _
     Public Overrides Function ValidateData(dataItem As IPSFNetDataItem) As StatusUpdateResult
-        NorriLia.Errors.BeginUse()
+        Me.Errors.BeginUse()
         Try
             '  Reset cache
             Me.ResetCache()
             If dataItem Is Nothing Then
-                NorriLia.Errors.LogError(1043)
+                Me.Errors.LogError(1043)
                 Return StatusUpdateResult.FatalError
             End If
             '  If in error then treat as fatal error
             If dataItem.State = DataStates.PSFDS_ERROR OrElse dataItem.State = DataStates.PSFDS_UNAVAILABLE OrElse dataItem.State = DataStates.PSFDS_NOTSET Then
-                NorriLia.Errors.LogError(1063, dataItem.DataType, dataItem.State)
+                Me.Errors.LogError(1063, dataItem.DataType, dataItem.State)
                 Return StatusUpdateResult.FatalError
             End If
             '  And check we are not incorrectly updating constants
@@ -1438,13 +1438,13 @@ Public Class PSFBO_Nominals_Base
                     r = ValidateData_NominalAnalysisCode(dataItem)
                 Case Else
                     'This will generate an error
-                    NorriLia.Errors.LogError(1044, dataItem.DataType)
+                    Me.Errors.LogError(1044, dataItem.DataType)
             End Select
             '  Only set to true for a valid pass of the data
             dataItem.Validated = (r = StatusUpdateResult.OK)
             Return r
         Finally
-            NorriLia.Errors.EndUse()
+            Me.Errors.EndUse()
         End Try
     End Function
     

@@ -8,7 +8,7 @@ Imports PSFDataAccess.SqlBuilders
 ''' </summary>
 <ComVisible(False)>
 <Transaction(TransactionOption.Required)>
-<PSFContext>
+<MELRETIXContext>
 Public Class PSFBO_Stock
     Inherits PSFBO_Stock_Base
     Implements IPSFBO_Stock
@@ -303,7 +303,7 @@ Public Class PSFBO_Stock
             ElseIf Not dataItem.HasSession Then
                 commitOK = False
                 ' A missing session is thrown, not logged, and the transaction votes to abort.
-                Throw New PsfNullSessionStateException(TypeName(dataItem))
+                Throw New MelretixNullSessionStateException(TypeName(dataItem))
             ElseIf dataItem.State = DataStates.PSFDS_ERROR OrElse _
                 dataItem.State = DataStates.PSFDS_UNAVAILABLE OrElse _
                 dataItem.State = DataStates.PSFDS_NOTSET Then

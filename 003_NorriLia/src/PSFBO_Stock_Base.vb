@@ -8,10 +8,20 @@ Imports PSFDataAccess.SqlBuilders
 ''' </summary>
 <ComVisible(False)>
 <Transaction(TransactionOption.NotSupported)>
-<PSFContext>
+<MELRETIXContext>
 Public Class PSFBO_Stock_Base
-    Inherits PSFBusinessObjectBase
+    Inherits MELRETIXBusinessObjectBase
     Implements IPSFBO_Stock_Base
+
+    ''' <summary>
+    ''' Message numbers for the texts in MelretixErrors.resx.
+    ''' </summary>
+    Protected Enum ErrorCodes
+        DATAITEMNULLERROR_PSFDAEM = 3300
+        DITEMINVALIDSTATEERROR_PSFDAEM = 3301
+        NULLOBJECTERROR_PSFDAEM = 3302
+        PSFDS_ITEM_UNSUPPORTED = 3303
+    End Enum
 
 #Region "Cleanup"
 
@@ -132,16 +142,16 @@ Public Class PSFBO_Stock_Base
     Public Function ItemFromType(ByVal stockTypeCode As String, ByVal ledgerCode As String, ByVal accountCode As String) As String Implements IPSFBO_Stock_Base.ItemFromType
         ' With no application mode there is no table to read, so an empty string stands for "no
         ' item".
-        If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             Return String.Empty
         End If
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.SetLimit(1)
-                sql.AddTable(PSFNetSystem.TableName(ContextUtilities.Session.AppMode, PSFNetSystem.TableNames.TBL_STKITEM))
+                sql.AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_STKITEM))
                 sql.AddField("[STOCKITEM]")
                 ' The type filter always applies. Ledger and account narrow it only when
                 ' accountCode is non-blank; otherwise ledgerCode is ignored.
@@ -163,17 +173,17 @@ Public Class PSFBO_Stock_Base
     Public Function TypeExists(ByVal stockTypeCode As String) As Boolean Implements IPSFBO_Stock_Base.TypeExists
 
         ' Blank codes and the no-mode case answer False without a query.
-        If String.IsNullOrWhiteSpace(stockTypeCode) OrElse ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+        If String.IsNullOrWhiteSpace(stockTypeCode) OrElse ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             Return False
         End If
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.SetLimit(1)
                 sql.AddField("1")
-                sql.AddTable(PSFNetSystem.TableName(ContextUtilities.Session.AppMode, PSFNetSystem.TableNames.TBL_STKTYPE))
+                sql.AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_STKTYPE))
                 sql.AddStatementPredicate("[STOCKTYPE]=" & sql.AddParameter(stockTypeCode))
                 ' The query selects the constant 1, so any other result, including no row, counts
                 ' as missing.
@@ -190,17 +200,17 @@ Public Class PSFBO_Stock_Base
 
         ' Both codes must be non-blank; an item is identified by type and item code together.
         If String.IsNullOrWhiteSpace(stockTypeCode) OrElse String.IsNullOrWhiteSpace(stockItemCode) OrElse _
-            ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+            ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             Return False
         End If
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.SetLimit(1)
                 sql.AddField("1")
-                sql.AddTable(PSFNetSystem.TableName(ContextUtilities.Session.AppMode, PSFNetSystem.TableNames.TBL_STKITEM))
+                sql.AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_STKITEM))
                 sql.AddStatementPredicate(String.Format("[STOCKTYPE]={0} AND [STOCKITEM]={1}", _
                                                         sql.AddParameter(stockTypeCode), sql.AddParameter(stockItemCode)))
                 Return QueryDataItemInteger(sql) = 1
@@ -223,21 +233,21 @@ Public Class PSFBO_Stock_Base
     Public Function Unit(ByVal stockTypeCode As String, ByVal stockItemCode As String) As String Implements IPSFBO_Stock_Base.Unit
 
         If String.IsNullOrWhiteSpace(stockTypeCode) OrElse _
-            ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+            ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             Return String.Empty
         End If
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.SetLimit(1)
                 sql.AddField("[UNIT]")
                 If Not String.IsNullOrWhiteSpace(stockItemCode) Then
-                    sql.AddTable(PSFNetSystem.TableName(ContextUtilities.Session.AppMode, PSFNetSystem.TableNames.TBL_STKITEM))
+                    sql.AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_STKITEM))
                     sql.AddStatementPredicate("[STOCKITEM]=" & sql.AddParameter(stockItemCode))
                 Else
-                    sql.AddTable(PSFNetSystem.TableName(ContextUtilities.Session.AppMode, PSFNetSystem.TableNames.TBL_STKTYPE))
+                    sql.AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_STKTYPE))
                 End If
                 ' This predicate is added on both paths, so the item lookup is always narrowed to
                 ' the given type.
@@ -262,17 +272,17 @@ Public Class PSFBO_Stock_Base
         ' Outside purchase mode, or with either code blank, 0 is returned without a query.
         If String.IsNullOrWhiteSpace(stockTypeCode) OrElse _
            String.IsNullOrWhiteSpace(stockItemCode) OrElse _
-           Not ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_PURCH Then  ' only purchases for now
+           Not ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then  ' only purchases for now
             Return 0
         End If
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.SetLimit(1)
                 sql.AddField("[ITEMSPERBATCH]")
-                sql.AddTable(PSFNetSystem.TableName(ContextUtilities.Session.AppMode, PSFNetSystem.TableNames.TBL_STKITEM))
+                sql.AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_STKITEM))
                 sql.AddStatementPredicate(String.Format("[STOCKTYPE]={0} AND [STOCKITEM]={1}", _
                                                         sql.AddParameter(stockTypeCode), sql.AddParameter(stockItemCode)))
                 Return QueryDataItemDecimal(sql)

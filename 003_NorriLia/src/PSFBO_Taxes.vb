@@ -6,7 +6,7 @@ Imports System.Runtime.InteropServices
 ''' </summary>
 <ComVisible(False)>
 <Transaction(TransactionOption.Required)>
-<PSFContext>
+<MELRETIXContext>
 Public Class PSFBO_Taxes
     Inherits PSFBO_Taxes_Base
     Implements IPSFBO_Taxes

@@ -8,9 +8,9 @@ Imports PSFDataAccess.SqlBuilders
 ''' </summary>
 <ComVisible(False)>
 <Transaction(TransactionOption.NotSupported)>
-<PSFContext>
+<MELRETIXContext>
 Public Class PSFBO_Taxes_Base
-    Inherits PSFBusinessObjectBase
+    Inherits MELRETIXBusinessObjectBase
     Implements IPSFBO_Taxes_Base
 
     ' ---------------------------------------------------------------------------------------
@@ -35,7 +35,7 @@ Public Class PSFBO_Taxes_Base
             ' three rows.
             Dim vatnew(2) As Object
 
-            If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+            If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
 
                 Codes = New System.Data.DataSet()
                 ' The invariant culture keeps the decimal rates independent of the thread culture.
@@ -72,7 +72,7 @@ Public Class PSFBO_Taxes_Base
 
             End If
 
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.AddTable("[D_KEYLISTKEY]")
@@ -99,7 +99,7 @@ Public Class PSFBO_Taxes_Base
         ' A blank code is treated as the standard code "S".
         If String.IsNullOrWhiteSpace(taxCode) Then taxCode = "S"
 
-        If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             If taxCode = "S" Then
                 Rate = CurrentStandardVAT
             Else
@@ -114,7 +114,7 @@ Public Class PSFBO_Taxes_Base
         ' Return the vat % of the given vat code.
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.AddTable("[D_KEYLISTKEY]")
@@ -138,7 +138,7 @@ Public Class PSFBO_Taxes_Base
 
         Dim xName As String
 
-        If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             ' In the no-mode case, anything other than "Z" or "E", including a blank code, is
             ' named "Standard".
             If taxCode = "Z" Then
@@ -155,7 +155,7 @@ Public Class PSFBO_Taxes_Base
         ' Return the vat name of the given vat code.
 
         Try
-            Using sql As PsfSqlHelper = New PsfSqlHelper(ContextUtilities.Session.ActiveDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
                 sql.NoTableLocks = True
                 sql.AddStatement()
                 sql.AddTable("[D_KEYLISTKEY]")
@@ -184,7 +184,7 @@ Public Class PSFBO_Taxes_Base
     <AutoComplete()> _
     Public Function DefaultCode() As String Implements IPSFBO_Taxes_Base.DefaultCode
 
-        If ContextUtilities.Session.AppMode = PSFNetSystem.AppModes.APPMODE_NONE Then
+        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_NONE Then
             CompleteTransaction(True)
             Return "S"
         End If
@@ -192,7 +192,7 @@ Public Class PSFBO_Taxes_Base
         Try
             Using params As IPSFBO_Params_Base = New PSFBO_Params_Base
 
-                DefaultCode = params.GetStringParam(PSFBO_Params_Base.PSFStringParams.PK_DEFAULT_TAXCODE)
+                DefaultCode = params.GetStringParam(PSFBO_Params_Base.MELRETIXStringParams.PK_DEFAULT_TAXCODE)
 
                 ' A blank parameter falls back to "S".
                 If String.IsNullOrWhiteSpace(DefaultCode) Then

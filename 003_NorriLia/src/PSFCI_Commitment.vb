@@ -9,7 +9,7 @@ Imports System.Runtime.InteropServices
 <ComVisible(False)>
 Public Class PSFCI_Commitment
 
-	Inherits PSFDataItemBase
+	Inherits MELRETIXDataItemBase
 
 	''' <summary>
 	''' Order must match MyFieldDefinitions, because each value indexes that array. FieldCount stays
@@ -75,7 +75,7 @@ Public Class PSFCI_Commitment
                     End If
                 End If
 
-                Using sql As PsfSqlHelper = New PsfSqlHelper(TheDatabase)
+                Using sql As MelretixSqlHelper = New MelretixSqlHelper(TheDatabase)
 
                     sql.AddStatement()
                     sql.NoTableLocks = True

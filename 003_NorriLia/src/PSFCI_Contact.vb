@@ -10,7 +10,7 @@ Imports System.Runtime.InteropServices
 <ComVisible(False)>
 Public Class PSFCI_Contact
 
-	Inherits PSFDataItemBase
+	Inherits MELRETIXDataItemBase
 
 	''' <summary>
 	''' Order must match MyFieldDefinitions. FieldCount stays last.
@@ -84,11 +84,11 @@ Public Class PSFCI_Contact
                     End If
                 End If
 
-                Using sql As PsfSqlHelper = New PsfSqlHelper(TheDatabase)
+                Using sql As MelretixSqlHelper = New MelretixSqlHelper(TheDatabase)
 
                     sql.AddStatement()
                     sql.NoTableLocks = True
-                    sql.AddTable(TableName(PSFNetSystem.TableNames.TBL_CONT))
+                    sql.AddTable(TableName(MELRETIXNetSystem.TableNames.TBL_CONT))
                     sql.SetLimit(1)
                     sql.AddStatementPredicate(TheKey)
 

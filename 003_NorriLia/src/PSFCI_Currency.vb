@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System.Xml
 Imports System.Runtime.InteropServices
-Imports NorriLia.PSFDataItemBase
+Imports NorriLia.MELRETIXDataItemBase
 
 ''' <summary>
 ''' Data item for one M_CURRENCY row. It owns a comment item, linked through COMMID, and the list of
@@ -12,7 +12,7 @@ Imports NorriLia.PSFDataItemBase
 <ComVisible(False)>
 Public Class PSFCI_Currency
 
-	Inherits PSFDataItemBase
+	Inherits MELRETIXDataItemBase
 
 	''' <summary>
 	''' Order must match MyFieldDefinitions. FieldCount stays last.
@@ -86,7 +86,7 @@ Public Class PSFCI_Currency
                     End If
                 End If
 
-                Using sql As PsfSqlHelper = New PsfSqlHelper(TheDatabase)
+                Using sql As MelretixSqlHelper = New MelretixSqlHelper(TheDatabase)
 
                     sql.AddStatement()
                     sql.NoTableLocks = True
@@ -312,9 +312,9 @@ Public Class PSFCI_Currency
 
                 Dim newRate As IPSFNetDataItem = _rates.AddNew
 
-                newRate.ISV(PSFCI_CurrencyRate.FieldIndices.ciDateFrom, #1/1/1900#)
-                newRate.ISV(PSFCI_CurrencyRate.FieldIndices.ciPeriod, 1)
-                newRate.ISV(PSFCI_CurrencyRate.FieldIndices.ciRate, CUtils.VarAsInt(Value(FieldIndices.ciRateDecimals), 4))
+                newRate.ISV(PSFCI_CurrencyRate.FieldIndices.ciStartDate, #1/1/1900#)
+                newRate.ISV(PSFCI_CurrencyRate.FieldIndices.ciRate, 1)
+                newRate.ISV(PSFCI_CurrencyRate.FieldIndices.ciRateDecimals, CUtils.VarAsInt(Value(FieldIndices.ciRateDecimals), 4))
 
 		End If
 

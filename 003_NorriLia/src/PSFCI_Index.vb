@@ -216,7 +216,7 @@ Imports System.Numerics
   ''' <summary>
   ''' A new LEDGER value drops the cached ledger, so the next AssocItem fetches the matching one.
   ''' </summary>
-  Private Sub _OnValueSet(sender As Object, e As MELRETIXDataItemBase.ValueSetEventArgs) Handles Me.ValueSet
+  Private Sub _OnValueSet(sender As Object, e As ValueSetEventArgs) Handles Me.ValueSet
     Dim fieldIndexChanged As FieldIndices = CType(e.FieldIndex, FieldIndices)
     Select Case fieldIndexChanged
       Case FieldIndices.ciLedger

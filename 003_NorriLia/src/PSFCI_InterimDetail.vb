@@ -227,7 +227,7 @@ Imports System.Numerics
   End Function
 
 
-  Private Sub _OnValueSet(sender As Object, e As MELRETIXDataItemBase.ValueSetEventArgs) Handles Me.ValueSet
+  Private Sub _OnValueSet(sender As Object, e As ValueSetEventArgs) Handles Me.ValueSet
     Dim fieldIndexChanged As FieldIndices = CType(e.FieldIndex, FieldIndices)
     Select Case fieldIndexChanged
       ' A new ACCOUNT_ID drops only the cached account.

@@ -5,7 +5,7 @@
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Class PSFCI_Location
 
-    Inherits PSFDataItemBase
+    Inherits MELRETIXDataItemBase
 
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Enum FieldIndices
@@ -49,6 +49,14 @@ Public Class PSFCI_Location
         ''' <summary>the vat nominal</summary>
         ciVatNominalId
 
+        ''' <summary>the location type, and the tax billing and delivery names that default to it;
+        ''' no column holds these three, so they live in the item only</summary>
+        ciLocationType
+
+        ciTaxBillingName
+
+        ciTaxDeliveryName
+
         FieldCount
 
     End Enum
@@ -87,6 +95,12 @@ Public Class PSFCI_Location
                    New DataItemFieldDefinition("TITLE", ItemDataTypes.dtString, Nothing, "", "", _
                                                affects.AccountNumber, False, 40, True, False), _
                    New DataItemFieldDefinition("VAT_NOMINAL_ID", ItemDataTypes.dtInteger, Nothing, "", "", _
+                                               affects.AccountNumber, False, 0, False, False), _
+                   New DataItemFieldDefinition("LOCATIONTYPE", ItemDataTypes.dtString, Nothing, Nothing, Nothing, _
+                                               affects.AccountNumber, False, 0, False, False), _
+                   New DataItemFieldDefinition("TAXBILLINGNAME", ItemDataTypes.dtString, Nothing, Nothing, Nothing, _
+                                               affects.AccountNumber, False, 0, False, False), _
+                   New DataItemFieldDefinition("TAXDELIVERYNAME", ItemDataTypes.dtString, Nothing, Nothing, Nothing, _
                                                affects.AccountNumber, False, 0, False, False)}
 
     Private _nominal As IPSFNetDataItem
@@ -133,14 +147,14 @@ Public Class PSFCI_Location
                     End If
 
                     ' Create our helper object and tell it not to put locks on the database
-                    Using helper As New PsfSqlHelper(Me.TheDatabase)
+                    Using helper As New MelretixSqlHelper(Me.TheDatabase)
 
                         ' Add the SELECT command, and no need for incremental locking
                         helper.AddStatement()
                         helper.NoTableLocks = True
 
                         ' add table, fields, keys
-                        helper.AddTable(MyBase.TableName(PSFNetSystem.TableNames.TBL_LOCN))
+                        helper.AddTable(MyBase.TableName(MELRETIXNetSystem.TableNames.TBL_LOCN))
 
                         ' only read one row
                         helper.SetLimit(1)
@@ -426,3 +440,14 @@ Public Class PSFCI_Location
     End Property
 
 End Class
+
+''' <summary>
+''' Query group of a field in the PSFCI_Location and PSFCI_NominalAnalysis definitions: 0 for the
+''' key fields, which every query reads, and one number per group of fields read together.
+''' </summary>
+Friend Enum affects
+    [Nothing] = 0
+    AccountNumber = 1
+    View = 2
+    BatchLineOrSalesAcct = 3
+End Enum

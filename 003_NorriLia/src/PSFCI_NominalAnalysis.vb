@@ -5,7 +5,7 @@
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Class PSFCI_NominalAnalysis
 
-    Inherits PSFDataItemBase
+    Inherits MELRETIXDataItemBase
 
     <System.Runtime.InteropServices.ComVisible(False)>
     Public Enum FieldIndices
@@ -97,7 +97,7 @@ Public Class PSFCI_NominalAnalysis
                     End If
 
                     ' Create our helper object and tell it not to put locks on the database
-                    Using helper As New PsfSqlHelper(Me.TheDatabase)
+                    Using helper As New MelretixSqlHelper(Me.TheDatabase)
 
                         ' Add the SELECT command, and tell the helper that no locks are needed
                         helper.AddStatement()

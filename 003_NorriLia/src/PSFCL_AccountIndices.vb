@@ -69,11 +69,11 @@ Public Class PSFCL_AccountIndices
                         ' HasRows is checked first so Read is not called on an empty result.
                         While Sr.HasRows AndAlso Sr.Read
                             Dim DLI As DataListItem = AddNewItemToList()
-                            DLI.ItemField(PSFCI_AccountIndex.FieldIndices.ciId) = Sr.GetValue(0)
-                            DLI.ItemField(PSFCI_AccountIndex.FieldIndices.ciLedger) = Sr.GetValue(1)
-                            DLI.ItemField(PSFCI_AccountIndex.FieldIndices.ciAccount) = Sr.GetValue(2)
-                            DLI.ItemField(PSFCI_AccountIndex.FieldIndices.ciName) = Sr.GetValue(3)
-                            DLI.ItemField(PSFCI_AccountIndex.FieldIndices.ciValue) = Sr.GetValue(4)
+                            DLI.KeyData(PSFCI_AccountIndex.FieldIndices.ciId) = Sr.GetValue(0)
+                            DLI.KeyData(PSFCI_AccountIndex.FieldIndices.ciLedger) = Sr.GetValue(1)
+                            DLI.KeyData(PSFCI_AccountIndex.FieldIndices.ciAccount) = Sr.GetValue(2)
+                            DLI.KeyData(PSFCI_AccountIndex.FieldIndices.ciName) = Sr.GetValue(3)
+                            DLI.KeyData(PSFCI_AccountIndex.FieldIndices.ciValue) = Sr.GetValue(4)
                             If PreCache Then
                                 LastItemInList.InitValue(PSFCI_AccountIndex.FieldIndices.ciTitle, Sr.GetValue(5))
                             End If

@@ -84,11 +84,11 @@ Public Class PSFCL_AccountTerms
             ' put values into temp data item
             While dr.HasRows AndAlso dr.Read()
               Dim itm As DataListItem = AddNewItemToList()
-              itm.Value(PSFCI_AccountTerm.FieldIndices.ciId) = dr.GetValue(0)
-              itm.Value(PSFCI_AccountTerm.FieldIndices.ciLedger) = dr.GetValue(1)
-              itm.Value(PSFCI_AccountTerm.FieldIndices.ciAccount) = dr.GetValue(2)
-              itm.Value(PSFCI_AccountTerm.FieldIndices.ciProfile) = dr.GetValue(3)
-              itm.Value(PSFCI_AccountTerm.FieldIndices.ciTerms) = dr.GetValue(4)
+              itm.KeyData(PSFCI_AccountTerm.FieldIndices.ciId) = dr.GetValue(0)
+              itm.KeyData(PSFCI_AccountTerm.FieldIndices.ciLedger) = dr.GetValue(1)
+              itm.KeyData(PSFCI_AccountTerm.FieldIndices.ciAccount) = dr.GetValue(2)
+              itm.KeyData(PSFCI_AccountTerm.FieldIndices.ciProfile) = dr.GetValue(3)
+              itm.KeyData(PSFCI_AccountTerm.FieldIndices.ciTerms) = dr.GetValue(4)
 
               If PreCache Then
                 Dim itm2 As IPSFNetDataItem = LastItemInList()

@@ -50,9 +50,9 @@ Public Class PSFCL_AccountTurnovers
                         MarkListAsBeingLoaded()
                         Do While rdr.HasRows AndAlso rdr.Read
                             Dim i As DataListItem = AddNewItemToList()
-                            i.Item(0) = rdr.GetValue(0)
-                            i.Item(1) = rdr.GetValue(1)
-                            i.Item(2) = rdr.GetValue(2)
+                            i.KeyData(0) = rdr.GetValue(0)
+                            i.KeyData(1) = rdr.GetValue(1)
+                            i.KeyData(2) = rdr.GetValue(2)
                             If PreCache Then
                                 Dim b As IPSFNetDataItem = LastItemInList()
                                 b.InitValue(3, rdr.GetValue(3))

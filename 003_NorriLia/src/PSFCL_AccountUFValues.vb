@@ -62,10 +62,10 @@ Public Class PSFCL_AccountUFValues
                         MarkListAsBeingLoaded()
                         Do While rdr.HasRows AndAlso rdr.Read()
                             Dim l As DataListItem = AddNewItemToList()
-                            l.Item(0) = rdr.GetValue(0) ' Account ID
-                            l.Item(1) = rdr.GetValue(1) ' Ledger ID
-                            l.Item(2) = rdr.GetValue(2) ' User Field ID
-                            l.Item(3) = rdr.GetValue(3) ' Mandatory
+                            l.KeyData(0) = rdr.GetValue(0) ' Account ID
+                            l.KeyData(1) = rdr.GetValue(1) ' Ledger ID
+                            l.KeyData(2) = rdr.GetValue(2) ' User Field ID
+                            l.KeyData(3) = rdr.GetValue(3) ' Mandatory
                         Loop
                     End Using
                 End Using

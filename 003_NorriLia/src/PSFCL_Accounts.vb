@@ -109,11 +109,11 @@ Public Class PSFCL_Accounts
               ' Each key field is stored by position: reader column n fills the same index that
               ' CreateListItem reads back.
               Dim itm As DataListItem = AddNewItemToList()
-              itm.Value(PSFCI_Account.FieldIndices.ciId) = dr.GetValue(0)
-              itm.Value(PSFCI_Account.FieldIndices.ciLedger) = dr.GetValue(1)
-              itm.Value(PSFCI_Account.FieldIndices.ciAccount) = dr.GetValue(2)
-              itm.Value(3) = dr.GetValue(3)
-              itm.Value(4) = dr.GetValue(4)
+              itm.KeyData(PSFCI_Account.FieldIndices.ciId) = dr.GetValue(0)
+              itm.KeyData(PSFCI_Account.FieldIndices.ciLedger) = dr.GetValue(1)
+              itm.KeyData(PSFCI_Account.FieldIndices.ciAccount) = dr.GetValue(2)
+              itm.KeyData(3) = dr.GetValue(3)
+              itm.KeyData(4) = dr.GetValue(4)
 
               If PreCache Then
                 ' Precached values are set with InitValue on the item just added, not through
@@ -123,7 +123,7 @@ Public Class PSFCL_Accounts
                 itm2.InitValue(PSFCI_Account.FieldIndices.ciType, dr.GetValue(6))
                 itm2.InitValue(PSFCI_Account.FieldIndices.ciAllocation, dr.GetValue(7))
                 itm2.InitValue(PSFCI_Account.FieldIndices.ciDetailStatus, dr.GetValue(8))
-                itm2.InitValue(PSFCI_Account.FieldIndices.ciExternalAllocations, dr.GetValue(9))
+                itm2.InitValue(PSFCI_Account.FieldIndices.ciExternalAlloc, dr.GetValue(9))
                 itm2.InitValue(PSFCI_Account.FieldIndices.ciCurrency, dr.GetValue(10))
                 itm2.InitValue(PSFCI_Account.FieldIndices.ciAccess, dr.GetValue(11))
                 itm2.InitValue(PSFCI_Account.FieldIndices.ciInputAllowed, dr.GetValue(12))
@@ -254,7 +254,7 @@ Public Class PSFCL_Accounts
     InitialiseItemKeyField(item, PSFCI_Account.FieldIndices.ciId, index, 0)
     InitialiseItemKeyField(item, PSFCI_Account.FieldIndices.ciLedger, index, 1)
     InitialiseItemKeyField(item, PSFCI_Account.FieldIndices.ciAccount, index, 2)
-    InitialiseItemKeyField(item, PSFCI_Account.FieldIndices.ciAccountName, index, 3)
+    InitialiseItemKeyField(item, PSFCI_Account.FieldIndices.ciTitle, index, 3)
     InitialiseItemKeyField(item, PSFCI_Account.FieldIndices.ciRoleView, index, 4)
     Return item
   End Function
@@ -274,7 +274,7 @@ Public Class PSFCL_Accounts
       .InitValue(PSFCI_Account.FieldIndices.ciAccess, 3)    ' not a new list
       .InitValue(PSFCI_Account.FieldIndices.ciInputAllowed, "Y")  ' postable
       .InitValue(PSFCI_Account.FieldIndices.ciDetailStatus, "N")
-      .InitValue(PSFCI_Account.FieldIndices.ciExternalAllocations, "N")   ' not an external account
+      .InitValue(PSFCI_Account.FieldIndices.ciExternalAlloc, "N")   ' not an external account
     End With
   End Sub
 

@@ -64,9 +64,9 @@ Public Class PSFCL_BankSheets
 
                         Do While TheCursor.HasRows AndAlso TheCursor.Read()
                             With AddNewItemToList()
-                                .Value(PSFCI_BankSheet.FieldIndices.ciBankAcct) = TheCursor.GetValue(0)
-                                .Value(PSFCI_BankSheet.FieldIndices.ciSheetNum) = TheCursor.GetValue(1)
-                                .Value(PSFCI_BankSheet.FieldIndices.ciValue) = TheCursor.GetValue(2)
+                                .KeyData(PSFCI_BankSheet.FieldIndices.ciBankAcct) = TheCursor.GetValue(0)
+                                .KeyData(PSFCI_BankSheet.FieldIndices.ciSheetNum) = TheCursor.GetValue(1)
+                                .KeyData(PSFCI_BankSheet.FieldIndices.ciValue) = TheCursor.GetValue(2)
                             End With
                         Loop
                     End Using

@@ -48,7 +48,7 @@ Public Class PSFCL_Budgets
                 ' and ciCode.
                 SqlBuilder.AddField("[ID],[BUDGETCODE]")
 
-                If SecurityFilter <> SecurityFilters.PSFSF_NONE Then SqlBuilder.AddAccessPredicate(TheSession.GroupAccessLevel, "[M_BUDGET]")
+                If SecurityFilter <> SecurityAccessFilter.ShowAll Then SqlBuilder.AddAccessPredicate(TheSession.GroupAccessLevel, "[M_BUDGET]")
                 If KeyHasBeenSet Then SqlBuilder.AddStatementPredicate(TheKey)
 
                 If Not String.IsNullOrWhiteSpace(ListOrderSql) Then
@@ -72,8 +72,8 @@ Public Class PSFCL_Budgets
                             With AddNewItemToList()
                                 ' These are list column positions, not field indices. Column 0
                                 ' holds ciId, which is field 4.
-                                .Value(0) = TheCursor.GetValue(0)
-                                .Value(1) = TheCursor.GetValue(1)
+                                .KeyData(0) = TheCursor.GetValue(0)
+                                .KeyData(1) = TheCursor.GetValue(1)
 
                                 If PreCache Then
                                     With LastItemInList()

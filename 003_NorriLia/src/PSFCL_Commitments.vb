@@ -7,7 +7,7 @@ Option Explicit On
 ''' </summary>
 <System.Runtime.InteropServices.ComVisible(false)> _
 Public Class PSFCL_Commitments
-	Inherits PSFDataListBase
+	Inherits MELRETIXDataListBase
 
 	Private Shared ReadOnly Property TheItemType() As Type
 		Get
@@ -26,7 +26,7 @@ Public Class PSFCL_Commitments
 
                 SetListSizeToZero()
 
-                Using sql As PsfSqlHelper = New PsfSqlHelper(TheDatabase)
+                Using sql As MelretixSqlHelper = New MelretixSqlHelper(TheDatabase)
 
                     sql.AddStatement()
                     sql.NoTableLocks = True
@@ -60,7 +60,7 @@ Public Class PSFCL_Commitments
                         sql.AddField("[COMMITVAL],[LEDGER],[PERIOD],[YEARCODE]")
                     End If
 
-                    Using dal As IPSFNetDal = PSFNetDal.CreateInstance(TheSession.DbConnectionString)
+                    Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
 
                         Using rdr As IDalDataReader = dal.GetReader(sql)
 

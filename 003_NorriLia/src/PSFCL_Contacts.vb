@@ -7,7 +7,7 @@ Option Explicit On
 ''' </summary>
 <System.Runtime.InteropServices.ComVisible(false)> _
 Public Class PSFCL_Contacts
-	Inherits PSFDataListBase
+	Inherits MELRETIXDataListBase
 
 	Private Shared ReadOnly Property TheItemType() As Type
 		Get
@@ -26,7 +26,7 @@ Public Class PSFCL_Contacts
 
             SetListSizeToZero()
 
-            Using sql As PsfSqlHelper = New PsfSqlHelper(TheDatabase)
+            Using sql As MelretixSqlHelper = New MelretixSqlHelper(TheDatabase)
 
                 sql.AddStatement()
                 sql.NoTableLocks = True
@@ -36,7 +36,7 @@ Public Class PSFCL_Contacts
                     sql.SetLimit(MaxSize)
                 End If
 
-                sql.AddTable(TableName(PSFNetSystem.TableNames.TBL_CONT))
+                sql.AddTable(TableName(MELRETIXNetSystem.TableNames.TBL_CONT))
 
                 ' Ordinals 0 and 1 follow this column order and feed CreateListItem. The PreCache
                 ' columns follow as ordinals 2 to 5.
@@ -59,7 +59,7 @@ Public Class PSFCL_Contacts
                     sql.AddField("[DEPARTMENT],[FORENAMES],[PERSONTITLE],[SURNAME]")
                 End If
 
-                Using dal As IPSFNetDal = PSFNetDal.CreateInstance(TheSession.DbConnectionString)
+                Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
 
                     Using rdr As IDalDataReader = dal.GetReader(sql)
 

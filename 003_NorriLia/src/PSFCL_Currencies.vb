@@ -122,7 +122,7 @@ Public Class PSFCL_Currencies
         mydi = New PSFCI_Currency()
         ' The key fields ID and name come from columns 0 and 1 of the stored list row.
         InitialiseItemKeyField(mydi, PSFCI_Currency.FieldIndices.ciID, index, 0)
-        InitialiseItemKeyField(mydi, PSFCI_Currency.FieldIndices.ciName, index, 1)
+        InitialiseItemKeyField(mydi, PSFCI_Currency.FieldIndices.ciCurrency, index, 1)
 
         Return mydi
 

@@ -51,7 +51,7 @@ Public Class PSFCL_CurrencyRates
 
                     ' Filter based on access level to the currency master records used by this data.
                     If (TheSession.GroupAccessLevel < 9) Then
-                        If Not (Me.SecurityFilter = SecurityAccessFilter.NoAccess) Then
+                        If Not (Me.SecurityFilter = SecurityAccessFilter.ShowAll) Then
                             Dim sh As Integer
 
                             ' Only rates whose currency is in the set of currency masters

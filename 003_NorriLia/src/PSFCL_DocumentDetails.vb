@@ -64,11 +64,11 @@ Public Class PSFCL_DocumentDetails
                                 Dim lItem As MELRETIXDataListBase.DataListItem = Me.AddNewItemToList()
 
                                 'and initialise the key fields
-                                lItem.Item(0) = lRdr.GetValue(0) ' id
-                                lItem.Item(1) = lRdr.GetValue(1) ' docid
-                                lItem.Item(2) = lRdr.GetValue(2) ' type
-                                lItem.Item(3) = lRdr.GetValue(3) ' num
-                                lItem.Item(4) = lRdr.GetValue(4) ' ref
+                                lItem.KeyData(0) = lRdr.GetValue(0) ' id
+                                lItem.KeyData(1) = lRdr.GetValue(1) ' docid
+                                lItem.KeyData(2) = lRdr.GetValue(2) ' type
+                                lItem.KeyData(3) = lRdr.GetValue(3) ' num
+                                lItem.KeyData(4) = lRdr.GetValue(4) ' ref
 
                                 If Me.PreCache Then
                                     With Me.LastItemInList

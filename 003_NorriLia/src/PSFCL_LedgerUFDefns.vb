@@ -5,7 +5,7 @@
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Class PSFCL_LedgerUFDefns
 
-    Inherits PSFDataListBase
+    Inherits MELRETIXDataListBase
 
     Public Sub New()
         MyBase.New
@@ -28,7 +28,7 @@ Public Class PSFCL_LedgerUFDefns
                 Me.SetListSizeToZero()
 
                 ' Create our helper object and tell it not to put locks on the database
-                Using helper As New PsfSqlHelper(Me.TheDatabase)
+                Using helper As New MelretixSqlHelper(Me.TheDatabase)
 
                     ' Add the SELECT command, and tell the helper that no locks are needed
                     helper.AddStatement()
@@ -78,7 +78,7 @@ Public Class PSFCL_LedgerUFDefns
 
                     End If
 
-                    Using dal As IPSFNetDal = PSFNetDal.CreateInstance(Me.TheSession.DbConnectionString)
+                    Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(Me.TheSession.DbConnectionString)
 
                         Using dataReader As IDalDataReader = dal.GetReader(helper)
 
@@ -92,9 +92,9 @@ Public Class PSFCL_LedgerUFDefns
                                 With Me.AddNewItemToList()
 
                                     ' Add all of the key data into the item
-                                    .Item(0) = dataReader.GetValue(0)
+                                    .KeyData(0) = dataReader.GetValue(0)
 
-                                    .Item(1) = dataReader.GetValue(1)
+                                    .KeyData(1) = dataReader.GetValue(1)
 
                                     If (Me.PreCache) Then
 

@@ -4,7 +4,7 @@
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Class PSFCL_Locations
 
-    Inherits PSFDataListBase
+    Inherits MELRETIXDataListBase
 
     Public Sub New()
         MyBase.New
@@ -27,7 +27,7 @@ Public Class PSFCL_Locations
                 Me.SetListSizeToZero()
 
                 ' Create our helper object and tell it not to put locks on the database
-                Using helper As New PsfSqlHelper(Me.TheDatabase)
+                Using helper As New MelretixSqlHelper(Me.TheDatabase)
 
                     ' Add the SELECT command, and tell the helper that no locks are needed
                     helper.AddStatement()
@@ -41,7 +41,7 @@ Public Class PSFCL_Locations
                     End If
 
                     ' Specify the destination table
-                    helper.AddTable(MyBase.TableName(PSFNetSystem.TableNames.TBL_LOCN))
+                    helper.AddTable(MyBase.TableName(MELRETIXNetSystem.TableNames.TBL_LOCN))
 
                     ' Add the fields to be loaded for every location list item
                     ' These comprise the key fields and the title
@@ -81,7 +81,7 @@ Public Class PSFCL_Locations
 
                     End If
 
-                    Using dal As IPSFNetDal = PSFNetDal.CreateInstance(Me.TheSession.DbConnectionString)
+                    Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(Me.TheSession.DbConnectionString)
 
                         Using dataReader As IDalDataReader = dal.GetReader(helper)
 
@@ -93,13 +93,13 @@ Public Class PSFCL_Locations
                                 With Me.AddNewItemToList()
 
                                     ' Add all of the key data into the item
-                                    .Item(0) = dataReader.GetValue(0)
+                                    .KeyData(0) = dataReader.GetValue(0)
 
-                                    .Item(1) = dataReader.GetValue(1)
+                                    .KeyData(1) = dataReader.GetValue(1)
 
                                     ' Reader column 2 is TITLE, kept in list column 2 so it can be
                                     ' shown without loading the item.
-                                    .Item(2) = dataReader.GetValue(2)
+                                    .KeyData(2) = dataReader.GetValue(2)
                                     If (Me.PreCache) Then
 
                                         ' get an object that changes wont propagate from
@@ -172,14 +172,14 @@ Public Class PSFCL_Locations
         Try
 
             ' Create our helper object and tell it not to put locks on the database
-            Using helper As New PsfSqlHelper(Me.TheDatabase)
+            Using helper As New MelretixSqlHelper(Me.TheDatabase)
 
                 ' Add the SELECT command, and tell the helper that no locks are needed
                 helper.AddStatement()
                 helper.NoTableLocks = True
 
                 ' Specify the destination table
-                helper.AddTable(MyBase.TableName(PSFNetSystem.TableNames.TBL_LOCN))
+                helper.AddTable(MyBase.TableName(MELRETIXNetSystem.TableNames.TBL_LOCN))
 
                 ' add the count aggregate field
                 helper.AddField("COUNT(*)")

@@ -4,7 +4,7 @@
 <System.Runtime.InteropServices.ComVisible(False)>
 Public Class PSFCL_NominalAnalyses
 
-    Inherits PSFDataListBase
+    Inherits MELRETIXDataListBase
 
 
     Public Sub New()
@@ -30,7 +30,7 @@ Public Class PSFCL_NominalAnalyses
                 Me.SetListSizeToZero()
 
                 ' Create our helper object and tell it not to put locks on the database
-                Using helper As New PsfSqlHelper(Me.TheDatabase)
+                Using helper As New MelretixSqlHelper(Me.TheDatabase)
 
                     ' Add the SELECT command, and tell the helper that no locks are needed
                     helper.AddStatement()
@@ -82,7 +82,7 @@ Public Class PSFCL_NominalAnalyses
 
                     End If
 
-                    Using dal As IPSFNetDal = PSFNetDal.CreateInstance(Me.TheSession.DbConnectionString)
+                    Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(Me.TheSession.DbConnectionString)
 
                         Using dataReader As IDalDataReader = dal.GetReader(helper)
 
@@ -94,11 +94,11 @@ Public Class PSFCL_NominalAnalyses
                                 With Me.AddNewItemToList()
 
                                     ' Add all of the key data into the item
-                                    .Item(0) = dataReader.GetValue(0)
+                                    .KeyData(0) = dataReader.GetValue(0)
 
-                                    .Item(1) = dataReader.GetValue(1)
+                                    .KeyData(1) = dataReader.GetValue(1)
 
-                                    .Item(2) = dataReader.GetValue(2)
+                                    .KeyData(2) = dataReader.GetValue(2)
 
                                     If (Me.PreCache) Then
 

@@ -58,10 +58,9 @@ Public Class PSFCL_Nominals
                                         .InitValue(PSFCI_Nominal.FieldIndices.ciLedgerId, dataReader.GetValue(4))
                                         .InitValue(PSFCI_Nominal.FieldIndices.ciAccess, dataReader.GetValue(5))
                                         .InitValue(PSFCI_Nominal.FieldIndices.ciInputAllowed, dataReader.GetValue(6))
-                                        ' The TYPE column is loaded into ciUsage, not ciType.
-                                        .InitValue(PSFCI_Nominal.FieldIndices.ciUsage, dataReader.GetValue(7))
+                                        .InitValue(PSFCI_Nominal.FieldIndices.ciType, dataReader.GetValue(7))
                                         .InitValue(PSFCI_Nominal.FieldIndices.ciRoleView, dataReader.GetValue(8))
-                                        .InitValue(PSFCI_Nominal.FieldIndices.ciFieldSetNumber, dataReader.GetValue(9))
+                                        .InitValue(PSFCI_Nominal.FieldIndices.ciUserfieldSetId, dataReader.GetValue(9))
                                     End With
                                 End If
                             Loop
@@ -170,16 +169,16 @@ Public Class PSFCL_Nominals
     Private Shared Sub PSFCL_Nominals_OnSetItemDefaults(ByVal sender As Object, ByVal e As NorriLia.SetItemDefaultsEventArgs) Handles Me.SetItemDefaults
         ' Need to set any non-null default values here
         With e.DataItem
-            ' New nominals get three decimal places, input allowed, usage "T", ciActive 0, type
-            ' code "N", no value required, commitment option "N" and type "Manual".
-            .InitValue(PSFCI_Nominal.FieldIndices.ciDecimalPlaces, 3)
+            ' New nominals get access level 3, input allowed, type "T", allocation 0, detail
+            ' status "N", no user value, no external allocation and profile "Manual".
+            .InitValue(PSFCI_Nominal.FieldIndices.ciAccess, 3)
             .InitValue(PSFCI_Nominal.FieldIndices.ciInputAllowed, "Y")
-            .InitValue(PSFCI_Nominal.FieldIndices.ciUsage, "T")
-            .InitValue(PSFCI_Nominal.FieldIndices.ciActive, 0)
-            .InitValue(PSFCI_Nominal.FieldIndices.ciTypeCode, "N")
-            .InitValue(PSFCI_Nominal.FieldIndices.ciValueRequired, "N")
-            .InitValue(PSFCI_Nominal.FieldIndices.ciCommitmentOption, "N")
-            .InitValue(PSFCI_Nominal.FieldIndices.ciType, "Manual")
+            .InitValue(PSFCI_Nominal.FieldIndices.ciType, "T")
+            .InitValue(PSFCI_Nominal.FieldIndices.ciAllocation, 0)
+            .InitValue(PSFCI_Nominal.FieldIndices.ciDetailStatus, "N")
+            .InitValue(PSFCI_Nominal.FieldIndices.ciShowUserValue, "N")
+            .InitValue(PSFCI_Nominal.FieldIndices.ciExternalAlloc, "N")
+            .InitValue(PSFCI_Nominal.FieldIndices.ciProfile, "Manual")
         End With
     End Sub
 End Class

@@ -69,9 +69,9 @@ Imports MELRETIXLicenceClient.LicenceKeyData
                     Do While dr.HasRows() AndAlso dr.Read
                         'First add the key values
                         With AddNewItemToList()
-                            .Item(0) = dr.GetValue(0)
-                            .Item(1) = dr.GetValue(1)
-                            .Item(2) = dr.GetValue(2)
+                            .KeyData(0) = dr.GetValue(0)
+                            .KeyData(1) = dr.GetValue(1)
+                            .KeyData(2) = dr.GetValue(2)
                             'Now add any extra fields populated from caching
                             If PreCache Then
                                 ' LastItemInList is the item just added above, so the cached

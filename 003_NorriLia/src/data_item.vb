@@ -551,7 +551,7 @@ Public Class PSFCL_DocumentTypes
                                 ' TITLE, 2 DOCCOUNT, then 3 to 12 for ACCESS through
                                 ' SHOWTURNOVER. A new column must be added in the same
                                 ' position in both places.
-                                AddNewItemToList().Value(0) = rs.GetValue(0)
+                                AddNewItemToList().KeyData(0) = rs.GetValue(0)
                                 If PreCache Then
                                     With LastItemInList()
                                         .InitValue(PSFCI_DocumentType.FieldIndices.ciTitle, rs.GetValue(1))
@@ -809,10 +809,10 @@ Public Class PSFCL_IndexValues
 
                                 With AddNewItemToList()
                                     ' Add List Key Field.
-                                    .Value(0) = rs.GetValue(0)
-                                    .Value(1) = rs.GetValue(1)
-                                    .Value(2) = rs.GetValue(2)
-                                    .Value(3) = rs.GetValue(3)
+                                    .KeyData(0) = rs.GetValue(0)
+                                    .KeyData(1) = rs.GetValue(1)
+                                    .KeyData(2) = rs.GetValue(2)
+                                    .KeyData(3) = rs.GetValue(3)
 
                                 End With
                             Loop

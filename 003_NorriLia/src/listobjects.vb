@@ -345,11 +345,11 @@ Public Class PSFCL_Periods
                                     ' values. They must match the order of the base AddField list
                                     ' and the column numbers bound in CreateListItem. Column 4 is
                                     ' MNEMONIC even though ciMnemonic is 6.
-                                    .Item(0) = Rdr.GetValue(0) ' ID
-                                    .Item(1) = Rdr.GetValue(1) ' YEARCODE
-                                    .Item(2) = Rdr.GetValue(2) ' PERIOD
-                                    .Item(3) = Rdr.GetValue(3) ' TITLE
-                                    .Item(4) = Rdr.GetValue(4) ' MNEMONIC
+                                    .KeyData(0) = Rdr.GetValue(0) ' ID
+                                    .KeyData(1) = Rdr.GetValue(1) ' YEARCODE
+                                    .KeyData(2) = Rdr.GetValue(2) ' PERIOD
+                                    .KeyData(3) = Rdr.GetValue(3) ' TITLE
+                                    .KeyData(4) = Rdr.GetValue(4) ' MNEMONIC
 
                                     If PreCache Then
                                         ' LastItemInList is the item just added by
@@ -537,10 +537,10 @@ Public Class PSFCI_RecurringDocument
         ' Returns Associated MELRETIX.NET Item for specified data type
         Select Case typeOfData
             Case DataTypes.PSFDT_DOCUMENT
-                ' The source document is cached in m_SrcDoc and looked up from SOURCETYPE mapped
-                ' onto the document's type field. It is released when DOCNUM, SOURCETYPE or the
-                ' item data changes.
-                Return GetDocumentDataItem(m_SrcDoc, PSFCI_RecurringDocument.FieldIndices.ciSourceType, CPSFCI_Document.FieldIndices.ciType, Integer.MinValue)
+                ' The source document is cached in m_SrcDoc and looked up by its type (SOURCETYPE)
+                ' and number (DOCNUM). It is released when DOCNUM, SOURCETYPE or the item data
+                ' changes.
+                Return GetDocumentDataItem(m_SrcDoc, PSFCI_RecurringDocument.FieldIndices.ciSourceType, FieldIndices.ciDocNum, Integer.MinValue)
         End Select
 
         Return MyBase.AssocItem(typeOfData)
@@ -773,12 +773,12 @@ Public Class PSFCL_RecurringDocuments
                                     ' Populate cached values.  This code should be copied for each cache value 
                                     ' to be loaded from the database
                                     ' --------------------------------------------------------------------
-                                    .Item(0) = Rdr.GetValue(0) ' NAME
+                                    .KeyData(0) = Rdr.GetValue(0) ' NAME
                                     ' Cache columns 1 to 3 must stay in the same order as the base
                                     ' AddField list and the bindings in CreateListItem.
-                                    .Item(1) = Rdr.GetValue(1) ' TITLE
-                                    .Item(2) = Rdr.GetValue(2) ' TARGETTYPE
-                                    .Item(3) = Rdr.GetValue(3) ' DOCNUM
+                                    .KeyData(1) = Rdr.GetValue(1) ' TITLE
+                                    .KeyData(2) = Rdr.GetValue(2) ' TARGETTYPE
+                                    .KeyData(3) = Rdr.GetValue(3) ' DOCNUM
 
                                     ' --------------------------------------------------------------------
                                     ' Pre-Cache loading or merging with rep. fields
@@ -842,7 +842,7 @@ Public Class PSFCL_RecurringDocuments
     ''' </summary>
     ''' <param name="sender">A <see cref="PSFCL_RecurringDocuments"/> collection object</param>
     ''' <param name="e">The <see cref="MELRETIXDataItemBase"/> object being created</param>
-    Private Shared Sub PSFCL_RecurringDocuments_OnSetItemDefaults(sender As Object, e As Events.SetItemDefaultsEventArgs) Handles Me.SetItemDefaults
+    Private Shared Sub PSFCL_RecurringDocuments_OnSetItemDefaults(sender As Object, e As SetItemDefaultsEventArgs) Handles Me.SetItemDefaults
 
         With e.DataItem
 
