@@ -47,3 +47,10 @@ CREATE TABLE [M_PERIOD] (
     [MNEMONIC] nvarchar(6) NULL,
     [COMPANYCODE] nvarchar(10) NULL
 );
+
+-- Documents
+CREATE TABLE [D_DETAILS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [PERIOD] nvarchar(4) NULL
+);

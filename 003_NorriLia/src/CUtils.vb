@@ -1006,7 +1006,13 @@ Public Module CUtils
         ' With no frames left, or a frame whose method has no declaring type, the call is treated
         ' as local.
         If newStackTrace.FrameCount < 1 Then Return True
-        currentMethodsType = newStackTrace.GetFrame(1).GetMethod.DeclaringType
+        ' Mono's remoting wrappers (System.Object.__icall_wrapper_*) sit between the calls of a
+        ' context-bound object without being callers, so they are passed over.
+        Dim callerFrame As Integer = 1
+        Do While callerFrame < newStackTrace.FrameCount - 1 AndAlso newStackTrace.GetFrame(callerFrame).GetMethod.Name.StartsWith("__icall_wrapper", StringComparison.Ordinal)
+            callerFrame += 1
+        Loop
+        currentMethodsType = newStackTrace.GetFrame(callerFrame).GetMethod.DeclaringType
         If currentMethodsType Is Nothing Then Return True
         Dim calledAssemblyName As String = currentMethodsType.Assembly.GetName.Name
 
