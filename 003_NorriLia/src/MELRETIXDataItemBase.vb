@@ -27,6 +27,7 @@ Public MustInherit Class MELRETIXDataItemBase
 
     Protected Const TraceCategory As String = "PSFDI"
     Private Const ntDataItem As String = "PSFDATAITEM"
+    Private Const ntTemplate As String = "PSFDATATEMPLATE"
 
 #Region "Declarations"
 
@@ -49,6 +50,7 @@ Public MustInherit Class MELRETIXDataItemBase
     Private _fromHold As Boolean
     Private _loadingSuspended As Boolean
     Private _hiding As Boolean
+    Private _showHiddenData As Boolean
     Private _isDisposed As Boolean
 
 #End Region
@@ -299,7 +301,15 @@ Public MustInherit Class MELRETIXDataItemBase
         End Get
     End Property
 
+    ''' <summary>
+    ''' Sets the WHERE predicate that finds the record. The key "NHD" (no hide data) instead makes
+    ''' the item show its data whatever ShouldHideData says.
+    ''' </summary>
     Public Sub SetKey(ByVal key As String) Implements IPSFNetDataItem.SetKey
+        If key = "NHD" Then
+            _showHiddenData = True
+            Return
+        End If
         ClearData()
         _key = If(key, String.Empty)
     End Sub
@@ -607,7 +617,7 @@ Public MustInherit Class MELRETIXDataItemBase
         ElseIf _state = DataStates.PSFDS_NOTSET OrElse _state = DataStates.PSFDS_NEW Then
             _state = DataStates.PSFDS_OK
         End If
-        If found AndAlso Not _hiding Then
+        If found AndAlso Not _hiding AndAlso Not _showHiddenData Then
             _hiding = True
             Try
                 If ShouldHideData Then HideData()
@@ -896,12 +906,13 @@ Public MustInherit Class MELRETIXDataItemBase
 
     ''' <summary>
     ''' The item as XML: its kind, state, key and context, each field's value and original value,
-    ''' then what derived classes add (GetChildXmlData). A template leaves out the record's ids.
+    ''' then what derived classes add (GetChildXmlData). A template (a PSFDATATEMPLATE element)
+    ''' describes the fields only and leaves out the record's ids.
     ''' </summary>
     Public Function XmlData(Optional ByVal forTemplate As Boolean = False) As XmlDocument Implements IPSFSerialiseXml.XmlData
         LoadAll()
         Dim doc As New XmlDocument
-        doc.LoadXml(String.Format("<{0} />", ntDataItem))
+        doc.LoadXml(String.Format("<{0} />", If(forTemplate, ntTemplate, ntDataItem)))
         With doc.DocumentElement
             .SetAttribute("psftype", _dataType.ToString())
             .SetAttribute("state", If(forTemplate, DataStates.PSFDS_NEW, _state).ToString())

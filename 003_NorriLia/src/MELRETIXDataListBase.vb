@@ -1482,7 +1482,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
     End Sub
     Private ReadOnly Property IsCount() As Integer Implements System.Collections.ICollection.Count
         Get
-            Return BoundCount
+            Return DirectCast(Observable, IObservableDataList).Count
         End Get
     End Property
     Private ReadOnly Property IList_IsSynchronised() As Boolean Implements System.Collections.ICollection.IsSynchronized
