@@ -1,3 +1,6 @@
+''' <summary>
+''' The session after sign-in, and the system functions it rests on.
+''' </summary>
 <Collection("Library")>
 Public Class SignInTests
 
@@ -7,14 +10,80 @@ Public Class SignInTests
         _fixture = fixture
     End Sub
 
+    Private Function SignIn(userId As String, userPassword As String) As [Shared].PsfDatabaseAccess
+        Dim access As New [Shared].PsfDatabaseAccess()
+        Assert.True(access.InitialiseSession(False, _fixture.Server, LibraryFixture.Database, userId, LibraryFixture.Company, userPassword))
+        Return access
+    End Function
+
     <Fact>
-    Public Sub SignInGivesTheSessionItsUserAndCompany()
+    Public Sub TheSessionKnowsItsUserCompanyAccessAndDatabase()
         Dim session = _fixture.Session
         Assert.True(session.IsInitialised)
         Assert.Equal(LibraryFixture.User, session.UserId)
         Assert.Equal(LibraryFixture.Group, session.UserGroup)
+        Assert.Equal(LibraryFixture.User & " (test)", session.UserTitle)
         Assert.Equal(LibraryFixture.Company, session.ActiveCompany)
-        Assert.Equal(LibraryFixture.Database, session.ActiveDatabase)
+        Assert.Equal("Main company", session.CompanyTitle)
+        Assert.Equal(MELRETIXNetSystem.PSFALLOWED_ACCESS.PSFAA_FULL, session.AllowedAccess)
+        Assert.Equal(9, session.GroupAccessLevel)
+        Assert.Equal(700, session.DatabaseVersion)
+        Assert.Equal("GBP", session.HomeCurrency)
+    End Sub
+
+    <Fact>
+    Public Sub PasswordsAreValidWrongOrExpired()
+        _fixture.AddUser("PWUSER", LibraryFixture.Group, "Pass1")
+        Assert.Equal(1, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "PWUSER", "Pass1"))
+        Assert.Equal(0, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "PWUSER", "pass1"))
+        Assert.Equal(0, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "NOBODY", "Pass1"))
+        _fixture.Execute("PSFSYSTEM", "UPDATE [M_USER] SET [PWDEXPIRES]=@P1 WHERE [USERID]='PWUSER'", Date.Now.AddMinutes(-1))
+        Assert.Equal(-1, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "PWUSER", "Pass1"))
+    End Sub
+
+    <Fact>
+    Public Sub AUserChangesTheirPassword()
+        _fixture.AddUser("CHANGER", LibraryFixture.Group, "First1")
+        Using access = SignIn("CHANGER", "First1")
+            Assert.Throws(Of MelretixSecurityException)(Sub() access.Session.ChangeUserPassword("wrong", "Second2"))
+            access.Session.ChangeUserPassword("First1", "Second2")
+        End Using
+        Assert.Equal(0, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "CHANGER", "First1"))
+        Assert.Equal(1, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "CHANGER", "Second2"))
+    End Sub
+
+    <Fact>
+    Public Sub SettingsAndUserSettingsAreKept()
+        Dim session = _fixture.Session
+        MELRETIXNetSystem.SetSettings(_fixture.Server, LibraryFixture.Database, "TESTS", "COLOUR", String.Empty, "green")
+        MELRETIXNetSystem.SetSettings(_fixture.Server, LibraryFixture.Database, "TESTS", "COLOUR", String.Empty, "blue")
+        Assert.Equal("blue", MELRETIXNetSystem.Settings(_fixture.Server, LibraryFixture.Database, "TESTS", "COLOUR", String.Empty, String.Empty))
+        session.SetUserSetting("LAYOUT", "wide")
+        Assert.Equal("wide", session.UserSetting("LAYOUT"))
+        Assert.Equal(String.Empty, session.UserSetting("LAYOUT", True))
+    End Sub
+
+    <Fact>
+    Public Sub SequencesCountUpAndGiveBackTheLastNumber()
+        Dim session = _fixture.Session
+        Dim first = session.GetSequenceNum("TESTSEQ")
+        Assert.Equal(first + 1, session.GetSequenceNum("TESTSEQ"))
+        Assert.False(session.UndoSequenceNum("TESTSEQ", first))
+        Assert.True(session.UndoSequenceNum("TESTSEQ", first + 1))
+        Assert.Equal(first + 1, session.GetSequenceNum("TESTSEQ"))
+    End Sub
+
+    <Fact>
+    Public Sub EndingASessionWritesItsAuditRows()
+        MELRETIXNetSystem.SetSettings(_fixture.Server, String.Empty, "SYSTEM_DEFAULT", "AUDIT_LOGONS", String.Empty, "Y")
+        _fixture.AddUser("AUDITED", LibraryFixture.Group, "Audit1")
+        Dim access = SignIn("AUDITED", "Audit1")
+        access.Session.EndSession()
+        access.Dispose()
+        Dim actions = CInt(_fixture.Scalar("PSFAUDIT", "SELECT COUNT(*) FROM [MELRETIX_AUDITUSER] WHERE [USERID]='AUDITED' AND [ACTION] IN (@P1,@P2)",
+                                           CInt(PSFSESSION_EVENT.PSFSE_START), CInt(PSFSESSION_EVENT.PSFSE_END)))
+        Assert.Equal(2, actions)
+        MELRETIXNetSystem.SetSettings(_fixture.Server, String.Empty, "SYSTEM_DEFAULT", "AUDIT_LOGONS", String.Empty, "N")
     End Sub
 
 End Class
