@@ -16,7 +16,7 @@ Public Interface IPSFNetAPI
     Property AppMode() As MELRETIXNetSystem.AppModes
     Property AppName() As String
     Property AutoError() As Boolean
-    Function CompanyExists(ByVal companyCode As String) As MELRETIXNetSystem.CompanyCheckStatus
+    Function CompanyExists(ByVal companyCode As String) As MELRETIXNetSystem.PSFCOMPANY_CHECK
     Function CompanySetting(ByVal settingName As String) As String
     Sub SetCompanySetting(ByVal settingName As String, ByVal value As String)
     Function DatabaseSetting(ByVal settingName As String) As String
@@ -77,8 +77,8 @@ Public Interface IPSFNetAPI
     Function ChangeConnection(Optional ByVal database As String = "", Optional ByVal company As String = "") As Boolean
     Function CheckAccount(ByVal ledgerCode As String, ByVal accountCode As String) As MELRETIXBusinessObjectBase.IsInUse
     Function CheckKeyList(ByVal list As String, Optional ByVal key As String = "") As MELRETIXBusinessObjectBase.IsInUse
-    Function CheckNominal(ByVal nominalCode As String) As PSFNetAPI.NomAcctCheckStatus
-    Function CheckNominalAccount(ByVal nominalCode As String, ByVal accountCode As String) As PSFNetAPI.NomAcctCheckStatus
+    Function CheckNominal(ByVal nominalCode As String) As NominalAccountAccessStatus
+    Function CheckNominalAccount(ByVal nominalCode As String, ByVal accountCode As String) As NominalAccountAccessStatus
     Function ConvertFromCurrency(ByVal currencyCode As String, ByVal amount As Decimal, ByVal effectiveDate As Date) As Decimal
     Function ConvertToCurrency(ByVal currencyCode As String, ByVal amount As Decimal, ByVal effectiveDate As Date) As Decimal
     Function CurrencyDecimals(ByVal currencyCode As String) As Integer
