@@ -71,6 +71,7 @@ Public Class PeriodTests
             Assert.True(periods.DateInPeriod("2034", "02", #3/10/2034#, False, True))
             Assert.Equal("02", periods.LatestPeriod(#2/3/2034#).Value(PSFCI_Period.FieldIndices.ciPeriod))
             Assert.Equal("R", periods.RegisterPeriod().Value(PSFCI_Period.FieldIndices.ciPeriod))
+            Assert.True(CDate(periods.TodaysPeriod().Value(PSFCI_Period.FieldIndices.ciPeriodEnd)) >= Date.Today)
         End Using
     End Sub
 
