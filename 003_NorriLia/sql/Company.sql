@@ -24,6 +24,7 @@ CREATE TABLE [M_PARAMNUMS] (
 CREATE TABLE [M_PARAMSTRINGS] (
     [PARAMKEY] int NOT NULL PRIMARY KEY,
     [PARAMSTRING] nvarchar(255) NULL,
+    [TITLE] nvarchar(40) NULL,
     [LOCKING] int NOT NULL DEFAULT 0
 );
 
@@ -34,6 +35,95 @@ CREATE TABLE [D_CURRENCY] (
     [STARTDATE] datetime NOT NULL,
     [RATE] decimal(28,6) NOT NULL,
     [RATEDECIMALS] int NULL
+);
+
+-- Currencies, indices and keylists
+CREATE TABLE [M_CURRENCY] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [CURRENCY] nvarchar(12) NOT NULL,
+    [TITLE] nvarchar(40) NULL,
+    [ACCESS] int NOT NULL DEFAULT 0,
+    [SYMBOL] nvarchar(4) NULL,
+    [DISPLAYDECIMALS] int NULL,
+    [RATEDECIMALS] int NULL,
+    [COMMID] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [M_KEYS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [KEYNAME] nvarchar(12) NOT NULL,
+    [TITLE] nvarchar(40) NULL,
+    [KEYLEDGER] nvarchar(1) NULL,
+    [LEDGER] nvarchar(12) NULL,
+    [KEYFIELD] nvarchar(18) NULL,
+    [KEYVALUE] nvarchar(1) NULL,
+    [KEYENTRIES] nvarchar(1) NULL,
+    [KEYSTATE] nvarchar(1) NULL
+);
+
+CREATE TABLE [D_KEYVALUES] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [KEYNAME] nvarchar(12) NOT NULL,
+    [KEYVALUE] nvarchar(18) NOT NULL,
+    [TITLE] nvarchar(40) NULL
+);
+
+CREATE TABLE [M_KEYLIST] (
+    [KEYLIST] nvarchar(12) NOT NULL,
+    [TITLE] nvarchar(40) NULL,
+    [HIERARCHICAL] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [D_KEYLISTKEY] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [KEYLIST] nvarchar(12) NOT NULL,
+    [KEYLISTKEY] nvarchar(12) NOT NULL,
+    [TITLE] nvarchar(40) NULL,
+    [KEYLISTNUMBER] int NULL,
+    [KEYLISTVALUE] decimal(28,6) NULL,
+    [KEYLISTTEXT] nvarchar(40) NULL,
+    [PARENT_NODE_ID] int NULL,
+    [FOLDER] int NOT NULL DEFAULT 0,
+    [COMPANY_ID] int NULL
+);
+
+-- The in-use checks of currencies, indices and keylists read these tables of other areas
+-- (only the columns read here; their areas add theirs).
+CREATE TABLE [M_ACCOUNT] (
+    [CURRENCY] nvarchar(12) NULL
+);
+
+CREATE TABLE [M_NOMINAL] (
+    [CURRENCY] nvarchar(12) NULL,
+    [PROFILE] nvarchar(12) NULL, [USERFIELD_SET_ID] int NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [NOMINAL] nvarchar(12) NULL, [COMPANYCODE] nvarchar(10) NULL, [TITLE] nvarchar(40) NULL, [LEDGER] nvarchar(12) NULL, [LEDGER_ID] int NULL, [ACCESS] int NOT NULL DEFAULT 0, [INPUTALLOWED] nvarchar(1) NULL, [TYPE] nvarchar(1) NULL, [ALLOCATION] int NOT NULL DEFAULT 0, [DETAILSTATUS] nvarchar(1) NULL, [EXTERNALALLOC] nvarchar(1) NULL, [SHOWUSERVALUE] nvarchar(1) NULL, [USE_BALANCE_CHECK] int NOT NULL DEFAULT 0, [MINIMUM_BALANCE] decimal(28,6) NULL, [MAXIMUM_BALANCE] decimal(28,6) NULL, [NOMAN1] nvarchar(8) NULL, [NOMAN2] nvarchar(8) NULL, [NOMAN3] nvarchar(8) NULL, [NOMAN4] nvarchar(8) NULL, [NOMAN5] nvarchar(8) NULL, [NOMAN6] nvarchar(8) NULL, [NOMAN7] nvarchar(8) NULL, [NOMAN8] nvarchar(20) NULL, [NOMAN9] nvarchar(20) NULL, [NOMAN10] nvarchar(20) NULL, [COMMID] int NOT NULL DEFAULT 0, [ROLE_VIEW] nvarchar(12) NULL, [ROLE_MODIFY] nvarchar(12) NULL, [ROLE_ADD_LEDGER] nvarchar(12) NULL, [ROLE_POST] nvarchar(12) NULL
+);
+
+CREATE TABLE [M_DOCTYPE] (
+    [CURRENCY] nvarchar(12) NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL PRIMARY KEY, [TITLE] nvarchar(40) NULL, [ACCESS] int NOT NULL DEFAULT 0, [CALCDISCOUNTS] nvarchar(1) NULL, [DETAILSTATUS] nvarchar(1) NULL, [DOCCOUNT] int NOT NULL DEFAULT 0, [INPUTALLOWED] nvarchar(1) NULL, [RANGETYPE] nvarchar(1) NULL, [REGISTER] int NULL, [REVERSAL] nvarchar(1) NULL, [REVERSALN] int NULL, [SHOWTURNOVER] nvarchar(1) NULL, [REGISTERFORM] nvarchar(32) NULL, [AUTOPRINTUDI] int NULL, [INPUTFORM] nvarchar(32) NULL, [OUTPUTFORM] nvarchar(33) NULL, [UFMAP1] int NULL, [UFMAP2] int NULL, [UFMAP3] int NULL, [UFNAME1] nvarchar(20) NULL, [UFNAME2] nvarchar(20) NULL, [UFNAME3] nvarchar(20) NULL, [CHECK_MINIMUM_BALANCE] int NULL, [CHECK_MAXIMUM_BALANCE] int NULL, [COMMID] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [M_DOCUMENT] (
+    [CURRENCY] nvarchar(12) NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [DOCNUM] int NOT NULL, [DOCTYPE] nvarchar(4) NOT NULL, [COMPANYCODE] nvarchar(10) NULL, [DOCDATE] datetime NULL, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [USERID] nvarchar(24) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [COMMID] int NOT NULL DEFAULT 0, [AUTHUSER] nvarchar(24) NULL, [AUTHSTATUS] nvarchar(12) NULL, [PREVIOUSDATE] datetime NULL, [PREVIOUSTIME] datetime NULL
+);
+
+CREATE TABLE [D_NOMKEYS] (
+    [ID] int IDENTITY(1,1) NOT NULL, [NOMINAL] nvarchar(12) NULL,
+    [KEYNAME] nvarchar(12) NULL,
+    [KEYVALUE] nvarchar(18) NULL,
+    [COMPANYCODE] nvarchar(10) NULL
+);
+
+CREATE TABLE [D_ACCTKEYS] (
+    [KEYNAME] nvarchar(12) NULL,
+    [KEYVALUE] nvarchar(18) NULL
+);
+
+CREATE TABLE [D_NOMANALYSIS] (
+    [KEYLIST] nvarchar(12) NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [ANALYSISCODE] int NULL, [COMPANYCODE] nvarchar(10) NULL, [TITLE] nvarchar(40) NULL, [POSFROM] int NULL, [POSTO] int NULL, [NAVIGATE] int NULL, [PROTECTED] nvarchar(1) NULL, [REQUIRED] nvarchar(1) NULL
 );
 
 -- Periods
@@ -49,8 +139,357 @@ CREATE TABLE [M_PERIOD] (
 );
 
 -- Documents
+CREATE TABLE [D_DOCTYPERANGE] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [RANGETYPE] nvarchar(1) NULL,
+    [DETAILSTATUS] nvarchar(1) NULL,
+    [ACCESS] int NOT NULL DEFAULT 0,
+    [FIRSTNUMBER] int NOT NULL,
+    [NEXTNUMBER] int NOT NULL,
+    [LASTNUMBER] int NOT NULL,
+    [COMMID] int NOT NULL DEFAULT 0
+);
+
+-- Statuses of purchasing and sales documents.
+CREATE TABLE [MP_DOCSTATUS] (
+    [POPSTATUS] nvarchar(10) NOT NULL PRIMARY KEY,
+    [TITLE] nvarchar(40) NULL,
+    [SETDETAILS] nvarchar(1) NULL,
+    [SETDOCUMENT] nvarchar(1) NULL,
+    [SETLINKED] nvarchar(1) NULL,
+    [AUTOPRINT] nvarchar(1) NULL,
+    [COMMITAMOUNT] nvarchar(1) NULL,
+    [FIXED] nvarchar(1) NULL,
+    [ADVANCE] nvarchar(4) NULL,
+    [STOCKLINK] nvarchar(4) NULL,
+    [DISPUTE] nvarchar(6) NULL,
+    [ACCRUE_VALUE] int NULL
+);
+
+-- Recurring sales documents: a quotation (SOURCETYPE, DOCNUM) copied to invoices.
+CREATE TABLE [M_DOCRECUR] (
+    [NAME] nvarchar(18) NOT NULL PRIMARY KEY,
+    [DOCNUM] int NOT NULL,
+    [ENDDATE] datetime NULL,
+    [INTERVAL] int NULL,
+    [INTERVALTYPE] nvarchar(1) NULL,
+    [MONTHEND] nvarchar(1) NULL,
+    [NUMOCCUR] int NULL,
+    [PERIODTYPE] int NULL,
+    [SOURCETYPE] nvarchar(4) NULL,
+    [STARTDATE] datetime NULL,
+    [TARGETSTATUS] nvarchar(10) NULL,
+    [TARGETTYPE] nvarchar(4) NULL,
+    [TITLE] nvarchar(40) NULL
+);
+
+-- Interim documents and their lines.
+CREATE TABLE [M_INTERIMDOC] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [TYPE] nvarchar(4) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [DOCDATE] datetime NULL,
+    [USERID] nvarchar(24) NULL,
+    [AUTHUSER] nvarchar(24) NULL,
+    [AUTHSTATUS] nvarchar(12) NULL,
+    [INFO1] nvarchar(30) NULL,
+    [ACCDOC_ID] int NULL,
+    [CLOSED] int NOT NULL DEFAULT 0,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [NOMINAL_ID] int NULL,
+    [ACCOUNT_ID] int NULL
+);
+
+CREATE TABLE [D_INTERIMDET] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DOC_ID] int NOT NULL,
+    [DETAILDATE] datetime NULL,
+    [NOMINAL_ID] int NULL,
+    [ACCOUNT_ID] int NULL,
+    [INFO1] nvarchar(40) NULL,
+    [INFO2] nvarchar(40) NULL,
+    [INFO3] nvarchar(40) NULL,
+    [INFO4] nvarchar(40) NULL,
+    [QUANTITY] decimal(28,6) NULL,
+    [ITEMVALUE] decimal(28,6) NULL,
+    [VATRATE] decimal(28,6) NULL,
+    [LINETYPE] int NULL,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [TAXTYPE] nvarchar(12) NULL
+);
+
 CREATE TABLE [D_DETAILS] (
     [ID] int IDENTITY(1,1) NOT NULL,
     [YEARCODE] nvarchar(10) NULL,
-    [PERIOD] nvarchar(4) NULL
+    [PERIOD] nvarchar(4) NULL,
+    [COMPANYCODE] nvarchar(10) NULL, [NOMINAL] nvarchar(12) NULL, [LEDGER] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL, [VALUE] decimal(28,6) NULL, [TRANSACTIONTYPE] int NOT NULL DEFAULT 0,
+    [ACCCURRENCY] decimal(28,6) NULL, [NOMCURRENCY] decimal(28,6) NULL
+);
+
+-- Budgets
+CREATE TABLE [M_BUDGET] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [BUDGETCODE] nvarchar(12) NOT NULL,
+    [TITLE] nvarchar(40) NULL,
+    [ACCESS] int NOT NULL DEFAULT 0,
+    [TRANSACTIONAL] int NOT NULL DEFAULT 1
+);
+
+CREATE TABLE [M_BUDPROFILE] (
+    [PROFILE] nvarchar(12) NOT NULL PRIMARY KEY,
+    [TITLE] nvarchar(40) NULL,
+    [ENTRYMODE] nvarchar(1) NULL
+);
+
+-- Budget amounts of a budget per nominal (M_NPBUDGET) or per account (M_APBUDGET) and period.
+CREATE TABLE [M_NPBUDGET] (
+    [BUDGETCODE] nvarchar(12) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NOT NULL,
+    [NOMINAL] nvarchar(12) NOT NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [PERIOD] nvarchar(4) NULL,
+    [BALANCE] decimal(28,6) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [M_APBUDGET] (
+    [BUDGETCODE] nvarchar(12) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NOT NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [LEDGER] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NOT NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [PERIOD] nvarchar(4) NULL,
+    [BALANCE] decimal(28,6) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [M_COMMITMENTS] (
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [REFNO] int NOT NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [COMMITVAL] decimal(28,6) NOT NULL DEFAULT 0,
+    [LEDGER] nvarchar(12) NULL,
+    [PERIOD] nvarchar(4) NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [NOMINAL_ID] int NULL,
+    [COMPANYCODE] nvarchar(10) NOT NULL
+);
+
+-- Budget check settings of a document type and status for a user group: BUDGET and YTD_BUDGET
+-- are C (check), E (enforce) or anything else (none).
+CREATE TABLE [DP_DOCUSERSTATUS] (
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [POPSTATUS] nvarchar(10) NOT NULL,
+    [SQSUSERGROUP] nvarchar(20) NOT NULL,
+    [BUDGET] nvarchar(1) NULL,
+    [AMOUNT] decimal(28,6) NULL,
+    [THRESHOLD] decimal(28,6) NULL,
+    [YTD_BUDGET] nvarchar(1) NULL
+);
+
+-- Purchasing and sales detail lines: the budget check reads the budget code of a commitment's line.
+CREATE TABLE [DP_DETAILS] (
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [REFNO] int NOT NULL,
+    [COMPANYCODE] nvarchar(10) NOT NULL,
+    [BUDGETCODE] nvarchar(12) NULL
+);
+
+CREATE TABLE [DS_DETAILS] (
+    [NOMINAL] nvarchar(12) NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [REFNO] int NOT NULL,
+    [COMPANYCODE] nvarchar(10) NOT NULL,
+    [BUDGETCODE] nvarchar(12) NULL
+);
+
+-- Misc: scheduled tasks, events, userfields and comments
+CREATE TABLE [M_SCHEDULED_TASK] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [RULE_ID] int NOT NULL,
+    [RUN_AT] datetime NULL,
+    [REPEAT] int NOT NULL DEFAULT 0,
+    [REPEAT_UNIT] int NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL
+);
+
+CREATE TABLE [D_EVENT] (
+    [OBJECT_TYPE] int NOT NULL,
+    [EVENT_TYPE] int NOT NULL,
+    [ROW_ID] int NOT NULL,
+    [PARAMETER] nvarchar(256) NULL,
+    [USER_ID] int NULL,
+    [COMPANYCODE] nvarchar(10) NULL
+);
+
+CREATE TABLE [M_USERFIELDS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [TITLE] nvarchar(40) NOT NULL,
+    [DATA_TYPE] int NOT NULL,
+    [KEYLIST] nvarchar(12) NULL,
+    [DESCRIPTION] nvarchar(64) NULL,
+    [LEDGER_ID] int NULL
+);
+
+CREATE TABLE [M_USERFIELD_SETS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [SET_NAME] nvarchar(12) NOT NULL,
+    [DESCRIPTION] nvarchar(40) NULL
+);
+
+CREATE TABLE [D_USERFIELD_SETS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [SET_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [MANDATORY] int NOT NULL DEFAULT 0,
+    [VISIBILITY] int NOT NULL DEFAULT 0
+);
+
+-- The userfields of ledgers (read by the in-use check of a userfield definition).
+CREATE TABLE [M_LEDGERUSERFIELDS] (
+    [USERFIELD_ID] int NOT NULL
+);
+
+CREATE TABLE [M_COMMENTS] (
+    [COMMID] int NOT NULL PRIMARY KEY,
+    [COMMTEXT] nvarchar(max) NULL
+);
+
+-- Nominals, locations and stock
+-- Nominal and stock splits of document lines (read by the in-use check of a nominal).
+CREATE TABLE [DD_NOMINALSPLIT] (
+    [NOMINAL] nvarchar(12) NULL,
+    [NOMINAL_DB_ID] int NULL,
+    [COMPANYCODE] nvarchar(10) NULL
+);
+
+CREATE TABLE [DD_STOCKNOMSPLIT] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [STOCKTYPE] nvarchar(25) NOT NULL,
+    [STOCKITEM] nvarchar(25) NOT NULL,
+    [ITEMTYPE] nvarchar(1) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [NOMINAL_ID] int NULL,
+    [NOMINAL_DB_ID] int NULL,
+    [LEDGER] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [ACCOUNT_ID] int NULL,
+    [RATE] decimal(28,6) NULL,
+    [UPCOUNT] int NOT NULL DEFAULT 0
+);
+
+-- Locations and their contacts of sales (MS_/DS_) and purchasing (MP_/DP_).
+CREATE TABLE [MS_LOCATION] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [LOCATION] nvarchar(14) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [TITLE] nvarchar(40) NULL,
+    [PARENT] nvarchar(12) NULL,
+    [NAME] nvarchar(18) NULL,
+    [NODE] nvarchar(12) NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [CONTACT] nvarchar(40) NULL,
+    [DELIVERYADDRESS] nvarchar(254) NULL,
+    [DELIVERYDETAILS] nvarchar(254) NULL,
+    [ROUTE] nvarchar(12) NULL,
+    [TAXTYPE] nvarchar(12) NULL,
+    [VAT_NOMINAL_ID] int NULL
+);
+
+CREATE TABLE [MP_LOCATION] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [LOCATION] nvarchar(14) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [TITLE] nvarchar(40) NULL,
+    [PARENT] nvarchar(12) NULL,
+    [NAME] nvarchar(18) NULL,
+    [NODE] nvarchar(12) NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [CONTACT] nvarchar(40) NULL,
+    [DELIVERYADDRESS] nvarchar(254) NULL,
+    [DELIVERYDETAILS] nvarchar(254) NULL,
+    [ROUTE] nvarchar(12) NULL,
+    [TAXTYPE] nvarchar(12) NULL,
+    [VAT_NOMINAL_ID] int NULL
+);
+
+CREATE TABLE [DP_CONTACT] (
+    [LOCATION] nvarchar(14) NOT NULL,
+    [CONTACTCODE] nvarchar(12) NOT NULL,
+    [DEPARTMENT] nvarchar(40) NULL,
+    [EMAIL] nvarchar(60) NULL,
+    [FAXNO] nvarchar(32) NULL,
+    [FORENAMES] nvarchar(40) NULL,
+    [OFFICE] nvarchar(30) NULL,
+    [PERSONTITLE] nvarchar(6) NULL,
+    [SURNAME] nvarchar(30) NULL,
+    [TELEPHONE] nvarchar(32) NULL
+);
+
+-- Purchasing documents: a location counts as used when a document names it as its account.
+CREATE TABLE [MP_DOCUMENT] (
+    [ACCOUNT] nvarchar(12) NULL
+);
+
+-- Stock types and items of purchasing.
+CREATE TABLE [MP_STOCKTYPE] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [STOCKTYPE] nvarchar(25) NOT NULL,
+    [ALLOCATEDQTY] decimal(28,6) NULL,
+    [ALTSTOCKCODE] nvarchar(12) NULL,
+    [COSTPRICE] decimal(28,6) NULL,
+    [DESCRIPTION] nvarchar(254) NULL,
+    [DIMINISHING] nvarchar(1) NULL,
+    [INSTOCKQTY] decimal(28,6) NULL,
+    [MAXSTOCK] decimal(28,6) NULL,
+    [MINSTOCK] decimal(28,6) NULL,
+    [NAME] nvarchar(18) NULL,
+    [NODE] nvarchar(40) NULL,
+    [ORDERMIN] decimal(28,6) NULL,
+    [PARENT] nvarchar(12) NULL,
+    [PORDEREDQTY] decimal(28,6) NULL,
+    [PRINTSTATUS] nvarchar(1) NULL,
+    [REORDER] decimal(28,6) NULL,
+    [SECONDCODE] nvarchar(12) NULL,
+    [SHELFLIFE] decimal(28,6) NULL,
+    [SORDEREDQTY] decimal(28,6) NULL,
+    [STDCOSTPRICE1] decimal(28,6) NULL,
+    [STDCOSTPRICE2] decimal(28,6) NULL,
+    [TAXTYPE] nvarchar(12) NULL,
+    [TITLE] nvarchar(40) NULL,
+    [UNIT] nvarchar(20) NULL,
+    [UNITDP] int NULL,
+    [VATCODE] nvarchar(3) NULL,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [USEDATES] int NOT NULL DEFAULT 0,
+    [USEBATCH] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [DP_STOCKITEM] (
+    [STOCKITEM] nvarchar(25) NOT NULL,
+    [STOCKTYPE] nvarchar(25) NOT NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [ITEMSPERBATCH] decimal(28,6) NULL,
+    [LEADTIME] decimal(28,6) NULL,
+    [LEDGER] nvarchar(12) NULL,
+    [NOTES] nvarchar(60) NULL,
+    [ORDERECO] decimal(28,6) NULL,
+    [ORDERMIN] decimal(28,6) NULL,
+    [PREFSUPPLIER] int NULL,
+    [PRICE] decimal(28,6) NULL,
+    [PRODUCTREF] nvarchar(40) NULL,
+    [PRODUCTTITLE] nvarchar(40) NULL,
+    [QUANTITY] decimal(28,6) NULL,
+    [TAXTYPE] nvarchar(12) NULL,
+    [TITLE] nvarchar(40) NULL,
+    [UNIT] nvarchar(20) NULL,
+    [UNITDP] int NULL,
+    [COMMID] int NOT NULL DEFAULT 0
 );

@@ -428,6 +428,13 @@ Public MustInherit Class MELRETIXDataItemBase
 
     Public ReadOnly Property Value(ByVal [field] As String) As Object Implements IPSFNetDataItem.Value
         Get
+            ' Pseudo-fields of the item's context (CUtils.DataItemDatabase/Company/Mode).
+            Select Case [field]
+                Case "?DB" : Return _database
+                Case "?COMP" : Return _company
+                Case "?MODE" : Return _appMode
+                Case "?HOLD" : Return _fromHold
+            End Select
             Return Value(CheckedIndex([field]))
         End Get
     End Property
@@ -573,14 +580,14 @@ Public MustInherit Class MELRETIXDataItemBase
 
     ''' <summary>
     ''' Reads the fields of one query group with the query a derived class has prepared (table and
-    ''' key): group 1 also brings the key fields that have no value. Finding no record makes the
-    ''' item new.
+    ''' key): every group also brings the key fields that have no value. Finding no record makes
+    ''' the item new.
     ''' </summary>
     Protected Sub OnLoadData(ByVal stage As Integer, ByVal sql As MelretixSqlHelper)
         Dim fields As New List(Of Integer)
         For i = 0 To _definitions.Length - 1
             Dim query = _definitions(i).Query
-            If query = stage OrElse (stage = 1 AndAlso query <= 0 AndAlso Not FieldHasValue(i)) Then
+            If query = stage OrElse (stage >= 1 AndAlso query <= 0 AndAlso Not FieldHasValue(i)) Then
                 Dim column = GetDatabaseFieldSql(i)
                 If Not String.IsNullOrWhiteSpace(column) Then
                     sql.AddField(column)

@@ -344,6 +344,7 @@ Imports System.Runtime.InteropServices
 				' value" into 0.
 				Dim indexNameExists As Integer = sqlExec.AddSelectedField("ISNULL(", ",0)")
 				sqlExec.SetLimit(indexNameExists, 1, False)
+				sqlExec.AddField(indexNameExists, "1")
 				sqlExec.AddTable(indexNameExists, "[D_KEYVALUES]", "[V]")
 				' If this is not a closed set index all values are valid
 				sqlExec.AddPredicate(indexNameExists, String.Empty, String.Format("[K].[KEYVALUE]<>{0}", sqlExec.AddParameter("C")))

@@ -239,14 +239,14 @@ Public Class PSFBO_Keylists_Base
             ' With a blank list name no key or values are set, yet the item is still returned in
             ' the OK state.
             If Not String.IsNullOrWhiteSpace(keylistName) Then
+                ' The names are set first: setting a key field clears the key.
+                KeyValue.InitValue(0, keylistName)
+                KeyValue.InitValue(1, keyName)
                 ' Matches rows shared by all companies (null COMPANY_ID) as well as the active
                 ' company's own rows. The names are quoted because they are formatted into the SQL
                 ' text.
                 KeyValue.SetKey(String.Format("[KEYLIST]={0} AND [KEYLISTKEY]={1} AND ([COMPANY_ID] IS NULL OR [COMPANY_ID]={2})",
                                               CUtils.QuoteForSQL(keylistName), CUtils.QuoteForSQL(keyName), ContextUtilities.Session.ActiveCompanyId))
-
-                KeyValue.InitValue(0, keylistName)
-                KeyValue.InitValue(1, keyName)
             End If
             KeyValue.State = DataStates.PSFDS_OK
         Finally
