@@ -106,7 +106,7 @@ CREATE TABLE [M_DOCTYPE] (
 
 CREATE TABLE [M_DOCUMENT] (
     [CURRENCY] nvarchar(12) NULL,
-    [ID] int IDENTITY(1,1) NOT NULL, [DOCNUM] int NOT NULL, [DOCTYPE] nvarchar(4) NOT NULL, [COMPANYCODE] nvarchar(10) NULL, [DOCDATE] datetime NULL, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [USERID] nvarchar(24) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [COMMID] int NOT NULL DEFAULT 0, [AUTHUSER] nvarchar(24) NULL, [AUTHSTATUS] nvarchar(12) NULL, [PREVIOUSDATE] datetime NULL, [PREVIOUSTIME] datetime NULL
+    [ID] int IDENTITY(1,1) NOT NULL, [DOCNUM] int NOT NULL, [DOCTYPE] nvarchar(4) NOT NULL, [COMPANYCODE] nvarchar(10) NULL, [DOCDATE] datetime NULL, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [USERID] nvarchar(24) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [COMMID] int NOT NULL DEFAULT 0, [AUTHUSER] nvarchar(24) NULL, [AUTHSTATUS] nvarchar(12) NULL, [PREVIOUSDATE] datetime NULL, [PREVIOUSTIME] datetime NULL, [UPCOUNT] int NULL
 );
 
 CREATE TABLE [D_NOMKEYS] (
@@ -167,6 +167,14 @@ CREATE TABLE [MP_DOCSTATUS] (
     [ACCRUE_VALUE] int NULL
 );
 
+-- Sales documents (only what the recurring documents look up).
+CREATE TABLE [MS_DOCUMENT] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL
+);
+
 -- Recurring sales documents: a quotation (SOURCETYPE, DOCNUM) copied to invoices.
 CREATE TABLE [M_DOCRECUR] (
     [NAME] nvarchar(18) NOT NULL PRIMARY KEY,
@@ -219,12 +227,122 @@ CREATE TABLE [D_INTERIMDET] (
     [TAXTYPE] nvarchar(12) NULL
 );
 
+-- Accounting document lines (D_DETAILS) and the held and template documents (HM_/HD_).
 CREATE TABLE [D_DETAILS] (
     [ID] int IDENTITY(1,1) NOT NULL,
+    [DOC_ID] int NULL,
+    [DOCTYPE] nvarchar(4) NULL,
+    [DOCNUM] int NULL,
+    [REFNO] int NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
     [YEARCODE] nvarchar(10) NULL,
     [PERIOD] nvarchar(4) NULL,
-    [COMPANYCODE] nvarchar(10) NULL, [NOMINAL] nvarchar(12) NULL, [LEDGER] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL, [VALUE] decimal(28,6) NULL, [TRANSACTIONTYPE] int NOT NULL DEFAULT 0,
-    [ACCCURRENCY] decimal(28,6) NULL, [NOMCURRENCY] decimal(28,6) NULL
+    [DOCDATE] datetime NULL,
+    [DUEDATE] datetime NULL,
+    [INPUTDATE] datetime NULL,
+    [INPUTTIME] datetime NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [LEDGER] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [DESCRIPTION] nvarchar(30) NULL,
+    [DETAILSTATUS] nvarchar(1) NULL,
+    [TAXTYPE] nvarchar(12) NULL,
+    [VALUE] decimal(28,6) NULL,
+    [NOMCURRENCY] decimal(28,6) NULL,
+    [ACCCURRENCY] decimal(28,6) NULL,
+    [DOCCURRENCY] decimal(28,6) NULL,
+    [USERVALUE] decimal(28,6) NULL,
+    [DISCOUNT] decimal(28,6) NULL,
+    [ALLOCATION] int NOT NULL DEFAULT 0,
+    [HIGHDATE] datetime NULL,
+    [HIGHYEAR] nvarchar(10) NULL,
+    [HIGHPERIOD] nvarchar(4) NULL,
+    [PAYLIST] nvarchar(12) NULL,
+    [XLEDGER] nvarchar(12) NULL,
+    [XACCOUNT] nvarchar(12) NULL,
+    [USERFIELD1] nvarchar(30) NULL,
+    [USERFIELD2] nvarchar(30) NULL,
+    [USERFIELD3] nvarchar(30) NULL,
+    [AUTHUSER] nvarchar(24) NULL,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [TRANSACTIONTYPE] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [HM_DOCUMENT] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [DOCDATE] datetime NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [PERIOD] nvarchar(4) NULL,
+    [INPUTDATE] datetime NULL,
+    [INPUTTIME] datetime NULL,
+    [USERID] nvarchar(24) NULL,
+    [CURRENCY] nvarchar(12) NULL,
+    [USERFIELD1] nvarchar(30) NULL,
+    [USERFIELD2] nvarchar(30) NULL,
+    [USERFIELD3] nvarchar(30) NULL,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [AUTHUSER] nvarchar(24) NULL,
+    [PREVIOUSDATE] datetime NULL,
+    [PREVIOUSTIME] datetime NULL,
+    [UPCOUNT] int NULL
+);
+
+CREATE TABLE [HD_DETAILS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DOC_ID] int NULL,
+    [DOCTYPE] nvarchar(4) NULL,
+    [DOCNUM] int NULL,
+    [REFNO] int NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [PERIOD] nvarchar(4) NULL,
+    [DOCDATE] datetime NULL,
+    [DUEDATE] datetime NULL,
+    [INPUTDATE] datetime NULL,
+    [INPUTTIME] datetime NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [LEDGER] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [DESCRIPTION] nvarchar(30) NULL,
+    [DETAILSTATUS] nvarchar(1) NULL,
+    [TAXTYPE] nvarchar(12) NULL,
+    [VALUE] decimal(28,6) NULL,
+    [NOMCURRENCY] decimal(28,6) NULL,
+    [ACCCURRENCY] decimal(28,6) NULL,
+    [DOCCURRENCY] decimal(28,6) NULL,
+    [USERVALUE] decimal(28,6) NULL,
+    [DISCOUNT] decimal(28,6) NULL,
+    [ALLOCATION] int NOT NULL DEFAULT 0,
+    [HIGHDATE] datetime NULL,
+    [HIGHYEAR] nvarchar(10) NULL,
+    [HIGHPERIOD] nvarchar(4) NULL,
+    [PAYLIST] nvarchar(12) NULL,
+    [XLEDGER] nvarchar(12) NULL,
+    [XACCOUNT] nvarchar(12) NULL,
+    [USERFIELD1] nvarchar(30) NULL,
+    [USERFIELD2] nvarchar(30) NULL,
+    [USERFIELD3] nvarchar(30) NULL,
+    [AUTHUSER] nvarchar(24) NULL,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [TRANSACTIONTYPE] int NOT NULL DEFAULT 0
+);
+
+-- Analysis (userfield) values of accounting lines, posted and held.
+CREATE TABLE [D_DA_VALUES] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DETAIL_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [USERFIELD_VALUE] nvarchar(254) NULL
+);
+
+CREATE TABLE [HD_DA_VALUES] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DETAIL_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [USERFIELD_VALUE] nvarchar(254) NULL
 );
 
 -- Budgets

@@ -1150,7 +1150,7 @@ Public MustInherit Class MELRETIXBusinessObjectBase
                 sql.SetLimit(1)
                 If checkUsage Then
                     Dim selectFieldNumber As Integer
-                    selectFieldNumber = sql.AddSelectedField("ISNULL(", ",0) LUFD")
+                    selectFieldNumber = sql.AddSelectedField("ISNULL(", ",0)")
                     sql.AddTable(selectFieldNumber, "[M_LEDGERUSERFIELDS]", "[LF]")
                     sql.SetLimit(selectFieldNumber, 1, False)
                     sql.AddField(selectFieldNumber, "1")

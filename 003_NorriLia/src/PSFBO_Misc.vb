@@ -417,10 +417,9 @@ Public Class PSFBO_Misc
             '--------------------------------------------------------
             Dim userfieldTitle As String = CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciTitle)
 
-            ' Any result other than NotInUse blocks the insert, so a title whose status is
-            ' anything but clearly free is refused too. Error 1050 carries the title. Deleting
-            ' uses a looser test; see Delete_UserfieldDef.
-            If MELRETIXBusinessObjectBase.CheckUserfieldDef(userfieldTitle, Integer.MinValue, False) <> MELRETIXBusinessObjectBase.IsInUse.NotInUse Then
+            ' Any result other than DoesNotExist blocks the insert: the title is already taken.
+            ' Error 1050 carries the title. Deleting uses a looser test; see Delete_UserfieldDef.
+            If MELRETIXBusinessObjectBase.CheckUserfieldDef(userfieldTitle, Integer.MinValue, False) <> MELRETIXBusinessObjectBase.IsInUse.DoesNotExist Then
 
                 ' error
                 Errors.LogError(1050, New Object() {userfieldTitle})
@@ -543,8 +542,8 @@ Public Class PSFBO_Misc
             udTitle = CUtils.DataValueAsStr(userfieldDefinitionDataItem, PSFCI_UserFieldDefinition.FieldIndices.ciTitle)
 
             ' Only DefinitelyInUse stops the delete, logging error 1051 with the title. Any
-            ' other IsInUse result lets the row be removed. Adding uses the stricter NotInUse
-            ' test.
+            ' other IsInUse result lets the row be removed. Adding refuses any title that
+            ' exists.
             If MELRETIXBusinessObjectBase.CheckUserfieldDef(udTitle, Integer.MinValue, True) = MELRETIXBusinessObjectBase.IsInUse.DefinitelyInUse Then
 
                 ' error
