@@ -90,7 +90,8 @@ CREATE TABLE [D_KEYLISTKEY] (
 -- The in-use checks of currencies, indices and keylists read these tables of other areas
 -- (only the columns read here; their areas add theirs).
 CREATE TABLE [M_ACCOUNT] (
-    [CURRENCY] nvarchar(12) NULL
+    [CURRENCY] nvarchar(12) NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [LEDGER] nvarchar(12) NULL, [LEDGER_ID] int NULL, [ACCOUNT] nvarchar(12) NULL, [TITLE] nvarchar(40) NULL, [TYPE] nvarchar(1) NULL, [ALLOCATION] int NOT NULL DEFAULT 0, [DETAILSTATUS] nvarchar(1) NULL, [EXTERNALALLOC] nvarchar(1) NULL, [ACCESS] int NOT NULL DEFAULT 0, [INPUTALLOWED] nvarchar(1) NULL, [COMMID] int NOT NULL DEFAULT 0, [ROLE_VIEW] nvarchar(12) NULL, [ROLE_MODIFY] nvarchar(12) NULL, [ROLE_POST] nvarchar(12) NULL
 );
 
 CREATE TABLE [M_NOMINAL] (
@@ -117,6 +118,7 @@ CREATE TABLE [D_NOMKEYS] (
 );
 
 CREATE TABLE [D_ACCTKEYS] (
+    [ID] int IDENTITY(1,1) NOT NULL, [LEDGER] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL,
     [KEYNAME] nvarchar(12) NULL,
     [KEYVALUE] nvarchar(18) NULL
 );
@@ -167,12 +169,12 @@ CREATE TABLE [MP_DOCSTATUS] (
     [ACCRUE_VALUE] int NULL
 );
 
--- Sales documents (only what the recurring documents look up).
+-- Sales documents (only the columns read so far: recurring documents, in-use checks).
 CREATE TABLE [MS_DOCUMENT] (
     [ID] int IDENTITY(1,1) NOT NULL,
     [DOCTYPE] nvarchar(4) NOT NULL,
     [DOCNUM] int NOT NULL,
-    [COMPANYCODE] nvarchar(10) NULL
+    [COMPANYCODE] nvarchar(10) NULL, [NOMINAL] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL
 );
 
 -- Recurring sales documents: a quotation (SOURCETYPE, DOCNUM) copied to invoices.
@@ -422,7 +424,7 @@ CREATE TABLE [DS_DETAILS] (
     [DOCNUM] int NOT NULL,
     [REFNO] int NOT NULL,
     [COMPANYCODE] nvarchar(10) NOT NULL,
-    [BUDGETCODE] nvarchar(12) NULL
+    [BUDGETCODE] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL
 );
 
 -- Misc: scheduled tasks, events, userfields and comments
@@ -469,7 +471,8 @@ CREATE TABLE [D_USERFIELD_SETS] (
 
 -- The userfields of ledgers (read by the in-use check of a userfield definition).
 CREATE TABLE [M_LEDGERUSERFIELDS] (
-    [USERFIELD_ID] int NOT NULL
+    [USERFIELD_ID] int NOT NULL,
+    [LEDGER_ID] int NOT NULL DEFAULT 0, [USERFIELD_POSITION] int NULL, [MANDATORY] int NOT NULL DEFAULT 0
 );
 
 CREATE TABLE [M_COMMENTS] (
@@ -482,7 +485,7 @@ CREATE TABLE [M_COMMENTS] (
 CREATE TABLE [DD_NOMINALSPLIT] (
     [NOMINAL] nvarchar(12) NULL,
     [NOMINAL_DB_ID] int NULL,
-    [COMPANYCODE] nvarchar(10) NULL
+    [COMPANYCODE] nvarchar(10) NULL, [ACCOUNT_ID] int NULL
 );
 
 CREATE TABLE [DD_STOCKNOMSPLIT] (
@@ -553,7 +556,8 @@ CREATE TABLE [DP_CONTACT] (
 
 -- Purchasing documents: a location counts as used when a document names it as its account.
 CREATE TABLE [MP_DOCUMENT] (
-    [ACCOUNT] nvarchar(12) NULL
+    [ACCOUNT] nvarchar(12) NULL,
+    [NOMINAL] nvarchar(12) NULL, [COMPANYCODE] nvarchar(10) NULL
 );
 
 -- Stock types and items of purchasing.
@@ -610,4 +614,194 @@ CREATE TABLE [DP_STOCKITEM] (
     [UNIT] nvarchar(20) NULL,
     [UNITDP] int NULL,
     [COMMID] int NOT NULL DEFAULT 0
+);
+
+-- Ledgers and accounts
+CREATE TABLE [M_LEDGER] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [LEDGER] nvarchar(12) NOT NULL,
+    [TITLE] nvarchar(40) NULL,
+    [TYPE] nvarchar(1) NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [ACCESS] int NOT NULL DEFAULT 0,
+    [DETAILSTATUS] nvarchar(1) NULL,
+    [INPUTALLOWED] nvarchar(1) NULL,
+    [ACCOUNTRANGE] nvarchar(1) NULL,
+    [FROMACCOUNT] nvarchar(12) NULL,
+    [TOACCOUNT] nvarchar(12) NULL,
+    [VATDEFCTRYCODE] nvarchar(2) NULL,
+    [ADDRESSFORMAT] nvarchar(4) NULL,
+    [CHANGEREF] int NOT NULL DEFAULT 0,
+    [EXTERNALALLOC] nvarchar(1) NULL,
+    [WRITEOFFLIMIT] decimal(28,6) NULL,
+    [WRITEOFFDOCTYPE] nvarchar(4) NULL,
+    [CURRDIFFDOCTYPE] nvarchar(4) NULL,
+    [ADVANCEDSEARCH] nvarchar(1) NULL,
+    [FLAGS] int NOT NULL DEFAULT 0,
+    [COMMID] int NOT NULL DEFAULT 0,
+    [VALIDATION] nvarchar(256) NULL,
+    [ACC_DEFAULT_TAB] nvarchar(20) NULL,
+    [BANK_DETAILS_REQUIRED] int NOT NULL DEFAULT 0,
+    [PAYMENT_TERMS_REQUIRED] int NOT NULL DEFAULT 0,
+    [ROLE_VIEW] nvarchar(12) NULL,
+    [ROLE_MODIFY] nvarchar(12) NULL,
+    [ROLE_VIEW_ACCOUNT] nvarchar(12) NULL,
+    [ROLE_MODIFY_ACCOUNT] nvarchar(12) NULL,
+    [ROLE_POST] nvarchar(12) NULL
+);
+
+-- Payment terms: profiles of a ledger (ACCOUNT NULL) and the terms of an account.
+CREATE TABLE [D_NAMETERMS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [LEDGER] nvarchar(12) NOT NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [PROFILE] nvarchar(12) NULL,
+    [TERMS] nvarchar(1) NULL,
+    [TITLE] nvarchar(40) NULL,
+    [TERMTYPE] nvarchar(1) NULL,
+    [TERMMONTHS] int NULL,
+    [TERMDAYS] int NULL,
+    [TERMRATE] decimal(28,6) NULL,
+    [GRACEPERIOD] int NULL,
+    [WRITEOFFTYPE] nvarchar(1) NULL,
+    [WRITEOFFVALUE] decimal(28,6) NULL,
+    [DISCOUNT_NOMINAL] nvarchar(12) NULL
+);
+
+-- Name and address, bank, tax and subcontractor details of an account.
+CREATE TABLE [M_NAMEACCOUNT] (
+    [LEDGER] nvarchar(12) NOT NULL,
+    [ACCOUNT] nvarchar(12) NOT NULL,
+    [PRENAME] nvarchar(40) NULL,
+    [ADDRESSNAME] nvarchar(45) NULL,
+    [ADDRESS1] nvarchar(40) NULL,
+    [ADDRESS2] nvarchar(40) NULL,
+    [ADDRESS3] nvarchar(40) NULL,
+    [POSTTOWN] nvarchar(40) NULL,
+    [COUNTY] nvarchar(40) NULL,
+    [POSTCODE1] nvarchar(6) NULL,
+    [POSTCODE2] nvarchar(4) NULL,
+    [COUNTRY] nvarchar(40) NULL,
+    [TELEPHONE] nvarchar(32) NULL,
+    [FAXNO] nvarchar(32) NULL,
+    [TAXNUMBER] nvarchar(20) NULL,
+    [CONTACT] nvarchar(40) NULL,
+    [SALUTATION] nvarchar(30) NULL,
+    [RSCOMMENT] nvarchar(40) NULL,
+    [FACTORLEDGER] nvarchar(12) NULL,
+    [FACTORACCOUNT] nvarchar(12) NULL,
+    [CREDITLIMIT] decimal(28,6) NULL,
+    [TAXCTRYCODE] nvarchar(2) NULL,
+    [ADDRESSFORMAT] nvarchar(4) NULL,
+    [TURNOVERLIMIT] decimal(28,6) NULL,
+    [EMAIL_ADDRESS] nvarchar(256) NULL
+);
+
+CREATE TABLE [D_NAMEBANKINFO] (
+    [LEDGER] nvarchar(12) NOT NULL,
+    [ACCOUNT] nvarchar(12) NOT NULL,
+    [BANKNAME] nvarchar(12) NULL,
+    [SORTCODE] nvarchar(12) NULL,
+    [BANKTYPE] nvarchar(1) NULL,
+    [ACCOUNTTYPE] nvarchar(1) NULL,
+    [ACCOUNTNUMBER] nvarchar(12) NULL,
+    [TITLE] nvarchar(150) NULL,
+    [USERREF] nvarchar(18) NULL
+);
+
+CREATE TABLE [M_TAXACCOUNT] (
+    [LEDGER] nvarchar(12) NOT NULL,
+    [ACCOUNT] nvarchar(12) NOT NULL,
+    [STARTDATE] datetime NULL,
+    [ENDDATE] datetime NULL,
+    [TAXSTATUS] nvarchar(1) NULL,
+    [AUTOMATIC] nvarchar(1) NULL
+);
+
+CREATE TABLE [M_SUBCONTRACT] (
+    [LEDGER] nvarchar(12) NOT NULL,
+    [ACCOUNT] nvarchar(12) NOT NULL,
+    [CERTTYPE] nvarchar(7) NULL,
+    [CERTNUM] nvarchar(13) NULL,
+    [CERTSTARTDATE] datetime NULL,
+    [CERTEXPDATE] datetime NULL,
+    [PLINSCOMPNAME] nvarchar(40) NULL,
+    [PLINSPOLICYNUM] nvarchar(20) NULL,
+    [PLINSAMOUNT] decimal(28,6) NULL,
+    [PLINSEXPDATE] datetime NULL,
+    [PLINSEVIDENCE] nvarchar(1) NULL,
+    [ELINSCOMPNAME] nvarchar(40) NULL,
+    [ELINSPOLICYNUM] nvarchar(20) NULL,
+    [ELINSAMOUNT] decimal(28,6) NULL,
+    [ELINSEXPDATE] datetime NULL,
+    [ELINSEVIDENCE] nvarchar(1) NULL,
+    [RETMETHOD] nvarchar(1) NULL,
+    [RETRATE] decimal(28,6) NULL,
+    [RETLIMIT] decimal(28,6) NULL,
+    [CERTUSER] nvarchar(26) NULL,
+    [CERTNINUMBER] nvarchar(9) NULL,
+    [CERTCMPYREG] decimal(28,6) NULL,
+    [CERTTRADINGNAME] nvarchar(26) NULL,
+    [CERTACTINGFOR] nvarchar(26) NULL
+);
+
+-- Userfield values of accounts, HTML tabs of a ledger's accounts and account turnovers per year.
+CREATE TABLE [D_ACCOUNTUSERFIELDS] (
+    [ACCOUNT_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [USERFIELD_VALUE] nvarchar(256) NULL
+);
+
+CREATE TABLE [M_ACCOUNTHTMLTAB] (
+    [LEDGER_ID] int NOT NULL
+);
+
+CREATE TABLE [D_NAMETURNOVER] (
+    [LEDGER] nvarchar(12) NOT NULL,
+    [ACCOUNT] nvarchar(12) NOT NULL,
+    [YEARCODE] nvarchar(10) NULL,
+    [TURNOVER] decimal(28,6) NULL,
+    [ACCCURRENCY] decimal(28,6) NULL,
+    [USERVALUE] decimal(28,6) NULL
+);
+
+-- Bank accounts, their statement lines (a sheet is the lines sharing SHEETNUM) and the lines'
+-- analysis values.
+CREATE TABLE [M_BANKACCT] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [BANKACCT] nvarchar(12) NOT NULL,
+    [COMPANYCODE] nvarchar(10) NULL,
+    [TITLE] nvarchar(40) NULL,
+    [NOMINAL] nvarchar(12) NULL,
+    [ACCOUNT] nvarchar(12) NULL,
+    [SORTCODE] nvarchar(12) NULL,
+    [BALANCE] decimal(28,6) NULL,
+    [LASTSHEET] int NULL,
+    [BANKTYPE] nvarchar(1) NULL,
+    [ACCESS] int NOT NULL DEFAULT 0,
+    [INPUTALLOWED] nvarchar(1) NULL,
+    [COMMID] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [D_BANKDETS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [BANKACCT] nvarchar(12) NOT NULL,
+    [SHEETNUM] int NOT NULL,
+    [LINENUM] int NOT NULL,
+    [TRANSDATE] datetime NULL,
+    [DESCRIPTION] nvarchar(30) NULL,
+    [VALUE] decimal(28,6) NULL,
+    [BALANCE] decimal(28,6) NULL,
+    [ALLOCATION] int NOT NULL DEFAULT 0,
+    [TRANSTYPE] nvarchar(4) NULL,
+    [HIGHDATE] datetime NULL,
+    [COMMID] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [D_BANK_USERFIELDS] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [BANK_DETAIL_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [FIELD_VALUE] nvarchar(256) NULL
 );

@@ -67,9 +67,9 @@ Imports MELRETIXNetDataObjects
             If String.IsNullOrWhiteSpace(locationCode) Then
                 locationCode = GenerateLocationCode(locationDataItem)
             End If
-            ' An add goes ahead only when the code is definitely not in use. Any other answer from
-            ' CheckLocation refuses it, whereas a delete is refused only on DefinitelyInUse.
-            If CheckLocation(locationCode) <> IsInUse.NotInUse Then '>Has been used previously
+            ' An add goes ahead only when CheckLocation finds no such code. Any other answer
+            ' refuses it, whereas a delete is refused only on DefinitelyInUse.
+            If CheckLocation(locationCode) <> IsInUse.DoesNotExist Then '>Has been used previously
                 Errors.LogError(1260, locationCode)
                 SetUpdateResult(result, StatusUpdateResult.FatalError)
                 Return result
@@ -279,7 +279,7 @@ Imports MELRETIXNetDataObjects
             End If
             ' Uniqueness is checked per parent and contact code pair. Exit Try still runs the
             ' Finally block, and FatalError is then returned.
-            If CheckContact(parentCode, contactCode) <> IsInUse.NotInUse Then '>Has been used previously
+            If CheckContact(parentCode, contactCode) <> IsInUse.DoesNotExist Then '>Has been used previously
                 Errors.LogError(1261, parentCode, contactCode)
                 SetUpdateResult(result, StatusUpdateResult.FatalError)
                 Exit Try

@@ -194,7 +194,6 @@ Public Class PSFBO_Locations_Base
                 '06/06/2016 Performance 600.21
                 Using aBO As IPSFBO_Accounts_Base = New PSFBO_Accounts_Base
                     Dim accTitle As String = DataValueAsStr(locationDataItem, CInt(PSFCI_Location.FieldIndices.ciTitle))
-                    Errors.LogError(MELRETIXErrNumbers.PSFERR_NO_A_ACCESS_PERM_PP, nomCode, accTitle)
                     ' The account name is looked up only when blank, so a caller-supplied name
                     ' is kept.
                     If String.IsNullOrWhiteSpace(accTitle) Then

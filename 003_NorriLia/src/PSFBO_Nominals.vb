@@ -175,9 +175,9 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
             Dim val As String = CUtils.DataValueAsStr(nominalDataItem, PSFCI_Nominal.FieldIndices.ciNominal)
 
             ' NoCheck makes this a pure existence test with no role checks. Any result other
-            ' than NotInUse means the code already exists for the active company.
+            ' than DoesNotExist means the code already exists for the active company.
             Dim nomIsInUse As IsInUse = CheckNominalAccess(SecurityCheckType.NoCheck, val)
-            If nomIsInUse <> IsInUse.NotInUse Then
+            If nomIsInUse <> IsInUse.DoesNotExist Then
                 Errors.LogError(errMELRETIXNominalAlreadyExistsForCompany, val, ContextUtilities.Session.ActiveCompany)
                 SetUpdateResult(up, StatusUpdateResult.FatalError)
                 Return up
@@ -315,7 +315,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
                 ' The existence check runs only when a row update is about to be issued. A
                 ' missing nominal is reported as not existing for the active company.
                 Dim nomIsInUse As IsInUse = CheckNominalAccess(SecurityCheckType.NoCheck, val)
-                If nomIsInUse = IsInUse.NotInUse Then
+                If nomIsInUse = IsInUse.DoesNotExist Then
                     Errors.LogError(errMELRETIXNominalDoesNotExistForCompany, val, ContextUtilities.Session.ActiveCompany)
                     SetUpdateResult(up, StatusUpdateResult.FatalError)
                     Return up
@@ -573,7 +573,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
             ' The duplicate test covers nominal, key name and key value together. The same key
             ' name with a different value is allowed.
             Dim nomIndIsInUse As IsInUse = CheckNominalIndex(nominalVal, keyNameVal, keyValueVal)
-            If nomIndIsInUse <> IsInUse.NotInUse Then
+            If nomIndIsInUse <> IsInUse.DoesNotExist Then
                 Errors.LogError(errMELRETIXNominalIndexAlreadyExistsForNom, nominalVal, keyNameVal, keyValueVal)
                 SetUpdateResult(up, StatusUpdateResult.FatalError)
                 Return up
@@ -648,10 +648,10 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
             Dim anCode As Integer = CUtils.DataValueAsInt(nominalAnalysisCodeDataItem, PSFCI_NominalAnalysis.FieldIndices.ciCode)
 
-            ' Any result other than NotInUse counts as a duplicate for this code, and nothing
+            ' Any result other than DoesNotExist counts as a duplicate for this code, and nothing
             ' is inserted.
             Dim anCodeIsInUse As IsInUse = CheckNominalAnalysisCode(anCode)
-            If anCodeIsInUse <> IsInUse.NotInUse Then
+            If anCodeIsInUse <> IsInUse.DoesNotExist Then
                 Errors.LogError(errMELRETIXNominalAnalysisCodeAlreadyExistsForCode, anCode)
                 SetUpdateResult(up, StatusUpdateResult.FatalError)
                 Return up
@@ -903,7 +903,10 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
 
             ' This test runs after the state checks but before the access check. Unmodified
             ' items therefore return OK without needing update rights.
-            If Not dataItem.Modified Then Return StatusUpdateResult.[OK]
+            If Not dataItem.Modified Then
+                returnValue = StatusUpdateResult.[OK]
+                Return returnValue
+            End If
 
             If Not CheckUpdateAccess("PSFBO_Budgets.UpdateData(Item)") Then
                 Return StatusUpdateResult.FatalError
@@ -936,7 +939,7 @@ Public Class PSFBO_Nominals : Inherits PSFBO_Nominals_Base : Implements IPSFBO_N
             Errors.EndUse()
             ' Commit only when doCommit is still True and returnValue ended as OK. returnValue
             ' starts at FatalError and is first set by validation, so every return before that
-            ' point passes False here. That includes the OK return for an unmodified item.
+            ' point passes False here, except the OK return for an unmodified item.
             CompleteTransaction(doCommit AndAlso returnValue = StatusUpdateResult.[OK])
         End Try
 

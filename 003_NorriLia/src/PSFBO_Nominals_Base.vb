@@ -743,7 +743,7 @@ Public Class PSFBO_Nominals_Base
             If String.IsNullOrWhiteSpace(nominalCode) Then
                 Return ""
             End If
-            Dim nominal = Me.GetCachedNominal(nominalCode, ContextUtilities.Session.ActiveCompany, Me.LedgerTypeFromNominal(databaseId))
+            Dim nominal = Me.GetCachedNominal(nominalCode, ContextUtilities.Session.ActiveCompany, Me.DatabaseCode(databaseId))
             If nominal Is Nothing Then
                 Return ""
             End If
@@ -771,7 +771,7 @@ Public Class PSFBO_Nominals_Base
             If nominalId = Int32.MinValue Then
                 Return ""
             End If
-            Dim nominal = Me.GetCachedNominal(nominalId, Me.LedgerTypeFromNominal(databaseId))
+            Dim nominal = Me.GetCachedNominal(nominalId, Me.DatabaseCode(databaseId))
             If nominal Is Nothing Then
                 Return ""
             End If
