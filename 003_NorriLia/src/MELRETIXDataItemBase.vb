@@ -409,11 +409,12 @@ Public MustInherit Class MELRETIXDataItemBase
     End Function
 
     ''' <summary>
-    ''' Reads the field from the database when it has not been read yet.
+    ''' Reads the field from the database when it has not been read yet (an item without a
+    ''' session reads nothing yet).
     ''' </summary>
     Private Sub EnsureLoaded(ByVal fieldIndex As Integer)
         EnsureNotDisposed()
-        If _loaded(fieldIndex) OrElse _loadingSuspended Then Return
+        If _loaded(fieldIndex) OrElse _loadingSuspended OrElse _session Is Nothing Then Return
         If _state <> DataStates.PSFDS_NEW Then LoadData(fieldIndex)
         _loaded(fieldIndex) = True
     End Sub

@@ -1155,7 +1155,8 @@ Public Class PSFBO_Accounts
                 _sqlhelper.AddValue("[ACCESS]", _sqlhelper.AddParameter(CUtils.DataValueAsInt(bankAccountItem, 9, 0)))
                 _sqlhelper.AddValue("[INPUTALLOWED]", _sqlhelper.AddParameterYN(CUtils.DataValueAsBoolean(bankAccountItem, 10)))
                 _sqlhelper.AddValue("[COMMID]", _sqlhelper.AddParameter(CUtils.DataValueAsInt(bankAccountItem, 11, 0)))
-                ExecQuery(_sqlhelper)
+                _sqlhelper.SelectIdentity()
+                bankAccountItem.ISV(0, ExecQuery(_sqlhelper))
             End Using
 
             ' Update the bank account sheets list

@@ -1483,6 +1483,7 @@ Imports NorriLia.MELRETIXNetSession
                 Dim count As Integer = Q.AddSelectedField("ISNULL(", ",1) INUSE")
                 Q.AddTable(count, "[D_BANKDETS]", "[D]")
                 Q.SetLimit(count, 1, False)
+                Q.AddField(count, "2")
                 Q.AddPredicate(count, String.Empty, "[D].[BANKACCT]=" & Q.AddParameter(bankAccountCode))
                 Q.AddPredicate(count, "AND", "[D].[ALLOCATION]>0")
 
