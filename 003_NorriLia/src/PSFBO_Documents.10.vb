@@ -34,9 +34,8 @@ Partial Public Class PSFBO_Documents
         ' Holds and templates are passed to DocExists as not needing the fragment check.
         Dim bNoFragmentCheck As Boolean = ((Me.Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.HOLD) OrElse (Me.Options.PostingDestination = MELRETIXOpts_Documents.optPostingDestination.TEMPLATE))
 
-        ' Only a valid number, or an in-use number that may not be replaced, ends the loop early.
-        ' Every other outcome sleeps for a short random time and tries again, up to maxAttempts
-        ' passes.
+        ' Only a failed reservation sleeps for a short random time and tries again, up to
+        ' maxAttempts passes. Every other outcome ends the loop.
         While attempt < maxAttempts
             attempt += 1
             bCanProceed = True
@@ -184,6 +183,8 @@ Partial Public Class PSFBO_Documents
                 GetDocNum = DNERR.DNERR_RESFAIL
 
             End Try
+
+            If GetDocNum <> DNERR.DNERR_RESFAIL Then Exit While
 
             'The next free document number may have just been taken by another database session.
             'We insert a small random delay to avoid competing sessions 'tripping' each other up...

@@ -423,13 +423,13 @@ Partial Public Class PSFBO_Documents
             FixXAccount(doc)
             doc.ResetAll()
 
+            Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
+
         Finally
             MELRETIXBusinessObjectBase.EndEventQueue(True)
             Errors.EndUse()
 
         End Try
-
-        Update_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
     End Function
 
@@ -547,12 +547,12 @@ Partial Public Class PSFBO_Documents
                 Next
 
             End Using
+
+            Delete_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
         Finally
             MELRETIXBusinessObjectBase.EndEventQueue(True)
             Errors.EndUse()
         End Try
-
-        Delete_PSFDoc_Accounting = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
     End Function
 

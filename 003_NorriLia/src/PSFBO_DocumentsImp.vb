@@ -13,7 +13,7 @@ Imports System.EnterpriseServices
 Imports MELRETIXNetSystem
 
 <System.Runtime.InteropServices.ComVisible(False)>
-<System.EnterpriseServices.Transaction(System.EnterpriseServices.TransactionOption.Required)>
+<Transaction(TransactionOption.Required)>
 <MELRETIXContext()>
 Partial Public Class PSFBO_Documents
 	Inherits PSFBO_Documents_Base

@@ -160,8 +160,8 @@ Partial Public Class PSFBO_Documents_Base
     End Enum
 
     Public Function SignReversal(documentType As String) As SignReversalType Implements IPSFBO_Documents_Base.SignReversal
-        ' Sign reversal applies only in FA mode.
-        If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_FA Then
+        ' Sign reversal applies only in accounting mode.
+        If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
             Return SignReversalType.None
         End If
 
@@ -194,7 +194,7 @@ Partial Public Class PSFBO_Documents_Base
 #Region "HAS DOCUMENT TEMPLATE"
     Public Function HasTemplate(documentType As String) As Boolean Implements IPSFBO_Documents_Base.HasTemplate
 
-        If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_FA Then
+        If ContextUtilities.Session.AppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
             Return False
         End If
 
@@ -258,13 +258,13 @@ Partial Public Class PSFBO_Documents_Base
         Return IsInUse.DoesNotExist
     End Function
 
-    'Always returns False for FAs.
+    'Always returns False in accounting mode.
     Public Function IsCommitted(documentType As String, documentStatus As String) As Boolean Implements IPSFBO_Documents_Base.IsCommitted
-        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_FA Then
+        If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC Then
             Return False
         End If
 
-        ' In non-FA modes the inter-database commitment type is always committed, with no
+        ' In the other modes the inter-database commitment type is always committed, with no
         ' parameter lookup.
         If documentType = InterDatabaseCommitmentDocumentType Then
             Return True
@@ -273,7 +273,7 @@ Partial Public Class PSFBO_Documents_Base
         Try
             Dim commitDt As String
             ' Distribution mode compares against the internal commitment document type; every
-            ' other non-FA mode compares against the purchase one.
+            ' other mode compares against the purchase one.
             If ContextUtilities.Session.AppMode = MELRETIXNetSystem.AppModes.APPMODE_DIST Then
                 commitDt = Me.ValueOfStringParameter(PSFBO_Params_Base.MELRETIXStringParams.PK_INT_COMMITMENT_DOCTYPE)
             Else
@@ -459,7 +459,7 @@ Partial Public Class PSFBO_Documents_Base
                         End If
                         psh.AddField(pDetailsIndex, "COUNT(*)")
                         psh.AddPredicate(pDetailsIndex, String.Empty, "[DOC_ID]=[D].[ID]")
-                        If pMode <> MELRETIXNetSystem.AppModes.APPMODE_FA Then
+                        If pMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
                             psh.AddField("[UPCOUNT]")
                         End If
                         Using idal As IPSFNetDal = MELRETIXNetDal.CreateInstance()
@@ -472,7 +472,7 @@ Partial Public Class PSFBO_Documents_Base
                                 dr.Read()
                                 ' Columns come back in the order they were added: 0 INPUTDATE, 1
                                 ' INPUTTIME, 2 USERID, 3 the DTLCNT subquery and 4 UPCOUNT.
-                                ' UPCOUNT exists only outside FA mode and is added after DTLCNT,
+                                ' UPCOUNT exists only outside accounting mode and is added after DTLCNT,
                                 ' so reordering these AddField calls shifts every index below.
                                 If DataOriginalValueAsDate(documentDataItem, 8) <> VarAsDate(dr.GetValue(0)) OrElse
                                         DataOriginalValueAsDate(documentDataItem, 9) <> VarAsDate(dr.GetValue(1)) OrElse
@@ -480,7 +480,7 @@ Partial Public Class PSFBO_Documents_Base
                                     Trace.WriteLine("Document in db as different INPUTDATE, INPUTTIME or USERID", TraceCategory)
                                     Return True
                                 End If
-                                If pMode <> MELRETIXNetSystem.AppModes.APPMODE_FA AndAlso DataOriginalValueAsInt(documentDataItem, 13) <> VarAsInt(dr.GetValue(4)) Then
+                                If pMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC AndAlso DataOriginalValueAsInt(documentDataItem, 13) <> VarAsInt(dr.GetValue(4)) Then
                                     Trace.WriteLine("Document in db as different UPCOUNT", TraceCategory)
                                     Return True
                                 End If

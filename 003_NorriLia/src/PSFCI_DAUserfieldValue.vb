@@ -45,7 +45,7 @@ Public Class PSFCI_DAUserfieldValue
             ' might be used to update DocAnalysis in UIS where we know we 
             ' have a document to update.
 
-            If (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_DAUI) AndAlso (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_PURCH) Then
+            If (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC) AndAlso (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_PURCH) Then
                 ' Once the item is unavailable, the state check above also skips every later load.
                 Me.TheCurrentState = DataStates.PSFDS_UNAVAILABLE
                 Return

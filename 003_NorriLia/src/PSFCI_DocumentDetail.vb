@@ -307,8 +307,8 @@ End Enum
                         sqlHelper.SetLimit(1)
                         sqlHelper.AddStatementPredicate(Me.TheKey)
                         '4. add the join information - if any
-                        If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_FIN Then
-                            ' Outside finance mode, query 100 finds the source line. It goes
+                        If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
+                            ' Outside accounting mode, query 100 finds the source line. It goes
                             ' through the detail-reference table from this line's REFNO back to
                             ' the REFNOFROM line. Outer joins let the line still load when it has
                             ' no source. Accounting-linked document types are left out as sources.
@@ -355,10 +355,10 @@ End Enum
             ' Clearing the comment ID stops the copy from pointing at the source's comment record.
             Me.ValueArray(FieldIndices.ciCommId) = Nothing
 
-            ' Splits are copied only outside finance mode, and user fields only in finance or
+            ' Splits are copied only outside accounting mode, and user fields only in accounting or
             ' purchasing. These are the same mode gates that __GetSplits and __GetUserFieldValues
             ' use when loading. Each child is added as a new item in this line's own list.
-            If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_FIN Then
+            If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
                 srcNoms = sourceDataItem.AssocList(DataTypes.PSFDT_NOMSPLIT)
                 nominalCount = srcNoms.Count
                 If (nominalCount > 0) Then
@@ -370,7 +370,7 @@ End Enum
                 End If
             End If
             '22/02/10 - TFS9697
-            If Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_FIN OrElse Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
+            If Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC OrElse Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
                 Dim srcUF As IPSFNetDataList = sourceDataItem.AssocList(DataTypes.PSFDT_DA_USERFIELD_VALUE)
                 Dim ufCount As Integer = srcUF.Count
                 If ufCount > 0 Then
@@ -388,9 +388,9 @@ End Enum
     Private Sub PSFCI_DocumentDetail_OnMarkDeleted(ByVal Sender As Object, ByVal e As System.EventArgs) Handles MyBase.MarkedAsDeleted
         ' Deletion cascades to the child lists under the same mode gates used to load them. The
         ' comment is marked only if it was already loaded.
-        If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_FIN Then Me.__GetSplits.MarkAllDeleted()
+        If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then Me.__GetSplits.MarkAllDeleted()
         '08/01/10 UF
-        If Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_FIN OrElse Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then Me.__GetUserFieldValues.MarkAllDeleted()
+        If Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC OrElse Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_PURCH Then Me.__GetUserFieldValues.MarkAllDeleted()
 
         '08/04/10 mark comment deleted
         If (Not (Me.m_Comment Is Nothing)) Then
@@ -544,9 +544,9 @@ End Enum
                 Me.MonitorChildPropertyChanged(Me.m_Comment, False)
                 MELRETIXDataItemBase.FreeObject(Me.m_Comment)
             Case PSFCI_DocumentDetail.FieldIndices.ciTransactionType
-                ' Finance mode keeps any defined DocumentTransactionType and replaces undefined
+                ' Accounting mode keeps any defined DocumentTransactionType and replaces undefined
                 ' values with Actual. Every other mode always forces Actual, whatever was set.
-                If Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_FIN Then
+                If Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC Then
                     If Not System.Enum.IsDefined(GetType(DocumentTransactionType), Me.FieldValueAsInteger(FieldIndices.ciTransactionType)) Then
                         Me.ValueArray(PSFCI_DocumentDetail.FieldIndices.ciTransactionType) = DocumentTransactionType.Actual
                     End If
@@ -566,7 +566,7 @@ End Enum
         Dim nomSplit As IPSFNetDataItem
 
         ' if we are not in finance - then lets pretend we are in finance and update the split
-        If (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_FIN) AndAlso (Me.State = DataStates.PSFDS_UNCHANGED) Then
+        If (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC) AndAlso (Me.State = DataStates.PSFDS_UNCHANGED) Then
             If Me.__GetSplits.Count <> 0 Then
                 nomSplit = Me.__GetSplits.Item(0)
                 ' The numbers are positions in the split's own field table, so they must track any
@@ -585,8 +585,8 @@ End Enum
         CUtils.AddInXml(xmlParent, CType(Me.AssocItem(DataTypes.PSFDT_COMMENT), IPSFSerialiseXml).XmlData(forTemplate))
 
         '25/02/10 TFS9698
-        If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_FIN Then
-            ' Splits are written only outside finance mode, where they exist. The comment is
+        If Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC Then
+            ' Splits are written only outside accounting mode, where they exist. The comment is
             ' always written.
             CUtils.AddInXml(xmlParent, CType(Me.AssocList(DataTypes.PSFDT_NOMSPLIT), IPSFSerialiseXml).XmlData(forTemplate))
         End If
@@ -599,8 +599,8 @@ End Enum
             Try
                 Me.m_NomSplits = Me.NewDataList(GetType(PSFCL_NominalSplits))
                 Me.m_NomSplits.PreCache = True
-                ' "1=0" gives an empty list. Splits are not read for new lines or in finance mode.
-                If (Me.TheCurrentState = DataStates.PSFDS_NEW) OrElse (Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_FIN) Then
+                ' "1=0" gives an empty list. Splits are not read for new lines or in accounting mode.
+                If (Me.TheCurrentState = DataStates.PSFDS_NEW) OrElse (Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC) Then
                     Me.m_NomSplits.Key = "1=0"
                 Else
                     ' LoadData(0) asks for ID, whose group is 0, so it runs query 1 (which holds
@@ -730,9 +730,9 @@ End Enum
                 If Me.FromHold Then Me.m_UserfieldValues.FromHold = True
 
                 Me.m_UserfieldValues.PreCache = True
-                ' User field values are kept only in finance and purchasing modes. For example, ID
+                ' User field values are kept only in accounting and purchasing modes. For example, ID
                 ' 42 gives the key "[DETAIL_ID]=42".
-                If (Not Me.IsDataExisting) OrElse ((Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_FIN) AndAlso (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_PURCH)) Then
+                If (Not Me.IsDataExisting) OrElse ((Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC) AndAlso (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_PURCH)) Then
                     Me.m_UserfieldValues.Key = "1=0"
                 Else
                     If Not Me.FieldHasValue(FieldIndices.ciId) Then LoadData(FieldIndices.ciId)

@@ -22,8 +22,8 @@ Public Class PSFCL_DAUserfieldValue
         If Not (Me.ListHasBeenLoaded) Then
 
             ' Check we are in a mode that uses document analysis.  If not, we must treat the list as empty
-            If TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_DAUI AndAlso TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
-                ' The list is marked as loaded while empty, so no query ever runs outside DAUI or
+            If TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC AndAlso TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_PURCH Then
+                ' The list is marked as loaded while empty, so no query ever runs outside accounting or
                 ' PURCH mode.
                 Me.SetListSizeToZero()
                 Me.MarkListAsBeingLoaded()
