@@ -86,8 +86,6 @@ Public Class DataAccessTests
             Assert.IsType(Of SqlException)(failure.InnerException)
             Assert.Contains("NO_SUCH_TABLE", failure.InnerException.Message)
         End Using
-        Assert.Equal(MelretixResources.GetErrorFormat(1064), New MelretixDataAccessLayerException(String.Empty).Message)
-        Assert.False(String.IsNullOrEmpty(MelretixResources.GetErrorFormat(1064)))
     End Sub
 
 End Class

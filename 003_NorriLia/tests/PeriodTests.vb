@@ -88,6 +88,7 @@ Public Class PeriodTests
             Next
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, periods.UpdateData(list))
             Assert.Equal(2405, periods.Errors.Number(0))
+            Assert.Equal(String.Format(MelretixResources.GetErrorFormat(2405), "2035", "01"), periods.Errors(0))
             Assert.Equal(PSFBO_Periods_Base.PeriodTypes.DoesNotExist, periods.CheckPeriod("2035", "01"))
         End Using
     End Sub
