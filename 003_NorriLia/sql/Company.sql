@@ -169,12 +169,72 @@ CREATE TABLE [MP_DOCSTATUS] (
     [ACCRUE_VALUE] int NULL
 );
 
--- Sales documents (only the columns read so far: recurring documents, in-use checks).
+-- Sales documents.
 CREATE TABLE [MS_DOCUMENT] (
     [ID] int IDENTITY(1,1) NOT NULL,
     [DOCTYPE] nvarchar(4) NOT NULL,
     [DOCNUM] int NOT NULL,
-    [COMPANYCODE] nvarchar(10) NULL, [NOMINAL] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL
+    [COMPANYCODE] nvarchar(10) NULL, [NOMINAL] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL,
+    [DOCDATE] datetime NULL, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [USERID] nvarchar(24) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [COMMID] int NOT NULL DEFAULT 0, [AUTHUSER] nvarchar(24) NULL, [AUTHSTATUS] nvarchar(12) NULL, [SOPSTATUS] nvarchar(10) NULL, [DELIVERYCOST] decimal(28,6) NULL, [NOTES] nvarchar(60) NULL, [CONTACTCODE] nvarchar(12) NULL, [LOCATION] nvarchar(14) NULL, [PERSON] nvarchar(30) NULL, [REQUIREDDATE] datetime NULL, [SETTLEMENTAMOUNT] decimal(28,6) NULL, [SOURCEREF] nvarchar(256) NULL, [UPCOUNT] int NULL
+);
+
+-- Sales (MS_/DS_) and purchasing (MP_/DP_) document types, links from line to line (REFNOFROM
+-- to REFNOTO), analysis values of lines, who may create which type with which first status,
+-- and the events written for purchasing documents.
+CREATE TABLE [MS_DOCTYPE] (
+    [DOCTYPE] nvarchar(4) NOT NULL PRIMARY KEY,
+    [DOCCOUNT] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [MP_DOCTYPE] (
+    [DOCTYPE] nvarchar(4) NOT NULL PRIMARY KEY,
+    [DOCCOUNT] int NOT NULL DEFAULT 0
+);
+
+CREATE TABLE [DS_DETAILREF] (
+    [REFNOFROM] int NOT NULL,
+    [REFNOTO] int NOT NULL,
+    [LINKQTY] decimal(28,6) NULL
+);
+
+CREATE TABLE [DP_DETAILREF] (
+    [REFNOFROM] int NOT NULL,
+    [REFNOTO] int NOT NULL,
+    [LINKQTY] decimal(28,6) NULL
+);
+
+CREATE TABLE [DS_DA_VALUES] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DETAIL_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [USERFIELD_VALUE] nvarchar(254) NULL
+);
+
+CREATE TABLE [DP_DA_VALUES] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [DETAIL_ID] int NOT NULL,
+    [USERFIELD_ID] int NOT NULL,
+    [USERFIELD_VALUE] nvarchar(254) NULL
+);
+
+CREATE TABLE [MP_DOCUSER] (
+    [SQSUSERGROUP] nvarchar(20) NOT NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [ALLOWCREATE] nvarchar(1) NULL,
+    [INITIALSTATUS] nvarchar(10) NULL
+);
+
+CREATE TABLE [MP_DOCEVENT] (
+    [ID] int IDENTITY(1,1) NOT NULL,
+    [EVENT] nvarchar(20) NOT NULL,
+    [EVENTDATE] datetime NULL,
+    [DOCTYPE] nvarchar(4) NOT NULL,
+    [DOCNUM] int NOT NULL,
+    [REFNO] int NULL,
+    [USERID] nvarchar(24) NULL,
+    [DATA1] nvarchar(254) NULL,
+    [DATA2] nvarchar(254) NULL,
+    [DATA3] nvarchar(254) NULL
 );
 
 -- Recurring sales documents: a quotation (SOURCETYPE, DOCNUM) copied to invoices.
@@ -394,7 +454,7 @@ CREATE TABLE [M_COMMITMENTS] (
     [PERIOD] nvarchar(4) NULL,
     [YEARCODE] nvarchar(10) NULL,
     [NOMINAL_ID] int NULL,
-    [COMPANYCODE] nvarchar(10) NOT NULL
+    [COMPANYCODE] nvarchar(10) NOT NULL, [DETAIL_ID] int NULL
 );
 
 -- Budget check settings of a document type and status for a user group: BUDGET and YTD_BUDGET
@@ -406,7 +466,7 @@ CREATE TABLE [DP_DOCUSERSTATUS] (
     [BUDGET] nvarchar(1) NULL,
     [AMOUNT] decimal(28,6) NULL,
     [THRESHOLD] decimal(28,6) NULL,
-    [YTD_BUDGET] nvarchar(1) NULL
+    [YTD_BUDGET] nvarchar(1) NULL, [ALLOCATE] nvarchar(1) NULL, [VIEWDOC] nvarchar(1) NULL
 );
 
 -- Purchasing and sales detail lines: the budget check reads the budget code of a commitment's line.
@@ -415,7 +475,8 @@ CREATE TABLE [DP_DETAILS] (
     [DOCNUM] int NOT NULL,
     [REFNO] int NOT NULL,
     [COMPANYCODE] nvarchar(10) NOT NULL,
-    [BUDGETCODE] nvarchar(12) NULL
+    [BUDGETCODE] nvarchar(12) NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [DOC_ID] int NULL, [NOMINAL] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL, [PNOMINAL] nvarchar(12) NULL, [PACCOUNT] nvarchar(12) NULL, [DESCRIPTION] nvarchar(30) NULL, [DOCDATE] datetime NULL, [DUEDATE] datetime NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [TAXTYPE] nvarchar(12) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [AUTHUSER] nvarchar(24) NULL, [COMMID] int NOT NULL DEFAULT 0, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [ACTIONEDQTY] decimal(28,6) NULL, [DISCOUNTAMOUNT] decimal(28,6) NULL, [DISCOUNTRATE] decimal(28,6) NULL, [QUANTITY] decimal(28,6) NULL, [STOCKITEM] nvarchar(25) NULL, [STOCKTYPE] nvarchar(25) NULL, [UNIT] nvarchar(20) NULL, [UPCOUNT] int NULL, [USERID] nvarchar(24) NULL, [VATRATE] decimal(28,6) NULL, [POPSTATUS] nvarchar(10) NULL, [PRICEPERBATCH] decimal(28,6) NULL, [SHOWPRICES] nvarchar(1) NULL, [TOTALCOST] decimal(28,6) NULL, [ITEMSPERBATCH] decimal(28,6) NULL
 );
 
 CREATE TABLE [DS_DETAILS] (
@@ -424,7 +485,8 @@ CREATE TABLE [DS_DETAILS] (
     [DOCNUM] int NOT NULL,
     [REFNO] int NOT NULL,
     [COMPANYCODE] nvarchar(10) NOT NULL,
-    [BUDGETCODE] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL
+    [BUDGETCODE] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [DOC_ID] int NULL, [DESCRIPTION] nvarchar(30) NULL, [DOCDATE] datetime NULL, [DUEDATE] datetime NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [TAXTYPE] nvarchar(12) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [AUTHUSER] nvarchar(24) NULL, [COMMID] int NOT NULL DEFAULT 0, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [ACTIONEDQTY] decimal(28,6) NULL, [ALLOCATEDQTY] decimal(28,6) NULL, [AMOUNT] decimal(28,6) NULL, [LOCATION] nvarchar(14) NULL, [SOPSTATUS] nvarchar(10) NULL, [TOTALAMOUNT] decimal(28,6) NULL, [DISCOUNTAMOUNT] decimal(28,6) NULL, [DISCOUNTRATE] decimal(28,6) NULL, [QUANTITY] decimal(28,6) NULL, [STOCKITEM] nvarchar(25) NULL, [STOCKTYPE] nvarchar(25) NULL, [UNIT] nvarchar(20) NULL, [UPCOUNT] int NULL, [USERID] nvarchar(24) NULL, [VATRATE] decimal(28,6) NULL
 );
 
 -- Misc: scheduled tasks, events, userfields and comments
@@ -485,7 +547,8 @@ CREATE TABLE [M_COMMENTS] (
 CREATE TABLE [DD_NOMINALSPLIT] (
     [NOMINAL] nvarchar(12) NULL,
     [NOMINAL_DB_ID] int NULL,
-    [COMPANYCODE] nvarchar(10) NULL, [ACCOUNT_ID] int NULL
+    [COMPANYCODE] nvarchar(10) NULL, [ACCOUNT_ID] int NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [DETAIL_ID] int NULL, [DOCTYPE] nvarchar(4) NULL, [DOCNUM] int NULL, [REFNO] int NULL, [LEDGER] nvarchar(12) NULL, [ACCOUNT] nvarchar(12) NULL, [TYPE] nvarchar(1) NULL, [VALUE] decimal(28,6) NULL, [RATE] decimal(28,6) NULL, [NOMINAL_ID] int NULL, [AUTHUSER] nvarchar(24) NULL, [UPCOUNT] int NOT NULL DEFAULT 0
 );
 
 CREATE TABLE [DD_STOCKNOMSPLIT] (
@@ -557,7 +620,8 @@ CREATE TABLE [DP_CONTACT] (
 -- Purchasing documents: a location counts as used when a document names it as its account.
 CREATE TABLE [MP_DOCUMENT] (
     [ACCOUNT] nvarchar(12) NULL,
-    [NOMINAL] nvarchar(12) NULL, [COMPANYCODE] nvarchar(10) NULL
+    [NOMINAL] nvarchar(12) NULL, [COMPANYCODE] nvarchar(10) NULL,
+    [ID] int IDENTITY(1,1) NOT NULL, [DOCTYPE] nvarchar(4) NULL, [DOCNUM] int NULL, [DOCDATE] datetime NULL, [YEARCODE] nvarchar(10) NULL, [PERIOD] nvarchar(4) NULL, [INPUTDATE] datetime NULL, [INPUTTIME] datetime NULL, [USERID] nvarchar(24) NULL, [USERFIELD1] nvarchar(30) NULL, [USERFIELD2] nvarchar(30) NULL, [USERFIELD3] nvarchar(30) NULL, [COMMID] int NOT NULL DEFAULT 0, [AUTHUSER] nvarchar(24) NULL, [AUTHSTATUS] nvarchar(12) NULL, [POPSTATUS] nvarchar(10) NULL, [ADDRESS] nvarchar(254) NULL, [AMOUNT] decimal(28,6) NULL, [SOURCINGCOST] decimal(28,6) NULL, [CONTACTCODE] nvarchar(12) NULL, [LOCATION] nvarchar(14) NULL, [PERSON] nvarchar(30) NULL, [REQUIREDDATE] datetime NULL, [SETTLEMENTAMOUNT] decimal(28,6) NULL, [SOURCEREF] nvarchar(256) NULL, [UPCOUNT] int NULL
 );
 
 -- Stock types and items of purchasing.

@@ -103,5 +103,5 @@ End Enum
 <ComVisible(False)>
 Public Enum DocumentTransactionType
     Actual
-    Budget
+    Budget = 99
 End Enum

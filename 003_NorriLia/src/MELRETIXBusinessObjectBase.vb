@@ -552,7 +552,7 @@ Public MustInherit Class MELRETIXBusinessObjectBase
                 Dim account As String = String.Empty
 
                 Using database As IPSFNetDal = MELRETIXNetDal.CreateInstance()
-                    Using reader As IDataReader = database.GetReader(sql)
+                    Using reader As IDalDataReader = database.GetReader(sql)
                         If (reader IsNot Nothing) _
                                     AndAlso reader.Read() Then
                             ' GetString throws on a NULL column. That lands in the Catch, which

@@ -744,6 +744,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
                 End If
 
                 .ListItem.InitValue(-999, Me)                'We use the initval only to make the junked guy realse his reference to us
+                DirectCast(.ListItem, MELRETIXDataItemBase).SetOwner(Owner)
 
                 ' Set object modified state = false (after _list load)
                 ' State calculation strategy = on demand

@@ -366,30 +366,37 @@ Partial Public Class PSFBO_Documents
                         Case DataTypes.PSFDT_DOCUMENT
                             Select Case ContextUtilities.Session.AppMode
                                 Case MELRETIXNetSystem.AppModes.APPMODE_ACC
-                                    Return UpdateData_MELRETIXDoc_Accounting(dataItem)
+                                    updateTest = UpdateData_MELRETIXDoc_Accounting(dataItem)
+                                    Return updateTest
 
                                 Case MELRETIXNetSystem.AppModes.APPMODE_DIST
-                                    Return UpdateData_MELRETIXDoc_Sales(dataItem)
+                                    updateTest = UpdateData_MELRETIXDoc_Sales(dataItem)
+                                    Return updateTest
 
                                 Case MELRETIXNetSystem.AppModes.APPMODE_PURCH
-                                    Return UpdateData_MELRETIXDoc_Purchasing(dataItem)
+                                    updateTest = UpdateData_MELRETIXDoc_Purchasing(dataItem)
+                                    Return updateTest
 
                                 Case Else
                                     ' make the compiler happy, else fall through to return
                             End Select
 
                         Case DataTypes.PSFDT_DOCRECUR
-                            Return UpdateData_RecurringDoc(dataItem)
+                            updateTest = UpdateData_RecurringDoc(dataItem)
+                            Return updateTest
 
                         Case DataTypes.PSFDT_DOCTYPE
-                            Return UpdateData_DocType(dataItem)
+                            updateTest = UpdateData_DocType(dataItem)
+                            Return updateTest
 
                         Case DataTypes.PSFDT_INTERIMDOC
-                            Return UpdateData_InterimDoc(dataItem)
+                            updateTest = UpdateData_InterimDoc(dataItem)
+                            Return updateTest
 
                         Case Else
                             Errors.LogError(MELRETIXErrors.PSS_INVALIDDATATYPE, dataItem.DataType)
-                            Return StatusUpdateResult.FatalError
+                            updateTest = StatusUpdateResult.FatalError
+                            Return updateTest
 
                     End Select
                 End If
@@ -416,7 +423,8 @@ Partial Public Class PSFBO_Documents
 
 
             Finally
-                ' Both queues, and the transaction below, get the same success flag. Queued
+                ' Both queues, and the transaction below, get the same success flag: the result of
+                ' the save, which each branch above puts in updateTest before it returns. Queued
                 ' messages are therefore kept or dropped together with the update.
                 Call EndDocumentEventQueue((bCanProceed AndAlso updateTest = StatusUpdateResult.OK))
                 Call EndEventQueue((bCanProceed AndAlso updateTest = StatusUpdateResult.OK))
@@ -700,8 +708,9 @@ Partial Public Class PSFBO_Documents
                 ' type then number. For example "INV 12,CRN 7" gives (INV,12) and (CRN,7). Items
                 ' with extra spaces or no number are dropped without an error, and the number goes
                 ' through CUtils.StrAsInt.
+                Dim documentsPredicate As Integer = sql.AddStatementPredicate("AND", "PH")
                 For Each docbits As String() In (From sCrit As String In documentSelectionCriteria.Split(CChar(",")) Select sCrit.Split(CChar(" "))).Where(Function(dc1) dc1.GetLength(0) = 2)
-                    sql.AddStatementPredicate("OR", String.Format("([DOCTYPE]={0} AND [DOCNUM]={1})", sql.AddParameter(docbits(0)), sql.AddParameter(CUtils.StrAsInt(docbits(1)))))
+                    sql.AddPredicate(documentsPredicate, "OR", String.Format("([DOCTYPE]={0} AND [DOCNUM]={1})", sql.AddParameter(docbits(0)), sql.AddParameter(CUtils.StrAsInt(docbits(1)))))
                 Next
                 ' Only details with TRANSACTIONTYPE 0 are selected.
                 sql.AddStatementPredicate("[TRANSACTIONTYPE]=" & sql.AddParameter(0))

@@ -779,7 +779,7 @@ Public Function Allocate2(ByVal detailIds As String, _
               ' The template is document number 0 of the type. HasTemplate was checked at the
               ' start, but a template that is not live or has no lines still fails here with 1418.
               Using docWOTemplate As IPSFNetDataItem = Document(allocationWriteoffDocumentType, 0, True)
-                If docWOTemplate.State = DataStates.PSFDS_LIVE AndAlso docWOTemplate.AssocList(DataTypes.PSFDT_DOCDETAIL).Count > 0 Then
+                If docWOTemplate.State = DataStates.PSFDS_OK AndAlso docWOTemplate.AssocList(DataTypes.PSFDT_DOCDETAIL).Count > 0 Then
 
                   Dim dtlTemplate As IPSFNetDataItem
                   Dim nomDtlTemplate As IPSFNetDataItem
@@ -919,7 +919,7 @@ Public Function Allocate2(ByVal detailIds As String, _
               cwoDoc.State = DataStates.PSFDS_NEW
 
               Using docCWOTemplate As IPSFNetDataItem = Document(currencyWriteoffDocumentType, 0, True)
-                If docCWOTemplate.State = DataStates.PSFDS_LIVE AndAlso docCWOTemplate.AssocList(DataTypes.PSFDT_DOCDETAIL).Count > 0 Then
+                If docCWOTemplate.State = DataStates.PSFDS_OK AndAlso docCWOTemplate.AssocList(DataTypes.PSFDT_DOCDETAIL).Count > 0 Then
 
                   Dim dtlTemplate As IPSFNetDataItem
 

@@ -608,13 +608,13 @@ Partial Public Class PSFBO_Documents
 
             If nomID < 0 Then
                 Errors.LogError(1469, docType, docNum)
-                Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
+                status = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
             If Not Options.TestMode Then
                 If Not InsertMELRETIXDoc(doc, docNum, False) Then
-                    Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
+                    status = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -633,7 +633,7 @@ Partial Public Class PSFBO_Documents
 
             If Not Options.TestMode Then
                 If Not InsertMELRETIXDetails(doc, nomID, docNum, False, split, Nothing, Integer.MinValue) Then
-                    Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
+                    status = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                     Exit Try
                 End If
             End If
@@ -641,7 +641,7 @@ Partial Public Class PSFBO_Documents
             ' Grid changes Now Cascade to change header
 
             If Not Options.TestMode AndAlso Not CascadeStatuses(doc) Then
-                Add_PSFDoc_Sales = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
+                status = MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError
                 Exit Try
             End If
 
@@ -767,13 +767,13 @@ Partial Public Class PSFBO_Documents
 
                 ExecQuery(s)
             End Using
+
+            Delete_PSFDoc_SalesPurch = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
         Finally
             EndDocumentEventQueue(True)
             MELRETIXBusinessObjectBase.EndEventQueue(True)
             Errors.EndUse()
         End Try
-
-        Delete_PSFDoc_SalesPurch = MELRETIXBusinessObjectBase.StatusUpdateResult.OK
 
     End Function
 

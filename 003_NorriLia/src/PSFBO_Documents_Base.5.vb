@@ -360,7 +360,7 @@ Partial Public Class PSFBO_Documents_Base
       'Retrieving number of user field values from list
       For Each userfieldValuesItem As IPSFNetDataItem In userfieldValuesList
         ' Items in any other state are left out of the count.
-        If (userfieldValuesItem.State = DataStates.PSFDS_UNCHANGED OrElse userfieldValuesItem.State = DataStates.PSFDS_NEW) Then
+        If (userfieldValuesItem.State = DataStates.PSFDS_OK OrElse userfieldValuesItem.State = DataStates.PSFDS_NEW) Then
           ufCountCheck += 1
         End If
       Next
