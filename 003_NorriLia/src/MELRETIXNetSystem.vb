@@ -113,12 +113,12 @@ Public Module MELRETIXNetSystem
     End Function
 
     ''' <summary>
-    ''' Location and contact codes follow the 12-character code rule; currency codes are three
-    ''' letters.
+    ''' Location and contact codes follow the 12-character code rule or are left blank (the
+    ''' business objects then generate them); currency codes are three letters.
     ''' </summary>
     Public Function IsCodeValidPattern(ByVal code As String, ByVal pattern As PatternCheckCode) As Boolean
         If pattern = PatternCheckCode.Currencies Then Return code IsNot Nothing AndAlso Regex.IsMatch(code, "^[A-Za-z]{3}$")
-        Return IsCodeValidPattern(code, 12)
+        Return String.IsNullOrEmpty(code) OrElse IsCodeValidPattern(code, 12)
     End Function
 
 #Region "Connections"

@@ -96,7 +96,7 @@ Public Class LocationStockTests
     End Sub
 
     <Fact>
-    Public Sub LocationCodesAreGeneratedFromTheAccount()
+    Public Sub LocationAndContactCodesAreGenerated()
         Using locations = NewLocations()
             For Each title In {"First", "Second", "Third"}
                 Assert.Equal(StatusUpdateResult.OK, locations.UpdateData(NewLocation(locations, "", "LSGEN", title)))
@@ -109,6 +109,13 @@ Public Class LocationStockTests
             Assert.Equal("LSGEN(2)", list.Item(1).Value(PSFCI_Location.FieldIndices.ciLocation))
             Assert.Equal("LSGEN(3)", list.Item(2).Value(PSFCI_Location.FieldIndices.ciLocation))
             Assert.Equal("No account", locations.Location("NEWLOCN").Value(PSFCI_Location.FieldIndices.ciTitle))
+
+            Dim withContacts = locations.Location("LSGEN")
+            AddContact(withContacts, "", "Jane", "Smith")
+            AddContact(withContacts, "", "Jane", "Smith")
+            Assert.Equal(StatusUpdateResult.OK, locations.UpdateData(withContacts))
+            Assert.Equal("Smith", locations.Contact("LSGEN", "JANES").Value(PSFCI_Contact.FieldIndices.ciSurname))
+            Assert.Equal("Smith", locations.Contact("LSGEN", "JANES(2)").Value(PSFCI_Contact.FieldIndices.ciSurname))
         End Using
     End Sub
 
@@ -160,10 +167,6 @@ Public Class LocationStockTests
             AddContact(again, "ANNA", "Ann", "Lee")
             Assert.Equal(StatusUpdateResult.FatalError, locations.UpdateData(again))
             Assert.Contains(1261, ErrorNumbers(locations))
-            Dim noCode = locations.Location("LSUSED")
-            AddContact(noCode, "", "No", "Code")
-            Assert.Equal(StatusUpdateResult.FatalError, locations.UpdateData(noCode))
-            Assert.Contains(3201, ErrorNumbers(locations))
 
             ' A purchasing document names the location as its account.
             _fixture.Execute(Db, "INSERT INTO [MP_DOCUMENT] ([ACCOUNT]) VALUES ('LSUSED')")
