@@ -8,7 +8,7 @@ namespace Example
 {
   /// <summary>
   /// Uses the libraries as a caller would: signs in through PsfDatabaseAccess, prints the user,
-  /// database and company lists, then reads and writes records through the business objects.
+  /// database and company lists, then reads and writes periods and a currency through the business objects.
   /// "setup" first creates the databases (from 003_NorriLia/sql) and the data the sign-in needs.
   /// </summary>
   internal static class Program
@@ -56,6 +56,22 @@ namespace Example
             IPSFNetDataItem item = list.Item(i);
             Console.WriteLine("Period: {0}/{1} {2} ends {3:d}", item.get_Value("YEARCODE"), item.get_Value("PERIOD"), item.get_Value("TITLE"), item.get_Value("PERIODEND"));
           }
+        }
+        using (IPSFBO_Currencies currencies = new PSFBO_Currencies())
+        {
+          currencies.SetSession(access.Session);
+          if (currencies.CurrencyList("[CURRENCY]='EUR'", "").Count == 0)
+          {
+            IPSFNetDataItem euro = currencies.CurrencyList("1=0", "").AddNew();
+            euro.SetValue((int)PSFCI_Currency.FieldIndices.ciCurrency, "EUR");
+            euro.SetValue((int)PSFCI_Currency.FieldIndices.ciTitle, "Euro");
+            euro.SetValue((int)PSFCI_Currency.FieldIndices.ciSymbol, "EUR");
+            IPSFNetDataItem rate = euro.AssocList(DataTypes.PSFDT_CURRENCYRATE).AddNew();
+            rate.SetValue((int)PSFCI_CurrencyRate.FieldIndices.ciStartDate, DateTime.Today);
+            rate.SetValue((int)PSFCI_CurrencyRate.FieldIndices.ciRate, 1.17m);
+            Console.WriteLine("Adding currency EUR: {0}", currencies.UpdateData(euro));
+          }
+          Console.WriteLine("EUR rate today: {0}", currencies.Rate("EUR", DateTime.Today).get_Value("RATE"));
         }
         access.Session.EndSession();
       }
