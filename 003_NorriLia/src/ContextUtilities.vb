@@ -88,7 +88,7 @@ Public Module ContextUtilities
     End Property
 
     ''' <summary>
-    ''' True while the last vote on the current transaction is to abort it.
+    ''' True once an object of the context has voted to abort the current transaction.
     ''' </summary>
     Public ReadOnly Property IsAborting As Boolean
         Get
@@ -118,12 +118,11 @@ Public Module ContextUtilities
     End Sub
 
     ''' <summary>
-    ''' Votes to commit: the transaction commits when the outermost call returns, unless a later
-    ''' vote aborts it (the last vote counts).
+    ''' Votes to commit: the transaction commits when the outermost call returns, unless an
+    ''' object of the context voted to abort it.
     ''' </summary>
     Public Sub SetComplete()
         State.Done = True
-        State.Doomed = False
     End Sub
 
     Public Sub SetAbort()

@@ -158,6 +158,23 @@ Public Class CurrencyTests
     End Sub
 
     <Fact>
+    Public Sub AListWithARefusedDeleteSavesNothing()
+        Using currencies = NewCurrencies()
+            AddCurrency(currencies, "XTG", 2)
+            AddCurrency(currencies, "XTH", 2)
+            _fixture.Execute(LibraryFixture.Database, "INSERT INTO [M_DOCTYPE] ([DOCTYPE],[CURRENCY]) VALUES ('QXTG','XTG')")
+
+            ' XTH is changed first; the delete of XTG after it is refused, as XTG is in use.
+            Dim list = currencies.CurrencyList("[CURRENCY] IN ('XTG','XTH')", "[CURRENCY] DESC")
+            list.Item(0).SetValue(PSFCI_Currency.FieldIndices.ciTitle, "Changed")
+            list.Item(1).MarkDeleted()
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, currencies.UpdateData(list))
+            Assert.Contains(2209, ErrorNumbers(currencies))
+            Assert.Equal("Currency XTH", currencies.Currency("XTH").Value(PSFCI_Currency.FieldIndices.ciTitle))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ACurrencyWithoutSymbolOrARateBelowZeroIsRefused()
         Using currencies = NewCurrencies()
             Dim currency = currencies.CurrencyList("1=0", String.Empty).AddNew()

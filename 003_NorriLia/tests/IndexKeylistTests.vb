@@ -114,6 +114,11 @@ Public Class IndexKeylistTests
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, indices.UpdateData(NewIndex(indices, "IXC", False)))
             Assert.Contains(2613, ErrorNumbers(indices))
 
+            ' The same value twice in a new index: the second is refused and the index is not kept.
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, indices.UpdateData(NewIndex(indices, "IXF", False, "TWO", "TWO")))
+            Assert.Contains(2614, ErrorNumbers(indices))
+            Assert.Equal(PSFBO_Indices_Base.IndexValueValid.IndexDoesNotExist, indices.ValidateIndexValue("IXF", "TWO"))
+
             Dim existing = indices.Index("IXC")
             Dim again = existing.AssocList(DataTypes.PSFDT_INDEXVALUE).AddNew()
             again.SetValue(PSFCI_IndexValue.FieldIndices.ciKeyValue, "ONE")
@@ -248,6 +253,11 @@ Public Class IndexKeylistTests
             AddKey(existing, "K1")
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, keylists.UpdateData(existing))
             Assert.Equal({2610}, ErrorNumbers(keylists))
+
+            ' The same key twice in a new keylist: the second is refused and the keylist is not kept.
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, keylists.UpdateData(NewKeylist(keylists, "KLF", "K1", "K1")))
+            Assert.Equal({2610}, ErrorNumbers(keylists))
+            Assert.Equal(MELRETIXBusinessObjectBase.IsInUse.DoesNotExist, keylists.CheckKeylist("KLF"))
 
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, keylists.UpdateData(NewKeylist(keylists, "BAD NAME")))
             Assert.Equal({1066}, ErrorNumbers(keylists))

@@ -326,6 +326,18 @@ Public Class NominalTests
     End Sub
 
     <Fact>
+    Public Sub ANominalGivenOnlyALedgerIdTakesThatLedgersCode()
+        InsertLedger("NTBYID", "S", 0, "Y")
+        Dim ledgerId = CInt(_fixture.Scalar(Db, "SELECT [ID] FROM [M_LEDGER] WHERE [LEDGER]='NTBYID'"))
+        Using nominals = NewNominals()
+            Dim byId = NewNominal(nominals, "NT9800", "By ledger id")
+            byId.SetValue(PSFCI_Nominal.FieldIndices.ciLedgerId, ledgerId)
+            Assert.Equal(StatusUpdateResult.OK, nominals.UpdateData(byId))
+            Assert.Equal("NTBYID", nominals.Nominal("NT9800").Value(PSFCI_Nominal.FieldIndices.ciLedger))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SavingANominalRefusesDuplicatesBadCodesRolesAndMissingRows()
         Using nominals = NewNominals()
             Assert.Equal(StatusUpdateResult.OK, nominals.UpdateData(NewNominal(nominals, "NT9500", "First")))
