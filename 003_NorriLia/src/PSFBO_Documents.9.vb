@@ -561,6 +561,7 @@ Partial Public Class PSFBO_Documents
             ' Commitment / inter-db documents do not cascade (POs/SOs/DOCs)
 
             Dim previousDocStatus As String = CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus)
+            Dim startingDocStatus As String = previousDocStatus
 
             Dim detailItems As IPSFNetDataList = docItem.AssocList(DataTypes.PSFDT_DOCDETAIL)
 
@@ -614,8 +615,9 @@ Partial Public Class PSFBO_Documents
             Next
 
             ' The new header status is pushed back down through CascadeStatusFromDoc, which can
-            ' start further link cascades.
-            If hasChanged Then
+            ' start further link cascades. Lines that only set the header back to the status it
+            ' had (two lines of different "N" statuses) end the cascade.
+            If hasChanged AndAlso CUtils.DataValueAsStr(docItem, PSFCI_Document.FieldIndices.ciOpStatus) <> startingDocStatus Then
                 ' Carry out the next proportion of the cascade (deep recursion requirement here)
                 ' Will cascade header to detail as well.
                 CascadeStatusFromDoc(docIndex, docs, triggeredByInvoice)

@@ -566,7 +566,7 @@ End Enum
         Dim nomSplit As IPSFNetDataItem
 
         ' if we are not in finance - then lets pretend we are in finance and update the split
-        If (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC) AndAlso (Me.State = DataStates.PSFDS_UNCHANGED) Then
+        If (Me.TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_ACC) AndAlso (Me.State = DataStates.PSFDS_OK) Then
             If Me.__GetSplits.Count <> 0 Then
                 nomSplit = Me.__GetSplits.Item(0)
                 ' The numbers are positions in the split's own field table, so they must track any

@@ -509,12 +509,12 @@ Public Class AllocationAuthorisationTests
             Dim analysis = analysed.AssocList(DataTypes.PSFDT_DA_USERFIELD_VALUE).AddNew()
             analysis.SetValue(PSFCI_DAUserfieldValue.FieldIndices.ciUserfieldId, _fixture.Scalar(db, "SELECT [ID] FROM [M_USERFIELDS] WHERE [TITLE]='MELRETIX_BUDGET'"))
             analysis.SetValue(PSFCI_DAUserfieldValue.FieldIndices.ciValue, "B-2031")
-            ' Without the table of analysis values the first line's values cannot be written.
-            _fixture.Execute(db, "ALTER TABLE [D_DA_VALUES] RENAME TO [D_DA_VALUES_AA]")
+            ' Without the column of analysis values the first line's values cannot be written.
+            _fixture.Execute(db, "ALTER TABLE [D_DA_VALUES] DROP COLUMN [USERFIELD_VALUE]")
             Try
                 Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, documents.UpdateData(document))
             Finally
-                _fixture.Execute(db, "ALTER TABLE [D_DA_VALUES_AA] RENAME TO [D_DA_VALUES]")
+                _fixture.Execute(db, "ALTER TABLE [D_DA_VALUES] ADD [USERFIELD_VALUE] nvarchar(254) NULL")
             End Try
         End Using
         Assert.Equal(headers, Count("SELECT COUNT(*) FROM [M_DOCUMENT] WHERE [DOCTYPE]='AAD'"))

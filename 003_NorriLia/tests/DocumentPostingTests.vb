@@ -320,6 +320,11 @@ Public Class DocumentPostingTests
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, documents.UpdateData(stale))
             Assert.Contains(1489, ErrorNumbers(documents))
             Assert.Equal("Amended", documents.Document(id).Value(Doc.ciUF1))
+            ' Nor is it deleted.
+            stale.MarkDeleted()
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, documents.UpdateData(stale))
+            Assert.Contains(1489, ErrorNumbers(documents))
+            Assert.Equal(1, Count("SELECT COUNT(*) FROM [M_DOCUMENT] WHERE [ID]=@P1", id))
         End Using
     End Sub
 

@@ -39,7 +39,7 @@ Public Class SalesPurchasingDocumentTests
         Dim group = LibraryFixture.Group
         ' The period of the documents, which are dated today.
         _fixture.Execute(Db, "INSERT INTO [M_PERIOD] ([YEARCODE],[PERIOD],[TITLE],[PERIODEND],[ACCESS],[COMPANYCODE]) VALUES ('SPY','01','Now',@P1,0,@P2)", Date.Today.AddDays(20), LibraryFixture.Company)
-        _fixture.Execute(Db, "INSERT INTO [M_NOMINAL] ([NOMINAL],[COMPANYCODE],[TITLE],[ACCESS],[INPUTALLOWED],[TYPE],[DETAILSTATUS]) VALUES ('SPN1',@P1,'Stationery',0,'Y','N','O')", LibraryFixture.Company)
+        _fixture.Execute(Db, "INSERT INTO [M_NOMINAL] ([NOMINAL],[COMPANYCODE],[TITLE],[ACCESS],[INPUTALLOWED],[TYPE],[DETAILSTATUS]) VALUES ('SPN1',@P1,'Stationery',0,'Y','N','O'),('SPN2',@P1,'Printing',0,'Y','N','O')", LibraryFixture.Company)
         _fixture.Execute(Db, "INSERT INTO [MP_LOCATION] ([LOCATION],[COMPANYCODE],[TITLE]) VALUES (@P1,@P2,'Supplier')", Supplier, LibraryFixture.Company)
         _fixture.Execute(Db, "INSERT INTO [MS_DOCTYPE] ([DOCTYPE],[DOCCOUNT]) VALUES ('SPSO',1)")
         _fixture.Execute(Db, "INSERT INTO [MP_DOCTYPE] ([DOCTYPE],[DOCCOUNT]) VALUES ('SPPQ',1),('SPPO',1),('SPPG',1),('SPNS',1)")
@@ -210,9 +210,13 @@ Public Class SalesPurchasingDocumentTests
             Assert.Equal(1, values.Count)
             Assert.Equal("CC-1", values.Item(0).Value(PSFCI_DAUserfieldValue.FieldIndices.ciValue))
             values.Item(0).SetValue(PSFCI_DAUserfieldValue.FieldIndices.ciValue, "CC-2")
+            ' A new nominal on a stored line goes to its split too.
+            Lines(read).Item(1).SetValue(DetailField.ciNominal, "SPN2")
             Save(documents, read)
             read = documents.Document(id)
             Assert.Equal("CC-2", Lines(read).Item(1).AssocList(DataTypes.PSFDT_DA_USERFIELD_VALUE).Item(0).Value(PSFCI_DAUserfieldValue.FieldIndices.ciValue))
+            Assert.Equal("SPN2", Lines(read).Item(1).Value(DetailField.ciNominal))
+            Assert.Equal("SPN2", Lines(read).Item(1).AssocList(DataTypes.PSFDT_NOMSPLIT).Item(0).Value(PSFCI_NominalSplit.FieldIndices.ciNominal))
 
             read.SetValue(Doc.ciAddress, "2 Mill Lane")
             Lines(read).Item(0).SetValue(DetailField.ciPricePerBatch, 3D)
@@ -421,6 +425,17 @@ Public Class SalesPurchasingDocumentTests
             Lines(read).Item(0).SetValue(DetailField.ciOpStatus, "SPPAID")
             Save(documents, read)
             Assert.Equal({"SPPAID", "SPPAID"}, Statuses(documents.Document(CInt(second.Value(Doc.ciId)))))
+
+            ' Two lines of two statuses that each go to the header: the last line's wins.
+            Dim mixed = NewDocument(documents, "SPPQ")
+            AddLine(mixed, "Desks", 1D, 90D)
+            AddLine(mixed, "Lamps", 1D, 30D)
+            Save(documents, mixed)
+            read = documents.Document(CInt(mixed.Value(Doc.ciId)))
+            Lines(read).Item(0).SetValue(DetailField.ciOpStatus, "SPINV")
+            Lines(read).Item(1).SetValue(DetailField.ciOpStatus, "SPCLOSE")
+            Save(documents, read)
+            Assert.Equal({"SPCLOSE", "SPINV", "SPCLOSE"}, Statuses(documents.Document(CInt(mixed.Value(Doc.ciId)))))
         End Using
     End Sub
 
