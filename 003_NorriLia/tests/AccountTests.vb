@@ -13,9 +13,6 @@ Public Class AccountTests
         Return accounts
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Return Enumerable.Range(0, businessObject.Errors.TotalCount).Select(Function(i) businessObject.Errors.Number(i)).ToList()
-    End Function
 
     ''' <summary>
     ''' A ledger made through the library, with one userfield definition when a userfield is named.

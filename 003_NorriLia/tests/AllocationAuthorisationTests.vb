@@ -81,13 +81,6 @@ Public Class AllocationAuthorisationTests
         Return documents
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Dim result As New List(Of Integer)
-        For i = 0 To businessObject.Errors.TotalCount - 1
-            result.Add(businessObject.Errors.Number(i))
-        Next
-        Return result
-    End Function
 
     Private Shared Function NewDocument(documents As IPSFBO_Documents, type As String, period As String) As IPSFNetDataItem
         Dim document = documents.DocumentList("1=0").AddNew()

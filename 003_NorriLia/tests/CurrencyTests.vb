@@ -29,9 +29,6 @@ Public Class CurrencyTests
         Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.OK, currencies.UpdateData(currency))
     End Sub
 
-    Private Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Return Enumerable.Range(0, businessObject.Errors.TotalCount).Select(Function(i) businessObject.Errors.Number(i)).ToList()
-    End Function
 
     <Fact>
     Public Sub CreateReadChangeAndDeleteACurrencyWithItsRates()

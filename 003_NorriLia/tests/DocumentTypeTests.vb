@@ -47,13 +47,6 @@ Public Class DocumentTypeTests
         Return result
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Dim result As New List(Of Integer)
-        For i = 0 To businessObject.Errors.TotalCount - 1
-            result.Add(businessObject.Errors.Number(i))
-        Next
-        Return result
-    End Function
 
     <Fact>
     Public Sub CreateReadChangeAndDeleteADocumentType()

@@ -19,9 +19,6 @@ Public Class IndexKeylistTests
         Return keylists
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Return Enumerable.Range(0, businessObject.Errors.TotalCount).Select(Function(i) businessObject.Errors.Number(i)).ToList()
-    End Function
 
     Private Shared Function Values(list As IPSFNetDataList, field As Integer) As List(Of String)
         Dim result As New List(Of String)

@@ -22,13 +22,6 @@ Public Class InterimRecurringDocumentTests
         Return documents
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Dim result As New List(Of Integer)
-        For i = 0 To businessObject.Errors.TotalCount - 1
-            result.Add(businessObject.Errors.Number(i))
-        Next
-        Return result
-    End Function
 
     Private Shared Function NewInterim(documents As IPSFBO_Documents, type As String, ParamArray lines() As String) As IPSFNetDataItem
         Dim document = documents.InterimDocumentList().AddNew()

@@ -13,9 +13,6 @@ Public Class LedgerTests
         Return ledgers
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Return Enumerable.Range(0, businessObject.Errors.TotalCount).Select(Function(i) businessObject.Errors.Number(i)).ToList()
-    End Function
 
     ''' <summary>
     ''' A nominal the payment-term profiles can name as their discount nominal, and a userfield.

@@ -57,28 +57,24 @@ Public Class LibraryFixture
     ''' Runs a batch on a database of the stand-in, with @P1, @P2 ... as parameters.
     ''' </summary>
     Public Function Execute(databaseName As String, sql As String, ParamArray values() As Object) As Integer
-        Using connection As New SqlConnection(ConnectionString(databaseName))
-            connection.Open()
-            Using command As New SqlCommand(sql, connection)
-                For i = 0 To values.Length - 1
-                    command.Parameters.AddWithValue("@P" & (i + 1), If(values(i), DBNull.Value))
-                Next
-                Return command.ExecuteNonQuery()
-            End Using
-        End Using
+        Return Run(databaseName, sql, values, Function(command) command.ExecuteNonQuery())
     End Function
 
     ''' <summary>
     ''' The first value the query gives.
     ''' </summary>
     Public Function Scalar(databaseName As String, sql As String, ParamArray values() As Object) As Object
+        Return Run(databaseName, sql, values, Function(command) command.ExecuteScalar())
+    End Function
+
+    Private Function Run(Of T)(databaseName As String, sql As String, values() As Object, action As Func(Of SqlCommand, T)) As T
         Using connection As New SqlConnection(ConnectionString(databaseName))
             connection.Open()
             Using command As New SqlCommand(sql, connection)
                 For i = 0 To values.Length - 1
                     command.Parameters.AddWithValue("@P" & (i + 1), If(values(i), DBNull.Value))
                 Next
-                Return command.ExecuteScalar()
+                Return action(command)
             End Using
         End Using
     End Function
@@ -98,6 +94,20 @@ Public Class LibraryFixture
     End Sub
 
 End Class
+
+''' <summary>
+''' What the tests ask of what a business object reported.
+''' </summary>
+Public Module Reported
+
+    ''' <summary>
+    ''' The message numbers of the errors and warnings of the last call.
+    ''' </summary>
+    Public Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
+        Return Enumerable.Range(0, businessObject.Errors.TotalCount).Select(Function(i) businessObject.Errors.Number(i)).ToList()
+    End Function
+
+End Module
 
 <CollectionDefinition("Library")>
 Public Class LibraryCollection

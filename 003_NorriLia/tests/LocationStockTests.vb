@@ -48,13 +48,6 @@ Public Class LocationStockTests
         Return contact
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Dim numbers As New List(Of Integer)
-        For i = 0 To businessObject.Errors.TotalCount - 1
-            numbers.Add(businessObject.Errors.Number(i))
-        Next
-        Return numbers
-    End Function
 
     <Fact>
     Public Sub CreateChangeAndDeleteALocationWithItsContacts()

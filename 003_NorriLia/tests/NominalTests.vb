@@ -26,13 +26,6 @@ Public Class NominalTests
         Return item
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Dim numbers As New List(Of Integer)
-        For i = 0 To businessObject.Errors.TotalCount - 1
-            numbers.Add(businessObject.Errors.Number(i))
-        Next
-        Return numbers
-    End Function
 
     ''' <summary>
     ''' A nominal row of a ledger (ledgers are another area's), with its id.

@@ -84,13 +84,6 @@ Public Class SalesPurchasingDocumentTests
         Return documents
     End Function
 
-    Private Shared Function ErrorNumbers(businessObject As IPSFBO_Base) As List(Of Integer)
-        Dim result As New List(Of Integer)
-        For i = 0 To businessObject.Errors.TotalCount - 1
-            result.Add(businessObject.Errors.Number(i))
-        Next
-        Return result
-    End Function
 
     Private Function Count(sql As String, ParamArray values() As Object) As Integer
         Return CInt(_fixture.Scalar(Db, sql, values))
