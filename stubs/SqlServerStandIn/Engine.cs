@@ -25,7 +25,7 @@ namespace SqlServerStandIn
     sealed class StatementResult
     {
         public string[] Names; public ColType[] Types; public List<object[]> Rows;
-        public long Count; public bool HasCount; public ushort CurCmd; public string NewDb;
+        public long Count; public bool HasCount; public ushort CurCmd;
     }
 
     sealed class Engine : IDisposable
@@ -112,16 +112,8 @@ namespace SqlServerStandIn
             Current = s;
             var first = toks[0];
             string second = toks.Count > 1 ? toks[1].Text.ToUpperInvariant() : "";
-            if ((first.Is("CREATE") || first.Is("DROP")) && second == "DATABASE" && toks.Count > 2)
-                return first.Is("CREATE") ? CreateDatabase(toks[2].Name) : DropDatabase(toks[2].Name);
-            if (first.Is("USE") && toks.Count > 1)
-            {
-                string name = toks[1].Name;
-                if (!dbs.ContainsKey(name) && !IsSystemDb(name))
-                    throw new SqlError(911, "Database '" + name + "' does not exist. Make sure that the name is entered correctly.");
-                s.Db = CanonicalDbName(name);
-                return new StatementResult { NewDb = s.Db };
-            }
+            if (first.Is("CREATE") && second == "DATABASE" && toks.Count > 2)
+                return CreateDatabase(toks[2].Name);
             if (first.Is("SET")) return new StatementResult();   // session options (NOCOUNT, ANSI_NULLS, ...) are accepted and ignored
             if (first.Is("EXEC") || first.Is("EXECUTE"))
                 throw new SqlError(2812, "Could not find stored procedure '" + (toks.Count > 1 ? toks[1].Name : "") + "'.");
@@ -242,16 +234,6 @@ namespace SqlServerStandIn
                 throw new SqlError(1801, "Database '" + name + "' already exists. Choose a different database name.");
             Attach(name);
             schema.Clear(); identity.Clear();
-            return new StatementResult();
-        }
-
-        StatementResult DropDatabase(string name)
-        {
-            if (!dbs.TryGetValue(name, out var path)) throw new SqlError(3701, "Cannot drop the database '" + name + "', because it does not exist.");
-            Exec("DETACH DATABASE " + Quote(name));
-            dbs.Remove(name);
-            schema.Clear(); identity.Clear();
-            foreach (var f in new[] { path, path + "-wal", path + "-shm" }) if (File.Exists(f)) File.Delete(f);
             return new StatementResult();
         }
 

@@ -42,7 +42,6 @@ namespace SqlServerStandIn
             var r = new Rewritten();
             foreach (var x in t)
                 if (x.IsSym("?")) throw new SqlError(102, "Incorrect syntax near '?'.");
-            if (t.Count > 2 && t[0].Is("TRUNCATE") && t[1].Is("TABLE")) { t[0] = Tok.W("DELETE"); t[1] = Tok.W("FROM"); }
             RemoveHints(t);
             Names(t, ctx);
             Functions(t, ctx);

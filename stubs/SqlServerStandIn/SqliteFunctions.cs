@@ -1,5 +1,5 @@
 // Stand-in for SQL Server, written for this project: T-SQL functions registered on the SQLite connection
-// (LIKE with T-SQL semantics, SCOPE_IDENTITY, CHARINDEX, NEWID, LEN, UPPER) and native access to result columns.
+// (LIKE with T-SQL semantics, SCOPE_IDENTITY, CHARINDEX, UPPER) and native access to result columns.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -21,7 +21,7 @@ namespace SqlServerStandIn
             lock (Patterns)
             {
                 if (registered) return;
-                foreach (var t in new[] { typeof(Like2), typeof(Like3), typeof(ScopeIdentity), typeof(CharIndex2), typeof(CharIndex3), typeof(NewId), typeof(Len), typeof(Upper) })
+                foreach (var t in new[] { typeof(Like2), typeof(Like3), typeof(ScopeIdentity), typeof(CharIndex2), typeof(CharIndex3), typeof(Upper) })
                     SqliteFunction.RegisterFunction(t);
                 registered = true;
             }
@@ -93,10 +93,6 @@ namespace SqlServerStandIn
         sealed class CharIndex2 : SqliteFunction { public override object Invoke(object[] a) => CharIndex(a[0], a[1], null); }
         [SqliteFunction(Name = "charindex", Arguments = 3, FuncType = FunctionType.Scalar)]
         sealed class CharIndex3 : SqliteFunction { public override object Invoke(object[] a) => CharIndex(a[0], a[1], a[2]); }
-        [SqliteFunction(Name = "newid", Arguments = 0, FuncType = FunctionType.Scalar)]
-        sealed class NewId : SqliteFunction { public override object Invoke(object[] a) => Guid.NewGuid().ToString().ToUpperInvariant(); }
-        [SqliteFunction(Name = "len", Arguments = 1, FuncType = FunctionType.Scalar)]
-        sealed class Len : SqliteFunction { public override object Invoke(object[] a) => Str(a[0]) == null ? null : (object)(long)Str(a[0]).TrimEnd(' ').Length; }
     }
 
     // SQLite's upper() folds ASCII only; T-SQL's UPPER folds every letter.

@@ -243,7 +243,6 @@ namespace SqlServerStandIn
         {
             var results = new List<StatementResult>();
             SqlError error = null;
-            string db = st.Db;
             try
             {
                 var statements = Lexer.Split(Lexer.Tokenize(sql));
@@ -263,7 +262,6 @@ namespace SqlServerStandIn
             for (int i = 0; i < results.Count; i++)
             {
                 var res = results[i];
-                if (res.NewDb != null) { w.EnvChange(1, res.NewDb, db); db = res.NewDb; }
                 if (res.Names != null) WriteResultSet(w, res);
                 bool last = !rpc && error == null && i == results.Count - 1;
                 w.Done(done, (ushort)((last ? 0 : TdsWriter.MORE) | (res.HasCount ? TdsWriter.COUNT : 0)), res.CurCmd, res.Count);
