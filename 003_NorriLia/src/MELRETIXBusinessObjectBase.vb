@@ -2335,7 +2335,7 @@ Public MustInherit Class MELRETIXBusinessObjectBase
         If node Is Nothing Then
             node = _cache.CreateElement(NodeNumParam)
             node.SetAttribute(AttributeServer, ContextUtilities.Session.ServerName)
-            node.SetAttribute(AttributeDatabase, ContextUtilities.Session.ActiveDatabase)
+            node.SetAttribute(AttributeDatabase, database)
             node.SetAttribute(AttributeKey, String.Format(CultureInfo.InvariantCulture, "{0:d}", parameterKey))
             Cache.AppendChild(node)
         End If

@@ -1757,6 +1757,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
             MyBase.ClearItems()
             Try
                 _ignoreParentEvents = True
+                _parent._inhibitAppend = True
 
                 _parent.PreCache = True
                 _parent.LoadAll()
@@ -1765,6 +1766,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
                 Next
             Finally
                 _ignoreParentEvents = False
+                _parent._inhibitAppend = False
             End Try
             OnPropertyChanged(New PropertyChangedEventArgs(String.Empty))
         End Sub

@@ -900,6 +900,7 @@ Public Class NetDALTrans
 
         ContextUtilities.InhibitCommit(False)
         ContextUtilities.ForceTransaction = False
+        ContextUtilities.SetAbort()
         If Not _dal Is Nothing Then
             _dal.CommitLocalTrans(False)
             DropDal()

@@ -77,6 +77,13 @@ Public Class DataAccessTests
             transaction.Abort()
         End Using
         Assert.Equal(0, CountOf("delta"))
+
+        Using transaction As New NetDALTrans()
+            transaction.DAL.SetSession(_fixture.Session)
+            transaction.DAL.ExecQuery(Insert("epsilon"))
+            transaction.Abort()
+        End Using
+        Assert.Equal(0, CountOf("epsilon"))
     End Sub
 
     <Fact>

@@ -33,6 +33,18 @@ Public Class ParamTaxTests
     End Sub
 
     <Fact>
+    Public Sub ANumericParameterOfAnotherDatabaseIsCachedForThatDatabase()
+        _fixture.Execute("PSFSYSTEM", "CREATE DATABASE PARAMS2")
+        _fixture.Execute("PARAMS2", IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sql", "Company.sql")))
+        _fixture.Execute(LibraryFixture.Database, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE],[LOCKING]) VALUES (498,22,0)")
+        Using params = NewParams()
+            params.SetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_RULE_VERSION, 11, "PARAMS2")
+            Assert.Equal(22, params.GetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_RULE_VERSION))
+            Assert.Equal(11, params.GetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_RULE_VERSION, "PARAMS2"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AMissingNumericParameterReadsAsItsDefault()
         Using params = NewParams()
             Assert.Equal(50, params.GetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_MAXINPUTERRORS))

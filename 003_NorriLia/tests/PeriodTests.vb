@@ -138,6 +138,9 @@ Public Class PeriodTests
             Dim table = list.CopyToDataTable({"YEARCODE", "PERIOD", "PERIODEND"})
             Assert.Equal("01", table.Rows(0)("PERIOD"))
             Assert.Equal(#1/31/2038#, table.Rows(0)("PERIODEND"))
+
+            list.Resynch()
+            Assert.Equal(1, list.Count)
         End Using
     End Sub
 

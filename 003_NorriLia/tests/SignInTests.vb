@@ -29,6 +29,7 @@ Public Class SignInTests
         Assert.Equal(9, session.GroupAccessLevel)
         Assert.Equal(700, session.DatabaseVersion)
         Assert.Equal("GBP", session.HomeCurrency)
+        Assert.Null(session.DbConnectionString)
     End Sub
 
     <Fact>
