@@ -14,13 +14,6 @@ Public Class BudgetTests
     End Function
 
 
-    Private Shared Function Values(list As IPSFNetDataList, field As Integer) As List(Of String)
-        Dim result As New List(Of String)
-        For Each item As IPSFNetDataItem In list
-            result.Add(CStr(item.Value(field)))
-        Next
-        Return result
-    End Function
 
     Private Function AddBudget(budgets As IPSFBO_Budgets, code As String, access As Integer) As IPSFNetDataItem
         Dim budget = budgets.BudgetList("1=0", String.Empty, SecurityAccessFilter.ShowAll).AddNew()

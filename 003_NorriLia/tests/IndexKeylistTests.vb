@@ -20,13 +20,6 @@ Public Class IndexKeylistTests
     End Function
 
 
-    Private Shared Function Values(list As IPSFNetDataList, field As Integer) As List(Of String)
-        Dim result As New List(Of String)
-        For Each item As IPSFNetDataItem In list
-            result.Add(CStr(item.Value(field)))
-        Next
-        Return result
-    End Function
 
     ''' <summary>
     ''' A new index of type N (KEYVALUE "C", a closed set, unless openSet) with the given values.

@@ -107,6 +107,17 @@ Public Module Reported
         Return Enumerable.Range(0, businessObject.Errors.TotalCount).Select(Function(i) businessObject.Errors.Number(i)).ToList()
     End Function
 
+    ''' <summary>
+    ''' One field of every item of a list, as text.
+    ''' </summary>
+    Public Function Values(list As IPSFNetDataList, field As Integer) As List(Of String)
+        Dim result As New List(Of String)
+        For Each item As IPSFNetDataItem In list
+            result.Add(CStr(item.Value(field)))
+        Next
+        Return result
+    End Function
+
 End Module
 
 <CollectionDefinition("Library")>

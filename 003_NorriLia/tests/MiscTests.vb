@@ -18,13 +18,6 @@ Public Class MiscTests
     End Function
 
 
-    Private Shared Function Values(list As IPSFNetDataList, field As Integer) As List(Of String)
-        Dim result As New List(Of String)
-        For Each item As IPSFNetDataItem In list
-            result.Add(CStr(item.Value(field)))
-        Next
-        Return result
-    End Function
 
 #Region "Tasks"
 
