@@ -21,6 +21,10 @@ CREATE TABLE [M_PARAMNUMS] (
     [LOCKING] int NOT NULL DEFAULT 0
 );
 
+-- The counters that are incremented and read back: the last comment id (2) and the next line
+-- reference of accounting (1), purchasing (2000) and sales (3000) documents.
+INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) VALUES (1,1),(2,0),(2000,1),(3000,1);
+
 CREATE TABLE [M_PARAMSTRINGS] (
     [PARAMKEY] int NOT NULL PRIMARY KEY,
     [PARAMSTRING] nvarchar(255) NULL,

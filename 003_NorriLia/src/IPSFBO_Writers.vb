@@ -1,5 +1,5 @@
-' The business objects that write data: each adds UpdateData (from IPSFBO_Base) to the reads
-' of its base interface.
+' The interfaces of the business objects that write data: each adds nothing to its base
+' interface, which brings the reads, and UpdateData comes through IPSFBO_Base.
 
 Public Interface IPSFBO_Accounts
     Inherits IPSFBO_Accounts_Base

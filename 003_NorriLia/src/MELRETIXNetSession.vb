@@ -764,7 +764,6 @@ Public Class MELRETIXNetSession
                 _company = companyCode
                 _companyTitle = String.Empty
                 _companyId = Integer.MinValue
-                SetUserSetting("COMPANY", _company)
 
                 If (databaseCode <> _database) Then
                     _database = databaseCode
@@ -775,6 +774,7 @@ Public Class MELRETIXNetSession
 
                     SessionEvent(PSFSESSION_EVENT.PSFSE_DATABASE, oldDatabase)
                 End If
+                SetUserSetting("COMPANY", _company)
             Catch ex As Exception
                 CUtils.TraceException(ex)
                 Throw
@@ -2339,7 +2339,7 @@ Public Class MELRETIXNetSession
     ''' <param name="autoFix">If true, then fix the problems that can be fixed.</param>
     ''' <remarks></remarks>
     Private Sub SystemCheck(ByVal autoFix As Boolean) Implements IPSFSession.SystemCheck
-        MELRETIXNetSystem.SystemCheck(autoFix)
+        MELRETIXNetSystem.SystemCheck(ServerName, autoFix)
     End Sub
 
     ''' <summary>

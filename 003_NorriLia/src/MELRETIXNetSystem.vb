@@ -484,9 +484,7 @@ Public Module MELRETIXNetSystem
     ''' Checks that every registered database answers; with <paramref name="autoFix"/>, the
     ''' registrations of those that do not are removed.
     ''' </summary>
-    Public Sub SystemCheck(ByVal autoFix As Boolean)
-        If Not ContextUtilities.HaveSession Then Return
-        Dim server = ContextUtilities.Session.ServerName
+    Public Sub SystemCheck(ByVal server As String, ByVal autoFix As Boolean)
         For Each row As DataRow In DatabaseList(server, String.Empty).Tables(0).Rows
             Dim name = CUtils.VarAsStr(row("NAME"))
             Try
@@ -576,9 +574,11 @@ Public Module MELRETIXNetSystem
     End Function
 
     ''' <summary>
-    ''' The next number of a sequence of the database; a new sequence starts at 1.
+    ''' The next number of a sequence of the database; a new sequence starts at 1, a blank name
+    ''' gives 0.
     ''' </summary>
     Public Function GetSequenceNumber(ByVal server As String, ByVal database As String, ByVal sequenceName As String) As Integer
+        If String.IsNullOrWhiteSpace(sequenceName) Then Return 0
         If SequenceUpdate(server, database, sequenceName, 1, Integer.MinValue) = 0 Then
             Using sql As New MelretixSqlHelper(SystemDatabase)
                 sql.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)

@@ -504,7 +504,6 @@ Imports NorriLia.MELRETIXNetSession
                 End If
 
                 ' OK no profile so we are using user-defined terms
-                termsDataItem.ResetValue(PSFCI_AccountTerm.FieldIndices.ciTitle)
 
                 Dim nominalCode = CUtils.DataValueAsStr(termsDataItem, PSFCI_AccountTerm.FieldIndices.ciDiscountNominal)
                 If BONominals.CheckNominalAccess(SecurityCheckType.NoCheck, nominalCode) = NominalAccessStatus.InvalidNominal Then

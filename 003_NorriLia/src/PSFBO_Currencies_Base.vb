@@ -160,7 +160,7 @@ Public Class PSFBO_Currencies_Base
           SetUpdateResult(rValue, StatusUpdateResult.FatalError)
         End If
         'NAME not empty
-        If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(currencyDataItem, 4)) Then
+        If String.IsNullOrWhiteSpace(CUtils.DataValueAsStr(currencyDataItem, 2)) Then
           Errors.LogError(2203)
           SetUpdateResult(rValue, StatusUpdateResult.RecoverableError)
         End If

@@ -1316,7 +1316,6 @@ Public Class PSFBO_Nominals_Base
         Using psh = New MelretixSqlHelper(ContextUtilities.Session.ActiveDatabase)
             psh.AddStatement()
             psh.NoTableLocks = True
-            psh.SetLimit(1)
             psh.AddTable("[D_NOMKEYS]")
             ' Names and values are upper-cased in SQL, so the Select Case below matches regardless
             ' of how they are stored.

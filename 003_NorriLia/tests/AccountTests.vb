@@ -52,7 +52,6 @@ Public Class AccountTests
     Public Sub CreateChangeAndDeleteAnAccountWithTermsIndicesUserfieldsAndComment()
         Dim db = LibraryFixture.Database
         AddLedger("AT1", "S", "ATUF1")
-        _fixture.Execute(db, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) SELECT @P1,0 WHERE NOT EXISTS (SELECT 1 FROM [M_PARAMNUMS] WHERE [PARAMKEY]=@P1)", CInt(PSFBO_Params_Base.MELRETIXNumericParams.PK_LASTCOMMENT))
         _fixture.Execute(db, "INSERT INTO [M_NOMINAL] ([NOMINAL],[COMPANYCODE],[TITLE],[ACCESS],[INPUTALLOWED],[TYPE],[DETAILSTATUS]) VALUES ('ATN1',@P1,'Discounts',0,'Y','N','O')", LibraryFixture.Company)
         _fixture.Execute(db, "INSERT INTO [M_KEYS] ([KEYNAME],[TITLE],[KEYLEDGER]) VALUES ('ATREGION','Region','L')")
         Using accounts = NewAccounts()
@@ -61,6 +60,7 @@ Public Class AccountTests
             account.AssocItem(DataTypes.PSFDT_COMMENT).SetValue(PSFCI_Comment.FieldIndices.ciCommText, "Account comment")
             Dim terms = account.AssocList(DataTypes.PSFDT_ACCTTERMS).AddNew()
             terms.SetValue(PSFCI_AccountTerm.FieldIndices.ciTerms, "O")
+            terms.SetValue(PSFCI_AccountTerm.FieldIndices.ciTitle, "Net 14 days")
             terms.SetValue(PSFCI_AccountTerm.FieldIndices.ciTermType, "N")
             terms.SetValue(PSFCI_AccountTerm.FieldIndices.ciTermDays, 14)
             terms.SetValue(PSFCI_AccountTerm.FieldIndices.ciWriteoffType, "P")
@@ -80,6 +80,7 @@ Public Class AccountTests
             Assert.Equal("1 High Street", read.Value(PSFCI_Account.FieldIndices.ciAddress1))
             Assert.Equal("Account comment", read.AssocItem(DataTypes.PSFDT_COMMENT).Value(PSFCI_Comment.FieldIndices.ciCommText))
             Assert.Equal(14, read.AssocList(DataTypes.PSFDT_ACCTTERMS).Item(0).Value(PSFCI_AccountTerm.FieldIndices.ciTermDays))
+            Assert.Equal("Net 14 days", read.AssocList(DataTypes.PSFDT_ACCTTERMS).Item(0).Value(PSFCI_AccountTerm.FieldIndices.ciTitle))
             Assert.Equal("NORTH", read.AssocList(DataTypes.PSFDT_ACCTINDEX).Item(0).Value(PSFCI_AccountIndex.FieldIndices.ciValue))
             Assert.Equal("ALT-1", read.AssocList(DataTypes.PSFDT_ACCTUF).Item(0).Value(PSFCI_AccountUFValue.FieldIndices.ciValue))
 

@@ -40,9 +40,6 @@ Public Class AllocationAuthorisationTests
         _fixture.Execute(db, "INSERT INTO [M_ACCOUNT] ([LEDGER],[LEDGER_ID],[ACCOUNT],[TITLE],[ACCESS],[INPUTALLOWED],[DETAILSTATUS]) SELECT 'AALG',[ID],'AAC9','Write-offs [*]',0,'Y','O' FROM [M_LEDGER] WHERE [LEDGER]='AALG'")
         _fixture.Execute(db, "INSERT INTO [M_ACCOUNT] ([LEDGER],[LEDGER_ID],[ACCOUNT],[TITLE],[ACCESS],[INPUTALLOWED],[DETAILSTATUS]) SELECT 'AALG',[ID],'AAC2','Rates',0,'Y','O' FROM [M_LEDGER] WHERE [LEDGER]='AALG'")
         _fixture.Execute(db, "INSERT INTO [M_NOMINAL] ([NOMINAL],[COMPANYCODE],[TITLE],[ACCESS],[INPUTALLOWED],[TYPE],[DETAILSTATUS],[LEDGER],[LEDGER_ID]) SELECT 'AAL1',@P1,'Debtors',0,'Y','N','O','AALG',[ID] FROM [M_LEDGER] WHERE [LEDGER]='AALG'", company)
-        If CInt(_fixture.Scalar(db, "SELECT COUNT(*) FROM [M_PARAMNUMS] WHERE [PARAMKEY]=1")) = 0 Then
-            _fixture.Execute(db, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) VALUES (1,1000)")
-        End If
         ' Purchasing: type AAP from a supplier, first status AAOPEN (which sets the lines); AAOK,
         ' AAREJ and AAMIX are the statuses authorisation gives (a line's reaches the header only
         ' when every line has it); AAHOLD sets the lines too.
@@ -53,7 +50,6 @@ Public Class AllocationAuthorisationTests
         For Each status In {"AAOPEN", "AAOK", "AAREJ", "AAMIX", "AAHOLD"}
             _fixture.Execute(db, "INSERT INTO [DP_DOCUSERSTATUS] ([DOCTYPE],[POPSTATUS],[SQSUSERGROUP],[ALLOCATE],[VIEWDOC]) VALUES ('AAP',@P2,@P1,'Y','A')", LibraryFixture.Group, status)
         Next
-        _fixture.Execute(db, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) SELECT @P1,5000 WHERE NOT EXISTS (SELECT 1 FROM [M_PARAMNUMS] WHERE [PARAMKEY]=@P1)", CInt(PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTPDETAILID))
         Using documents = NewDocuments()
             For Each code In {"AAD", "AAW", "AAX"}
                 Dim docType = documents.DocTypeList().AddNew()

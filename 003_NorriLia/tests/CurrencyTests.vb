@@ -111,7 +111,7 @@ Public Class CurrencyTests
             ' A second currency with the same code.
             Dim again = currencies.CurrencyList("1=0", String.Empty).AddNew()
             again.SetValue(PSFCI_Currency.FieldIndices.ciCurrency, "XTD")
-            again.SetValue(PSFCI_Currency.FieldIndices.ciSymbol, "$")
+            again.SetValue(PSFCI_Currency.FieldIndices.ciTitle, "Twice")
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, currencies.UpdateData(again))
             Assert.Contains(2208, ErrorNumbers(currencies))
 
@@ -128,7 +128,7 @@ Public Class CurrencyTests
             For Each code In {"XTF", "XTF"}
                 Dim item = list.AddNew()
                 item.SetValue(PSFCI_Currency.FieldIndices.ciCurrency, code)
-                item.SetValue(PSFCI_Currency.FieldIndices.ciSymbol, "$")
+                item.SetValue(PSFCI_Currency.FieldIndices.ciTitle, "Twice")
             Next
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, currencies.UpdateData(list))
             Assert.Equal({2210}, ErrorNumbers(currencies))
@@ -172,14 +172,15 @@ Public Class CurrencyTests
     End Sub
 
     <Fact>
-    Public Sub ACurrencyWithoutSymbolOrARateBelowZeroIsRefused()
+    Public Sub ACurrencyWithoutTitleOrARateBelowZeroIsRefused()
         Using currencies = NewCurrencies()
             Dim currency = currencies.CurrencyList("1=0", String.Empty).AddNew()
             currency.SetValue(PSFCI_Currency.FieldIndices.ciCurrency, "XTE")
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError, currencies.UpdateData(currency))
             Assert.Equal({2203}, ErrorNumbers(currencies))
 
-            currency.SetValue(PSFCI_Currency.FieldIndices.ciSymbol, "$")
+            ' A title without a symbol is enough.
+            currency.SetValue(PSFCI_Currency.FieldIndices.ciTitle, "Test euro")
             currency.AssocList(DataTypes.PSFDT_CURRENCYRATE).Item(0).SetValue(PSFCI_CurrencyRate.FieldIndices.ciRate, 0D)
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError, currencies.UpdateData(currency))
             Assert.Equal({2206}, ErrorNumbers(currencies))

@@ -41,10 +41,6 @@ Public Class DocumentPostingTests
         _fixture.Execute(db, "INSERT INTO [M_USERFIELD_SETS] ([SET_NAME],[DESCRIPTION]) VALUES ('DPSET','Posting tests')")
         _fixture.Execute(db, "INSERT INTO [D_USERFIELD_SETS] ([SET_ID],[USERFIELD_ID],[MANDATORY]) SELECT [S].[ID],[U].[ID],0 FROM [M_USERFIELD_SETS] [S],[M_USERFIELDS] [U] WHERE [S].[SET_NAME]='DPSET' AND [U].[TITLE]='DPUF'")
         _fixture.Execute(db, "UPDATE [M_NOMINAL] SET [USERFIELD_SET_ID]=(SELECT [ID] FROM [M_USERFIELD_SETS] WHERE [SET_NAME]='DPSET') WHERE [NOMINAL]='DPN1'")
-        ' The next internal line reference.
-        If CInt(_fixture.Scalar(db, "SELECT COUNT(*) FROM [M_PARAMNUMS] WHERE [PARAMKEY]=1")) = 0 Then
-            _fixture.Execute(db, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) VALUES (1,1000)")
-        End If
         Using documents = NewDocuments()
             For Each code In {"DPA", "DPT", "DPC"}
                 Dim docType = documents.DocTypeList().AddNew()

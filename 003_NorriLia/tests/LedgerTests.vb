@@ -48,7 +48,6 @@ Public Class LedgerTests
     Public Sub CreateChangeAndDeleteALedgerWithProfilesAndUserfields()
         Dim db = LibraryFixture.Database
         Dim userfieldId = AddNominalAndUserfield("LTN1", "LTUF1")
-        _fixture.Execute(db, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) SELECT @P1,0 WHERE NOT EXISTS (SELECT 1 FROM [M_PARAMNUMS] WHERE [PARAMKEY]=@P1)", CInt(PSFBO_Params_Base.MELRETIXNumericParams.PK_LASTCOMMENT))
         Using ledgers = NewLedgers()
             Dim ledger = NewLedger(ledgers, "LT1")
             ledger.AssocItem(DataTypes.PSFDT_COMMENT).SetValue(PSFCI_Comment.FieldIndices.ciCommText, "Ledger comment")

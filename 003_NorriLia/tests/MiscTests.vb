@@ -438,7 +438,6 @@ Public Class MiscTests
     <Fact>
     Public Sub WriteAndReadAComment()
         Dim counter = CInt(PSFBO_Params_Base.MELRETIXNumericParams.PK_LASTCOMMENT)
-        _fixture.Execute(LibraryFixture.Database, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) SELECT @P1,0 WHERE NOT EXISTS (SELECT 1 FROM [M_PARAMNUMS] WHERE [PARAMKEY]=@P1)", counter)
         Dim lastId = CInt(_fixture.Scalar(LibraryFixture.Database, "SELECT [PARAMVALUE] FROM [M_PARAMNUMS] WHERE [PARAMKEY]=@P1", counter))
         Using misc = NewMisc()
             Dim comment = NewComment(0)

@@ -193,6 +193,11 @@ Public Class NominalTests
             Dim index = intercompany.AssocList(DataTypes.PSFDT_NOMINDEX).AddNew()
             index.SetValue(PSFCI_NominalIndex.FieldIndices.ciName, "INTERCOMPANY")
             index.SetValue(PSFCI_NominalIndex.FieldIndices.ciValue, "YES")
+            For Each key In {"SERVER", "DATABASE", "COMPANY"}
+                index = intercompany.AssocList(DataTypes.PSFDT_NOMINDEX).AddNew()
+                index.SetValue(PSFCI_NominalIndex.FieldIndices.ciName, key)
+                index.SetValue(PSFCI_NominalIndex.FieldIndices.ciValue, "GRP" & key)
+            Next
             Assert.Equal(StatusUpdateResult.OK, nominals.UpdateData(intercompany))
             Dim plain = NewNominal(nominals, "NT6001", "Sundries")
             plain.SetValue(PSFCI_Nominal.FieldIndices.ciShowUserValue, "O")
@@ -200,6 +205,9 @@ Public Class NominalTests
             _fixture.Execute(Db, "INSERT INTO [D_DETAILS] ([COMPANYCODE],[NOMINAL],[VALUE],[TRANSACTIONTYPE]) VALUES (@P1,'NT6000',1,0)", LibraryFixture.Company)
 
             Assert.True(nominals.IsIntercompany("NT6000"))
+            Dim serverName = "", databaseCode = "", companyCode = ""
+            Assert.True(nominals.NominalIntercompanySettings("NT6000", serverName, databaseCode, companyCode))
+            Assert.Equal({"GRPSERVER", "GRPDATABASE", "GRPCOMPANY"}, {serverName, databaseCode, companyCode})
             Assert.False(nominals.IsIntercompany("NT6001"))
             Assert.Equal(MELRETIXBusinessObjectBase.IsRequiredStates.IsCompulsory, nominals.IsUserValueRequired("NT6000"))
             Assert.Equal(MELRETIXBusinessObjectBase.IsRequiredStates.IsOptional, nominals.IsUserValueRequired("NT6001"))

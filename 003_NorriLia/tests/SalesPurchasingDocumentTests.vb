@@ -57,9 +57,6 @@ Public Class SalesPurchasingDocumentTests
             _fixture.Execute(Db, "INSERT INTO [MP_DOCUSER] ([SQSUSERGROUP],[DOCTYPE],[ALLOWCREATE],[INITIALSTATUS]) SELECT @P1,@P2,'Y',@P3 WHERE NOT EXISTS (SELECT 1 FROM [MP_DOCUSER] WHERE [SQSUSERGROUP]=@P1 AND [DOCTYPE]=@P2)", group, type, first)
             _fixture.Execute(Db, "INSERT INTO [DP_DOCUSERSTATUS] ([DOCTYPE],[POPSTATUS],[SQSUSERGROUP],[ALLOCATE],[VIEWDOC]) VALUES (@P2,@P3,@P1,'Y','A')", group, type, first)
         Next
-        For Each key In {PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTSDETAILID, PSFBO_Params_Base.MELRETIXNumericParams.PK_NEXTPDETAILID}
-            _fixture.Execute(Db, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE]) SELECT @P1,5000 WHERE NOT EXISTS (SELECT 1 FROM [M_PARAMNUMS] WHERE [PARAMKEY]=@P1)", CInt(key))
-        Next
         ' A second supplier on a ledger account, who holds stock item SPITEM of type SPST.
         _fixture.Execute(Db, "INSERT INTO [M_LEDGER] ([LEDGER],[TITLE],[TYPE],[ACCESS],[INPUTALLOWED]) VALUES ('SPLG','Suppliers','S',0,'Y')")
         _fixture.Execute(Db, "INSERT INTO [M_ACCOUNT] ([LEDGER],[LEDGER_ID],[ACCOUNT],[TITLE],[ACCESS],[INPUTALLOWED]) SELECT 'SPLG',[ID],'SPAC','Supplier two',0,'Y' FROM [M_LEDGER] WHERE [LEDGER]='SPLG'")

@@ -75,6 +75,36 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub ABlankSequenceNameGivesZeroAndStoresNothing()
+        Assert.Equal(0, _fixture.Session.GetSequenceNum(String.Empty))
+        Assert.Equal(0, CInt(_fixture.Scalar("PSFSYSTEM", "SELECT COUNT(*) FROM [M_SEQUENCE] WHERE [NAME]=''")))
+    End Sub
+
+    <Fact>
+    Public Sub ChangingTheConnectionStoresTheDefaultCompanyUnderTheNewDatabase()
+        _fixture.Execute("PSFSYSTEM", "CREATE DATABASE LEDGER2")
+        _fixture.Execute("LEDGER2", IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sql", "Company.sql")))
+        _fixture.Execute("LEDGER2", "INSERT INTO [M_COMPANY] ([COMPANYCODE],[TITLE]) VALUES ('WEST','West')")
+        _fixture.Execute("PSFSYSTEM", "INSERT INTO [M_DATABASE] ([NAME],[TITLE],[VERSION]) VALUES ('LEDGER2','Second ledger',700)")
+        _fixture.Execute("PSFSYSTEM", "INSERT INTO [M_ACCESS] ([USERGROUP],[DATABASE],[APPLICATION],[COMPANYCODE],[ACCESS],[ACCESSLEVEL]) VALUES (@P1,'LEDGER2','Accounting','WEST',6,9)", LibraryFixture.Group)
+        _fixture.AddUser("MOVER", LibraryFixture.Group, "Move1")
+        Using access = SignIn("MOVER", "Move1")
+            Dim before = MELRETIXNetSystem.GetUsersDefaultCompany(_fixture.Server, LibraryFixture.Database, String.Empty, "MOVER", String.Empty)
+            access.Session.ChangeConnection("LEDGER2", "WEST")
+            Assert.Equal("WEST", MELRETIXNetSystem.GetUsersDefaultCompany(_fixture.Server, "LEDGER2", String.Empty, "MOVER", String.Empty))
+            Assert.Equal(before, MELRETIXNetSystem.GetUsersDefaultCompany(_fixture.Server, LibraryFixture.Database, String.Empty, "MOVER", String.Empty))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheSystemCheckRemovesADatabaseThatDoesNotAnswer()
+        _fixture.Execute("PSFSYSTEM", "INSERT INTO [M_DATABASE] ([NAME],[TITLE],[VERSION]) VALUES ('GONE','Removed',700)")
+        _fixture.Session.SystemCheck(True)
+        Assert.Equal(0, CInt(_fixture.Scalar("PSFSYSTEM", "SELECT COUNT(*) FROM [M_DATABASE] WHERE [NAME]='GONE'")))
+        Assert.Equal(1, CInt(_fixture.Scalar("PSFSYSTEM", "SELECT COUNT(*) FROM [M_DATABASE] WHERE [NAME]=@P1", LibraryFixture.Database)))
+    End Sub
+
+    <Fact>
     Public Sub EndingASessionWritesItsAuditRows()
         MELRETIXNetSystem.SetSettings(_fixture.Server, String.Empty, "SYSTEM_DEFAULT", "AUDIT_LOGONS", String.Empty, "Y")
         _fixture.AddUser("AUDITED", LibraryFixture.Group, "Audit1")
