@@ -28,8 +28,7 @@ Public Class LibraryFixture
         _standIn = New StandInServer(_folder)
         Server = "127.0.0.1," & _standIn.Start(0)
         For Each name In {"PSFSYSTEM", "PSFAUDIT", Database}
-            Execute("PSFSYSTEM", "CREATE DATABASE " & name)
-            Execute(name, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sql", If(name = Database, "Company", name) & ".sql")))
+            CreateDatabase(name, If(name = Database, "Company", name))
         Next
         Execute("PSFSYSTEM", "INSERT INTO [M_DATABASE] ([NAME],[TITLE],[VERSION]) VALUES (@P1,'Test accounts',700)", Database)
         AddUser(User, Group, Password)
@@ -47,6 +46,14 @@ Public Class LibraryFixture
             Return _access.Session
         End Get
     End Property
+
+    ''' <summary>
+    ''' Creates a database on the stand-in from a script of 003_NorriLia/sql (Company, PSFSYSTEM, ...).
+    ''' </summary>
+    Public Sub CreateDatabase(name As String, script As String)
+        Execute("PSFSYSTEM", "CREATE DATABASE " & name)
+        Execute(name, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sql", script & ".sql")))
+    End Sub
 
     Public Sub AddUser(userId As String, userGroup As String, userPassword As String)
         Execute("PSFSYSTEM", "INSERT INTO [M_USER] ([USERID],[TITLE],[USERGROUP],[PASSWORD]) VALUES (@P1,@P2,@P3,@P4)",

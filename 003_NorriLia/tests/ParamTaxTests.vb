@@ -34,8 +34,7 @@ Public Class ParamTaxTests
 
     <Fact>
     Public Sub ANumericParameterOfAnotherDatabaseIsCachedForThatDatabase()
-        _fixture.Execute("PSFSYSTEM", "CREATE DATABASE PARAMS2")
-        _fixture.Execute("PARAMS2", IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sql", "Company.sql")))
+        _fixture.CreateDatabase("PARAMS2", "Company")
         _fixture.Execute(LibraryFixture.Database, "INSERT INTO [M_PARAMNUMS] ([PARAMKEY],[PARAMVALUE],[LOCKING]) VALUES (498,22,0)")
         Using params = NewParams()
             params.SetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_RULE_VERSION, 11, "PARAMS2")

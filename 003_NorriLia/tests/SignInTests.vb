@@ -82,8 +82,7 @@ Public Class SignInTests
 
     <Fact>
     Public Sub ChangingTheConnectionStoresTheDefaultCompanyUnderTheNewDatabase()
-        _fixture.Execute("PSFSYSTEM", "CREATE DATABASE LEDGER2")
-        _fixture.Execute("LEDGER2", IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sql", "Company.sql")))
+        _fixture.CreateDatabase("LEDGER2", "Company")
         _fixture.Execute("LEDGER2", "INSERT INTO [M_COMPANY] ([COMPANYCODE],[TITLE]) VALUES ('WEST','West')")
         _fixture.Execute("PSFSYSTEM", "INSERT INTO [M_DATABASE] ([NAME],[TITLE],[VERSION]) VALUES ('LEDGER2','Second ledger',700)")
         _fixture.Execute("PSFSYSTEM", "INSERT INTO [M_ACCESS] ([USERGROUP],[DATABASE],[APPLICATION],[COMPANYCODE],[ACCESS],[ACCESSLEVEL]) VALUES (@P1,'LEDGER2','Accounting','WEST',6,9)", LibraryFixture.Group)
