@@ -456,7 +456,7 @@ Public Module CUtils
         If String.IsNullOrWhiteSpace(value) Then Return String.Empty
         ' Plain quotes are tested first; "N'x'" starts with N, fails here and reaches the next
         ' test.
-        If (value.StartsWith("'", StringComparison.OrdinalIgnoreCase) AndAlso value.EndsWith("'", StringComparison.OrdinalIgnoreCase)) Then
+        If (value.Length >= 2 AndAlso value.StartsWith("'", StringComparison.OrdinalIgnoreCase) AndAlso value.EndsWith("'", StringComparison.OrdinalIgnoreCase)) Then
             Return value.Substring(1, value.Length - 2).Replace("''", "'")
         End If
         ' OrdinalIgnoreCase also accepts a lowercase n, so N'it''s' and n'it''s' both give it's.
@@ -1003,9 +1003,9 @@ Public Module CUtils
         ' and frame 1 the method above that; frame 1's assembly becomes the reference name.
         newStackTrace = New StackTrace(2)           ' 1 more level than a simple return of 1...
 
-        ' With no frames left, or a frame whose method has no declaring type, the call is treated
-        ' as local.
-        If newStackTrace.FrameCount < 1 Then Return True
+        ' With fewer than two frames left, or a frame whose method has no declaring type, the call
+        ' is treated as local.
+        If newStackTrace.FrameCount < 2 Then Return True
         ' Mono's remoting wrappers (System.Object.__icall_wrapper_*) sit between the calls of a
         ' context-bound object without being callers, so they are passed over.
         Dim callerFrame As Integer = 1
