@@ -544,7 +544,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
             'We are bypassing the Append method, so we need to call RaiseEv and SetFx explicitly 
             RaiseEvent ItemAdded(Me, New ItemAddedEventArgs(Integer.MinValue))
             'Notify clients of the increase in list count
-            RaiseBindingEvent(ListChangedType.ItemAdded, BoundCount - 1)
+            If _observable Is Nothing Then RaiseBindingEvent(ListChangedType.ItemAdded, BoundCount - 1)
             'Data changed - mark modified status to true (index -1 means that the count has definitely changed)
             SetFx(-1, True)
             Return newListItem
@@ -879,12 +879,9 @@ Partial Public MustInherit Class MELRETIXDataListBase
 
             item = Me.Item(index)
 
-            Dim obsIndex As Integer = -1
-            If _observable IsNot Nothing Then obsIndex = DirectCast(Observable, IObservableDataList).IndexOf(item)
             _list.RemoveAt(index)
             _listSize = _list.Count
             'Indirect notification through observers
-            If _observable IsNot Nothing Then RaiseBindingEvent(ListChangedType.ItemDeleted, obsIndex)
             RaiseEvent ItemRemoved(Me, New ItemRemovedEventArgs(item))
 
         End If
@@ -944,9 +941,6 @@ Partial Public MustInherit Class MELRETIXDataListBase
         RaiseEvent SetItemDefaults(Me, New SetItemDefaultsEventArgs(newListItem))
         'We are bypassing the insert method, so we need to call RaiseEv explicitly - however, we do not call setfx explicitly because that will have been done indirectly by the insert method - because index value is not -1
         RaiseEvent ItemAdded(Me, New ItemAddedEventArgs(index))
-
-        'Notify clients of the increase in list count
-        If _observable IsNot Nothing Then RaiseBindingEvent(ListChangedType.ItemAdded, DirectCast(Observable, IObservableDataList).IndexOf(Item(index)))
         'Data changed
         SetFx(-1, True)
         Return newListItem
@@ -1733,7 +1727,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
                 MyBase.InsertItem(index, dataItem)
                 Dim idx As Integer = 0
                 'index > 0 implies this is an insert to the end of the sorted vars list - so we do not need to check for the existing index
-                If index > 0 Then idx = FindListIndex(DirectCast(MyBase.Item(index), IPSFNetDataItem))
+                If index > 0 Then idx = FindListIndex(DirectCast(MyBase.Item(index + 1), IPSFNetDataItem))
                 _parent.Insert(DirectCast(dataItem, IPSFNetDataItem), idx, True)
             End If
             HookItemEvents(DirectCast(DirectCast(dataItem, IPSFNetDataItem), MELRETIXDataItemBase), True)
@@ -1865,7 +1859,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
         End Function
 
         Private Sub IObservableDataList_CopyTo(ByVal array As Array, ByVal index As Integer) Implements IObservableDataList.CopyTo
-            MyBase.CopyTo(DirectCast(array, T()), index)
+            DirectCast(Me, ICollection).CopyTo(array, index)
         End Sub
 
         Private Function IObservableDataList_IndexOf(ByVal value As Object) As Integer Implements IObservableDataList.IndexOf
