@@ -324,6 +324,7 @@ Public Class MELRETIXNetDal
             _queryBuffer.Length = 0
             sql.ToStringBuilder(_queryBuffer)
             If _queryBuffer.Length < 5 Then ' prevent erroneous call
+                sql.NoParameters = saveSuppressParms
                 Return -1
             End If
             sql.NoParameters = saveSuppressParms
@@ -486,6 +487,7 @@ Public Class MELRETIXNetDal
                     oSqlCommand.ExecuteNonQuery()
                     result = CUtils.VarAsInt(oSqlCommand.Parameters("RETURN_VALUE").Value)
                     Trace.WriteLine(String.Format(CultureInfo.InvariantCulture, "Value {0} returned", result), MELRETIXNetDal.TraceCategory)
+                    oSqlCommand.Parameters.Clear()
                 End Using
 
             Finally
