@@ -901,7 +901,7 @@ Public Class MELRETIXNetSession
             End If
             If _companyId = Integer.MinValue Then
                 Try
-                    Using sql As New MelretixSqlHelper(ActiveDatabase)
+                    Using sql As New MelretixSqlHelper(_database)
                         sql.AddStatement()
                         sql.NoTableLocks = True
                         sql.SetLimit(1)
@@ -1453,7 +1453,7 @@ Public Class MELRETIXNetSession
                 End If
             End If
 
-            _isSupAdmin = (exception IsNot Nothing AndAlso String.Compare("SUPADMIN", _userId, StringComparison.OrdinalIgnoreCase) = 0)
+            _isSupAdmin = (exception Is Nothing AndAlso String.Compare("SUPADMIN", _userId, StringComparison.OrdinalIgnoreCase) = 0)
             If (exception Is Nothing) Then
                 If _isSupAdmin Then
                     _userGroup = "PSFADMIN"
@@ -1603,7 +1603,7 @@ Public Class MELRETIXNetSession
         Using db As IPSFBO_Params_Base = New PSFBO_Params_Base()
             db.SetSession(Me)
 
-            result = CType(db.GetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_IC_COMMITMENTS), INTERCOMPANY_MODE)
+            result = CType(db.GetNumericParam(PSFBO_Params_Base.MELRETIXNumericParams.PK_IC_COMMITMENTS, theDatabase), INTERCOMPANY_MODE)
         End Using
         If (theDatabase = ActiveDatabase) Then
             _interCompanyMode = result
@@ -3225,7 +3225,7 @@ Public Class MELRETIXNetSession
                     ' Fall back to parsing @@VERSION.
                     Try
                         Dim version As String = CUtils.VarAsStr(dal.ExecScalarQuery("SELECT @@VERSION"))
-                        _sqlServerVersion = version.Substring(version.IndexOf("-"c)).Trim
+                        _sqlServerVersion = version.Substring(version.IndexOf("-"c) + 1).Trim
                         _sqlServerVersion = _sqlServerVersion.Substring(0, _sqlServerVersion.IndexOf(" "c))
                         _sqlServerLevel = "?"
                         _sqlServerEdition = "?"

@@ -33,6 +33,15 @@ Public Class SignInTests
     End Sub
 
     <Fact>
+    Public Sub TheSupportAccountSignsInAsAnAdministrator()
+        _fixture.AddUser("SUPADMIN", "NOGROUP", "Support1")
+        Using access = SignIn("SUPADMIN", "Support1")
+            Assert.Equal("PSFADMIN", access.Session.UserGroup)
+            Assert.Equal(MELRETIXNetSystem.PSFALLOWED_ACCESS.PSFAA_FULL, access.Session.AllowedAccess)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub PasswordsAreValidWrongOrExpired()
         _fixture.AddUser("PWUSER", LibraryFixture.Group, "Pass1")
         Assert.Equal(1, MELRETIXNetSystem.ValidateUserPassword(_fixture.Server, "PWUSER", "Pass1"))
