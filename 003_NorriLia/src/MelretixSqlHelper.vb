@@ -545,7 +545,7 @@ Public Class MelretixSqlHelper
                 queryBuffer.Append(sqlPredicate)
             Else
                 queryBuffer.Append("(")
-                MakePredicate(nodeItem, sqlPredicate, initialBufferLength)
+                MakePredicate(nodeItem, sqlPredicate, 0)
                 queryBuffer.Append(sqlPredicate)
                 queryBuffer.Append(")")
             End If
@@ -949,6 +949,7 @@ Public Class MelretixSqlHelper
             Return Me._noAutoValueParams
         End Get
         Set(ByVal value As Boolean)
+            CheckRoot()
             Me._noAutoValueParams = value
         End Set
     End Property
@@ -959,6 +960,7 @@ Public Class MelretixSqlHelper
             Return Me._noParameters
         End Get
         Set(ByVal value As Boolean)
+            CheckRoot()
             _noParameters = value
         End Set
     End Property
@@ -1808,7 +1810,7 @@ Public Class MelretixSqlHelper
                                value.StartsWith("N'", StringComparison.Ordinal) Then
 
                 If value.Length <= 40 Then
-                    value = AddParameter(value)
+                    value = AddParameter(CUtils.UnquoteForSQL(If(value.StartsWith("N'", StringComparison.Ordinal), value.Substring(1), value)))
                 End If
             End If
 

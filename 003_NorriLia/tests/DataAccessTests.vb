@@ -58,6 +58,15 @@ Public Class DataAccessTests
         Using dal = MELRETIXNetDal.CreateInstance(_fixture.Session)
             Assert.Equal(1, dal.ExecQuery(Insert("beta")))
             Assert.Equal(1, CUtils.VarAsInt(dal.ExecScalarQuery("SELECT COUNT(*) FROM " & LibraryFixture.Database & "..[DAL_TEST] WHERE [NAME]='beta'")))
+
+            ' A quoted literal value is stored without its quotes.
+            Using literal As New MelretixSqlHelper(LibraryFixture.Database)
+                literal.AddStatement(MelretixSqlHelper.TypeOfStatement.InsertStatement)
+                literal.AddTable("[DAL_TEST]")
+                literal.AddValue("[NAME]", "N'zeta'")
+                Assert.Equal(1, dal.ExecQuery(literal))
+            End Using
+            Assert.Equal(1, CountOf("zeta"))
         End Using
     End Sub
 
