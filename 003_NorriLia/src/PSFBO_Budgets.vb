@@ -441,8 +441,8 @@ Imports System.EnterpriseServices
 		Dim Result As StatusUpdateResult
 
 		Dim TransactionComplete As Boolean = True
-		' Starts as FatalError. Any return before ValidateData leaves it at that value, so the
-		' finally block then does not complete the transaction.
+		' Starts as FatalError. Any return before ValidateData, other than for an unmodified
+		' item, leaves it at that value, so the finally block then does not complete the transaction.
 		Result = StatusUpdateResult.FatalError
 		Try
 			Errors.BeginUse()
@@ -468,7 +468,7 @@ Imports System.EnterpriseServices
 
 
 			CheckObjectUpdateableState(dataItem)
-			If Not dataItem.Modified Then Return StatusUpdateResult.OK
+			If Not dataItem.Modified Then Result = StatusUpdateResult.OK : Return Result
 
 
 			'

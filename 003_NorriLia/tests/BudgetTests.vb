@@ -51,6 +51,14 @@ Public Class BudgetTests
             Dim reread = budgets.Budget("BT-ONE")
             Assert.Equal("Renamed", reread.Value(PSFCI_Budget.FieldIndices.ciTitle))
             Assert.Equal(False, reread.Value(PSFCI_Budget.FieldIndices.ciTransactional))
+
+            ' A list that holds the unchanged BT-ONE and a new budget saves the new one.
+            Dim list = budgets.BudgetList("[BUDGETCODE]='BT-ONE'", String.Empty, SecurityAccessFilter.ShowAll)
+            Dim listed = list.AddNew()
+            listed.SetValue(PSFCI_Budget.FieldIndices.ciCode, "BT-LIST")
+            listed.SetValue(PSFCI_Budget.FieldIndices.ciTitle, "Listed")
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.OK, budgets.UpdateData(list))
+            Assert.True(budgets.BudgetExists("BT-LIST"))
         End Using
     End Sub
 
