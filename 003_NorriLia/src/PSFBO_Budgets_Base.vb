@@ -612,7 +612,7 @@ Public Class PSFBO_Budgets_Base
 
             ' A missing or unrecognised entry mode is a recoverable error, unlike a missing name,
             ' which is fatal.
-            If EntryModes.IndexOf(entryMode, StringComparison.OrdinalIgnoreCase) < 0 Then
+            If String.IsNullOrEmpty(entryMode) OrElse EntryModes.IndexOf(entryMode, StringComparison.OrdinalIgnoreCase) < 0 Then
                 Errors.LogError(MsgNos.Msg_BudgetProfile_EntryModeMissingOrWrong, entryMode)
                 SetUpdateResult(retvalue, StatusUpdateResult.RecoverableError)
             End If
