@@ -164,6 +164,7 @@ Partial Public Class PSFBO_Documents
         Const methodName As String = "MoveDocIntoPeriod"
 
         Dim transactionOk As Boolean = True
+        Dim docItem As IPSFNetDataItem = Nothing
 
         ' Runs before the Try, so a failed access check leaves the event queue unopened and never
         ' reaches EndEventQueue or CompleteTransaction in the Finally.
@@ -203,7 +204,7 @@ Partial Public Class PSFBO_Documents
                     End Select
                 End Using
             End If
-            Dim docItem As IPSFNetDataItem = GetPsDocument(documentType, _
+            docItem = GetPsDocument(documentType, _
                                                         documentNumber, False)
             Dim detailList As IPSFNetDataList = _
                                             docItem.AssocList(DataTypes.PSFDT_DOCDETAIL)
@@ -308,6 +309,9 @@ Partial Public Class PSFBO_Documents
             TraceException(ex)
             Throw
         Finally
+            If docItem IsNot Nothing Then
+                docItem.Dispose()
+            End If
             CBO.EndEventQueue(transactionOk)
             CBO.CompleteTransaction(transactionOk)
         End Try
