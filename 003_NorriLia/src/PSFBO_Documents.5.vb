@@ -161,9 +161,9 @@ Partial Public Class PSFBO_Documents
 
                     If Options.ReversePosting = MELRETIXOpts_Documents.optReversePosting.REVERSE_AND_ALLOC Then
 
-                        ' The filing date is the earlier of the document date and the
+                        ' The filing date is the later of the document date and the
                         ' reversing date.
-                        If dDocDate <= Options.ReversingDocDate Then
+                        If dDocDate >= Options.ReversingDocDate Then
                             dtFilingWhen = dDocDate
                         Else
                             dtFilingWhen = Options.ReversingDocDate
@@ -173,7 +173,7 @@ Partial Public Class PSFBO_Documents
 
                             ' The filing year and period are the later of the two. The
                             ' reversing period is used only when the document's period comes
-                            ' before it. So date and period are chosen in opposite directions.
+                            ' before it. So date and period are chosen in the same direction.
                             If periods.Compare(sYearCode, sPeriod, Options.ReversingDocYear, Options.ReversingDocPeriod) = MELRETIXBusinessObjectBase.ComparisonResult.FirstIsLesser Then
                                 sFilingYearCode = Options.ReversingDocYear
                                 sFilingPeriod = Options.ReversingDocPeriod

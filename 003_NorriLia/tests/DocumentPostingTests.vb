@@ -354,9 +354,10 @@ Public Class DocumentPostingTests
             Assert.Equal(120.5D, CDec(documents.Document("DPA", number).AssocList(DataTypes.PSFDT_DOCDETAIL).Item(0).Value(DetailField.ciValue_Home)))
         End Using
 
-        ' Reversing with allocation allocates each line against its reversal.
+        ' Reversing with allocation allocates each line against its reversal, dated the later of the two.
         Using documents = NewDocuments()
             documents.Options.ReversePosting = MELRETIXOpts_Documents.optReversePosting.REVERSE_AND_ALLOC
+            documents.Options.ReversingDocDate = PostingDate.AddDays(-5)
             Dim posted = Balanced(documents)
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.OK, documents.UpdateData(posted))
             Dim number = CInt(posted.Value(Doc.ciDocNum))
@@ -365,6 +366,7 @@ Public Class DocumentPostingTests
             Assert.Equal("P", forward.Value(DetailField.ciStatus))
             Assert.True(CInt(forward.Value(DetailField.ciAllocation)) > 0)
             Assert.Equal(forward.Value(DetailField.ciAllocation), backward.Value(DetailField.ciAllocation))
+            Assert.Equal(PostingDate, forward.Value(DetailField.ciHighDate))
         End Using
     End Sub
 
