@@ -341,7 +341,7 @@ Partial Public Class PSFBO_Documents_Base
                 ' A percentage discount takes precedence, so field 31 is ignored whenever
                 ' field 32 is nonzero.
                 If discountPercent <> 0D Then
-                    detailLine.ISV(10, Date.MinValue)
+                    detailLine.ISV(31, 0D)
                     If discountPercent < 0D OrElse discountPercent > 100D Then
                         Errors.LogError(1443, lineNum, discountPercent)
                         Return StatusUpdateResult.RecoverableError
@@ -481,6 +481,7 @@ Partial Public Class PSFBO_Documents_Base
             End Using
         Catch ex As Exception
             CUtils.TraceException(ex)
+            Return True
         End Try
         Return False
     End Function

@@ -133,7 +133,9 @@ Public Class SalesPurchasingDocumentTests
             Dim order = NewDocument(documents, "SPSO", Nothing)
             order.SetValue(Doc.ciUF1, "Sales test")
             AddLine(order, "Widgets", 3D, 12.5D)
-            AddLine(order, "Gadgets", 3D, 12.5D)
+            Dim discounted = AddLine(order, "Gadgets", 3D, 12.5D)
+            discounted.SetValue(DetailField.ciDueDate, New Date(2040, 5, 1))
+            discounted.SetValue(DetailField.ciDiscountRate, 10D)
             Save(documents, order)
             Dim id = CInt(order.Value(Doc.ciId))
             Dim number = CInt(order.Value(Doc.ciDocNum))
@@ -145,6 +147,9 @@ Public Class SalesPurchasingDocumentTests
             Assert.Equal({"SPOPEN", "SPOPEN", "SPOPEN"}, Statuses(read))
             Assert.Equal(37.5D, CDec(Lines(read).Item(0).Value(DetailField.ciTotalAmount)))
             Assert.Equal("SPY", Lines(read).Item(0).Value(DetailField.ciYearCode))
+            ' A percentage discount keeps the line's due date: 37.50 less 10 percent.
+            Assert.Equal(New Date(2040, 5, 1), Lines(read).Item(1).Value(DetailField.ciDueDate))
+            Assert.Equal(33.75D, CDec(Lines(read).Item(1).Value(DetailField.ciTotalAmount)))
 
             ' Change the header and one line, delete a line and add one.
             read.SetValue(Doc.ciUF1, "Changed")
