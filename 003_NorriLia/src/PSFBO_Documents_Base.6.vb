@@ -71,8 +71,8 @@ Partial Public Class PSFBO_Documents_Base
         firstSplitLine.SetValue(9, splitBasis)
 
         '  Check all lines are split by same basis
-        For n As Integer = 1 To newSplitCount - 1
-          If DataValueAsStr(nomSplits.Item(n), 9, "P") <> splitBasis Then
+        For n As Integer = 0 To newSplitCount - 1
+          If nomSplits.Item(n).State <> DataStates.PSFDS_FORDELETION AndAlso DataValueAsStr(nomSplits.Item(n), 9, "P") <> splitBasis Then
             Errors.LogError(1458, lineNum)
             ValidateNomSplits = False
             Exit Function
@@ -314,6 +314,8 @@ Partial Public Class PSFBO_Documents_Base
       ValidateDetailStatus = True
       Exit Function
     End If
+
+    If detailStatus IsNot Nothing Then detailStatus = detailStatus.ToUpperInvariant()
 
     '  If the supplied status is not one character, or is an "H"
     '  status, get the actual status from the nominal account
