@@ -78,11 +78,11 @@ Partial Public Class PSFBO_Documents_Base
     '''  Check if an authorisation is pending by this user
     ''' </summary>
     Protected Function IsAuthorisationMatch(authorisingUser As String, adminOverride As Boolean) As Boolean
-        ' A blank user, or one equal to the REJECTED or AUTHORISED status text, never matches,
+        ' A blank user, or one equal to the REJECTED or AUTHORISED user marker, never matches,
         ' even with the admin override.
         If String.IsNullOrWhiteSpace(authorisingUser) OrElse
-           authorisingUser = AuthorisationStatusRejected OrElse
-           authorisingUser = AuthorisationStatusAuthorised Then
+           authorisingUser = AuthorisationUserRejected OrElse
+           authorisingUser = AuthorisationUserAuthorised Then
             Return False
         End If
 
