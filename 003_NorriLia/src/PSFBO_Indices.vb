@@ -377,7 +377,7 @@ Public Class PSFBO_Indices
 
     <AutoComplete()>
     Protected Overrides Function InternalUpdateData(ByVal dataItem As IPSFNetDataItem) As StatusUpdateResult
-        ' Starts as FatalError, so every return before the dispatch below, including the
+        ' Starts as FatalError, so every return before the dispatch below, except the
         ' unmodified OK return, leaves the Finally block completing the transaction as
         ' unsuccessful.
         Dim updateResult As StatusUpdateResult = StatusUpdateResult.FatalError
@@ -409,7 +409,10 @@ Public Class PSFBO_Indices
             CheckObjectUpdateableState(dataItem)
 
             '---- Nothing to update if this has not been modified
-            If Not dataItem.Modified Then Return StatusUpdateResult.OK
+            If Not dataItem.Modified Then
+                updateResult = StatusUpdateResult.OK
+                Return updateResult
+            End If
 
             '---- Should this object be updated
             If Not CheckUpdateAccess("PSFBO_Indices.UpdateData(Item)") Then

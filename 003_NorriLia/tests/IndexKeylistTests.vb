@@ -82,6 +82,16 @@ Public Class IndexKeylistTests
             Assert.Equal({"BLUE", "RED"}, Values(indices.Index("IXA").AssocList(DataTypes.PSFDT_INDEXVALUE), PSFCI_IndexValue.FieldIndices.ciKeyValue))
             Assert.Equal("Crimson", indices.ValueTitle("IXA", "RED"))
             Assert.Equal(PSFBO_Indices_Base.IndexValueValid.IsInvalid, indices.ValidateIndexValue("IXA", "GREEN"))
+
+            ' A list that holds the unchanged IXA and a new index saves the new one.
+            Dim list = indices.IndexList("[KEYNAME]='IXA'")
+            Dim listed = list.AddNew()
+            listed.SetValue(PSFCI_Index.FieldIndices.ciKeyName, "IXL")
+            listed.SetValue(PSFCI_Index.FieldIndices.ciTitle, "Listed")
+            listed.SetValue(PSFCI_Index.FieldIndices.ciKeyLedger, "N")
+            listed.SetValue(PSFCI_Index.FieldIndices.ciKeyValue, "O")
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.OK, indices.UpdateData(list))
+            Assert.Equal(1, indices.IndexList("[KEYNAME]='IXL'").Count)
         End Using
     End Sub
 
