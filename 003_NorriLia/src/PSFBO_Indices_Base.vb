@@ -103,7 +103,7 @@ Imports System.Runtime.InteropServices
 			Dim indexType As String = DataValueAsStr(indexDataItem, 3)
 			' Type codes are single characters matched case-insensitively against
 			' ValidIndexTypes.
-			If ValidIndexTypes.IndexOf(indexType, StringComparison.OrdinalIgnoreCase) < 0 Then
+			If indexType Is Nothing OrElse indexType.Length <> 1 OrElse ValidIndexTypes.IndexOf(indexType, StringComparison.OrdinalIgnoreCase) < 0 Then
 				Errors.LogError(2601, name, indexType)
 				SetUpdateResult(res, StatusUpdateResult.RecoverableError)
 			End If
@@ -112,15 +112,15 @@ Imports System.Runtime.InteropServices
 			Dim duff As String = DataValueAsStr(indexDataItem, 6)
 			' Any flag not in "OC" (case-insensitive) is reset to the default "O" rather than
 			' reported as an error. Fields 7 and 8 follow the same rule.
-			If Not "OC".IndexOf(duff, StringComparison.OrdinalIgnoreCase) >= 0 Then
+			If duff Is Nothing OrElse duff.Length <> 1 OrElse Not "OC".IndexOf(duff, StringComparison.OrdinalIgnoreCase) >= 0 Then
 				indexDataItem.SetValue(6, "O")
 			End If
 			duff = DataValueAsStr(indexDataItem, 7)
-			If Not "MS".IndexOf(duff, StringComparison.OrdinalIgnoreCase) >= 0 Then
+			If duff Is Nothing OrElse duff.Length <> 1 OrElse Not "MS".IndexOf(duff, StringComparison.OrdinalIgnoreCase) >= 0 Then
 				indexDataItem.SetValue(7, "M")
 			End If
 			duff = DataValueAsStr(indexDataItem, 8)
-			If Not "OC".IndexOf(duff, StringComparison.OrdinalIgnoreCase) >= 0 Then
+			If duff Is Nothing OrElse duff.Length <> 1 OrElse Not "OC".IndexOf(duff, StringComparison.OrdinalIgnoreCase) >= 0 Then
 				indexDataItem.SetValue(8, "O")
 			End If
 			' For closed set indexes the data item 'LIST' field must have a valid value
