@@ -456,9 +456,9 @@ Public Class PSFBO_Keylists
     ''' <summary>
     ''' Slot 4 is used as the key when it is not blank. Otherwise the key is slot 2 joined with the
     ''' upper-cased title from slot 3, with spaces removed and cut to 6 characters, then
-    ''' Environment.TickCount appended and the whole cut to 12. For example, "7" and "main group"
-    ''' give "7MAING"; with tick count 123456789 that becomes "7MAING123456789", which is cut to
-    ''' "7MAING123456".
+    ''' Environment.TickCount appended with its leading characters dropped so the whole fits in 12.
+    ''' For example, "7" and "main group" give "7MAING"; with tick count 123456789 only the last
+    ''' 6 digits are kept, giving "7MAING456789".
     ''' </summary>
     Private Shared Function GenerateFolderKey(ByVal folderDataItem As IPSFNetDataItem) As String
         Dim fk As String = CUtils.DataValueAsStr(folderDataItem, 4)
@@ -473,11 +473,12 @@ Public Class PSFBO_Keylists
                 tmp = tmp.Substring(0, 6)
             End If
             ' Invariant culture keeps the digits independent of the server's locale. TickCount is
-            ' an Int32 and can be negative, in which case a minus sign enters the key.
-            tmp += Environment.TickCount.ToString(Globalization.CultureInfo.InvariantCulture)
-            If tmp.Length > 12 Then
-                tmp = tmp.Substring(0, 12)
+            ' an Int32 and can be negative, in which case a minus sign may enter the key.
+            Dim ticks As String = Environment.TickCount.ToString(Globalization.CultureInfo.InvariantCulture)
+            If tmp.Length + ticks.Length > 12 Then
+                ticks = ticks.Substring(tmp.Length + ticks.Length - 12)
             End If
+            tmp += ticks
             fk = tmp
         End If
         Return fk
