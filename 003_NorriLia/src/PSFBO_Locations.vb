@@ -198,9 +198,16 @@ Imports MELRETIXNetDataObjects
 
                 'Implement cascading deletes.
                 With sqlHelper
-                    ' Both DELETE statements go into one helper and run in a single ExecQuery.
-                    ' Contacts filed under this location code are removed first, then the location
-                    ' row itself, matched by ID from field 0.
+                    ' All DELETE statements go into one helper and run in a single ExecQuery.
+                    ' Contacts of the sub-locations are removed first, then the sub-locations,
+                    ' then contacts filed under this location code, then the location row itself,
+                    ' matched by ID from field 0.
+                    .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
+                    .AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_CONT))
+                    .AddStatementPredicate("[LOCATION] IN (SELECT [LOCATION] FROM [" & ContextUtilities.Session.ActiveDatabase & "].." & MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_LOCN) & " WHERE [PARENT]=" & .AddParameter(locationcode) & " AND [COMPANYCODE]=" & .AddParameter(ContextUtilities.Session.ActiveCompany) & ")")
+                    .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
+                    .AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_LOCN))
+                    .AddStatementPredicate("[PARENT]=" & .AddParameter(locationcode) & " AND [COMPANYCODE]=" & .AddParameter(ContextUtilities.Session.ActiveCompany))
                     .AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
                     .AddTable(MELRETIXNetSystem.TableName(ContextUtilities.Session.AppMode, MELRETIXNetSystem.TableNames.TBL_CONT))
                     .AddStatementPredicate("[LOCATION]=" & .AddParameter(locationcode))

@@ -80,11 +80,17 @@ Public Class LocationStockTests
             Assert.Equal(StatusUpdateResult.OK, locations.UpdateData(withContacts))
             Assert.Equal(1, locations.Location("LSDEPOT").AssocList(DataTypes.PSFDT_CONTACT).Count)
 
+            ' Deleting the depot deletes its sub-location and the sub-location's contacts too.
+            Dim bay = NewLocation(locations, "LSBAY", "", "Bay")
+            bay.SetValue(PSFCI_Location.FieldIndices.ciParent, "LSDEPOT")
+            AddContact(bay, "BAYK", "Kim", "Bay")
+            Assert.Equal(StatusUpdateResult.OK, locations.UpdateData(bay))
+
             Dim toDelete = locations.Location("LSDEPOT")
             toDelete.MarkDeleted()
             Assert.Equal(StatusUpdateResult.OK, locations.UpdateData(toDelete))
-            Assert.Equal(0, locations.LocationList("[LOCATION]='LSDEPOT'").Count)
-            Assert.Equal(0L, CLng(_fixture.Scalar(Db, "SELECT COUNT(*) FROM [DP_CONTACT] WHERE [LOCATION]='LSDEPOT'")))
+            Assert.Equal(0, locations.LocationList("[LOCATION] IN ('LSDEPOT','LSBAY')").Count)
+            Assert.Equal(0L, CLng(_fixture.Scalar(Db, "SELECT COUNT(*) FROM [DP_CONTACT] WHERE [LOCATION] IN ('LSDEPOT','LSBAY')")))
         End Using
     End Sub
 
