@@ -271,6 +271,7 @@ Public Class PSFCI_Account
                 Catch ex As Exception
                     CUtils.TraceException(ex)
                     TheCurrentState = DataStates.PSFDS_ERROR
+                    Return True
                 End Try
             End If
 
