@@ -333,7 +333,7 @@ Public Class PSFCI_BankAccount
             Try
                 ' The role is looked up by the nominal code, so the code is loaded first if it is
                 ' not held yet.
-                If Not FieldHasValue(FieldIndices.ciNominal) Then LoadData(FieldIndices.ciId)
+                If Not FieldHasValue(FieldIndices.ciNominal) Then LoadData(FieldIndices.ciNominal)
                 Using sqlh As New MelretixSqlHelper(TheDatabase)
                     sqlh.AddStatement()
                     sqlh.NoTableLocks = True
