@@ -26,7 +26,7 @@ Public Class PSFCI_DAUserfieldValue
             New DataItemFieldDefinition("ID", ItemDataTypes.dtInteger, "", "", "", 0, True, 0, True, True), _
             New DataItemFieldDefinition("DETAIL_ID", ItemDataTypes.dtInteger, "", "", "", 0, True, 0, True, True), _
             New DataItemFieldDefinition("USERFIELD_ID", ItemDataTypes.dtInteger, "", "", "", 0, True, 0, True, True), _
-            New DataItemFieldDefinition("VALUE", ItemDataTypes.dtString, "USERFIELD_VALUE", "USERFIELD_VALUE", "USERFIELD_VALUE", 0, False, 256, False, False) _
+            New DataItemFieldDefinition("VALUE", ItemDataTypes.dtString, "USERFIELD_VALUE", "USERFIELD_VALUE", "USERFIELD_VALUE", 1, False, 256, False, False) _
     }
 
     ''' <summary>
