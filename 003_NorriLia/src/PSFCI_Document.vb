@@ -392,6 +392,9 @@ Public Class PSFCI_Document
             Case FieldIndices.ciCurrency
                 MELRETIXDataItemBase.FreeObject(_currency)
 
+            Case FieldIndices.ciDocType
+                MELRETIXDataItemBase.FreeObject(_type)
+
             Case FieldIndices.ciNominal
                 MELRETIXDataItemBase.FreeObject(_nominal)
 
@@ -400,6 +403,7 @@ Public Class PSFCI_Document
 
             Case FieldIndices.ciLocation
                 MELRETIXDataItemBase.FreeObject(_location)
+                MELRETIXDataItemBase.FreeObject(_contact)
 
             Case FieldIndices.ciContact
                 MELRETIXDataItemBase.FreeObject(_contact)
@@ -532,7 +536,7 @@ Public Class PSFCI_Document
                 _commitments.Key = "1=0"
             Else
                 If Me.FieldHasValue(FieldIndices.ciDocType) = False Then
-                    Me.LoadData(FieldIndices.ciId)
+                    Me.LoadData(FieldIndices.ciDocType)
                 End If
                 _commitments.Key = String.Format( _
                  "[DOCTYPE]={0} AND [DOCNUM]={1}", _
