@@ -204,8 +204,10 @@ New DataItemFieldDefinition("ID", MELRETIXDataItemBase.ItemDataTypes.dtInteger, 
                 ' need to revise
                 FreeObject(m_Nominal)
                 FreeObject(m_Account)
+                FreeObject(m_Commitment)
             Case FieldIndices.ciAccount, FieldIndices.ciLedger, FieldIndices.ciAccountId
                 FreeObject(m_Account)
+                FreeObject(m_Commitment)
         End Select
     End Sub
 
