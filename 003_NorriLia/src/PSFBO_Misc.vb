@@ -1551,7 +1551,8 @@ Public Class PSFBO_Misc
             ' if item not modified means already up-to-date
             If Not dataItem.Modified Then
 
-                Return StatusUpdateResult.OK
+                result = StatusUpdateResult.OK
+                Return result
             End If
 
             ' check update access
