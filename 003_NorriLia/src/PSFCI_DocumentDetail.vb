@@ -603,10 +603,8 @@ End Enum
                 If (Me.TheCurrentState = DataStates.PSFDS_NEW) OrElse (Me.TheAppMode = MELRETIXNetSystem.AppModes.APPMODE_ACC) Then
                     Me.m_NomSplits.Key = "1=0"
                 Else
-                    ' LoadData(0) asks for ID, whose group is 0, so it runs query 1 (which holds
-                    ' DOCTYPE, DOCNUM and REFNO) unless the state has already been tested. Index 4
-                    ' is ciRefNo.
-                    If Not Me.FieldHasValue(4) Then LoadData(0)
+                    ' LoadData(ciRefNo) runs query 1, which holds DOCTYPE, DOCNUM and REFNO.
+                    If Not Me.FieldHasValue(4) Then LoadData(FieldIndices.ciRefNo)
                     ' Splits belong to the line through its document type, number and reference,
                     ' not its ID. For example, DOCNUM 12 and REFNO 345 give "... AND [DOCNUM]=12
                     ' AND [REFNO]=345", with DOCTYPE passed through CUtils.QuoteForSQL.
@@ -637,7 +635,7 @@ End Enum
                 If (Not Me.IsDataExisting) Then
                     Me.m_Commitments.Key = "1=0"
                 Else
-                    If Not Me.FieldHasValue(4) Then LoadData(0)
+                    If Not Me.FieldHasValue(4) Then LoadData(FieldIndices.ciRefNo)
                     Me.m_Commitments.Key = String.Format("[DOCTYPE]={0} AND [DOCNUM]={1} AND [REFNO]={2}", _
                                                          CUtils.QuoteForSQL(Me.FieldValueAsString(FieldIndices.ciDocType)), _
                                                          Me.FieldValueAsInteger(FieldIndices.ciDocNum), _
