@@ -154,7 +154,6 @@ Partial Public Class PSFBO_Documents
         Return success
     End Function
 
-    'START MOD PSFNB-233
     Private Sub AddCommitmentSQL(ByVal sql As MelretixSqlHelper,
                                  ByVal detailLine As IPSFNetDataItem,
                                  ByVal split As IPSFNetDataItem,
@@ -167,7 +166,6 @@ Partial Public Class PSFBO_Documents
             'No details or already deleted, nothing to do.
             Return
         End If
-        'START MOD DIST-5796 Issue 4
         'Is this a linked split, in which case, is it from this database?
         Dim dbId As Integer = DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciDbId)
         ' A negative LinkedDbId means the split is not linked. A split linked from another
@@ -176,19 +174,16 @@ Partial Public Class PSFBO_Documents
             'This is a linked split from a different database, get out
             Return
         End If
-        'END MOD DIST-5796 Issue 4
         'Calculate the value
         Dim valueOfSplit As Decimal = GetValueOfSplit(detailLine, split)
 
         Dim linkedActual As Decimal
 
-        'START MOD PSFNB-232
         If detailLine.AssocList(DataTypes.PSFDT_NOMSPLIT).Count > 1 Then
             linkedActual = GetLinkedActualValue(detailLine, DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciNominalId))
         Else
             linkedActual = GetLinkedActualValue(detailLine, Integer.MinValue)
         End If
-        'END MOD PSFNB-232
 
         If linkedActual <> 0 Then
             'Reduce the commitment amount! E.g, user has done a Goods Receipt (Actual value) that reduces the Outstanding Value.
@@ -246,8 +241,6 @@ Partial Public Class PSFBO_Documents
         For Each refTo As IPSFNetDataItem In startingDetailLine.AssocList(DataTypes.PSFDT_DOCDETAIL)
             Dim docType As String = DataValueAsStr(refTo, PSFCI_DocumentDetail.FieldIndices.ciDocType)
             If docType = "INV" Then
-                'START MOD PSFNB-232
-                'START MOD PSFNB-233
                 'Get the Actual for the split being reduced
                 If nominalId = Integer.MinValue Then
                     'Maybe being called the pre-PSFNB-233 way, just do the whole value
@@ -259,8 +252,6 @@ Partial Public Class PSFBO_Documents
                         If DataValueAsInt(spl, 12) = nominalId Then returnValue += GetValueOfSplit(refTo, spl)
                     Next
                 End If
-                'END MOD PSFNB-233
-                'END MOD PSFNB-232
             Else
                 returnValue += GetLinkedActualValue(refTo, nominalId)
             End If
@@ -297,16 +288,14 @@ Partial Public Class PSFBO_Documents
     ''' <summary>
     ''' Adds a DELETE for the commitment of one split. It adds nothing for a missing helper or
     ''' split, for a split linked from another database, or when the split's commitment item
-    ''' state is not 0.
+    ''' state is not OK.
     ''' </summary>
     Private Shared Sub AddSqlToDeleteNomSplitCommitment(ByVal sql As MelretixSqlHelper, ByVal split As IPSFNetDataItem)
         If sql Is Nothing OrElse split Is Nothing Then Return
-        'START MOD DIST-5796 Issue 4 revert
         'Is this a linked split from a different database, in which case, don't delete the commitment. It's our own we want to remove, if it's still ours to delete!
         Dim dbId As Integer = DataValueAsInt(split, PSFCI_NominalSplit.FieldIndices.ciDbId, -1)
         If dbId >= 0 AndAlso dbId <> ContextUtilities.Session.ActiveDatabaseId Then Return
-        'START MOD DIST-5796 Issue 4 revert
-        If CInt(split.AssocItem(DataTypes.PSFDT_COMMITMENT).State) = 0 Then 'START MOD DIST-8972
+        If split.AssocItem(DataTypes.PSFDT_COMMITMENT).State = DataStates.PSFDS_OK Then
             sql.AddStatement(MelretixSqlHelper.TypeOfStatement.DeleteStatement)
             sql.AddTable("[M_COMMITMENTS]")
             ' The original DOCTYPE, REFNO and NominalId are used, so the stored row is still
