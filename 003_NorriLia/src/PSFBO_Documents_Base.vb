@@ -566,9 +566,9 @@ Partial Public Class PSFBO_Documents_Base
                 psh.NoParameters = True
                 psh.BuildUnion = True
 
-                Dim supplierSplAccLdgr As String = String.Empty
-                Dim supplierSplAccRef As String = String.Empty
-                Dim suppAccount As String = GetLocationAccount(True, supplierLocationCode, supplierSplAccLdgr, supplierSplAccRef)
+                Dim supplierNominal As String = String.Empty
+                Dim supplierLedger As String = String.Empty
+                Dim suppAccount As String = GetLocationAccount(True, supplierLocationCode, supplierNominal, supplierLedger)
 
                 psh.AddStatement()
                 psh.AddTable("[DP_DETAILS]", "[DT]")
@@ -619,7 +619,7 @@ Partial Public Class PSFBO_Documents_Base
                 Dim spaSuppOrSppAccountUnitOnSupp As String =
                     String.Format(
                         "([DT].[ACCOUNT]={0} OR ([DT].[ACCOUNT] IS NULL AND EXISTS(SELECT * FROM [{1}]..[DP_STOCKITEM] [DP_STOCKITEM] WITH (NOLOCK) WHERE [STOCKTYPE]=[DT].[STOCKTYPE] AND ([DT].[STOCKITEM] IS NULL OR [STOCKITEM]=[DT].[STOCKITEM]) AND [LEDGER]={2} AND [ACCOUNT]={3})))",
-                        psh.AddParameter(supplierLocationCode), Session.ActiveDatabase, psh.AddParameter(supplierSplAccRef),
+                        psh.AddParameter(supplierLocationCode), Session.ActiveDatabase, psh.AddParameter(supplierLedger),
                         psh.AddParameter(suppAccount))
                 psh.AddStatementPredicate(spaSuppOrSppAccountUnitOnSupp)
 
