@@ -345,7 +345,7 @@ Public Class PSFCL_InterimDocuments
                     End If
                     Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using dr As IDalDataReader = dal.GetReader(sqlHelper)
-                            MarkListAsBeingLoaded()
+                            MarkListAsLoaded()
                             While dr.HasRows AndAlso dr.Read
                                 Dim newLine As DataListItem = AddNewItemToList()
                                 newLine.KeyData(CInt(PSFCI_InterimDocument.FieldIndices.ciId)) = dr.GetValue(0)
@@ -371,7 +371,7 @@ Public Class PSFCL_InterimDocuments
             Catch ex As Exception
                 CUtils.TraceException(ex)
             End Try
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
         End If
     End Sub
 

@@ -290,7 +290,7 @@ Public Class PSFCL_KeylistFolders
                     End If
                     Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using dr As IDalDataReader = dal.GetReader(sqlHelper)
-                            MarkListAsBeingLoaded()
+                            MarkListAsLoaded()
                             While dr.HasRows AndAlso dr.Read
                                 Dim newLine As DataListItem = AddNewItemToList()
                                 newLine.KeyData(CInt(PSFCI_KeylistFolder.FieldIndices.ciId)) = dr.GetValue(0)
@@ -305,7 +305,7 @@ Public Class PSFCL_KeylistFolders
             Catch ex As Exception
                 CUtils.TraceException(ex)
             End Try
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
         End If
     End Sub
 

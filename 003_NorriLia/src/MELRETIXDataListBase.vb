@@ -114,7 +114,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
     ''' Mark the list as loaded
     ''' </summary>
     ''' <remarks></remarks>
-    Protected Sub MarkListAsBeingLoaded()
+    Protected Sub MarkListAsLoaded()
         _listLoaded = True
     End Sub
 
@@ -174,7 +174,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
             If _key = EMPTY_DATALIST Then
 
                 SetListSizeToZero()
-                MarkListAsBeingLoaded()
+                MarkListAsLoaded()
 
             Else
 
@@ -1294,7 +1294,7 @@ Partial Public MustInherit Class MELRETIXDataListBase
             _key = CUtils.GetCDataFromXmlElement(DirectCast(xmlDocElement.SelectSingleNode("KEY"), Xml.XmlElement))
             _order = CUtils.GetCDataFromXmlElement(DirectCast(xmlDocElement.SelectSingleNode("ORDER"), Xml.XmlElement))
 
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
             _deserialising = True
 
             'Get the child item nodes and add data to the collection object for each item

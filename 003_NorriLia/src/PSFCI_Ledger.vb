@@ -516,7 +516,7 @@ Public Class PSFCL_Ledgers
                      ' Create a data connection to load the data
                      Using thisMelretixDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                          Using ThisReader As IDalDataReader = thisMelretixDal.GetReader(Sql)
-                             MarkListAsBeingLoaded()
+                             MarkListAsLoaded()
                              While ThisReader.HasRows AndAlso ThisReader.Read()
 
                                  Dim item As DataListItem = AddNewItemToList()
@@ -550,7 +550,7 @@ Public Class PSFCL_Ledgers
 
              ' This runs even after a failed query, so the list is marked as loaded in either
              ' case.
-             MarkListAsBeingLoaded()
+             MarkListAsLoaded()
 
          End If
 

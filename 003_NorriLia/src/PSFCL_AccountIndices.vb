@@ -65,7 +65,7 @@ Public Class PSFCL_AccountIndices
 
                 Using Dx As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using Sr As IDalDataReader = Dx.GetReader(Sh)
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
                         ' HasRows is checked first so Read is not called on an empty result.
                         While Sr.HasRows AndAlso Sr.Read
                             Dim DLI As DataListItem = AddNewItemToList()
@@ -86,7 +86,7 @@ Public Class PSFCL_AccountIndices
             ' rows read before the failure.
             CUtils.TraceException(ex)
         End Try
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     Protected Overrides Function CreateListItem(ByVal index As Integer) As IPSFNetDataItem

@@ -79,7 +79,7 @@ Public Class PSFCL_AccountTerms
         Using nd As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
           Using dr As IDalDataReader = nd.GetReader(sql)
 
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
 
             ' put values into temp data item
             While dr.HasRows AndAlso dr.Read()
@@ -114,7 +114,7 @@ Public Class PSFCL_AccountTerms
 
     ' This runs after success, failure or no rows, so a failed load is not retried on the next
     ' call.
-    MarkListAsBeingLoaded()
+    MarkListAsLoaded()
   End Sub
 
   ''' <summary>

@@ -47,7 +47,7 @@ Public Class PSFCL_AccountTurnovers
                 If PreCache Then sqlh.AddField("[TURNOVER],[ACCCURRENCY],[USERVALUE]")
                 Using dl As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using rdr As IDalDataReader = dl.GetReader(sqlh)
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
                         Do While rdr.HasRows AndAlso rdr.Read
                             Dim i As DataListItem = AddNewItemToList()
                             i.KeyData(0) = rdr.GetValue(0)
@@ -69,7 +69,7 @@ Public Class PSFCL_AccountTurnovers
 
         ' This is reached even when the query throws, so a failed load still marks the list,
         ' holding whatever rows were read before the error.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     '=============

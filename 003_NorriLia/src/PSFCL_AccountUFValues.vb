@@ -59,7 +59,7 @@ Public Class PSFCL_AccountUFValues
                 End If
                 Using dl As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using rdr As IDalDataReader = dl.GetReader(sqlh)
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
                         Do While rdr.HasRows AndAlso rdr.Read()
                             Dim l As DataListItem = AddNewItemToList()
                             l.KeyData(0) = rdr.GetValue(0) ' Account ID
@@ -75,7 +75,7 @@ Public Class PSFCL_AccountUFValues
         End Try
 
         ' Reached even after a failed query, so the list is marked whatever happened above.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
 
     End Sub
 

@@ -102,7 +102,7 @@ Public Class PSFCL_Accounts
         Using nd As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
           Using dr As IDalDataReader = nd.GetReader(sql)
 
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
 
             ' put values into temp data item
             While dr.HasRows AndAlso dr.Read()
@@ -140,7 +140,7 @@ Public Class PSFCL_Accounts
 
     ' This runs whether the query succeeded, failed or returned no rows, so the list stays
     ' marked and the next call returns at the first check.
-    MarkListAsBeingLoaded()
+    MarkListAsLoaded()
   End Sub
 
   ''' <summary>

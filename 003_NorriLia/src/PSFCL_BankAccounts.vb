@@ -59,7 +59,7 @@ Public Class PSFCL_BankAccounts
 
 					Using dal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
 						Using DataRdr = dal.GetReader(sql)
-							MarkListAsBeingLoaded()
+							MarkListAsLoaded()
 
 							While ((DataRdr.HasRows = True) AndAlso (DataRdr.Read() = True))
 
@@ -98,7 +98,7 @@ Public Class PSFCL_BankAccounts
 
 			' The list is marked as loaded even after an exception, so a failed load is not
 			' retried and keeps only the rows read before the failure.
-			MarkListAsBeingLoaded()
+			MarkListAsLoaded()
 		End If
 	End Sub
 

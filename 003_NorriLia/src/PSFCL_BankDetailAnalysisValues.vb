@@ -21,7 +21,7 @@ Public Class PSFCL_BankDetailAnalysisValues
 			' line with the item's behaviour.
 			If TheAppMode <> 0 Then
 				SetListSizeToZero()
-				MarkListAsBeingLoaded()
+				MarkListAsLoaded()
 				Exit Sub
 			End If
 
@@ -53,7 +53,7 @@ Public Class PSFCL_BankDetailAnalysisValues
 
 					Using dal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
 						Using DataRdr = dal.GetReader(sql)
-							MarkListAsBeingLoaded()
+							MarkListAsLoaded()
 
 							While ((DataRdr.HasRows = True) AndAlso (DataRdr.Read() = True))
 
@@ -75,7 +75,7 @@ Public Class PSFCL_BankDetailAnalysisValues
 
 			' The list is marked as loaded even after an exception, so a failed load is not
 			' retried.
-			MarkListAsBeingLoaded()
+			MarkListAsLoaded()
 		End If
 	End Sub
 

@@ -52,7 +52,7 @@ Public Class PSFCL_BankDetails
 
 					Using dal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
 						Using DataRdr = dal.GetReader(sql)
-							MarkListAsBeingLoaded()
+							MarkListAsLoaded()
 
 							While ((DataRdr.HasRows = True) AndAlso (DataRdr.Read() = True))
 
@@ -98,7 +98,7 @@ Public Class PSFCL_BankDetails
 
 			' The list is marked as loaded even after an exception, so a failed load is not
 			' retried.
-			MarkListAsBeingLoaded()
+			MarkListAsLoaded()
 		End If
 	End Sub
 

@@ -60,7 +60,7 @@ Public Class PSFCL_BankSheets
                 Using TheMELRETIXDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using TheCursor = TheMELRETIXDal.GetReader(SqlBuilder)
 
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
 
                         Do While TheCursor.HasRows AndAlso TheCursor.Read()
                             With AddNewItemToList()
@@ -78,7 +78,7 @@ Public Class PSFCL_BankSheets
 
         ' This also runs after an exception, so the list counts as loaded even when the query
         ' failed.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
 
     End Sub
 

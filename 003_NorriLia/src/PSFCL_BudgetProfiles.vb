@@ -62,7 +62,7 @@ Public Class PSFCL_BudgetProfiles
                 Using TheMELRETIXDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using TheCursor = TheMELRETIXDal.GetReader(SqlBuilder)
 
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
 
                         Do While TheCursor.HasRows AndAlso TheCursor.Read()
                             ' Only the key is set here. The other fields are filled in only
@@ -87,7 +87,7 @@ Public Class PSFCL_BudgetProfiles
         End Try
 
         ' This also runs after an exception, so a failed load is not retried.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
 
     End Sub
 

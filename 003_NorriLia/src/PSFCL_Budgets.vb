@@ -66,7 +66,7 @@ Public Class PSFCL_Budgets
                 Using TheMELRETIXDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using TheCursor = TheMELRETIXDal.GetReader(SqlBuilder)
 
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
 
                         Do While TheCursor.HasRows AndAlso TheCursor.Read()
                             With AddNewItemToList()
@@ -92,7 +92,7 @@ Public Class PSFCL_Budgets
         End Try
 
         ' This also runs after an exception, so a failed load is not retried.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
 
     End Sub
 

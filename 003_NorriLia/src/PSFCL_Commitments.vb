@@ -64,7 +64,7 @@ Public Class PSFCL_Commitments
 
                         Using rdr As IDalDataReader = dal.GetReader(sql)
 
-                            MarkListAsBeingLoaded()
+                            MarkListAsLoaded()
 
                             ' HasRows ends the loop at once on an empty result.
                             Do While rdr.HasRows AndAlso rdr.Read()
@@ -98,7 +98,7 @@ Public Class PSFCL_Commitments
             End Try
 
             ' This runs whether or not the load threw.
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
 
         End Sub
 

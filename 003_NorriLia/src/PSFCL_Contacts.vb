@@ -63,7 +63,7 @@ Public Class PSFCL_Contacts
 
                     Using rdr As IDalDataReader = dal.GetReader(sql)
 
-                    MarkListAsBeingLoaded()
+                    MarkListAsLoaded()
 
                     Do While (rdr.HasRows AndAlso (rdr.Read()))
 
@@ -92,7 +92,7 @@ Public Class PSFCL_Contacts
         End Try
 
 
-		MarkListAsBeingLoaded()
+		MarkListAsLoaded()
 
 	End Sub
 

@@ -72,7 +72,7 @@ Public Class PSFCL_Currencies
                     Using myDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using dr As IDalDataReader = myDal.GetReader(mySqlHelper)
 
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             Do While dr.HasRows AndAlso dr.Read
                                 dl = Me.AddNewItemToList()
                                 Dim myDataItem As IPSFNetDataItem
@@ -110,7 +110,7 @@ Public Class PSFCL_Currencies
 
             ' The list is marked as loaded even after a failed query, so it is not retried until
             ' it is reset.
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
 
         End If
 

@@ -74,7 +74,7 @@ Public Class PSFCL_CurrencyRates
                     Using myDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using dr As IDalDataReader = myDal.GetReader(mySqlHelper)
 
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             Do While dr.HasRows AndAlso dr.Read
                                 dl = Me.AddNewItemToList()
                                 Dim myDataItem As IPSFNetDataItem
@@ -108,7 +108,7 @@ Public Class PSFCL_CurrencyRates
             End Try
 
             ' The list is marked as loaded even after a failed query, so it is not retried.
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
 
         End If
 

@@ -26,7 +26,7 @@ Public Class PSFCL_DAUserfieldValue
                 ' The list is marked as loaded while empty, so no query ever runs outside accounting or
                 ' PURCH mode.
                 Me.SetListSizeToZero()
-                Me.MarkListAsBeingLoaded()
+                Me.MarkListAsLoaded()
                 Return
             End If
 
@@ -71,7 +71,7 @@ Public Class PSFCL_DAUserfieldValue
                     Using myDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using dr As IDalDataReader = myDal.GetReader(mySqlHelper)
 
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             Do While dr.HasRows AndAlso dr.Read
                                 dl = Me.AddNewItemToList()
                                 ' All four columns are always read, because this list has no
@@ -95,7 +95,7 @@ Public Class PSFCL_DAUserfieldValue
             End Try
 
             ' The list is marked as loaded even after a failed query, so it is not retried.
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
 
         End If
 

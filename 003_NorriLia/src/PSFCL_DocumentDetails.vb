@@ -56,7 +56,7 @@ Public Class PSFCL_DocumentDetails
                     Using lDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(Me.TheSession.DbConnectionString)
                         'populate the list
                         Using lRdr As IDalDataReader = lDal.GetReader(lSql)
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             ' With no rows, the loop exits before any item is added, so the list
                             ' stays empty.
                             Do While lRdr.HasRows AndAlso lRdr.Read
@@ -138,7 +138,7 @@ Public Class PSFCL_DocumentDetails
                 ' and is still marked as loaded.
                 CUtils.TraceException(ex)
             End Try
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
         End If
     End Sub
 

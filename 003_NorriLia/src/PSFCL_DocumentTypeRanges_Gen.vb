@@ -34,7 +34,7 @@ Imports System.Runtime.InteropServices
                     End If
                     Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using reader As IDalDataReader = dal.GetReader(sql)
-                            MarkListAsBeingLoaded()
+                            MarkListAsLoaded()
                             While reader.HasRows AndAlso reader.Read()
                                 Dim listItem As DataListItem = AddNewItemToList()
                                 listItem(PSFCI_DocumentTypeRange.FieldIndices.ciId) = reader.GetValue(0)
@@ -54,7 +54,7 @@ Imports System.Runtime.InteropServices
                 ' afterwards.
                 CUtils.TraceException(ex)
             End Try
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
         End If
     End Sub
 

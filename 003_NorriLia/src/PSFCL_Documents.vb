@@ -70,7 +70,7 @@ Public Class PSFCL_Documents
                     End If
                     Using melretixDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using dr As IDalDataReader = melretixDal.GetReader(listSql)
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             While dr.HasRows AndAlso dr.Read
                                 Dim newItem As DataListItem = Me.AddNewItemToList()
                                 newItem(0) = dr.GetValue(0)
@@ -116,7 +116,7 @@ Public Class PSFCL_Documents
             End Try
 
             ' Have completed the loading of data for this list
-            Call Me.MarkListAsBeingLoaded()
+            Call Me.MarkListAsLoaded()
         End If
     End Sub
 

@@ -77,7 +77,7 @@ Imports System.Numerics
           Using theReader = melretixDal.GetReader(hlp)
 
 
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
 
 
             Do While theReader.HasRows AndAlso theReader.Read()
@@ -122,7 +122,7 @@ Imports System.Numerics
     End Try
 
     ' This is reached even after an exception, so a failed read still marks the list.
-    MarkListAsBeingLoaded()
+    MarkListAsLoaded()
 
 
   End Sub

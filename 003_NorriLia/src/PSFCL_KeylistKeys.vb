@@ -39,7 +39,7 @@ Imports MELRETIXNetDal
                 If PreCache Then LoadDataCommand.AddField("[TITLE],[KEYLISTNUMBER],[KEYLISTVALUE],[KEYLISTTEXT]")
                 Using TheConnection As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using TheList As IDalDataReader = TheConnection.GetReader(LoadDataCommand)
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
                         While (TheList.HasRows) AndAlso (TheList.Read)
                             'Create a new DataListItem
                             Dim listItem As DataListItem = AddNewItemToList()
@@ -66,7 +66,7 @@ Imports MELRETIXNetDal
         End Try
         ' This also runs after a failed query, so the list is marked whether or not any rows were
         ' read.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     ''' <summary>

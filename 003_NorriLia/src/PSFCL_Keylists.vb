@@ -34,7 +34,7 @@ Imports MELRETIXNetDal
                 End If
                 Using TheConnection As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using TheList As IDalDataReader = TheConnection.GetReader(LoadDataCommand)
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
                         While (TheList.HasRows) AndAlso (TheList.Read)
                             'Create a new DataListItem
                             Dim listItem As DataListItem = AddNewItemToList()
@@ -50,7 +50,7 @@ Imports MELRETIXNetDal
             CUtils.TraceException(ex)
         End Try
         ' This also runs after a failed query, so the list is marked either way.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     Protected Overrides Function CreateListItem(index As Integer) As IPSFNetDataItem

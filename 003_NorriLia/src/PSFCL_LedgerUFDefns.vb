@@ -82,7 +82,7 @@ Public Class PSFCL_LedgerUFDefns
 
                         Using dataReader As IDalDataReader = dal.GetReader(helper)
 
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
 
                             ' An empty result leaves the list with zero items. It is still marked
                             ' as loaded below.
@@ -128,7 +128,7 @@ Public Class PSFCL_LedgerUFDefns
 
             ' IMPORTANT : ensure that the list is marked as loaded, otherwise it will be
             '             reloaded every time you request the first item
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
 
         End If
 

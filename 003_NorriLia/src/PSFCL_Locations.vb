@@ -85,7 +85,7 @@ Public Class PSFCL_Locations
 
                         Using dataReader As IDalDataReader = dal.GetReader(helper)
 
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
 
                             Do While (dataReader.HasRows AndAlso dataReader.Read())
 
@@ -141,7 +141,7 @@ Public Class PSFCL_Locations
 
             ' IMPORTANT : ensure that the list is marked as loaded, otherwise it will be
             '             reloaded every time you request the first item
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
 
         End If
 

@@ -86,7 +86,7 @@ Public Class PSFCL_NominalAnalyses
 
                         Using dataReader As IDalDataReader = dal.GetReader(helper)
 
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
 
                             Do While (dataReader.HasRows AndAlso dataReader.Read())
 
@@ -140,7 +140,7 @@ Public Class PSFCL_NominalAnalyses
 
             ' IMPORTANT : ensure that the list is marked as loaded, otherwise it will be
             '             reloaded every time you request the first item
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
 
         End If
 

@@ -47,7 +47,7 @@ Public Class PSFCL_NominalIndices
 
                 Using conn As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using dr As IDalDataReader = conn.GetReader(SqlHelper)
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
                         While dr.HasRows AndAlso dr.Read
                             Dim listItem As DataListItem = AddNewItemToList()
                             listItem(0) = dr.GetValue(0)
@@ -66,7 +66,7 @@ Public Class PSFCL_NominalIndices
         End Try
         ' This is reached after an exception too, so a failed load is marked the same way as a
         ' completed one.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
     Protected Overrides Function CreateListItem(index As Integer) As IPSFNetDataItem
         Dim DataItem As IPSFNetDataItem = New PSFCI_NominalIndex()

@@ -46,7 +46,7 @@ Public Class PSFCL_NominalSplits
                     End If
                     Using theDal = MELRETIXNetDal.CreateInstance(Me.TheSession.DbConnectionString)
                         Using dataReader = theDal.GetReader(sqlHelper)
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             Do While dataReader.HasRows AndAlso dataReader.Read()
                                 Dim newItem As DataListItem = Me.AddNewItemToList()
                                 newItem(0) = dataReader.GetValue(0)
@@ -77,7 +77,7 @@ Public Class PSFCL_NominalSplits
                 TraceException(ex)
             End Try
             ' This also runs after the Catch, so a failed query still ends with the list marked.
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
         End If
     End Sub
 

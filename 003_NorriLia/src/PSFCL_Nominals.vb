@@ -45,7 +45,7 @@ Public Class PSFCL_Nominals
                     End If
                     Using theDal = MELRETIXNetDal.CreateInstance(Me.TheSession.DbConnectionString)
                         Using dataReader = theDal.GetReader(sqlHelper)
-                            Me.MarkListAsBeingLoaded()
+                            Me.MarkListAsLoaded()
                             Do While dataReader.HasRows AndAlso dataReader.Read()
                                 Dim newItem = Me.AddNewItemToList()
                                 newItem(0) = dataReader.GetValue(0)
@@ -70,7 +70,7 @@ Public Class PSFCL_Nominals
             Catch ex As Exception
                 TraceException(ex)
             End Try
-            Me.MarkListAsBeingLoaded()
+            Me.MarkListAsLoaded()
         End If
     End Sub
 

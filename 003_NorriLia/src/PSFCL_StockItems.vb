@@ -31,7 +31,7 @@ Imports MELRETIXLicenceClient.LicenceKeyData
         If TheAppMode = 0 Then
             ' With no database the list is left empty and marked loaded without a query.
             SetListSizeToZero()
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
             Exit Sub
         End If
         Try
@@ -65,7 +65,7 @@ Imports MELRETIXLicenceClient.LicenceKeyData
                 End If
                 Using cn As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString),
                     dr As IDalDataReader = cn.GetReader(sh)
-                    MarkListAsBeingLoaded()
+                    MarkListAsLoaded()
                     Do While dr.HasRows() AndAlso dr.Read
                         'First add the key values
                         With AddNewItemToList()
@@ -102,7 +102,7 @@ Imports MELRETIXLicenceClient.LicenceKeyData
             ' below.
             CUtils.TraceException(ex)
         End Try
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     ''' <summary>

@@ -30,7 +30,7 @@
             '*** No app-mode ***
             '*** ===========  ***
             SetListSizeToZero()
-            MarkListAsBeingLoaded()
+            MarkListAsLoaded()
             Exit Sub
         End If
 
@@ -78,7 +78,7 @@
                 Using TheNetDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using MyReader As IDalDataReader = TheNetDal.GetReader(SqlStmt)
 
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
 
                         '*** [WARNING] Code sensitive to field order ***
                         '***                      ====               ***
@@ -110,7 +110,7 @@
         End Try
         ' The list is marked as loaded even when the query threw, so it keeps whatever rows
         ' were read before the exception.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     Protected Overrides Function CreateListItem(index As Integer) As IPSFNetDataItem

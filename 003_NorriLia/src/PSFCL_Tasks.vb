@@ -62,7 +62,7 @@
                 Using TheNetDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                     Using MyReader As IDalDataReader = TheNetDal.GetReader(SqlStmt)
 
-                        MarkListAsBeingLoaded()
+                        MarkListAsLoaded()
 
                         '*** [WARNING] Code sensitive to field order ***
                         '***                      ====               ***
@@ -87,7 +87,7 @@
         End Try
         ' The list is marked as loaded even if the query threw, so it keeps the rows read
         ' before the exception.
-        MarkListAsBeingLoaded()
+        MarkListAsLoaded()
     End Sub
 
     Protected Overrides Function CreateListItem(index As Integer) As IPSFNetDataItem

@@ -428,7 +428,7 @@ Public Class PSFCL_UserFieldDefinitions
 
           Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
             Using dr As IDalDataReader = dal.GetReader(sql)
-              MarkListAsBeingLoaded()
+              MarkListAsLoaded()
 
               While dr.HasRows AndAlso dr.Read()
                 Dim listItem As DataListItem = AddNewItemToList()
@@ -459,7 +459,7 @@ Public Class PSFCL_UserFieldDefinitions
       End Try
 
       ' Indicate the list has been loaded
-      MarkListAsBeingLoaded()
+      MarkListAsLoaded()
 
     End If
 

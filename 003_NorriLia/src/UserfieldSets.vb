@@ -407,7 +407,7 @@ Public Class PSFCL_UserfieldSet
 
           Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
             Using dr As IDalDataReader = dal.GetReader(sql)
-              MarkListAsBeingLoaded()
+              MarkListAsLoaded()
 
               While dr.HasRows AndAlso dr.Read()
                 Dim listItem As DataListItem = AddNewItemToList()
@@ -429,7 +429,7 @@ Public Class PSFCL_UserfieldSet
       End Try
 
       ' Indicate the list has been loaded
-      MarkListAsBeingLoaded()
+      MarkListAsLoaded()
 
     End If
 
@@ -849,7 +849,7 @@ Public Class PSFCL_UserfieldSetEntry
 
           Using dal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
             Using dr As IDalDataReader = dal.GetReader(sql)
-              MarkListAsBeingLoaded()
+              MarkListAsLoaded()
 
               While dr.HasRows AndAlso dr.Read()
                 Dim listItem As DataListItem = AddNewItemToList()
@@ -874,7 +874,7 @@ Public Class PSFCL_UserfieldSetEntry
       End Try
 
       ' Indicate the list has been loaded
-      MarkListAsBeingLoaded()
+      MarkListAsLoaded()
 
     End If
 

@@ -541,7 +541,7 @@ Public Class PSFCL_DocumentTypes
                     Using TheDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using rs As IDalDataReader = TheDal.GetReader(h)
 
-                            MarkListAsBeingLoaded()
+                            MarkListAsLoaded()
                             Do While rs.HasRows
                                 If Not rs.Read Then
                                     Exit Do
@@ -582,7 +582,7 @@ Public Class PSFCL_DocumentTypes
                 Call CUtils.TraceException(ex)
             End Try
 
-            Call MarkListAsBeingLoaded()
+            Call MarkListAsLoaded()
         End If
     End Sub
     Protected Overrides Function CreateListItem(ByVal index As Integer) As IPSFNetDataItem
@@ -801,7 +801,7 @@ Public Class PSFCL_IndexValues
                     Using TheDal As IPSFNetDal = MELRETIXNetDal.CreateInstance(TheSession.DbConnectionString)
                         Using rs As IDalDataReader = TheDal.GetReader(h)
 
-                            MarkListAsBeingLoaded()
+                            MarkListAsLoaded()
                             Do While rs.HasRows
                                 If Not rs.Read Then
                                     Exit Do
@@ -824,7 +824,7 @@ Public Class PSFCL_IndexValues
                 Call CUtils.TraceException(ex)
             End Try
 
-            Call MarkListAsBeingLoaded()
+            Call MarkListAsLoaded()
         End If
     End Sub
     Protected Overrides Function CreateListItem(ByVal index As Integer) As IPSFNetDataItem

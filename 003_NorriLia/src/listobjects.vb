@@ -334,7 +334,7 @@ Public Class PSFCL_Periods
                         Using Rdr = DB.GetReader(SQL)
 
                             ' Mark list as loaded (avoids recursive call!)
-                            .MarkListAsBeingLoaded()
+                            .MarkListAsLoaded()
 
                             ' Add one item to the list for each line read
                             While Rdr.HasRows AndAlso Rdr.Read
@@ -382,7 +382,7 @@ Public Class PSFCL_Periods
             End Try
 
             ' Mark list as loaded
-            .MarkListAsBeingLoaded()
+            .MarkListAsLoaded()
 
         End With
     End Sub
@@ -704,7 +704,7 @@ Public Class PSFCL_RecurringDocuments
             If TheAppMode <> MELRETIXNetSystem.AppModes.APPMODE_DIST Then
                 ' Object spawned causes too many problems in Report/Sales, REP4SG etc.
                 .SetListSizeToZero()
-                .MarkListAsBeingLoaded()
+                .MarkListAsLoaded()
                 Exit Sub
             End If
 
@@ -762,7 +762,7 @@ Public Class PSFCL_RecurringDocuments
 
                         Using Rdr = DB.GetReader(SQL)
 
-                            .MarkListAsBeingLoaded()
+                            .MarkListAsLoaded()
 
                             While Rdr.HasRows AndAlso Rdr.Read
 
@@ -817,7 +817,7 @@ Public Class PSFCL_RecurringDocuments
 
             ' This runs even after a failed read, so ListHasBeenLoaded blocks any retry until the
             ' list is reset.
-            .MarkListAsBeingLoaded()
+            .MarkListAsLoaded()
 
         End With
     End Sub
