@@ -64,7 +64,7 @@ Inherits MELRETIXDataItemBase
                                               FieldIndices.ciId,                    '' Load with row
                                               True,                                 '' Read only
                                               0,                                    '' Length
-                                              True, True)                           '' Never save, key field
+                                              True, True)                           '' Never hidden, not in templates
 
 
     ' Like ID, TITLE is never saved. Unlike ID it is writable, and SetKeyFromData uses it as the
@@ -76,7 +76,7 @@ Inherits MELRETIXDataItemBase
                                             1,                          '' Load with row
                                             False,                      '' Read only
                                             40,                         '' Length
-                                            True, False)                '' Never save, not key field
+                                            True, False)                '' Never hidden, in templates
 
     ' TYPE is read-only here. Its lookup names DATA_TYPE, which is the column the list query reads
     ' into position 2.

@@ -56,7 +56,7 @@ Inherits MELRETIXDataItemBase
                                               0,                                    '' Load with row
                                               True,                                 '' Read only
                                               0,                                    '' Length
-                                              True, True)                           '' Never save, key field
+                                              True, True)                           '' Never hidden, not in templates
 
 
     ' SET_NAME is a read-only key field like ID. SetKeyFromData falls back to it when no ID is
@@ -68,7 +68,7 @@ Inherits MELRETIXDataItemBase
                                             FieldIndices.ciSetName,     '' Load with row
                                             True,                       '' Read only
                                             -12,                        '' Length
-                                            True, True)                 '' Never save, key field
+                                            True, True)                 '' Never hidden, not in templates
 
     MyFieldDefinitions(FieldIndices.ciDescription) =
                 New DataItemFieldDefinition("DESCRIPTION",
@@ -77,7 +77,7 @@ Inherits MELRETIXDataItemBase
                                             1,                          '' Load with row
                                             False,                      '' Read only
                                             40,                         '' Length
-                                            True, False)                '' Never save, not key field
+                                            True, False)                '' Never hidden, in templates
 
   End Sub
 
@@ -553,7 +553,7 @@ Inherits MELRETIXDataItemBase
                                               0,                                    '' Load with row
                                               True,                                 '' Read only
                                               0,                                    '' Length
-                                              True, True)                           '' Never save, key field
+                                              True, True)                           '' Never hidden, not in templates
 
     ' SET_ID links the entry to its set. The set filters its entries list on this column.
     MyFieldDefinitions(FieldIndices.ciSetId) =
@@ -563,7 +563,7 @@ Inherits MELRETIXDataItemBase
                                             0,                          '' Load with row
                                             True,                       '' Read only
                                             0,                        '' Length
-                                            True, True)                 '' Never save, key field
+                                            True, True)                 '' Never hidden, not in templates
 
 
     ' USERFIELD_ID is read-only here. Changing it releases the cached definition in _OnValueSet.
@@ -574,7 +574,7 @@ Inherits MELRETIXDataItemBase
                                             0,                          '' Load with row
                                             True,                       '' Read only
                                             0,                        '' Length
-                                            True, False)                 '' Never save, not key field
+                                            True, False)                 '' Never hidden, in templates
     MyFieldDefinitions(FieldIndices.ciMandatory) =
                 New DataItemFieldDefinition("MANDATORY",
                                             ItemDataTypes.dtBoolean,     '' Data type
@@ -582,7 +582,7 @@ Inherits MELRETIXDataItemBase
                                             1,                          '' Load with row
                                             False,                       '' Read only
                                             0,                        '' Length
-                                            False, False)                 '' Save, not key field
+                                            False, False)                 '' May be hidden, in templates
     MyFieldDefinitions(FieldIndices.ciVisibility) =
                 New DataItemFieldDefinition("VISIBILITY",
                                             ItemDataTypes.dtInteger,     '' Data type
@@ -590,7 +590,7 @@ Inherits MELRETIXDataItemBase
                                             1,                          '' Load with row
                                             False,                       '' Read only
                                             0,                        '' Length
-                                            False, False)                 '' Save, not key field
+                                            False, False)                 '' May be hidden, in templates
 
   End Sub
 
