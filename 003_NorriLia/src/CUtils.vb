@@ -461,7 +461,7 @@ Public Module CUtils
         End If
         ' OrdinalIgnoreCase also accepts a lowercase n, so N'it''s' and n'it''s' both give it's.
         ' Text without matching quotes comes back unchanged, with doubled quotes left doubled.
-        If (value.StartsWith("N'", StringComparison.OrdinalIgnoreCase) AndAlso value.EndsWith("'", StringComparison.OrdinalIgnoreCase)) Then
+        If (value.Length >= 3 AndAlso value.StartsWith("N'", StringComparison.OrdinalIgnoreCase) AndAlso value.EndsWith("'", StringComparison.OrdinalIgnoreCase)) Then
             ' this is treated as a variant form of SQL 7's string requests - an improvised, undocumented, feature at this point
             Return value.Substring(2, value.Length - 3).Replace("''", "'")
         End If

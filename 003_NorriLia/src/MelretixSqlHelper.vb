@@ -1810,7 +1810,7 @@ Public Class MelretixSqlHelper
                                value.StartsWith("N'", StringComparison.Ordinal) Then
 
                 If value.Length <= 40 Then
-                    value = AddParameter(CUtils.UnquoteForSQL(If(value.StartsWith("N'", StringComparison.Ordinal), value.Substring(1), value)))
+                    value = AddParameter(CUtils.UnquoteForSQL(value))
                 End If
             End If
 
