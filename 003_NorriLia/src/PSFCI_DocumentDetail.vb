@@ -604,7 +604,7 @@ End Enum
                     Me.m_NomSplits.Key = "1=0"
                 Else
                     ' LoadData(ciRefNo) runs query 1, which holds DOCTYPE, DOCNUM and REFNO.
-                    If Not Me.FieldHasValue(4) Then LoadData(FieldIndices.ciRefNo)
+                    If Not Me.FieldHasValue(FieldIndices.ciRefNo) Then LoadData(FieldIndices.ciRefNo)
                     ' Splits belong to the line through its document type, number and reference,
                     ' not its ID. For example, DOCNUM 12 and REFNO 345 give "... AND [DOCNUM]=12
                     ' AND [REFNO]=345", with DOCTYPE passed through CUtils.QuoteForSQL.
@@ -635,7 +635,7 @@ End Enum
                 If (Not Me.IsDataExisting) Then
                     Me.m_Commitments.Key = "1=0"
                 Else
-                    If Not Me.FieldHasValue(4) Then LoadData(FieldIndices.ciRefNo)
+                    If Not Me.FieldHasValue(FieldIndices.ciRefNo) Then LoadData(FieldIndices.ciRefNo)
                     Me.m_Commitments.Key = String.Format("[DOCTYPE]={0} AND [DOCNUM]={1} AND [REFNO]={2}", _
                                                          CUtils.QuoteForSQL(Me.FieldValueAsString(FieldIndices.ciDocType)), _
                                                          Me.FieldValueAsInteger(FieldIndices.ciDocNum), _
