@@ -1273,11 +1273,14 @@ Public Class PSFBO_Accounts
                     End If
                 End If
             Next
+            ' A failure leaves the sheets as they were, so a later save writes them again.
+            If _result <> StatusUpdateResult.OK Then Return _result
 
             ' Set the states of the child items to okay
             For Each _statementSheet As IPSFNetDataItem In _statementSheetsList
-                ' Every modified sheet, deleted ones included, ends in the OK state. Together with
-                ' the list Reset that follows, this keeps a later save from writing them again.
+                ' After a successful save, every modified sheet, deleted ones included, ends in the
+                ' OK state. Together with the list Reset that follows, this keeps a later save from
+                ' writing them again.
                 If _statementSheet.Modified Then
                     _statementSheet.State = DataStates.PSFDS_OK
                 End If
@@ -1375,7 +1378,8 @@ Public Class PSFBO_Accounts
                 Case DataStates.PSFDS_FORDELETION
                     SetUpdateResult(_result, __Delete_BankSheet(bankStatementSheetItem))
             End Select
-            ' Set flag to "OK"
+            ' Set flag to "OK" if update successful
+            If Not _result = StatusUpdateResult.OK Then Return _result
             bankStatementSheetItem.State = DataStates.PSFDS_OK
             bankStatementSheetItem.ResetAll()
         Finally

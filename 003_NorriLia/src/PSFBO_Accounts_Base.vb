@@ -215,6 +215,7 @@ Imports NorriLia.MELRETIXNetSession
                 ' given only one of them ends up with both.
                 accountDataItem.ISV(PSFCI_Account.FieldIndices.ciLedger, CUtils.DataValueAsStr(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciLedger))
                 accountDataItem.ISV(PSFCI_Account.FieldIndices.ciLedgerId, CUtils.DataValueAsInt(ledgerDIToUse, PSFCI_Ledger.FieldIndices.ciId))
+                ledgerCode = CUtils.DataValueAsStr(accountDataItem, PSFCI_Account.FieldIndices.ciLedger)
 
                 If accountDataItem.State = DataStates.PSFDS_NEW Then
                     ' We must check that the account is within range for the ledger
@@ -434,9 +435,8 @@ Imports NorriLia.MELRETIXNetSession
                 Next
 
                 For Each term As IPSFNetDataItem In accountDataItem.AssocList(DataTypes.PSFDT_ACCTTERMS)
-                    ' ledgerCode is the value read from the item before the ledger lookup. When
-                    ' the ledger came only by key it is blank, and the terms take the ledger code
-                    ' from their own item.
+                    ' ledgerCode is the resolved ledger's code, also when the ledger came only by
+                    ' key.
                     SetUpdateResult(statusToReturn, ValidateData_AcctPaymentTerms(term, ledgerCode, accountCode))
                 Next
 
@@ -1035,7 +1035,7 @@ Imports NorriLia.MELRETIXNetSession
                         userFieldValue = CUtils.StrAsInt(userFieldValue).ToString(CultureInfo.InvariantCulture)
                     End If
                 Case UFTypes.PSFUFT_DEC
-                    If CUtils.StrAsDec(userFieldValue, 0D) = Decimal.MinValue Then
+                    If CUtils.StrAsDec(userFieldValue, Decimal.MinValue) = Decimal.MinValue Then
                         If mandatoryUF Then
                             Errors.LogError(1246, userFieldName, userFieldValue)
                             SetUpdateResult(statusToReturn, StatusUpdateResult.FatalError)
@@ -1538,8 +1538,9 @@ Imports NorriLia.MELRETIXNetSession
 
             Q.AddStatementPredicate("[ACCOUNT]=" & Q.AddParameter(accountCode))
 
-            ' True when at most one row in M_ACCOUNT carries the code, in any ledger.
-            Return QueryDataItemInteger(Q) <= 1
+            ' True when no row in M_ACCOUNT carries the code yet, in any ledger. The new account
+            ' it is asked for is not stored until after validation.
+            Return QueryDataItemInteger(Q) = 0
         End Using
     End Function
 

@@ -190,8 +190,8 @@ Public Class AccountTests
             Assert.False(accounts.IsAccountCodeValid("AT3", "D33"))
             Assert.False(accounts.IsAccountCodeValid("AT3", "C 33"))
 
-            Assert.True(accounts.IsAccountUnique("C31"))
-            _fixture.Execute(db, "INSERT INTO [M_ACCOUNT] ([LEDGER],[ACCOUNT]) VALUES ('ATX','C31')")
+            ' A code is unique while no ledger holds it yet.
+            Assert.True(accounts.IsAccountUnique("C39"))
             Assert.False(accounts.IsAccountUnique("C31"))
 
             Assert.True(accounts.CanModifyAccountsInLedger("AT3", False))
@@ -239,6 +239,33 @@ Public Class AccountTests
 
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, accounts.UpdateData(NewAccount(accounts, "ATNONE", "C54")))
             Assert.Contains(1209, ErrorNumbers(accounts))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnAccountIsCheckedByTheRulesOfItsLedger()
+        Dim db = LibraryFixture.Database
+        AddLedger("AT8", "S")
+        _fixture.Execute(db, "UPDATE [M_LEDGER] SET [ACCOUNTRANGE]='U' WHERE [LEDGER]='AT8'")
+        Dim bankLedgerId = AddLedger("AT9", "S", "ATUF9")
+        _fixture.Execute(db, "UPDATE [M_LEDGER] SET [BANK_DETAILS_REQUIRED]=1 WHERE [LEDGER]='AT9'")
+        _fixture.Execute(db, "UPDATE [M_USERFIELDS] SET [DATA_TYPE]=4 WHERE [TITLE]='ATUF9'")
+        _fixture.Execute(db, "UPDATE [M_LEDGERUSERFIELDS] SET [MANDATORY]=1 WHERE [LEDGER_ID]=@P1", bankLedgerId)
+        Using accounts = NewAccounts()
+            ' A U ledger refuses a code that another ledger already holds.
+            AddLedger("AT7", "S")
+            AddAccount(accounts, "AT7", "C81")
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, accounts.UpdateData(NewAccount(accounts, "AT8", "C81")))
+            Assert.Contains(1208, ErrorNumbers(accounts))
+
+            ' A ledger given by its key alone still asks for bank details, and a mandatory decimal
+            ' userfield must hold a number.
+            Dim byKey = NewAccount(accounts, String.Empty, "C91")
+            byKey.SetValue(PSFCI_Account.FieldIndices.ciLedgerId, bankLedgerId)
+            byKey.AssocList(DataTypes.PSFDT_ACCTUF).Item(0).SetValue(PSFCI_AccountUFValue.FieldIndices.ciValue, "many")
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, accounts.UpdateData(byKey))
+            Assert.Contains(1271, ErrorNumbers(accounts))
+            Assert.Contains(1246, ErrorNumbers(accounts))
         End Using
     End Sub
 
@@ -351,9 +378,11 @@ Public Class AccountTests
             Assert.Contains(1218, ErrorNumbers(accounts))
 
             Dim read = accounts.BankAccount("ATBK2")
-            read.AssocList(DataTypes.PSFDT_BANKSHEET).AddNew()
+            Dim emptySheet = read.AssocList(DataTypes.PSFDT_BANKSHEET).AddNew()
             Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.FatalError, accounts.UpdateData(read))
             Assert.Contains(1253, ErrorNumbers(accounts))
+            ' The refused sheet is left new, so a later save writes it again.
+            Assert.Equal(DataStates.PSFDS_NEW, emptySheet.State)
 
             Dim toDelete = accounts.BankAccount("ATBK2")
             toDelete.MarkDeleted()
