@@ -445,6 +445,11 @@ Public Function Allocate2(ByVal detailIds As String, _
           ' total is unchanged.
           If alloc <> partPay Then
 
+            ' A line with no value in the allocating currency can only be allocated for zero.
+            If partPay = 0 Then
+              success = False
+              Throw New MelretixInvalidOperationException(MELRETIXErrors.FormatMessage(1808))
+            End If
             xmlDtl.SetAttribute("AL", partPay.ToString(Globalization.CultureInfo.InvariantCulture))
             remInv = alloc - partPay
 

@@ -418,8 +418,8 @@ Partial Public Class PSFBO_Documents
         End If
 
         ' The linked attribute of the line's status picks the direction: "F" means forward links,
-        ' "B" backward links and "A" both. A blank value or "N" stops here.
-        Dim linkStatus As String = GetCachedDocStatus(CUtils.DataValueAsStr(detailLineItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus), Nothing).GetAttribute(AttributeSetLinked)
+        ' "B" backward links and "A" both. A blank value or "N", or a status not found, stops here.
+        Dim linkStatus As String = GetCachedDocStatus(CUtils.DataValueAsStr(detailLineItem, PSFCI_DocumentDetail.FieldIndices.ciOpStatus), Nothing)?.GetAttribute(AttributeSetLinked)
         If String.IsNullOrWhiteSpace(linkStatus) OrElse linkStatus = "N" Then
             ' The current detail line status does not affect the linked document.
             ' A changed in the detail status does not affect any Documents connected to this detail.
@@ -528,9 +528,9 @@ Partial Public Class PSFBO_Documents
                     End If
                 End If
 
-                ' Reduce the value of the current line by the value added
+                ' Reduce the value of the current line by the shortfall it covered
                 If value < amountToAllocate Then
-                    remainingValueOfThisLine -= amountToAllocate
+                    remainingValueOfThisLine -= amountToAllocate - value
                 End If
                 ' A negative remainder would lower the sum tested for the next backward lines, so
                 ' it is held at 0. Those lines must then be covered by their own forward value

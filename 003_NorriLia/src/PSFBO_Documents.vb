@@ -346,7 +346,7 @@ Partial Public Class PSFBO_Documents
 #Region "ScanForSourceItems"
     Private Shared Function DoesStatusSetDetails(ByVal orderProcessingStatus As String) As Boolean
         Dim itemDocStatus As Xml.XmlElement = GetCachedDocStatus(orderProcessingStatus, Nothing)
-        Return StrAsBoolean(itemDocStatus.GetAttribute(AttributeSetDetails))
+        Return StrAsBoolean(itemDocStatus?.GetAttribute(AttributeSetDetails))
     End Function
 
     ''' <summary>

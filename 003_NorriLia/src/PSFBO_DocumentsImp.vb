@@ -795,7 +795,7 @@ Partial Public Class PSFBO_Documents
             ' failed.
             If (mode = AuthorisationMode.DetailLevel) AndAlso (Not String.IsNullOrWhiteSpace(orderProcessingStatus)) AndAlso _
                (newDocStatusCode <> orderProcessingStatus) AndAlso _
-               (CUtils.StrAsBoolean(GetCachedDocStatus(orderProcessingStatus).GetAttribute(AttributeSetDetails))) Then
+               (CUtils.StrAsBoolean(GetCachedDocStatus(orderProcessingStatus)?.GetAttribute(AttributeSetDetails))) Then
 
                 Errors.LogError(ErrorNumbers.ErriAuthByBlocksStatusTransition, orderProcessingStatus, newDocStatusCode)
                 Return False

@@ -288,10 +288,10 @@ Partial Public Class PSFBO_Documents_Base
                         amountLocalAnal += boNominal.CalculateBalance(False, nominalCode)
                         'nominalTest for Minimum value
                         balanceTestResult = True
-                        ' The minimum limit is tested only when minimumCheck is below zero. A Warn
+                        ' The minimum limit is tested only when minimumCheck is above zero. A Warn
                         ' mode logs a warning; any other mode logs an error and raises
                         ' RecoverableError.
-                        If minimumCheck < 0 Then
+                        If minimumCheck > 0 Then
                             If nominalMin Then
                                 balanceTestResult = amountLocalAnal >= nominalMinimumBalance
                             Else

@@ -207,6 +207,10 @@ Public Class AllocationAuthorisationTests
             Dim foreignBack = PostForeign(documents, -40D, -80D, "AAN2")
             Refused(Of MelretixInvalidOperationException)(1807, Sub() documents.Allocate2(foreign & "," & foreignBack, String.Empty, String.Empty))
             Assert.Equal("O", Line(foreign, "DETAILSTATUS"))
+            ' A line with no value in the nominal's currency can only be allocated for zero.
+            Dim noForeignValue = PostForeign(documents, 30D, 0D, "AAN2")
+            Dim foreignPart = PostForeign(documents, -6D, -10D, "AAN2")
+            Refused(Of MelretixInvalidOperationException)(1808, Sub() documents.Allocate2(noForeignValue & "=10," & foreignPart, "AAX", String.Empty))
 
             ' Allocated lines can not be allocated again.
             Dim third = PostPair(documents, "AAN1", -5D)

@@ -30,6 +30,8 @@ Public Class DocumentPostingTests
         _fixture.Execute(db, "INSERT INTO [M_PERIOD] ([YEARCODE],[PERIOD],[TITLE],[PERIODEND],[ACCESS],[COMPANYCODE]) VALUES (@P1,'01','Open',@P2,0,@P3),(@P1,'02','Closed',@P2,10,@P3)", Year, PostingDate, company)
         ' Nominals without ledger: two to post to, one without input, one above every group's access.
         _fixture.Execute(db, "INSERT INTO [M_NOMINAL] ([NOMINAL],[COMPANYCODE],[TITLE],[ACCESS],[INPUTALLOWED],[TYPE],[DETAILSTATUS]) VALUES ('DPN1',@P1,'Costs',0,'Y','N','O'),('DPN2',@P1,'Bank',0,'Y','N','O'),('DPN9',@P1,'No input',0,'N','N','O'),('DPN8',@P1,'Secret',10,'Y','N','O')", company)
+        ' A nominal whose balance must stay between 0 and 1000.
+        _fixture.Execute(db, "INSERT INTO [M_NOMINAL] ([NOMINAL],[COMPANYCODE],[TITLE],[ACCESS],[INPUTALLOWED],[TYPE],[DETAILSTATUS],[USE_BALANCE_CHECK],[MINIMUM_BALANCE],[MAXIMUM_BALANCE]) VALUES ('DPN3',@P1,'Petty cash',0,'Y','N','O',1,0,1000)", company)
         ' A nominal on a ledger with its accounts.
         _fixture.Execute(db, "INSERT INTO [M_LEDGER] ([LEDGER],[TITLE],[TYPE],[ACCESS],[INPUTALLOWED]) VALUES ('DPLG','Posting ledger','C',0,'Y')")
         _fixture.Execute(db, "INSERT INTO [M_ACCOUNT] ([LEDGER],[LEDGER_ID],[ACCOUNT],[TITLE],[ACCESS],[INPUTALLOWED],[DETAILSTATUS]) SELECT 'DPLG',[ID],'DPAC1','Customer',0,'Y','O' FROM [M_LEDGER] WHERE [LEDGER]='DPLG'")
@@ -42,10 +44,12 @@ Public Class DocumentPostingTests
         _fixture.Execute(db, "INSERT INTO [D_USERFIELD_SETS] ([SET_ID],[USERFIELD_ID],[MANDATORY]) SELECT [S].[ID],[U].[ID],0 FROM [M_USERFIELD_SETS] [S],[M_USERFIELDS] [U] WHERE [S].[SET_NAME]='DPSET' AND [U].[TITLE]='DPUF'")
         _fixture.Execute(db, "UPDATE [M_NOMINAL] SET [USERFIELD_SET_ID]=(SELECT [ID] FROM [M_USERFIELD_SETS] WHERE [SET_NAME]='DPSET') WHERE [NOMINAL]='DPN1'")
         Using documents = NewDocuments()
-            For Each code In {"DPA", "DPT", "DPC"}
+            For Each code In {"DPA", "DPT", "DPC", "DPB"}
                 Dim docType = documents.DocTypeList().AddNew()
                 docType.SetValue(PSFCI_DocumentType.FieldIndices.ciDocType, code)
                 docType.SetValue(PSFCI_DocumentType.FieldIndices.ciRangeType, If(code = "DPC", "C", "A"))
+                ' DPB enforces the nominals' minimum balance.
+                If code = "DPB" Then docType.SetValue(PSFCI_DocumentType.FieldIndices.ciChkMinBal, 2)
                 If code = "DPC" Then
                     ' Controlled numbers 1 to 5.
                     Dim range = docType.AssocList(DataTypes.PSFDT_DOCTYPERANGE).AddNew()
@@ -231,6 +235,13 @@ Public Class DocumentPostingTests
                 Assert.Contains(1465, ErrorNumbers(documents))
                 Assert.Contains(refusal.Error, ErrorNumbers(documents))
             Next
+
+            Dim belowMinimum = NewDocument(documents, "01")
+            belowMinimum.SetValue(Doc.ciDocType, "DPB")
+            AddLine(belowMinimum, "DPN3", -10D, "Refund")
+            AddLine(belowMinimum, "DPN2", 10D, "Bank")
+            Assert.Equal(MELRETIXBusinessObjectBase.StatusUpdateResult.RecoverableError, documents.UpdateData(belowMinimum))
+            Assert.Contains(1420, ErrorNumbers(documents))
 
             Dim unknownType = Balanced(documents)
             unknownType.SetValue(Doc.ciDocType, "DPX")

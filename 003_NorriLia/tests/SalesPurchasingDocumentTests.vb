@@ -431,6 +431,40 @@ Public Class SalesPurchasingDocumentTests
             Lines(read).Item(1).SetValue(DetailField.ciOpStatus, "SPCLOSE")
             Save(documents, read)
             Assert.Equal({"SPCLOSE", "SPINV", "SPCLOSE"}, Statuses(documents.Document(CInt(mixed.Value(Doc.ciId)))))
+
+            ' A stored line whose status is no longer defined carries it to no link; the header
+            ' takes it as a status with no document setting.
+            Dim shelves = NewDocument(documents, "SPPQ")
+            AddLine(shelves, "Shelves", 1D, 40D)
+            AddLine(shelves, "Hooks", 2D, 5D)
+            Save(documents, shelves)
+            _fixture.Execute(Db, "UPDATE [DP_DETAILS] SET [POPSTATUS]='SPGONE' WHERE [DOC_ID]=@P1 AND [DESCRIPTION]='Hooks'", shelves.Value(Doc.ciId))
+            read = documents.Document(CInt(shelves.Value(Doc.ciId)))
+            Lines(read).Item(0).SetValue(DetailField.ciDescription, "Long shelves")
+            Save(documents, read)
+            Assert.Equal({"SPGONE", "SPOPEN", "SPGONE"}, Statuses(documents.Document(CInt(shelves.Value(Doc.ciId)))))
+
+            ' An invoice line paying two order lines, the first already paid in part, uses only
+            ' what that line still lacked and pays the second with the rest.
+            Dim fixings = NewDocument(documents, "SPPQ")
+            AddLine(fixings, "Nuts", 10D, 1D)
+            AddLine(fixings, "Bolts", 10D, 1D)
+            Save(documents, fixings)
+            Dim partInvoice = NewDocument(documents, "INV")
+            AddLine(partInvoice, "Nuts", 4D, 1D).SetValue(DetailField.ciSrcDetailId, Lines(fixings).Item(0).Value(DetailField.ciId))
+            Save(documents, partInvoice)
+            read = documents.Document(CInt(partInvoice.Value(Doc.ciId)))
+            Lines(read).Item(0).SetValue(DetailField.ciOpStatus, "SPPAID")
+            Save(documents, read)
+            Dim restInvoice = NewDocument(documents, "INV")
+            AddLine(restInvoice, "Nuts and bolts", 16D, 1D).SetValue(DetailField.ciSrcDetailId, Lines(fixings).Item(1).Value(DetailField.ciId))
+            Save(documents, restInvoice)
+            _fixture.Execute(Db, "INSERT INTO [DP_DETAILREF] ([REFNOFROM],[REFNOTO],[LINKQTY]) SELECT [A].[REFNO],[B].[REFNO],6 FROM [DP_DETAILS] [A],[DP_DETAILS] [B] WHERE [A].[ID]=@P1 AND [B].[ID]=@P2",
+                             Lines(fixings).Item(0).Value(DetailField.ciId), Lines(restInvoice).Item(0).Value(DetailField.ciId))
+            read = documents.Document(CInt(restInvoice.Value(Doc.ciId)))
+            Lines(read).Item(0).SetValue(DetailField.ciOpStatus, "SPPAID")
+            Save(documents, read)
+            Assert.Equal({"SPPAID", "SPPAID", "SPPAID"}, Statuses(documents.Document(CInt(fixings.Value(Doc.ciId)))))
         End Using
     End Sub
 
