@@ -165,15 +165,16 @@ Public MustInherit Class MELRETIXBusinessObjectBase
     Protected Const TraceCategory As String = "PSFBO"
 
     ''' <summary>
-    ''' Shared, so every instance in the process reads and writes the same cache document. It stays
-    ''' Nothing until the Cache property first runs.
+    ''' One per thread, so every instance on a thread reads and writes the same cache document and
+    ''' no two threads change one at once. It stays Nothing until the Cache property first runs on
+    ''' the thread.
     ''' </summary>
-    Private Shared _cache As XmlDocument
+    <ThreadStatic()> Private Shared _cache As XmlDocument
     ''' <summary>
-    ''' Also Shared. Nesting depth is tracked in _eventQueueUsage.
+    ''' Also one per thread. Nesting depth is tracked in _eventQueueUsage.
     ''' </summary>
-    Private Shared _eventQueue As Queue(Of QueuedMelretixEvent)
-    Private Shared _eventQueueUsage As Integer
+    <ThreadStatic()> Private Shared _eventQueue As Queue(Of QueuedMelretixEvent)
+    <ThreadStatic()> Private Shared _eventQueueUsage As Integer
 
     Private _errors As MELRETIXErrors
 
@@ -684,18 +685,18 @@ Public MustInherit Class MELRETIXBusinessObjectBase
                         sql.AddStatement()
                         sql.AddTable("[D_CURRENCY]")
                         sql.AddField("[RATE]")
-                        ' Only rates whose start date is on or before effectiveDate qualify.
-                        ' Decimal.One is returned when none qualify, so a missing rate converts
-                        ' one-for-one.
+                        ' Only non-zero rates whose start date is on or before effectiveDate
+                        ' qualify. Decimal.One is returned when none qualify, so a missing rate
+                        ' converts one-for-one.
                         sql.AddStatementPredicate("[STARTDATE]<=" & sql.AddParameter(effectiveDate))
+                        sql.AddStatementPredicate("[RATE]<>" & sql.AddParameter(0D))
                         sql.AddStatementPredicate("[CURRENCY]=" & sql.AddParameter(currency))
                         sql.AddOrder("STARTDATE", True)
 
                         rateMult = QueryDataItemDecimal(sql, Decimal.One)
                     End Using
                     ' When PK_CURRENCYCONVERT is non-zero, the stored rate is inverted before use,
-                    ' e.g. a stored 0.8 becomes 1.25. A zero rate is left as zero rather than
-                    ' divided into.
+                    ' e.g. a stored 0.8 becomes 1.25.
                     If ValueOfNumericParameter(PSFBO_Params_Base.MELRETIXNumericParams.PK_CURRENCYCONVERT) _
                                     <> 0 AndAlso rateMult <> 0 Then
                         rateMult = 1 / rateMult
@@ -2140,7 +2141,7 @@ Public MustInherit Class MELRETIXBusinessObjectBase
                     String.Format(CultureInfo.InvariantCulture, _
                             "{0}[@{1}={2}]", _
                             NodeDocumentStatus, _
-                            AttributeCode, CUtils.XmlMatchValue(documentStatus))), XmlElement)
+                            AttributeCode, CUtils.XmlMatchValue(CUtils.MakeUpper(documentStatus)))), XmlElement)
         If node Is Nothing Then
             Return Nothing
         Else
@@ -2235,7 +2236,7 @@ Public MustInherit Class MELRETIXBusinessObjectBase
                     String.Format(CultureInfo.InvariantCulture, _
                             "{0}[@{1}={2}]", _
                             NodeCurrency, _
-                            AttributeCode, CUtils.XmlMatchValue(currencyCode))), XmlElement)
+                            AttributeCode, CUtils.XmlMatchValue(CUtils.MakeUpper(currencyCode)))), XmlElement)
         If node Is Nothing Then
             Return Nothing
         Else

@@ -92,6 +92,10 @@ Public Class CurrencyTests
             Assert.Equal(0.0003D, errorAmount)
             Assert.Equal(80D, currencies.ToBase("XTB", 100D, #6/1/2030#, errorAmount))
             Assert.Equal(0D, errorAmount)
+            ' A code in lower case converts at the same rate, and a stored zero rate is passed over.
+            Assert.Equal(80D, currencies.ToBase("xtb", 100D, #6/2/2030#, errorAmount))
+            _fixture.Execute(LibraryFixture.Database, "INSERT INTO [D_CURRENCY] ([CURRENCY],[STARTDATE],[RATE]) VALUES ('XTB',@P1,0)", #1/1/2031#)
+            Assert.Equal(80D, currencies.ToBase("XTB", 100D, #6/1/2031#, errorAmount))
         End Using
     End Sub
 
